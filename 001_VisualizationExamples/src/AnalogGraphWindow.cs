@@ -1,0 +1,118 @@
+using System.ComponentModel;
+using System.Drawing;
+using System.Windows.Forms;
+using Visual.Micro.Debugger.Extensions;
+
+namespace VisualizationExamples
+{
+	public class AnalogGraphWindow : MicroDebugDataVisualizationControlBase
+	{
+		private Brush brBack;
+		private Color textCol;
+		private Color backCol;
+
+		private AnalogGraphControl analogGraphExample1;
+
+		void initTheme()
+		{
+			// Without a runtime package the window falls back to gray, keeps its current ForeColor
+			// and passes no package to the graph.
+			if (VMRuntimePackage != null)
+			{
+				textCol = VMRuntimePackage.ThemeColorText;
+				backCol = VMRuntimePackage.ThemeColorBarBackground;
+				BackColor = backCol;
+				ForeColor = textCol;
+				analogGraphExample1.VMRuntimePackage = VMRuntimePackage;
+			}
+			else
+			{
+				BackColor = Color.Gray;
+			}
+			// Built after BackColor is settled, so the brush matches whichever branch ran.
+			brBack = new SolidBrush(BackColor);
+		}
+
+		public AnalogGraphWindow()
+		{
+			InitializeComponent();
+
+			// Attached only after InitializeComponent, since both handlers use
+			// analogGraphExample1, which it creates.
+			OnDebugStateChanged += new DebugStateChanged(onDebugStateChanged);
+			OnDataExpressionValuesChanged += new ExpressionValuesChanged(onExpressionValuesChanged);
+		}
+
+
+		private void onExpressionValuesChanged(object sender, ExpressionValuesChangedArgs e)
+		{
+			analogGraphExample1.SetData(e);
+		}
+
+		private void onDebugStateChanged(object sender, DebugStateChangedArgs e)
+		{
+			switch (e.DebuggerState)
+			{
+				// Only a session start is handled; every other state is ignored.
+				case MicroDebuggerStates.Started:
+					{
+						initTheme();
+						analogGraphExample1.ResetData();
+					}
+					break;
+			}
+		}
+
+
+		/// <summary> 
+		/// Clean up any resources being used.
+		/// </summary>
+		/// <param name="disposing">true if managed resources should be disposed; otherwise, false.</param>
+		protected override void Dispose(bool disposing)
+		{
+			if (disposing && (components != null))
+			{
+				components.Dispose();
+			}
+			base.Dispose(disposing);
+		}
+
+		#region Windows Designer generated code
+
+		/// <summary> 
+		/// Required designer variable.
+		/// </summary>
+		private System.ComponentModel.IContainer components = null;
+
+		/// <summary> 
+		/// Required method for Designer support - do not modify 
+		/// the contents of this method with the code editor.
+		/// </summary>
+		private void InitializeComponent()
+		{
+			this.analogGraphExample1 = new VisualizationExamples.AnalogGraphControl();
+			this.SuspendLayout();
+			// 
+			// analogGraphExample1
+			// 
+			this.analogGraphExample1.Dock = System.Windows.Forms.DockStyle.Fill;
+			this.analogGraphExample1.Location = new System.Drawing.Point(0, 0);
+			this.analogGraphExample1.Name = "analogGraphExample1";
+			this.analogGraphExample1.Size = new System.Drawing.Size(273, 169);
+			this.analogGraphExample1.TabIndex = 0;
+			// 
+			// AnalogGraphWindow
+			// 
+			this.AutoScaleDimensions = new System.Drawing.SizeF(6F, 13F);
+			this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
+			this.ClientSize = new System.Drawing.Size(273, 169);
+			this.Controls.Add(this.analogGraphExample1);
+			this.Name = "AnalogGraphWindow";
+			this.Text = "AnalogGraphWindow";
+			this.ResumeLayout(false);
+
+		}
+
+		#endregion
+	}
+}

@@ -1,0 +1,33 @@
+using System;
+using System.IO;
+
+namespace GarroRa
+{
+    public class Vs2008Helper: VsHelper
+    {
+        public Vs2008Helper() : base(VsHelperImp.VSVersion.eV2008)
+        {
+
+        }
+
+        /// <summary>
+        /// Returns the add-in folder under the user's Documents, creating it first if absent, so
+        /// callers can copy files there straight away.
+        /// </summary>
+        public override string GetAddinTargetPath()
+        {
+            string appDataFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.Personal);
+            string strCodemaidAddinFolder = Path.Combine(appDataFolder, @"Visual Studio 2008\Addins");
+
+            DirectoryInfo di = new DirectoryInfo(strCodemaidAddinFolder);
+            // Create also builds missing parent folders; it throws if Documents cannot be written.
+            if (!di.Exists)
+            {
+                di.Create();
+            }
+
+            return strCodemaidAddinFolder;
+        }
+
+    }
+}

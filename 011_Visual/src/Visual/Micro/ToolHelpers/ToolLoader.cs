@@ -1,0 +1,93 @@
+using System;
+using Visual.Micro.Builder;
+using System.Collections.Generic;
+using Visual.Micro.Utils;
+using System.Diagnostics;
+using Visual.Micro.ToolHelpers;
+
+namespace Visual.Micro.ToolHelpers
+{
+    class ToolLoader
+    {
+        /// <summary>
+        /// Builds the pre-init process from tools.&lt;DebugTool&gt;.pre_init.tool. Returns null
+        /// when none is set. The process is not started and its output is not redirected; the
+        /// caller sets that up.
+        /// </summary>
+        internal static Process GetPreInitTool(string DebugTool, BuildSettings brd)
+        {
+            string path1 = System.IO.Path.GetDirectoryName(brd.get("build.source.path"));
+            // Derived key from the source folder, for patterns that refer to build.project_path.
+            // This changes the shared settings.
+            brd.put("build.project_path", path1);
+            string tool = "tools." + DebugTool;
+
+            MCUPreferencesMap map = brd.createSubTree(tool);
+            string ta = map.get("pre_init.tool");
+            if (string.IsNullOrEmpty(ta))
+                return null;
+
+            MCUPreferencesMap map2 = new MCUPreferencesMap(brd);
+            map2.putAll(map.createSubTree(ta));
+            string sss = map2.get("pattern");
+            List<string> ret = new List<string>();
+            // Element 0 of the expanded pattern is the executable and the rest are its arguments.
+            // An empty expansion would make Pattern[0] throw.
+            ret.InsertRange(0, CompilerStringReplacer.formatAndSplit(sss, map2, true));
+            string[] Pattern = new string[ret.Count];
+            ret.CopyTo(Pattern, 0);
+
+            Process proc = new Process()
+            {
+                StartInfo =
+                {
+                    CreateNoWindow = true,
+                    FileName = Pattern[0],
+                    Arguments =  string.Join(" ", Pattern, 1, Pattern.Length - 1),
+                    UseShellExecute = false
+
+                }
+            };
+            return proc;
+        }
+        /// <summary>
+        /// Builds a replacement GDB process from tools.&lt;DebugTool&gt;.pattern, with all three
+        /// streams redirected because the relay drives it. Returns null if there is no pattern.
+        /// </summary>
+        internal static Process GetDebugStartTool(string DebugTool, BuildSettings brd)
+        {
+            string path1 = System.IO.Path.GetDirectoryName(brd.get("build.source.path"));
+            brd.put("build.project_path", path1);
+            string tool = "tools." + DebugTool;
+
+            MCUPreferencesMap map2 = new MCUPreferencesMap(brd);
+            map2.putAll(brd.createSubTree(tool));
+            string sss = map2.get("pattern");
+            if (string.IsNullOrEmpty(sss))
+                return null;
+            List<string> ret = new List<string>();
+            ret.InsertRange(0, CompilerStringReplacer.formatAndSplit(sss, map2, true));
+            string[] Pattern = new string[ret.Count];
+            ret.CopyTo(Pattern, 0);
+
+            Process proc = new Process()
+            {
+                StartInfo =
+                {
+                    CreateNoWindow = true,
+                    FileName = Pattern[0],
+                    Arguments =  string.Join(" ", Pattern, 1, Pattern.Length - 1),
+                    UseShellExecute = false,
+                    RedirectStandardOutput = true,
+                    RedirectStandardError = true,
+                    RedirectStandardInput = true,
+                }
+            };
+
+            return proc;
+        }
+
+
+
+    }
+}

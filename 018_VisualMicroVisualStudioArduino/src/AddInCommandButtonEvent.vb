@@ -1,0 +1,6 @@
+''' <summary>
+''' Declares no members in this file.
+''' </summary>
+Public Class AddInCommandButtonEvent
+
+End Class

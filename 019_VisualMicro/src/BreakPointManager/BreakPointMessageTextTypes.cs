@@ -1,0 +1,12 @@
+namespace Visual.Micro.BreakPointManager
+{
+    /// <summary>
+    /// Sets what a breakpoint message shows: text, variables, or both.
+    /// </summary>
+    public enum BreakPointMessageTextTypes
+    {
+        TextAndVariables,
+        TextOnly,
+        VariablesOnly
+    }
+}

@@ -1,0 +1,46 @@
+using System;
+using System.IO;
+using cc.arduino;
+using uk.co.interjection.processing.mcu;
+using uk.co.interjection.processing.mcu.arduino;
+using uk.co.interjection.processing;
+
+namespace Visual.Micro.TorneZaAPI
+{
+    public class Platform
+    {
+        public virtual FileInfo SettingsFolder
+        {
+            get
+            {
+                // If the userprofile variable is unset, FileInfo receives null and throws, so this
+                // getter fails outside a normal Windows user session.
+                FileInfo p = new FileInfo(Environment.GetEnvironmentVariable("userprofile"));
+                FileInfo pp = new FileInfo(p.FullName + "\\.arduino");
+
+                return pp;
+            }
+
+        }
+        public DirectoryInfo getSettingsFolder()
+        {
+            // This folder lies under the roaming application data folder, not the home folder used
+            // above.
+            DirectoryInfo p = new DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\\Arduino"); ;
+
+            return p;
+        }
+        public virtual FileInfo DefaultSketchbookFolder
+        {
+            // Subclasses override this; callers of the base class must expect null.
+            get { return null; }
+        }
+        internal SketchBase base_Renamed;
+        protected internal virtual void showLauncherWarning()
+        {
+        }
+        public Platform()
+        {
+        }
+    }
+}

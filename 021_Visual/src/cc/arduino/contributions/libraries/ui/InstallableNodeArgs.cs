@@ -1,0 +1,17 @@
+using cc.arduino.contributions.libraries.ui;
+
+
+namespace cc.arduino.contributions.libraries.ui {
+  /// <summary>
+  /// Holds a library and its releases for use as a tree node tag.
+  /// </summary>
+  public class InstallableNodeArgs {
+    public ContributedLibrary cp;
+    public LibrariesIndexTableModel.ContributedLibraryReleases cp_rels;
+    public InstallableNodeArgs(ContributedLibrary _cp,
+        LibrariesIndexTableModel.ContributedLibraryReleases _cp_rels) {
+      cp = _cp;
+      cp_rels = _cp_rels;
+    }
+  }
+}

@@ -1,0 +1,17 @@
+using System;
+using System.Text.RegularExpressions;
+
+namespace processing.app
+{
+    public class LibStringMatchers
+    {
+        public static bool wildcardMatch(string input , string pattern)
+		{
+			// Only ? and * are rewritten; every other character keeps its regex meaning. The match
+			// is unanchored, so "ab*" matches anywhere in "xxabyy".
+			Regex regex = new Regex(pattern.Replace("?", ".?").Replace("*", ".*?"));
+			Match match = regex.Match(input.ToString());
+			return match.Success;
+		}
+    }
+}

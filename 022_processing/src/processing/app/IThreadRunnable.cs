@@ -1,0 +1,10 @@
+namespace processing.app
+{
+    /// <summary>
+    /// Single entry point for work started on another thread.
+    /// </summary>
+    public interface IThreadRunnable
+    {
+        void Run();
+    }
+}

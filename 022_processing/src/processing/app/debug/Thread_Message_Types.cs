@@ -1,0 +1,2 @@
+namespace processing.app.debug {
+}

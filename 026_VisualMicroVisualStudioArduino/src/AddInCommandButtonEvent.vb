@@ -1,0 +1,5 @@
+''' <summary>
+''' The class declares no members.
+''' </summary>
+Public Class AddInCommandButtonEvent
+End Class

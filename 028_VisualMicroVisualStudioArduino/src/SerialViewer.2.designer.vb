@@ -1,0 +1,51 @@
+Partial Class SerialViewer
+    Inherits System.Windows.Forms.UserControl
+
+    Friend WithEvents splitContainer3 As System.Windows.Forms.SplitContainer
+    Friend WithEvents txtSerialData As System.Windows.Forms.TextBox
+    Friend WithEvents UITimer As System.Windows.Forms.Timer
+    Friend WithEvents ContextMenuStrip1 As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents SettingsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents DTRToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents FormatToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents TextToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents BinaryToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator2 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator3 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents StartToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents PauseToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents StopToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem2 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents JumpToSourceToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents AutoContinueToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents DisableAllBreakpointsToolsStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents OtherWindowsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItemShowVariables As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem9 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SerialTextAreaToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents MessageOutputWindowToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents TraceOutputWindowToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripJumpToTracePoints As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator1 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator4 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents DiscardInboundWhenSendingToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator6 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents VisualizationsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator5 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolTip1 As System.Windows.Forms.ToolTip
+    Friend WithEvents ToolStripContainer1 As System.Windows.Forms.ToolStripContainer
+    Friend WithEvents ToolStrip1 As System.Windows.Forms.ToolStrip
+    Friend WithEvents ToolStripSeparator7 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents BtnSendData As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStrip2 As System.Windows.Forms.ToolStrip
+    Friend WithEvents BtnConnectDisconnect As System.Windows.Forms.ToolStripButton
+    Friend WithEvents chk_dtr As System.Windows.Forms.ToolStripButton
+    Friend WithEvents chk_rts As System.Windows.Forms.ToolStripButton
+    Friend WithEvents cbAutoClear As System.Windows.Forms.ToolStripButton
+    Friend WithEvents cbAutoScroll As System.Windows.Forms.ToolStripButton
+    Friend WithEvents lbUseCStrParser As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator8 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents txtPortSpeed As System.Windows.Forms.ToolStripComboBox
+    Friend WithEvents txtPortParity As System.Windows.Forms.ToolStripComboBox
+    Friend WithEvents txtPortStopBits As System.Windows.Forms.ToolStripComboBox
+End Class
