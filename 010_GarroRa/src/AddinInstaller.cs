@@ -23,8 +23,19 @@ namespace GarroRa
         /// prefix to it or no element will match.
         /// </summary>
         private const string ExtNameSpace = "http://schemas.microsoft.com/AutomationExtensibility";
+        static bool do_debug = true;
         public AddinInstaller()
         {
+        }
+        /// <summary>
+        /// Shows a message box only while do_debug is true; RegHelper's diagnostics go through here.
+        /// </summary>
+        internal static void alert(string msg)
+        {
+            if (do_debug)
+            {
+                MessageBox.Show(msg, "Visual Micro");
+            }
         }
         /// <summary>
         /// The base installer runs first so the saved state is ready before the editor settings are
@@ -195,7 +206,7 @@ namespace GarroRa
                 }
                 catch (Exception e)
                 {
-                    MessageBox.Show(string.Format("Failed to update Visual Studio 2013 Add-in Locations\r\nPlease add path '{0}' to 'Tools>Options>Environment>Add-in Security>Locations'\r\nPlease report this to the www.visualmicro.com forum\r\n\r\n", installPath, e.Message));
+                    MessageBox.Show(string.Format("Failed to update Visual Studio 2013 Add-in Locations\r\nPlease add path '{0}' to 'Tools>Options>Environment>Add-in Security>Locations'\r\nPlease report this to the www.visualmicro.com forum\r\n\r\n{1}", installPath, e.Message));
                 }
 
                 try
@@ -280,8 +291,7 @@ namespace GarroRa
                         try
                         {
                             // The registered look-in folder is the subfolder, not the install
-                            // root. RemoveLookInFolders is given installPath, which does not match
-                            // this value name.
+                            // root; removal deletes the same value name.
                             helper.AddLookInFolders(as730InstallPath);
                         }
                         catch
@@ -456,7 +466,7 @@ namespace GarroRa
                         }
                         try
                         {
-                            helper.RemoveLookInFolders(installPath);
+                            helper.RemoveLookInFolders(Path.Combine(installPath, "Addins\\AS70"));
                         }
                         catch
                         {
@@ -535,15 +545,15 @@ namespace GarroRa
         /// <summary>
         /// Each listed Visual Assist X profile under the Atmel key is updated independently.
         /// </summary>
-        string[] AtmelWT_SubPaths = { "AtmelStudio60", "AtmelStudio61", "AtmelStudio7" };
+        string[] AtmelWT_SubPaths = { "AtmelStudio60", "AtmelStudio61", "AtmelStudio62", "AtmelStudio7" };
 
         public VsHelper(VsHelperImp.VSVersion eVersion)
         {
             m_imp = new VsHelperImp(eVersion);
-            // Turns the enum member's name into text and drops its first character. The result is
-            // used in the default Documents template folder name.
+            // Turns the enum member's name into text and drops its "eV" prefix ("2012"). The result
+            // is used in the default Documents template folder name.
             m_verName = "" + eVersion;
-            m_verName = m_verName.Substring(1);
+            m_verName = m_verName.Substring(2);
             m_VsRegPath = m_imp.m_VsRegPath;
         }
         public bool IsInstalled()
@@ -946,9 +956,7 @@ namespace GarroRa
                         if (atmelZipFile.Name.ToLower().IndexOf("visualmicro") != 0)
                             continue;
                         var sourceName = atmelZipFile.FullName;
-                        // The substring keeps its leading backslash, so the joined path contains a
-                        // double separator.
-                        File.Copy(sourceName, path + "\\" + sourceName.Substring(sourceName.LastIndexOf("\\")), true);
+                        File.Copy(sourceName, path + "\\" + atmelZipFile.Name, true);
                     }
                     //fix for AS7 Featured projects 
                     var atmelFeaturedDir = new DirectoryInfo(installDir.FullName + Path.DirectorySeparatorChar + "Visual Micro");

@@ -147,6 +147,7 @@ namespace MicroExceptionHelper
                 Thread primaryBufferThread = new Thread(() => primaryBuffer = ps.StandardOutput.ReadToEnd());
                 primaryBufferThread.Start();
                 ps.WaitForExit(3000);
+                primaryBufferThread.Join(3000);
 
                 if (ps.ExitCode > -1)
                 {

@@ -92,7 +92,7 @@ namespace MicroToolHelper
                             using (WebClient browser = new WebClient())
                             {
                                 browser.Headers.Add("User-Agent", "VisualMicroToolDownloaderClient/1.0");
-                                browser.DownloadFile(infoUrl + "//" + zip, archivePath);
+                                browser.DownloadFile(infoUrl + zip, archivePath);
                             }
                         }
                         catch (Exception e2)

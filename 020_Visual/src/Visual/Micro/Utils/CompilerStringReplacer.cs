@@ -657,4 +657,16 @@ namespace Visual.Micro.Utils
             return foundString.ToString();
         }
     }
+
+    /// <summary>
+    /// Lets a template string expand itself: template.formatAndSplit(prefs, ...).
+    /// </summary>
+    public static class CompilerStringReplacerExtensions
+    {
+        public static string[] formatAndSplit(this string src, Dictionary<string, string> dict, bool recursive,
+            bool bDoubleQuotedArgs, bool clearUnused, bool shortPaths = false, bool escapeStrings = true)
+        {
+            return CompilerStringReplacer.formatAndSplit(src, dict, recursive, bDoubleQuotedArgs, clearUnused, shortPaths, escapeStrings);
+        }
+    }
 }

@@ -270,13 +270,13 @@ namespace Visual.Micro.Utils
 		[DebuggerStepThrough()]
 		public string[] getMergeAndEmpty(string pName, bool bDoubleQuotedArgs)
 		{
-			return CompilerStringReplacer.formatAndSplit(this.get(pName), this, true, bDoubleQuotedArgs);
+			return CompilerStringReplacer.formatAndSplit(this.get(pName), this, true, bDoubleQuotedArgs: bDoubleQuotedArgs);
 		}
 
 		[DebuggerStepThrough()]
 		public string[] getMergeAndEmpty(string pName, bool bDoubleQuotedArgs, bool clearUnused)
 		{
-			return CompilerStringReplacer.formatAndSplit(this.get(pName), this, true, bDoubleQuotedArgs, clearUnused);
+			return CompilerStringReplacer.formatAndSplit(this.get(pName), this, true, bDoubleQuotedArgs, clearUnused: clearUnused);
 		}
 
 		public override string ToString()

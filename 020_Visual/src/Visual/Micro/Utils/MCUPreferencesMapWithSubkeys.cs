@@ -72,9 +72,7 @@ namespace Visual.Micro.Utils
 		}
 		public void put(string key, string value)
 		{
-			// Dictionary.Add throws on a duplicate key, so an input holding both "a" and "a.b.c"
-			// fails unless "a" was processed first.
-			values.Add(key, value);
+			values[key] = value;
 		}
 	}
 }

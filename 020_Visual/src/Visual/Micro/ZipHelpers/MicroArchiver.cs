@@ -6,7 +6,7 @@ using ICSharpCode.SharpZipLib.Zip;
 using ICSharpCode.SharpZipLib.Core;
 using ICSharpCode.SharpZipLib.BZip2;
 
-using XZ.NET;
+using XZInputStream = SharpCompress.Compressors.Xz.XZStream;
 using System.Windows.Forms;
 using ICSharpCode.SharpZipLib.Tar;
 using Zstandard.Net;
@@ -373,10 +373,12 @@ namespace Visual.Micro.ZipHelpers
                 {
                     Thread.Sleep(250);
                     DirectoryInfo root = new DirectoryInfo(tempDir);
-                    // move all files and dirs from the (only) directory in temp to target
-                    if (root.GetDirectories().Count() == 1)
+                    // move all files and dirs from the (only) directory in temp to target;
+                    // from a temp dir, any other layout is moved up as it stands
+                    var topDirs = root.GetDirectories();
+                    if (topDirs.Length == 1 || wetempit)
                     {
-                        var subFolder = root.GetDirectories()[0];
+                        var subFolder = topDirs.Length == 1 && (!wetempit || root.GetFiles().Length == 0) ? topDirs[0] : root;
                         foreach (FileInfo file in subFolder.GetFiles())
                         {
                             try
@@ -461,6 +463,7 @@ namespace Visual.Micro.ZipHelpers
                         }
                     }
                 }
+                ok = true;
             }
             catch (Exception ex)
             {
@@ -518,6 +521,7 @@ namespace Visual.Micro.ZipHelpers
                 bool ok = false;
                 FastZip fz = new FastZip();
                 fz.ExtractZip(compressedFileName, targetDir, null);
+                ok = true;
                 return ok;
             }
         }
