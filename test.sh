@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Builds the whole solution, then runs every test assembly (tests/*/bin/.../*.Tests.dll)
+# Builds the whole solution, then runs the test assembly of every tests/*.Tests project in it
 # with the xunit console runner under Mono, inside Xvfb for the tests that open windows.
 # Optional arguments: test assembly names to run (e.g. 013_VisualMicroSettingsAbstractions.Tests).
 set -uo pipefail
@@ -11,8 +11,9 @@ packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //'
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 results=$(mktemp -d)
 status=0
-for dll in tests/*/bin/Debug/net48/*.Tests.dll; do
-  name=$(basename "$dll" .dll)
+for proj in $(dotnet sln EmbeddedBoards.sln list | grep -E '^tests/.*\.Tests\.(cs|vb)proj$'); do
+  name=$(basename "${proj%.*}")
+  dll="$(dirname "$proj")/bin/Debug/net48/$name.dll"
   if [ $# -gt 0 ] && [[ " $* " != *" $name "* ]]; then continue; fi
   xvfb-run -a mono "$runner" "$dll" -noshadow -parallel none -xml "$results/$name.xml" || status=1
 done

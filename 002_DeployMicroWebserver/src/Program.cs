@@ -123,7 +123,7 @@ namespace DeployMicroWebserver
             // Main looks for.
             using (StreamWriter fileWriter = new StreamWriter(Path.Combine(deployToRoot, "HowToDisableUpdates.txt"), false))
             {
-                fileWriter.Write("To Prevent Overwriting all Web Files from the Brightfield copy (for customisation in place), rename this file to \"DisableUpdates.txt\"");
+                fileWriter.WriteLine("To Prevent Overwriting all Web Files from the Brightfield copy (for customisation in place), rename this file to \"DisableUpdates.txt\"");
                 fileWriter.Write("The Debugger files will still be cloned accross on upload");
             }
             Console.WriteLine(" ");

@@ -326,8 +326,7 @@ namespace ESP8266FSUpload
 
             //Look for upload.py or esptool.exe in esp8266 arduino folder
             string pythonExename;
-            // mklittlefs setups get "python3.exe", the rest "python.exe"; this is only the command
-            // name, started through the search path.
+            // mklittlefs setups get "python3.exe", the rest "python.exe".
             if(mkspiffsCmd == "mklittlefs")
             {
                pythonExename = "python3.exe";
@@ -343,7 +342,8 @@ namespace ESP8266FSUpload
             {
                 uploaderPath = uploaderPy.FullName;
             }
-            if (uploaderPath == "")
+            // The interpreter that runs upload.py or espota.py: the one shipped with the platform
+            // when found, else the command name from the search path.
             {
                 List<string> pythonPaths = new List<string>();
 
@@ -353,10 +353,10 @@ namespace ESP8266FSUpload
 
                 foreach (var ppath in pythonPaths)
                 {
-                    uploaderPy = new FileInfo(Path.Combine(platformPath, pythonExename));
-                    if (uploaderPy.Exists)
+                    FileInfo pythonExe = new FileInfo(Path.Combine(ppath, pythonExename));
+                    if (pythonExe.Exists)
                     {
-                        uploaderPath = uploaderPy.FullName;
+                        pythonExename = pythonExe.FullName;
                         break;
                     }
 

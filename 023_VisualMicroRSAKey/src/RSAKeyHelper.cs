@@ -179,7 +179,7 @@ namespace Visual.Micro.RSAKey
                 Console.WriteLine(e.Message);
 
                 // The original exception is kept as the inner exception.
-                throw new System.Exception("Unable to encrypt data", e);
+                throw new System.Exception("Unable to decrypt data", e);
             }
         }
 

@@ -98,7 +98,7 @@ namespace Visual.Micro.ConvertProjectToLinux
                 if (SolutionLines[i].StartsWith("# Visual Studio Version"))
                 {
                     //Eg: # Visual Studio Version 15
-                    theSolution.VisualStudioVersion = SolutionLines[i].Split(' ')[4];
+                    theSolution.VisualStudioVersion = SolutionLines[i].Split(' ')[4].Trim();
                 }
 
                 //Get the Projects form the solution
@@ -401,13 +401,13 @@ namespace Visual.Micro.ConvertProjectToLinux
                         //AVRDragon.ino.Arduino\ATmega328p|Any CPU.Deploy.0 = ATmega328p.ATmega328p|Any CPU
                         if (!theSolution.SolutionArduinoProjects[ProjectId].SLNConfigurationMapping[ProjectFullConfigString].WillBuild)
                         {
-                            TemporaryResultLines.Add("\t\t" + ProjectId + "." + theSolution.SolutionArduinoProjects[ProjectId].SLNConfigurationMapping[ProjectFullConfigString].ConvertedFullConfigString + ".Build.0 = " + theSolution.SolutionArduinoProjects[ProjectId].SLNConfigurationMapping[ProjectFullConfigString].ConvertedPlatform);
+                            TemporaryResultLines.Add("\t\t" + ProjectId + "." + theSolution.SolutionArduinoProjects[ProjectId].SLNConfigurationMapping[ProjectFullConfigString].ConvertedFullConfigString + ".Build.0 = " + theSolution.SolutionArduinoProjects[ProjectId].SLNConfigurationMapping[ProjectFullConfigString].ConvertedFullConfigString);
                             theSolution.SolutionArduinoProjects[ProjectId].SLNConfigurationMapping[ProjectFullConfigString].WillBuild = true;
                             ReturnMe.AddVerboseOutputMessage("\t[PostSolution] Adding Build Option for " + ProjectFullConfigString + " = " + SolutionFullConfigString);
                         }
                         if (!theSolution.SolutionArduinoProjects[ProjectId].SLNConfigurationMapping[ProjectFullConfigString].WillDeploy)
                         {
-                            TemporaryResultLines.Add("\t\t" + ProjectId + "." + theSolution.SolutionArduinoProjects[ProjectId].SLNConfigurationMapping[ProjectFullConfigString].ConvertedFullConfigString + ".Deploy.0 = " + theSolution.SolutionArduinoProjects[ProjectId].SLNConfigurationMapping[ProjectFullConfigString].ConvertedPlatform);
+                            TemporaryResultLines.Add("\t\t" + ProjectId + "." + theSolution.SolutionArduinoProjects[ProjectId].SLNConfigurationMapping[ProjectFullConfigString].ConvertedFullConfigString + ".Deploy.0 = " + theSolution.SolutionArduinoProjects[ProjectId].SLNConfigurationMapping[ProjectFullConfigString].ConvertedFullConfigString);
                             theSolution.SolutionArduinoProjects[ProjectId].SLNConfigurationMapping[ProjectFullConfigString].WillDeploy = true;
                             ReturnMe.AddVerboseOutputMessage("\t[PostSolution] Adding Deploy Option for " + ProjectFullConfigString + " = " + SolutionFullConfigString);
                         }
@@ -477,7 +477,7 @@ namespace Visual.Micro.ConvertProjectToLinux
                 // which is not equal to "17".
                 if (theSolution.VisualStudioVersion == "17")
                 {
-                    xDoc.Root.SetAttributeValue("ToolsVersion", "Currrent");
+                    xDoc.Root.SetAttributeValue("ToolsVersion", "Current");
                 }
                 else
                 {

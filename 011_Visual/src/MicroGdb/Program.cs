@@ -456,7 +456,7 @@ namespace MicroGdb
                         {
                             GdbWriteLine(input);
                         }
-                        else if (command.ToLower() == ("logout") || input.ToLower() == ("-gdb-exit") || input.ToLower() == ("-target-detach"))
+                        else if (command.ToLower() == ("logout") || input.Substring(resultId.Length).ToLower() == ("-gdb-exit") || input.Substring(resultId.Length).ToLower() == ("-target-detach"))
                         {
                             quitAndExit = true;
                             break;
