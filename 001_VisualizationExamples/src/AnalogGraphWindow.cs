@@ -54,7 +54,7 @@ namespace VisualizationExamples
 			switch (e.DebuggerState)
 			{
 				// Only a session start is handled; every other state is ignored.
-				case MicroDebuggerStates.Started:
+				case MicroDebuggerStates.DebugStart:
 					{
 						initTheme();
 						analogGraphExample1.ResetData();

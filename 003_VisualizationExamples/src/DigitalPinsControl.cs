@@ -78,9 +78,9 @@ namespace VisualizationExamples
             OnDataExpressionValuesChanged += new ExpressionValuesChanged(onExpressionValuesChanged);
             OnDebugStateChanged += new DebugStateChanged(onDebugStateChanged);
 
-            UIRefreshTimer.Enabled = false;
-            // The timer stays disabled here. This 50 ms replaces the designer's 120 ms.
+            // This 50 ms replaces the designer's 120 ms.
             UIRefreshTimer.Interval = 50; // 20 per sec
+            UIRefreshTimer.Enabled = true;
         }
 
 
@@ -98,7 +98,7 @@ namespace VisualizationExamples
             DebuggerObj = sender;
             switch (e.DebuggerState)
             {
-                case MicroDebuggerStates.DEBUGGING:
+                case MicroDebuggerStates.DebugStart:
 
                     // Theming runs first so the reset repaint uses the themed colours.
                     initTheme();
@@ -123,7 +123,7 @@ namespace VisualizationExamples
             if (iMode == 0)
             {
                 // DEFAULT Drawing
-                g.DrawString("Digital visualization waiting ...", new Font("Arial", 12), new SolidBrush(VMRuntimePackage.ThemeColorToolWindowForeground), 10, 10);
+                g.DrawString("Digital visualization waiting ...", new Font("Arial", 12), new SolidBrush(ForeColor), 10, 10);
                 iMode = 1;
             }
             else if (refreshRequired)
@@ -169,10 +169,9 @@ namespace VisualizationExamples
         int getSizeOfSquaresInRect(int x, int y, int n, out int sx, out int sy)
         {
             double trow, tcol;
-            // n * x / y is integer division before the square root. Example x=280, y=60, n=16:
-            // 4480/60 = 74, sqrt 8.6, so 9 columns; 9 columns fit only 1 row, so the width becomes
-            // 60/2 = 30. A zero x or y throws.
-            trow = Math.Ceiling(Math.Sqrt(n * x / y));
+            // Example x=280, y=60, n=16: 4480/60 = 74.7, sqrt 8.6, so 9 columns; 9 columns fit
+            // only 1 row, so the width becomes 60/2 = 30. A zero x or y throws.
+            trow = Math.Ceiling(Math.Sqrt((double)n * x / y));
             // We may be able to fit one less column, and still get them all in ...
             if (Math.Floor(trow * y / x) * trow < n)
                 sx = (int)(y / Math.Ceiling(trow * y / x));
@@ -180,7 +179,7 @@ namespace VisualizationExamples
                 sx = (int)(x / trow);
             // We may be able to fit one less row, and still get them all in ...
 
-            tcol = Math.Ceiling(Math.Sqrt(n * y / x));
+            tcol = Math.Ceiling(Math.Sqrt((double)n * y / x));
             // For the same example, tcol = ceil(sqrt(960/280 = 3)) = 2, and 9 * 2 >= 16, so sy =
             // 60/2 = 30, giving 30x30 tiles.
             if (Math.Floor(tcol * x / y) * tcol < n)

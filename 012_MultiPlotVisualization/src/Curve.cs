@@ -1,8 +1,5 @@
-using VisualizationCommon.Logging;
 using System.Windows.Forms;
-using VisualizationCommon;
 using ZedGraph;
-using Visual.Micro.Debugger.Data.Extensions;
 
 namespace MultiPlotVisualization
 {

@@ -167,14 +167,14 @@ namespace MultiPlotVisualization
         {
             switch (e.DebuggerState)
             {
-                case MicroDebuggerStates.AboutToActivate:
+                case MicroDebuggerStates.AboutToExitBreakState:
                     break;
 
-                case MicroDebuggerStates.Deactivated:
+                case MicroDebuggerStates.Paused:
                     break;
-                case MicroDebuggerStates.Activated:
+                case MicroDebuggerStates.Running:
                     break;
-                case MicroDebuggerStates.None:
+                case MicroDebuggerStates.DebugStart:
                     // Also occurs when debugging session changes
                     // when a sketch is uploaded. 
                     ResetData();
@@ -205,13 +205,13 @@ namespace MultiPlotVisualization
             // There's always at least one that's active
             
                     // Retrieving curves in use: do it once, it's expensive
-                    List<CurveSettings> curvesInUse = plotSettings.GetCurvesInUse(showFilteredOnly: true);
+                    List<CurveSettings> curvesInUse = plotSettings.GetCurvesInUse(excludeTriggerSource: true);
 
                     //  look for maximum chart assignment
                     int count = curvesInUse.Count==0?
                            1
                            :
-                           (curvesInUse.Max(c => c.ChartAssignment) + 1);
+                           Math.Min(curvesInUse.Max(c => c.ChartAssignment) + 1, MaxCharts);
 
                     // Top left
                     Point loc = new Point(0, 0);
@@ -472,7 +472,7 @@ namespace MultiPlotVisualization
             bool shouldProcessPhase2 = true;
             foreach (MultiPlotChart chart in charts)
             {
-                expressions = chart.SetData(this, decodedExpressions, PlotSettings.FindSettingMode.FindOnly, refreshOnly: !fromSurrogate);
+                expressions = chart.SetData(this, decodedExpressions, PlotSettings.FindSettingMode.FindOnly, addCurvePoints: !fromSurrogate);
                 alreadyMappedCurves.AddRange(expressions);
 
                 plotSettings.AddNew(plotSettings.ExpressionsInUse, expressions);
@@ -520,7 +520,7 @@ namespace MultiPlotVisualization
                                                     }
                                                 }
                                             }
-                                            var s = charts[parentChartIndex].SetData(this, decoded, PlotSettings.FindSettingMode.FindOrCreate, refreshOnly: !fromSurrogate);
+                                            var s = charts[parentChartIndex].SetData(this, decoded, PlotSettings.FindSettingMode.FindOrCreate, addCurvePoints: !fromSurrogate);
                                             // A null result means no curve was made. The
                                             // expression stays out of ExpressionsInUse and is
                                             // tried again with the next batch.
@@ -1199,7 +1199,8 @@ namespace MultiPlotVisualization
                      // loser!! Find the first chart with no curves and put it into that chart
                      for (int i = j+1; i < MultiPlot.MaxCharts; i++)
                      {
-                         if (charts[i].CurveCount == 0)
+                         // A chart given to an earlier loser has no curve yet, but is taken.
+                         if (charts[i].CurveCount == 0 && !settingsInUse.Any(c => c.ChartAssignment == i))
                          {
 
                              charts[j].RemoveCurve(s.CurveId);

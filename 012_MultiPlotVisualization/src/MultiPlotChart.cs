@@ -47,7 +47,8 @@ namespace MultiPlotVisualization
 		private readonly int myChartIndex;
 		private ImageList imageList1;
 		private IContainer components;
-		private ErrorTexts errorTexts;
+		// Set here too: a resize while the control is built can paint before CreateChart runs.
+		private ErrorTexts errorTexts = new ErrorTexts();
 		private double lowestTicValue;
 		private double highestTicValue;
 		private PlotSettings.XAxisDisplayFormat previousTimeFormatLow = PlotSettings.XAxisDisplayFormat.Seconds;
@@ -242,9 +243,9 @@ namespace MultiPlotVisualization
 
 		internal void OnDebugStateChanged(object sender, DebugStateChangedArgs e)
 		{
-			// Stopped is treated as the return to live mode, so any frozen picture is dropped and
+			// DebugStop is treated as the return to live mode, so any frozen picture is dropped and
 			// the live chart draws again.
-			if (e.DebuggerState == MicroDebuggerStates.Stopped)
+			if (e.DebuggerState == MicroDebuggerStates.DebugStop)
 			{
 				// live mode is switched on -> discard the stored image
 				DiscardGraphPaneImage();
@@ -460,7 +461,7 @@ namespace MultiPlotVisualization
 				if (curve.CurveItem is LineItem lineCurve)
 				{
 					lineCurve.Line.StepType =
-						(plotSettings.OptimizeBinaryCurves == PlotSettings.OptimizeBinaryChartTypes.YesNo && curve.IsBinary)
+						(plotSettings.OptimizeBinaryCurves == PlotSettings.OptimizeBinaryCurveMode.On && curve.IsBinary)
 							? StepType.ForwardStep
 							: StepType.NonStep;
 				}
@@ -762,7 +763,7 @@ namespace MultiPlotVisualization
 
 			curve.CurveItem = myCurve;
 			var curveSettings = plotSettings.GetSettingsForCurve(curveId);
-			SetCurveLineTicks(curve, curveSettings != null ? curveSettings.CurveLineTicks : PlotSettings.LineTicksStyle.NoLineTicks);
+			SetCurveLineTicks(curve, curveSettings != null ? curveSettings.CurveLineTicks : PlotSettings.LineTicksStyle.None);
 			SetCurveLineWidth(curve, plotSettings.LineWidths);
 			SetCurveChartType(curve, plotSettings.ChartType);
 

@@ -740,8 +740,8 @@ namespace MultiPlotVisualization
             LineTicksChanged = 1 << 6,
             RefreshRateChanged = 1 << 7,
             CurveDistributionModeChanged = 1 << 8,
-            OptimizeBinaryCurvesChanged = 200,
-            ChartTypeChanged = 400,
+            OptimizeBinaryCurvesChanged = 1 << 9,
+            ChartTypeChanged = 1 << 10,
             All = int.MaxValue
         }
 

@@ -239,6 +239,10 @@ namespace MultiPlotVisualization
             {
                grid.InvalidateCell(oldMouseHoverColumnIndex, oldMouseHoverRowIndex);
             }
+            if (mouseHoverRowIndex              >= 0 && mouseHoverColumnIndex >= 0)
+            {
+               grid.InvalidateCell(mouseHoverColumnIndex, mouseHoverRowIndex);
+            }
          }
       }
       #endregion Grid Paininting and Mouseing

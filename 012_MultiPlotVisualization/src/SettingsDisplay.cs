@@ -57,6 +57,7 @@ namespace MultiPlotVisualization
 				Tuple.Create("fixed 500 ms", PlotSettings.DisplayRefreshRate.Rate500ms),
 				Tuple.Create("fixed 1000 ms", PlotSettings.DisplayRefreshRate.Rate1000ms),
 				Tuple.Create("fixed 2000 ms", PlotSettings.DisplayRefreshRate.Rate2000ms),
+				Tuple.Create("fixed 5000 ms", PlotSettings.DisplayRefreshRate.Rate5000ms),
 			};
 			comboBoxRefreshRate.DisplayMember = "Item1";
 			comboBoxRefreshRate.ValueMember = "Item2";

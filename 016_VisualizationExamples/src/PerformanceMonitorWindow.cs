@@ -50,9 +50,7 @@ namespace VisualizationExamples
     {
       switch (e.DebuggerState)
       {
-        case MicroDebuggerStates.Stopped:
-          // The theme is applied only here, so the window keeps its designer colours until the
-          // debugger first reaches Stopped.
+        case MicroDebuggerStates.DebugStart:
           initTheme();
           memoryUsageGraph.ResetData();
           break;

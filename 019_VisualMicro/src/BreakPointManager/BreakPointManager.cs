@@ -659,17 +659,20 @@ namespace Visual.Micro.BreakPointManager
             BreakPoints.RemoveAll();
         }
         /// <summary>
-        /// Marks the settings dirty. Index is 1-based and equals the child count after the append,
-        /// so it repeats an existing index if nodes were removed from the middle.
+        /// Marks the settings dirty. Index is 1-based: one above the highest index stored, so it
+        /// stays unique after nodes were removed from the middle.
         /// </summary>
         public XmlNode AddBreakPoint(string bpName, string id)
         {
             ProgramSettings.IsDirty = true;
             XmlNode child = null;
             {
+                int index = 0;
+                foreach (XmlNode n in BreakPoints.SelectNodes("BreakPoint"))
+                    if (int.TryParse(Xml.XmlHelper.GetAttribute(n, "Index"), out int i) && i > index) index = i;
                 child = _breakpoints.OwnerDocument.CreateElement("BreakPoint");
                 BreakPoints.AppendChild(child);
-                Xml.XmlHelper.SetAttribute(child, "Index", BreakPoints.ChildNodes.Count.ToString());
+                Xml.XmlHelper.SetAttribute(child, "Index", (index + 1).ToString());
                 Xml.XmlHelper.SetAttribute(child, "Name", bpName);
 
                 Xml.XmlHelper.SetAttribute(child, "Id", id);

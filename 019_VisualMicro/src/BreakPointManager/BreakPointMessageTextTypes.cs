@@ -7,6 +7,11 @@ namespace Visual.Micro.BreakPointManager
     {
         TextAndVariables,
         TextOnly,
-        VariablesOnly
+        VariablesOnly,
+        // The add-in engine (028) classifies breakpoint messages by these names.
+        None,
+        ConstantText,
+        HasReferenceToVars,
+        ExecOnly
     }
 }

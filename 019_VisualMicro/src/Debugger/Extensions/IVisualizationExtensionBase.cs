@@ -4,21 +4,23 @@ using Visual.Micro.ProgramConfiguration;
 namespace Visual.Micro.Debugger.Extensions
 {
     /// <summary>
-    /// Debugger states passed to extensions through SetDebugState.
+    /// Debugger states passed to extensions through SetDebugState: the set the debugger
+    /// (DebugListener) sends; Paused/Running when the user hides/shows a visualization window.
     /// </summary>
     public enum MicroDebuggerStates
     {
-        NoDebugging,
-        DebugStarted,
-        DebugPaused,
-        DebugStopped,
-        DebugInBreakState,
-        DebugContinued
+        DebugStart,
+        DebugStop,
+        DebugPause,
+        InBreak,
+        AboutToExitBreakState,
+        Paused,
+        Running
     }
 
     public interface IVisualizationExtensionBase
     {
-        object VMRuntimePackage { get; set; }
+        dynamic VMRuntimePackage { get; set; }
 
         
         void SetDebugState(object sender, MicroDebuggerStates state);

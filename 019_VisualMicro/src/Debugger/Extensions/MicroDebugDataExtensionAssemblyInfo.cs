@@ -74,6 +74,14 @@ namespace Visual.Micro.Debugger.Extensions
             {
                 _ConfigXml = new XmlDocument();
                 _ConfigXml.XmlResolver = null;
+                if (fi == null)
+                {
+                    // No file: an in-memory config (no Visualization section) whose root
+                    // properties can still be set, e.g. a visualization run without the debugger.
+                    _ConfigXml.AppendChild(_ConfigXml.CreateElement("MicroExtension"));
+                    this.Enabled = false;
+                    return;
+                }
                 _ConfigXml.Load ( fi.FullName);
                 _ConfigXmlFullFileName = fi.FullName;
 
@@ -299,7 +307,7 @@ namespace Visual.Micro.Debugger.Extensions
         {
             try
             {
-                this._ConfigXml.DocumentElement.Attributes.GetNamedItem(propertyName).InnerText = value;
+                Visual.Micro.Xml.XmlHelper.SetAttribute(this._ConfigXml.DocumentElement, propertyName, value);
             }
             catch {}
         }

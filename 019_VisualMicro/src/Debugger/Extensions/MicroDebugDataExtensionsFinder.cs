@@ -54,7 +54,9 @@ namespace Visual.Micro.Debugger.Extensions
                         {
                             if (vName.ToLower() == exp.ToLower())
                             {
-                                rList.Add(dInfo);
+                                // Several variables of one breakpoint may match one extension; it
+                                // is listed once, so it gets each batch of values once.
+                                if (!rList.Contains(dInfo)) rList.Add(dInfo);
                                 Found = true;
                                 break;
                             }
@@ -96,7 +98,7 @@ namespace Visual.Micro.Debugger.Extensions
                             {
                                 if (ClassName.ToLower() == exp.ToLower())
                                 {
-                                    rList.Add(dInfo);
+                                    if (!rList.Contains(dInfo)) rList.Add(dInfo);
                                     Found = true;
                                     break;
                                 }
@@ -142,10 +144,6 @@ namespace Visual.Micro.Debugger.Extensions
                                                 dInfo.WatchExpressions.Add(ClassName);
                                                 dInfo.Caption = ClassName;
                                                 dInfo.Name = dInfo.Name + ":" + ClassName;
-                                                // Changes the root "Name" attribute to ClassName,
-                                                // overwriting the "Name:ClassName" set on the line
-                                                // above.
-                                                dInfo.SetConfigDocumentProperty("Name", ClassName);
 
                                             }
 

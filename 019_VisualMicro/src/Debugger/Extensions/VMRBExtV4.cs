@@ -55,9 +55,8 @@ namespace Visual.Micro.Debugger.Extensions
         {
             try
             {
-                // Looks up "Setting" elements, while the window base looks up "ConfigSetting". Any
-                // failure, such as missing config, returns null.
-                return MicroVisualizationConfigSettings.SelectSingleNode("Setting[@Name='" + SettingsName + "']");
+                // Any failure, such as missing config, returns null.
+                return MicroVisualizationConfigSettings.SelectSingleNode("ConfigSetting[@Name='" + SettingsName + "']");
             }
             catch
             {
@@ -94,8 +93,7 @@ namespace Visual.Micro.Debugger.Extensions
         void IVisualizationExtensionBase.SetDebugState(object sender, MicroDebuggerStates state)
         {
             var e = new DebugStateChangedArgs(state);
-            // Throws NullReferenceException if no subclass has subscribed.
-            OnDebugStateChanged(sender, e);
+            OnDebugStateChanged?.Invoke(sender, e);
         }
 
         void IVisualizationExtensionBase.NotifyDebugInit(object sender, ProgramSettingsReader programSettings, MicroDebugDataExtensionAssemblyInfo extAssembInfo, object runtimeVSPackage)
@@ -106,7 +104,7 @@ namespace Visual.Micro.Debugger.Extensions
             var e = new DebugInitEventArgs();
             // The settings and assembly info are stored before the event is raised, so handlers
             // can use them.
-            OnDebugInit(sender, e);
+            OnDebugInit?.Invoke(sender, e);
         }
 
         public string ExtensionUserSettingsFolder
@@ -132,7 +130,7 @@ namespace Visual.Micro.Debugger.Extensions
             }
         }
 
-        public object VMRuntimePackage { get; set;}
+        public dynamic VMRuntimePackage { get; set;}
 
 
         void IVisualizationExtensionBase.SetExpressionValues(object sender, ref string[] sNames, ref string[] sValues)
@@ -261,7 +259,7 @@ namespace Visual.Micro.Debugger.Extensions
 
         private ProgramSettingsReader _programSettings;
         private MicroDebugDataExtensionAssemblyInfo _extAssembInfo;
-        private object _VMRuntimePackage;
+        private dynamic _VMRuntimePackage;
         #endregion
 
         #region Public Properties
@@ -331,14 +329,13 @@ namespace Visual.Micro.Debugger.Extensions
             _programSettings = programsettings;
             _extAssembInfo = extAssembInfo;
             var e = new DebugInitEventArgs();
-            // Throws if no handler is subscribed, like SetDebugState below.
-            OnDebugInit(sender, e);
+            OnDebugInit?.Invoke(sender, e);
         }
 
         void IVisualizationExtensionBase.SetDebugState(object sender, MicroDebuggerStates state)
         {
             var e = new DebugStateChangedArgs(state);
-            OnDebugStateChanged(sender, e);
+            OnDebugStateChanged?.Invoke(sender, e);
         }
 
         public string ExtensionUserSettingsFolder
@@ -360,7 +357,7 @@ namespace Visual.Micro.Debugger.Extensions
             }
         }
 
-        public object VMRuntimePackage
+        public dynamic VMRuntimePackage
         {
             get { return _VMRuntimePackage; }
             set { _VMRuntimePackage = value; }

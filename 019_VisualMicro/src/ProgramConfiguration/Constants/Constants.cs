@@ -12,7 +12,10 @@ namespace Visual.Micro.ProgramConfiguration.Constants {
             Milliseconds,
             Seconds,
             Hours,
-            NoFilter
+            NoFilter,
+            SecondsSinceStart,
+            MinutesSinceStart,
+            EveryLoopInSketch
         }
 
         public enum HitCounterType {
