@@ -54,35 +54,6 @@ Public Class AddInShared
         Return Nothing
     End Function
 
-    Public Class FontsAndColors
-        Public Sub GetTextEditorFontAndColorsItems(ByVal dte As EnvDTE.DTE)
-            Dim props As Properties = dte.Properties("FontsAndColors", "TextEditor")
-            Dim fontName As String = props.Item("FontFamily").Value.ToString
-            Dim fontSize As Single = props.Item("FontSize").Value
-            Dim fontsAndColorsItems As FontsAndColorsItems = TryCast(props.Item("FontsAndColorsItems").Object, FontsAndColorsItems)
-            ShowFontAndColorInformation(fontsAndColorsItems, "Plain Text")
-            ShowFontAndColorInformation(fontsAndColorsItems, "Keyword")
-            ShowFontAndColorInformation(fontsAndColorsItems, "String")
-            ShowFontAndColorInformation(fontsAndColorsItems, "Comment")
-        End Sub
-
-        Public Sub ShowFontAndColorInformation(ByVal fontsAndColorsItems As FontsAndColorsItems, ByVal displayItem As String)
-            Dim item As ColorableItems = fontsAndColorsItems.Item(displayItem)
-            ' Editor colors are OLE colors in BGR order, hence FromOle rather than FromArgb.
-            Dim rgb As Integer = Convert.ToInt32(item.Background)
-            Dim backgroundColor As Color = ColorTranslator.FromOle(rgb)
-            rgb = Convert.ToInt32(item.Foreground)
-            Dim foregroundColor As Color = ColorTranslator.FromOle(rgb)
-            Dim isBoldFont As Boolean = item.Bold
-            Dim message As String = displayItem & vbCrLf
-            message += "BackGround Color: " & backgroundColor.ToString() & vbCrLf
-            message += "ForeGround Color: " & foregroundColor.ToString() & vbCrLf
-            message += "Bold Font: " & isBoldFont.ToString() & vbCrLf
-        End Sub
-
-
-    End Class
-
     ''' <summary>
     ''' Options are stored under HKCU at kOptions, with an optional subsection subkey.
     ''' </summary>

@@ -32,3 +32,6 @@ using System.Runtime.InteropServices;
 //
 [assembly: AssemblyVersion("4.0.0.5")]
 [assembly: AssemblyFileVersion("4.0.0.5")]
+
+// The test project calls the internal recipe helpers.
+[assembly: InternalsVisibleTo("021_Visual.Tests")]

@@ -48,11 +48,6 @@ Partial Public Class AddInApp
 
     End Class
 
-    Friend NotInheritable Class ProjectOwner
-        Public DteProject As Object
-        Public App As AddInApp
-    End Class
-
     Public Delegate Sub DebugerStarter()
 
     Public Enum DirectUploadReason As Integer

@@ -206,8 +206,8 @@ Partial Public Class AddInApp
                     Try
                         ' A board value for vm.core.include replaces Arduino.h. Any failure
                         ' reading it keeps Arduino.h.
-                        If Not SelectedBoard.get("vm.core.include") = "" Then
-                            include = SelectedBoard.get("vm.core.include")
+                        If Not SelectedBoard(currentProject).get("vm.core.include") = "" Then
+                            include = SelectedBoard(currentProject).get("vm.core.include")
                         End If
                     Catch ex As Exception
                     End Try
@@ -272,7 +272,7 @@ Partial Public Class AddInApp
                             Catch exi As Exception
                                 ' A failed insert is reported only on the status bar, and the
                                 ' remaining extensions are still processed.
-                                VSPackage.StatusBarText = exi.Message
+                                Helper.VSPackage.StatusBarText = exi.Message
                             End Try
                         End If
                     End If
@@ -440,8 +440,8 @@ Partial Public Class AddInApp
                     tw.WriteLine("#if defined(ARDUINO) && ARDUINO >= 100")
                     Dim include As String = "Arduino.h"
                     Try
-                        If Not SelectedBoard.get("vm.core.include") = "" Then
-                            include = SelectedBoard.get("vm.core.include")
+                        If Not SelectedBoard(currentProject).get("vm.core.include") = "" Then
+                            include = SelectedBoard(currentProject).get("vm.core.include")
                         End If
                     Catch ex As Exception
                     End Try
@@ -502,7 +502,7 @@ Partial Public Class AddInApp
                                         End If
                                     End With
                                 Catch exi As Exception
-                                    VSPackage.StatusBarText = exi.Message
+                                    Helper.VSPackage.StatusBarText = exi.Message
                                 End Try
                             End If
                         ElseIf sExt.ToLower.IndexOf(".s") <> -1 Then
@@ -526,7 +526,7 @@ Partial Public Class AddInApp
                                         End If
                                     End With
                                 Catch exi As Exception
-                                    VSPackage.StatusBarText = exi.Message
+                                    Helper.VSPackage.StatusBarText = exi.Message
                                 End Try
                             End If
                         End If

@@ -37,7 +37,7 @@ Partial Public Class AddInApp
 	''' </summary>
 	Public Function ExecCmd(commandName As String) As Integer
 		Dim tag As String = ""
-		tag = TagOfCmdName(commandName)
+		tag = AddInShared.TagOfCmdName(commandName)
 		Try
 
 			Select Case tag
@@ -97,7 +97,7 @@ Partial Public Class AddInApp
 						End If
 					Catch ex As Exception
 					End Try
-					Dim fi = SketchUtils.OpenSketchFilePicker(SketchBase.CurrentMCUApplication, VSPackage)
+					Dim fi = SketchUtils.OpenSketchFilePicker(SketchBase.CurrentMCUApplication, Helper.VSPackage)
 					' A cancelled picker returns Nothing, and nothing is opened.
 					If fi Is Nothing Then Return 0
 					OpenOrCreateSketch(fi.FullName)
@@ -179,8 +179,8 @@ Partial Public Class AddInApp
 					' Tool window access must happen on the UI thread. Being off it throws,
 					' and the Catch at the end reports the error.
 					ThreadHelper.ThrowIfNotOnUIThread()
-					VSPackage.ShowMyToolWindowAsync()
-					VSPackage.ArduinoWindowControl.InjectAddInApp(Me)
+					Helper.VSPackage.ShowMyToolWindowAsync()
+					Helper.VSPackage.ArduinoWindowControl.InjectAddInApp(Me)
 
 				Case "ProjectNewPDE", "StandardAddItemArduinoCode", "ProjectMenuAddItemArduinoCode"
 					Dim className = InputBox("Enter a name for the new Arduino .ino file", "Create a new Arduino .ino file")
@@ -741,7 +741,7 @@ Partial Public Class AddInApp
 
 					Dim selectedDefaultApp = ""
 					If SketchBase.CurrentMCUApplication IsNot Nothing Then
-						selectedDefaultApp = SketchBase.CurrentMCUApplication.Name
+						selectedDefaultApp = SketchBase.CurrentMCUApplication.getName()
 						mcuDialogs.DefaultMcuAppKey = selectedDefaultApp
 					End If
 
@@ -1308,7 +1308,7 @@ Partial Public Class AddInApp
 							If SelectedProgrammerName = "" Then
 								VDialog.Show("You need to select a hardware programmer before you can override Arduino uploads using a programmer." & vbCrLf & vbCrLf & "Tip: Standard Arduino upload uses a Usb cable or Network. This does not involve the use of a programmer.", "This option requires a hardware programmer")
 							Else
-								VSPackage.StatusBarText = "Untick this menu item for normal usb upload."
+								Helper.VSPackage.StatusBarText = "Untick this menu item for normal usb upload."
 								App.StatusBar.Highlight(True)
 								Me.AppSettings.ProgrammerUploadUsing = True
 								SetProjectBoardOptionProperty("vm.upload.useprogrammer", project, board, "1")

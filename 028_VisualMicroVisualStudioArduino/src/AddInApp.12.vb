@@ -162,14 +162,14 @@ Partial Public Class AddInApp
 
         If v Then
             AppSettings.AutoHideProgrammersBar = False
-            TorveZaToolBarProgrammers.Visible = True
+            VMicroToolBarProgrammers.Visible = True
 
         Else
             AppSettings.AutoHideProgrammersBar = True
             If IsSketchProject(ActiveProject) Then
-                TorveZaToolBarProgrammers.Visible = True
+                VMicroToolBarProgrammers.Visible = True
             Else
-                TorveZaToolBarProgrammers.Visible = False
+                VMicroToolBarProgrammers.Visible = False
             End If
 
         End If
@@ -187,14 +187,14 @@ Partial Public Class AddInApp
 
         If v Then
             AppSettings.AutoHideBoardDebugOptionsBar = False
-            TorveZaToolBarBoardDebugOptions.Visible = True
+            VMicroToolBarBoardDebugOptions.Visible = True
 
         Else
             AppSettings.AutoHideBoardDebugOptionsBar = True
             If IsSketchProject(ActiveProject) Then
-                TorveZaToolBarBoardDebugOptions.Visible = True
+                VMicroToolBarBoardDebugOptions.Visible = True
             Else
-                TorveZaToolBarBoardDebugOptions.Visible = False
+                VMicroToolBarBoardDebugOptions.Visible = False
             End If
 
         End If
@@ -212,14 +212,14 @@ Partial Public Class AddInApp
 
         If v Then
             AppSettings.AutoHideBoardOptionsBar = False
-            TorveZaToolBarBoardOptions.Visible = True
+            VMicroToolBarBoardOptions.Visible = True
 
         Else
             AppSettings.AutoHideBoardOptionsBar = True
             If IsSketchProject(ActiveProject) Then
-                TorveZaToolBarBoardOptions.Visible = True
+                VMicroToolBarBoardOptions.Visible = True
             Else
-                TorveZaToolBarBoardOptions.Visible = False
+                VMicroToolBarBoardOptions.Visible = False
             End If
 
         End If
@@ -238,17 +238,17 @@ Partial Public Class AddInApp
         ' The Boards and Project bars are always shown or hidden together.
         If v Then
             AppSettings.AutoHideBoardsBar = False
-            TorveZaToolBarBoards.Visible = True
-            TorveZaToolBarProject.Visible = True
+            VMicroToolBarBoards.Visible = True
+            VMicroToolBarProject.Visible = True
 
         Else
             AppSettings.AutoHideBoardsBar = True
             If IsSketchProject(ActiveProject) Then
-                TorveZaToolBarBoards.Visible = True
-                TorveZaToolBarProject.Visible = True
+                VMicroToolBarBoards.Visible = True
+                VMicroToolBarProject.Visible = True
             Else
-                TorveZaToolBarBoards.Visible = False
-                TorveZaToolBarProject.Visible = False
+                VMicroToolBarBoards.Visible = False
+                VMicroToolBarProject.Visible = False
             End If
 
         End If
@@ -267,14 +267,14 @@ Partial Public Class AddInApp
         ' CommandBarHide gets True exactly where the other toggles set Visible to True.
         If v Then
             AppSettings.AutoHideSerialBar = False
-            Helper.VSPackage.CommandBarHide(TorveZaToolBarPorts, True)
+            Helper.VSPackage.CommandBarHide(VMicroToolBarPorts, True)
 
         Else
             AppSettings.AutoHideSerialBar = True
             If IsSketchProject(ActiveProject) Then
-                Helper.VSPackage.CommandBarHide(TorveZaToolBarPorts, True)
+                Helper.VSPackage.CommandBarHide(VMicroToolBarPorts, True)
             Else
-                Helper.VSPackage.CommandBarHide(TorveZaToolBarPorts, False)
+                Helper.VSPackage.CommandBarHide(VMicroToolBarPorts, False)
             End If
 
         End If
@@ -292,14 +292,14 @@ Partial Public Class AddInApp
 
         If v Then
             AppSettings.AutoHidevMicroBar = False
-            Helper.VSPackage.CommandBarHide(TorveZaToolBarvMicro, True)
+            Helper.VSPackage.CommandBarHide(VMicroToolBarvMicro, True)
 
         Else
             AppSettings.AutoHidevMicroBar = True
             If IsSketchProject(ActiveProject) Then
-                Helper.VSPackage.CommandBarHide(TorveZaToolBarvMicro, True)
+                Helper.VSPackage.CommandBarHide(VMicroToolBarvMicro, True)
             Else
-                Helper.VSPackage.CommandBarHide(TorveZaToolBarvMicro, False)
+                Helper.VSPackage.CommandBarHide(VMicroToolBarvMicro, False)
             End If
 
         End If
@@ -401,7 +401,7 @@ Partial Public Class AddInApp
 
 #Region "output Writers, verbose or debug only"
 
-    Public Sub debugTextMsgMessage(ByVal s As String) Implements TorneZaAPI.debug.IdeMessageConsumer.debugTextMsgMessage
+    Public Sub debugTextMsgMessage(ByVal s As String)
         ' s must not be Nothing, because Trim runs outside the Try. Blank or whitespace-only text
         ' is dropped.
         If s.Trim() = "" Then
@@ -467,7 +467,7 @@ Partial Public Class AddInApp
     ''' Unlike the single-argument overload, this one does not marshal through ctlInvokable, so it
     ''' writes to the pane on the caller's thread.
     ''' </summary>
-    Public Sub debugTextMsgMessage(ByVal s As String, ByVal fileName As String, ByVal linenum As Integer, ByVal colindex As Integer) Implements TorneZaAPI.debug.IdeMessageConsumer.debugTextMsgMessage
+    Public Sub debugTextMsgMessage(ByVal s As String, ByVal fileName As String, ByVal linenum As Integer, ByVal colindex As Integer)
         If s.Trim() = "" Then
             Return
         End If
@@ -504,12 +504,12 @@ Partial Public Class AddInApp
 
             ' Passing fileName and linenum makes a Task List entry that points to that source
             ' line. The pane text is trimmed, but the task description keeps s as received.
-            DebugTextMsgOutputWindowPane.OutputTaskItemString(s.Trim() & Environment.NewLine, vsTaskPriority.vsTaskPriorityMedium, "Misc", vsTaskIcon.vsTaskIconNone, fileName, linenum, s, False)
+            DebugTextMsgOutputWindowPane.OutputTaskItemString(s.Trim() & Environment.NewLine, EnvDTE.vsTaskPriority.vsTaskPriorityMedium, "Misc", vsTaskIcon.vsTaskIconNone, fileName, linenum, s, False)
         Catch exc As Exception
         End Try
     End Sub
 
-    Public Sub debugTraceMessage(ByVal s As String, ByVal fileName As String, ByVal linenum As Integer, ByVal colindex As Integer, Optional ByVal StatusBarUpdate As Boolean = True) Implements TorneZaAPI.debug.IdeMessageConsumer.debugTraceMessage
+    Public Sub debugTraceMessage(ByVal s As String, ByVal fileName As String, ByVal linenum As Integer, ByVal colindex As Integer, Optional ByVal StatusBarUpdate As Boolean = True)
         If s.Trim() = "" Then
             Return
         End If
@@ -548,7 +548,7 @@ Partial Public Class AddInApp
             ' TrimEnd keeps leading indentation in the trace pane, unlike the Trim used for the
             ' status bar below. Trace items are added with low priority, text messages with
             ' medium.
-            DebugTraceOutputWindowPane.OutputTaskItemString(s.TrimEnd() & vbCrLf, vsTaskPriority.vsTaskPriorityLow, "Misc", vsTaskIcon.vsTaskIconNone, fileName, linenum, s, False)
+            DebugTraceOutputWindowPane.OutputTaskItemString(s.TrimEnd() & vbCrLf, EnvDTE.vsTaskPriority.vsTaskPriorityLow, "Misc", vsTaskIcon.vsTaskIconNone, fileName, linenum, s, False)
             If StatusBarUpdate Then
                 SetStatusbarMessage(s.Trim(), False, False, 0, 0, 0)
             End If
@@ -560,7 +560,7 @@ Partial Public Class AddInApp
     ''' Same marshalling and tutorial rule as the single-argument debugTextMsgMessage, but written
     ''' to the trace pane.
     ''' </summary>
-    Public Sub debugTraceMessage(ByVal s As String) Implements TorneZaAPI.debug.IdeMessageConsumer.debugTraceMessage
+    Public Sub debugTraceMessage(ByVal s As String)
         If s.Trim() = "" Then
             Return
         End If
@@ -615,10 +615,10 @@ Partial Public Class AddInApp
 
 #End Region
 
-    Public Sub traceMessage(s As String) Implements TorneZaAPI.debug.IdeMessageConsumer.traceMessage
+    Public Sub traceMessage(s As String)
     End Sub
 
-    Public Sub appMessage(s As String) Implements TorneZaAPI.debug.IdeMessageConsumer.appMessage
+    Public Sub appMessage(s As String)
         statusMessage(s)
     End Sub
 

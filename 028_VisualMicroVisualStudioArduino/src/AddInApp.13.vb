@@ -44,7 +44,7 @@ Partial Public Class AddInApp
         Catch ex As Exception : End Try
     End Sub
 
-    Public Sub runnerExceptionMessage(ByVal s As String, ByVal re As TorneZaAPI.debug.RunnerException) Implements TorneZaAPI.debug.IdeMessageConsumer.runnerExceptionMessage
+    Public Sub runnerExceptionMessage(ByVal s As String, ByVal re As TorneZaAPI.debug.RunnerException)
         If s.Trim = "" Then Return
         ' Calls from other threads are re-run on the thread that owns ctlInvokable. Invoke blocks
         ' the caller until the pane and task-list work is done.
@@ -345,7 +345,7 @@ Partial Public Class AddInApp
 
     End Function
 
-    Friend Sub ToolWindowTextControlSetStyle(ByVal ctl As Windows.Forms.Control)
+    Friend Sub ToolWindowTextControlSetStyle(ByVal ctl As System.Windows.Forms.Control)
         Dim userFont As System.Drawing.Font
         Try
             ' Uses the text editor font. Any failure leaves the control's font unchanged.

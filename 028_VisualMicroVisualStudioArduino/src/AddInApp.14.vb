@@ -51,7 +51,6 @@ Partial Public Class AddInApp
   Implements IdeMessageConsumer
 
 
-  Friend Const TORVEZA_AppShortTitle = "Boardwright"
   Private _lastTorveZaProject As TorveZaProject
 
 

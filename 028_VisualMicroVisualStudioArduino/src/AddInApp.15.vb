@@ -65,7 +65,7 @@ Partial Public Class AddInApp
         ' stops the build.
         Try
             If Not Directory.Exists(boardPreferences.Mcuapp.IdePath) Then
-                statusMessage($"WARNING: The '{boardPreferences.Mcuapp.Caption}' IDE Location is incorrect. Please configure or clear the location. A location is only required when using Visual Micro alongside Arduino 1x IDE.")
+                statusMessage($"WARNING: The '{boardPreferences.Mcuapp.getCaption()}' IDE Location is incorrect. Please configure or clear the location. A location is only required when using Visual Micro alongside Arduino 1x IDE.")
             End If
         Catch ex As Exception
         End Try
@@ -272,7 +272,7 @@ Partial Public Class AddInApp
                 End Try
 
                 Try
-                    boardPreferences.load(lSketchEditor.boardPort)
+                    boardPreferences.putAll(lSketchEditor.boardPort.getPrefs)
                 Catch ex As Exception
                 End Try
             End If

@@ -355,7 +355,7 @@ Partial Public Class AddInApp
 		' The instrumented compile happens only on a paid debug start with DebugEnabled at "1"
 		' or "2". For a GDB project it also requires DebugEnabled to be "2". Every other case
 		' takes the single-pass release path below.
-		If (IsDebugStartCommand) And SketchBase.SupportPaidMenus() And Not (IsGdb And (ps.GetDebugProperty("DebugEnabled") <> "2")) Then
+		If (IsDebugStartCommand) And SketchBase.SupportPaidMenus And Not (IsGdb And (ps.GetDebugProperty("DebugEnabled") <> "2")) Then
 			If ps.GetDebugProperty("DebugEnabled") = "1" Or ps.GetDebugProperty("DebugEnabled") = "2" Then
 				backgroundCompile = True
 				debugCompile = True
@@ -587,7 +587,7 @@ Partial Public Class AddInApp
 			Application.DoEvents()
 			Dim WaitedForUpload As Boolean = False
 			Task.Run(Async Function() As Task
-						 WaitedForUpload = SketchCompiler.compile(builder, builder.getName(), AppSettings.CompilerVerbose)
+						 WaitedForUpload = SketchCompiler.compile(builder, builder.getName(), AppSettings.CompilerVerbose, False)
 					 End Function).Wait()
 			If WaitedForUpload Then
 

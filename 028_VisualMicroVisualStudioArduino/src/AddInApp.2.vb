@@ -154,7 +154,7 @@ Partial Public Class AddInApp
     ''' <summary>
     ''' This instance member exposes the shared flag, so every consumer reads and writes one value.
     ''' </summary>
-    Public Property ProjectIntelliRefreshRequiredInstance As Boolean Implements TorneZaAPI.debug.IdeMessageConsumer.ProjectIntelliRefreshRequired
+    Public Property ProjectIntelliRefreshRequiredInstance As Boolean
         Get
             Return ProjectIntelliRefreshRequired
         End Get
@@ -448,7 +448,7 @@ Partial Public Class AddInApp
     ''' These keys must match the ones SelectedBoard and GetProjectPort read back, in the same
     ''' per-configuration or project-wide store. oBoard must not be Nothing.
     ''' </summary>
-    Public Sub SetProjectBoardProperties(oProject As Object, oBoard As TorneZaAPI.Board) Implements TorneZaAPI.debug.IdeMessageConsumer.SetProjectBoardProperties
+    Public Sub SetProjectBoardProperties(oProject As Object, oBoard As TorneZaAPI.Board)
         If oProject Is Nothing Then Return
         If AppSettings.ToolsSaveBoardPortPerConfig Then
 
@@ -495,7 +495,7 @@ Partial Public Class AddInApp
 
     End Sub
 
-    Public Sub SetProjectPort(sPort As String, Optional oProject As Object = Nothing) Implements TorneZaAPI.debug.IdeMessageConsumer.SetProjectPort
+    Public Sub SetProjectPort(sPort As String, Optional oProject As Object = Nothing)
         ' With no project given, the active project is preferred over the startup project. Either
         ' one is used only if it is a sketch project.
         If oProject Is Nothing Then

@@ -12,7 +12,6 @@ Partial Public Class AddInApp
 
     Implements IWin32Window
 
-    Friend Const TORVEZA_AppShortTitle As String = "Visual Micro"
 
     ''' <summary>
     ''' Returns "" when neither copy-to-project nor build-in-project-folder is enabled, Nothing for

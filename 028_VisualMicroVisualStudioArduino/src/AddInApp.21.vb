@@ -11,7 +11,6 @@ Partial Public Class AddInApp
     Implements TorneZaAPI.debug.IdeMessageConsumer
     Implements System.Windows.Forms.IWin32Window
 
-    Friend Const TORVEZA_AppShortTitle As String = "Board Workbench"
 
 #Region " Adding Files, Directories, core to projects "
 
@@ -553,7 +552,7 @@ Partial Public Class AddInApp
         statusMessage(Join(sList.ToArray, Environment.NewLine))
     End Sub
 
-    Shared Function readCheckboxState(ByVal varControl As Windows.Forms.CheckBox) As CheckState
+    Shared Function readCheckboxState(ByVal varControl As System.Windows.Forms.CheckBox) As CheckState
         If varControl.InvokeRequired Then
             ' Invoke runs the read on the control's UI thread. The Boolean is returned as
             ' CheckState, so True gives Checked and False gives Unchecked. Indeterminate is never
@@ -563,7 +562,7 @@ Partial Public Class AddInApp
         Return varControl.Checked
     End Function
 
-    Shared Function readControlText(ByVal varControl As Windows.Forms.Control) As String
+    Shared Function readControlText(ByVal varControl As System.Windows.Forms.Control) As String
         If varControl.InvokeRequired Then
             ' Control properties must be read on the thread that owns the control, so cross-thread
             ' callers are marshalled through Invoke.

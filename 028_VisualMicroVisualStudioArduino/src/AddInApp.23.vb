@@ -144,7 +144,7 @@ Partial Public Class AddInApp
                                                             ' board selection command resolves the board in the
                                                             ' application that owns it.
                                                             If boardInMcuApp.Mcuapp IsNot vm.SketchBase.CurrentMCUApplication Then
-                                                                vm.SketchBase.setCurrentMcuApp(boardInMcuApp.Mcuapp.Name)
+                                                                vm.SketchBase.setCurrentMcuApp(boardInMcuApp.Mcuapp.getName())
                                                             End If
                                                             ' A failed board selection is ignored so that the
                                                             ' remembered port lists are still updated below.
@@ -577,7 +577,7 @@ Partial Public Class AddInApp
     Private DoBuildAnalysis As Boolean = False
     Friend SilentFileOpen As Boolean = False
 
-    Public PSUploaded As DateTime? = Nothing
+    Public PSUploaded As Global.Visual.Micro.ProgramConfiguration.ProgramSettings = Nothing
     Public BoardOptionsBarControlsList As New Dictionary(Of String, Microsoft.VisualStudio.CommandBars.CommandBarControl)
     Dim StartUpUIError As Boolean = False
 
@@ -612,14 +612,14 @@ Partial Public Class AddInApp
     Friend LastSelectedMissingBoardName As String = ""
     Dim DoneOneBpTutorialMessage As Boolean = False
 
-    Dim buildWrapperProject As vm.SketchProject = Nothing
+    Dim buildWrapperProject As Object = Nothing
 
     Dim SourceShortCutLevelMax As Integer = 4
     Friend SourceShortCutLevel As Integer = 0 'higher is more optimized lower (0) is the least optimised
 
-    Dim BtnDebugActiveState As CommandBarButton = Nothing
+    Friend BtnDebugActiveState As CommandBarButton = Nothing
 
-    Dim RequireInvalidateUI As Boolean = False
+    Friend RequireInvalidateUI As Boolean = False
 
     Dim nIpTimerLoops As Integer = 0
 

@@ -153,7 +153,7 @@ Partial Public Class AddInApp
         Dim key As String = ProductManager.getLicenseKey("10002")
         ' When the host version reads as 18, the key stored under the second id replaces the
         ' first.
-        If VSVersionAsInt(VS_VER) = 18 Then
+        If SketchBase.VSVersionAsInt(SketchBase.VS_VER) = 18 Then
             key = ProductManager.getLicenseKey("10003")
         End If
         Try
@@ -324,7 +324,7 @@ Partial Public Class AddInApp
             Try
                 ' Count is read inside its own Try, so a missing application list is only
                 ' traced.
-                TraceWrite("Status", "Launched. Application configurations loaded = " & mcuApplications.Count.ToString())
+                TraceWrite("Status", "Launched. Application configurations loaded = " & SketchBase.mcuApplications.Count.ToString())
             Catch ex As Exception
                 TraceWrite("Error", "Unable to find or load the application configurations" + Environment.NewLine + ex.Message)
             End Try
@@ -393,13 +393,13 @@ Partial Public Class AddInApp
     ''' </summary>
     Private Sub AutoHideBars()
         Try
-            CommandBarHideIfAutoHide(TorveZaToolBarvMicro, AppSettings.AutoHidevMicroBar)
-            CommandBarHideIfAutoHide(TorveZaToolBarPorts, AppSettings.AutoHideSerialBar)
-            CommandBarHideIfAutoHide(TorveZaToolBarBoards, AppSettings.AutoHideBoardsBar)
-            CommandBarHideIfAutoHide(TorveZaToolBarProject, AppSettings.AutoHideBoardsBar)
-            CommandBarHideIfAutoHide(TorveZaToolBarBoardOptions, AppSettings.AutoHideBoardOptionsBar)
-            CommandBarHideIfAutoHide(TorveZaToolBarBoardDebugOptions, AppSettings.AutoHideBoardDebugOptionsBar)
-            CommandBarHideIfAutoHide(TorveZaToolBarProgrammers, AppSettings.AutoHideProgrammersBar)
+            CommandBarHideIfAutoHide(VMicroToolBarvMicro, AppSettings.AutoHidevMicroBar)
+            CommandBarHideIfAutoHide(VMicroToolBarPorts, AppSettings.AutoHideSerialBar)
+            CommandBarHideIfAutoHide(VMicroToolBarBoards, AppSettings.AutoHideBoardsBar)
+            CommandBarHideIfAutoHide(VMicroToolBarProject, AppSettings.AutoHideBoardsBar)
+            CommandBarHideIfAutoHide(VMicroToolBarBoardOptions, AppSettings.AutoHideBoardOptionsBar)
+            CommandBarHideIfAutoHide(VMicroToolBarBoardDebugOptions, AppSettings.AutoHideBoardDebugOptionsBar)
+            CommandBarHideIfAutoHide(VMicroToolBarProgrammers, AppSettings.AutoHideProgrammersBar)
         Catch ex As Exception
         End Try
     End Sub

@@ -28,7 +28,6 @@ Imports Microsoft.VisualStudio.Threading
 Imports Microsoft.VisualStudio.VCProjectEngine.CPPLanguageStandard
 Imports Microsoft.VisualStudio.Shell
 Imports Microsoft.VisualStudio.Shell.Interop
-Imports Microsoft.VisualStudio.CommandBars.CommandBarControl
 Imports BuildEvents = EnvDTE.BuildEvents
 Imports Visual.Micro.TorneZaAPI.arduino
 Imports Visual.Micro.Arduino.VS.Commands
@@ -150,7 +149,7 @@ Partial Public Class AddInApp
                 ' is pending.
                 If SketchBase.LibrariesJustInstalled.Count > 1 Then
                     If AppSettings.AddIncludesWhenInstallingLibs Then
-                        ThreadHelper.JoinableTaskFactory.Run(AddressOf AddIncludesSafe)
+                        ThreadHelper.JoinableTaskFactory.Run(AddressOf RunDelayedStartupAndSync_exp)
                     End If
                     SketchBase.LibrariesJustInstalled.Clear()
                 End If
@@ -158,7 +157,7 @@ Partial Public Class AddInApp
             End Try
 
             If SketchBase.ToolChainReloadRequired Then
-                ThreadHelper.JoinableTaskFactory.Run(AddressOf ConfigureVisualMicro)
+                ThreadHelper.JoinableTaskFactory.Run(AddressOf ReloadMcuApi)
                 ' Nothing else runs in a tick that reloads the toolchain.
                 Return
             End If
@@ -175,10 +174,10 @@ Partial Public Class AddInApp
 
             If SelectedPlatformChanged Then
                 SelectedPlatformChanged = False
-                ThreadHelper.JoinableTaskFactory.Run(AddressOf ConfigureVisualMicro)
+                ThreadHelper.JoinableTaskFactory.Run(AddressOf UIMcuTargetPlatformChangedAsync)
             ElseIf SelectedPlatformChangedOnly Then
                 SelectedPlatformChangedOnly = False
-                ThreadHelper.JoinableTaskFactory.Run(AddressOf SelectedPlatformChangedOnlyAsync)
+                ThreadHelper.JoinableTaskFactory.Run(AddressOf UIMcuTargetPlatformChangedOnlyAsync)
             End If
 
             If Now < AppTimerDelayUntil Then
@@ -303,20 +302,20 @@ Partial Public Class AddInApp
             If AppSettings.AutoHideBoardsBar Then
                 Try
                     If menusDocStateChanged Then
-                        ThreadHelper.JoinableTaskFactory.Run(AddressOf ShowBoardsBar)
+                        ThreadHelper.JoinableTaskFactory.Run(AddressOf ToolbarboardShowAsync)
                         If IsShuttingDown Then
                             Return
                         End If
-                        ThreadHelper.JoinableTaskFactory.Run(AddressOf ShowSerialBar)
+                        ThreadHelper.JoinableTaskFactory.Run(AddressOf TorveZaToolBarPortsShow)
                         If IsShuttingDown Then
                             Return
                         End If
                     ElseIf menusDocStateHide Then
-                        ThreadHelper.JoinableTaskFactory.Run(AddressOf HideBoardsBar)
+                        ThreadHelper.JoinableTaskFactory.Run(AddressOf ToolbarboardHideAsync)
                         If IsShuttingDown Then
                             Return
                         End If
-                        ThreadHelper.JoinableTaskFactory.Run(AddressOf HideSerialBar)
+                        ThreadHelper.JoinableTaskFactory.Run(AddressOf TorveZaToolBarPortsHide)
                     End If
                 Catch ex As Exception
                 End Try
@@ -329,9 +328,9 @@ Partial Public Class AddInApp
             If AppSettings.AutoHidevMicroBar Then
                 Try
                     If menusDocStateChanged Then
-                        ThreadHelper.JoinableTaskFactory.Run(AddressOf ShowVisualMicroBar)
+                        ThreadHelper.JoinableTaskFactory.Run(AddressOf VMicroToolBar)
                     ElseIf menusDocStateHide Then
-                        ThreadHelper.JoinableTaskFactory.Run(AddressOf HideVisualMicroBar)
+                        ThreadHelper.JoinableTaskFactory.Run(AddressOf VMicroDisableToolBar)
                     End If
                 Catch ex As Exception
                 End Try
@@ -344,9 +343,9 @@ Partial Public Class AddInApp
             If AppSettings.AutoHideSerialBar Then
                 Try
                     If menusDocStateChanged Then
-                        ThreadHelper.JoinableTaskFactory.Run(AddressOf ShowSerialBar)
+                        ThreadHelper.JoinableTaskFactory.Run(AddressOf TorveZaToolBarPortsShow)
                     ElseIf menusDocStateHide Then
-                        ThreadHelper.JoinableTaskFactory.Run(AddressOf HideSerialBar)
+                        ThreadHelper.JoinableTaskFactory.Run(AddressOf TorveZaToolBarPortsHide)
                     End If
                 Catch ex As Exception
                 End Try
@@ -361,11 +360,11 @@ Partial Public Class AddInApp
                     If menusDocStateChanged Then
                         ' Visibility is tested first so that the bar is not shown or hidden again
                         ' when it is already in that state.
-                        If Not TorveZaToolBarBoardOptions.Visible Then
-                            ThreadHelper.JoinableTaskFactory.Run(AddressOf ShowBoardOptionsBar)
+                        If Not VMicroToolBarBoardOptions.Visible Then
+                            ThreadHelper.JoinableTaskFactory.Run(AddressOf TorveZaToolBarOptionsShow)
                         End If
-                    ElseIf menusDocStateHide AndAlso TorveZaToolBarBoardOptions.Visible Then
-                        ThreadHelper.JoinableTaskFactory.Run(AddressOf HideBoardOptionsBar)
+                    ElseIf menusDocStateHide AndAlso VMicroToolBarBoardOptions.Visible Then
+                        ThreadHelper.JoinableTaskFactory.Run(AddressOf TorveZaToolBarOptionsHide)
                     End If
                 Catch ex As Exception
                 End Try
@@ -378,9 +377,9 @@ Partial Public Class AddInApp
             If AppSettings.AutoHideBoardDebugOptionsBar Then
                 Try
                     If menusDocStateChanged Then
-                        ThreadHelper.JoinableTaskFactory.Run(AddressOf ShowBoardDebugOptionsBar)
+                        ThreadHelper.JoinableTaskFactory.Run(AddressOf TorveZaToolBarDebugOptionsShow)
                     ElseIf menusDocStateHide Then
-                        ThreadHelper.JoinableTaskFactory.Run(AddressOf HideBoardDebugOptionsBar)
+                        ThreadHelper.JoinableTaskFactory.Run(AddressOf TorveZaToolBarDebugOptionsHide)
                     End If
                 Catch ex As Exception
                 End Try
@@ -393,11 +392,11 @@ Partial Public Class AddInApp
             If AppSettings.AutoHideProgrammersBar Then
                 Try
                     If menusDocStateChanged Then
-                        If Not TorveZaToolBarProgrammers.Visible Then
-                            ThreadHelper.JoinableTaskFactory.Run(AddressOf ShowProgrammersBar)
+                        If Not VMicroToolBarProgrammers.Visible Then
+                            ThreadHelper.JoinableTaskFactory.Run(AddressOf TorveZaToolBarProgrammersShow)
                         End If
-                    ElseIf menusDocStateHide AndAlso TorveZaToolBarProgrammers.Visible Then
-                        ThreadHelper.JoinableTaskFactory.Run(AddressOf HideProgrammersBar)
+                    ElseIf menusDocStateHide AndAlso VMicroToolBarProgrammers.Visible Then
+                        ThreadHelper.JoinableTaskFactory.Run(AddressOf TorveZaToolBarProgrammersHide)
                     End If
                 Catch ex As Exception
                 End Try
@@ -412,14 +411,14 @@ Partial Public Class AddInApp
                 Try
                     If Not ActiveProject Is Nothing Then
                         If menusDocStateChanged Then
-                            ThreadHelper.JoinableTaskFactory.Run(AddressOf ForceProjectBuildDoAsync)
+                            ThreadHelper.JoinableTaskFactory.Run(AddressOf UpdateReleodIntelliSense)
                         End If
                     End If
                 Catch ex As Exception
                     ' If the rebuild fails, a simulated properties click is used to force a UI
                     ' update instead.
                     Try
-                        ThreadHelper.JoinableTaskFactory.Run(AddressOf SimulateProjectPropertiesClick) ' force ui update
+                        ThreadHelper.JoinableTaskFactory.Run(AddressOf UpdateUITask) ' force ui update
                     Catch
 
                     End Try

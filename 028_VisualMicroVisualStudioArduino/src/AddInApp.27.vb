@@ -23,7 +23,6 @@ Partial Public Class AddInApp
 #Region " private variables "
 
 
-  Friend Const TORVEZA_AppShortTitle As String = "Sketch Toolkit"
 
 #End Region
 
@@ -130,7 +129,7 @@ Partial Public Class AddInApp
     Dim hFilesDir As String = fiSketch.DirectoryName
     ' Hidden header built from the old name, e.g. "<sketch dir>\<project
     ' folder>\.blink.vsarduino.h".
-    Dim fiSketchH As New IO.FileInfo(hFilesDir & "\" & TORVEZA_ProjectFolderName(prjectToRename) & "\." & justSketchNameOld & ".vsarduino.h")
+    Dim fiSketchH As New IO.FileInfo(hFilesDir & "\" & VMICRO_ProjectFolderName(prjectToRename) & "\." & justSketchNameOld & ".vsarduino.h")
 
     Dim justSketchNameNew As String = IO.Path.GetFileNameWithoutExtension(sketchPath)
     ' An empty new base name leaves everything untouched.
@@ -554,7 +553,7 @@ Partial Public Class AddInApp
     ' called from any thread.
     Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.Run(Async Function()
                                                                         Await Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync()
-                                                                        ShowSerialViewerWindow(sPortName, sPortSpeed)
+                                                                        ShowSerialToolWindow(sPortName, sPortSpeed)
                                                                       End Function)
   End Sub
 

@@ -13,7 +13,6 @@ Partial Public Class AddInApp
     Implements TorneZaAPI.debug.IdeMessageConsumer
     Implements IWin32Window
 
-    Friend Const TORVEZA_AppShortTitle As String = "Visual Micro"
 
     Public Sub ShowSerialToolWindow(Optional sPortName As String = "", Optional sPortSpeed As String = "")
         ' Validate if event hasn't expired
@@ -360,7 +359,7 @@ Partial Public Class AddInApp
 
             ' The current application name is saved before the platform is reinitialised, and
             ' restored after any board install.
-            Dim strSketch As String = TorneZaAPI.SketchBase.CurrentMCUApplication.Name
+            Dim strSketch As String = TorneZaAPI.SketchBase.CurrentMCUApplication.getName()
             If App.Solution.IsOpen Then
                 App.Solution.SaveAs(ArduinoPortableSolutionFile.FullName)
                 App.Solution.Close()
@@ -421,15 +420,33 @@ Partial Public Class AddInApp
         End If
     End Function
     ''' <summary>
-    ''' The lambda defers CompileProjectAsync until dequeue. oProject and isRebuild are captured
+    ''' The lambda defers CompileDoAsync until dequeue. oProject and isRebuild are captured
     ''' as they are at enqueue time.
     ''' </summary>
     Public Sub EnqueueCompile(ByVal oProject As Object, isRebuild As Boolean)
         Dim compileTask = New Func(Of Task)(
             Function() As Task
-                Return CompileProjectAsync(oProject, isRebuild)
+                Return CompileDoAsync(oProject, False, isRebuild)
             End Function)
         _compileQueue.Enqueue(compileTask)
         StartQueueProcessor()
     End Sub
+
+    ''' <summary>
+    ''' A compile command: creating it queues the project's build, a rebuild when asked.
+    ''' </summary>
+    Public Class VM_CompileEvent
+        Public Sub New(oProject As EnvDTE.Project, isRebuild As Boolean, isDebugEnabled As Boolean)
+            Helper.AddInApp.EnqueueCompile(oProject, isRebuild)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' A compile-and-upload command: creating it starts the build and upload of the project.
+    ''' </summary>
+    Public Class VM_CompileUploadEvent
+        Public Sub New(oProject As EnvDTE.Project)
+            Helper.AddInApp.CompileAndUploadAsync(oProject)
+        End Sub
+    End Class
 End Class

@@ -82,7 +82,7 @@ Partial Public Class AddInApp
 
     Private Async Function CompileDoAsync(oProject As Object, Optional IsDebugStartCommand As Boolean = False, Optional isRebuild As Boolean = False, Optional UseGdbIfAvailable As Boolean = False) As Task(Of Boolean)
         Return Await Task.Run(Function()
-                                  Return CompileDoAsyncAwaited(oProject, IsDebugStartCommand, isRebuild, UseGdbIfAvailable)
+                                  Return CompileDo(oProject, IsDebugStartCommand, isRebuild, UseGdbIfAvailable)
                               End Function)
 
 
@@ -92,7 +92,7 @@ Partial Public Class AddInApp
     Private Async Function CompileAndUploadAsync(oProject As EnvDTE.Project, Optional IsDebugStartCommand As Boolean = False, Optional IsUploadLast As Boolean = False, Optional UseGdbIfAvailable As Boolean = False, Optional noLaunchDebug As Boolean = False) As Task(Of Boolean)
 
         Return Await Task.Run(Function()
-                                  Return CompileAndUploadAsyncAwaited(oProject, IsDebugStartCommand, IsUploadLast, UseGdbIfAvailable, noLaunchDebug)
+                                  Return CompileAndUpload(oProject, IsDebugStartCommand, IsUploadLast, UseGdbIfAvailable, noLaunchDebug)
                               End Function)
     End Function
 
@@ -107,7 +107,7 @@ Partial Public Class AddInApp
                     ' next access tries again.
                     ThreadHelper.JoinableTaskFactory.Run(Async Function()
                                                              Await ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync()
-                                                             Dim m_oWin As EnvDTE80.Window2 = App.Windows.Item(Constants.vsWindowKindOutput)
+                                                             Dim m_oWin As EnvDTE80.Window2 = App.Windows.Item(EnvDTE.Constants.vsWindowKindOutput)
                                                              m_oWin.Visible = True
                                                              Dim outputWindow As OutputWindow = m_oWin.Object
                                                              Try
@@ -172,12 +172,21 @@ Partial Public Class AddInApp
     End Function
 
 
+    Private IsSaveSafeMode As Boolean
+
+    ''' <summary>The add-in has launched and is not shutting down.</summary>
+    Private ReadOnly Property IsActive As Boolean
+        Get
+            Return AppHasLaunched AndAlso Not IsShuttingDown
+        End Get
+    End Property
+
     Public Sub RunDelayedStartupAndSync()
         ' Unlicensed sessions skip the solution-opened handling and the debugger notice entirely.
         If Not DebugToolEnabled Then Exit Sub
 
         IsSaveSafeMode = IsActive
-        CommandEvents_SolutionEventsOpened()
+        _events_Opened()
         ThreadHelper.JoinableTaskFactory.RunAsync(Async Function()
                                                       Await ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync()
                                                       ' The blank lines set the experimental-feature

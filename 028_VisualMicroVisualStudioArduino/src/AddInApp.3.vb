@@ -52,7 +52,7 @@ Partial Public Class AddInApp
     ''' </summary>
     Public Function GetProjectAutoDiscoverIncludesShallow(oProject As Object) As Boolean
         If oProject Is Nothing Then Return False
-        Dim x As String = Me.Item(oProject, "arduino.build.auto_discover_includes_shallow")
+        Dim x As String = Me(oProject, "arduino.build.auto_discover_includes_shallow")
         If String.IsNullOrEmpty(x) Then
             If Not AppSettings.CompilerDeepSearchIncludesGlobalDefault Then x = "0"
         End If

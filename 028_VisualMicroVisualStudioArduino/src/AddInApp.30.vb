@@ -23,61 +23,73 @@ Partial Public Class AddInApp
         Await Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync
         ' Visible is assigned only when it would change, so repeated calls leave the toolbar
         ' untouched.
-        If TorveZaToolBarPorts IsNot Nothing AndAlso Not TorveZaToolBarPorts.Visible
-            TorveZaToolBarPorts.Visible = True
+        If VMicroToolBarPorts IsNot Nothing AndAlso Not VMicroToolBarPorts.Visible
+            VMicroToolBarPorts.Visible = True
         End If
     End Function
 
     Private Async Function TorveZaToolBarPortsHide() As Task
         Await Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync
-        If TorveZaToolBarPorts IsNot Nothing AndAlso TorveZaToolBarPorts.Visible
-            TorveZaToolBarPorts.Visible = False
+        If VMicroToolBarPorts IsNot Nothing AndAlso VMicroToolBarPorts.Visible
+            VMicroToolBarPorts.Visible = False
         End If
     End Function
 
     Private Async Function TorveZaToolBarOptionsShow() As Task
         Await Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync
         ' Unlike the ports toolbar, Visible is set even when it is already true.
-        If TorveZaToolBarBoardOptions IsNot Nothing Then
-            TorveZaToolBarBoardOptions.Visible = True
+        If VMicroToolBarBoardOptions IsNot Nothing Then
+            VMicroToolBarBoardOptions.Visible = True
         End If
     End Function
 
     Private Async Function TorveZaToolBarOptionsHide() As Task
         Await Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync
-        If TorveZaToolBarBoardOptions IsNot Nothing Then
-            TorveZaToolBarBoardOptions.Visible = False
+        If VMicroToolBarBoardOptions IsNot Nothing Then
+            VMicroToolBarBoardOptions.Visible = False
         End If
     End Function
 
     Private Async Function TorveZaToolBarDebugOptionsShow() As Task
         Await Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync
         ' As with the ports toolbar, Visible is assigned only on a change.
-        If TorveZaToolBarBoardDebugOptions IsNot Nothing AndAlso Not TorveZaToolBarBoardDebugOptions.Visible
-            TorveZaToolBarBoardDebugOptions.Visible = True
+        If VMicroToolBarBoardDebugOptions IsNot Nothing AndAlso Not VMicroToolBarBoardDebugOptions.Visible
+            VMicroToolBarBoardDebugOptions.Visible = True
         End If
     End Function
 
     Private Async Function TorveZaToolBarDebugOptionsHide() As Task
         Await Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync
-        If TorveZaToolBarBoardDebugOptions IsNot Nothing AndAlso TorveZaToolBarBoardDebugOptions.Visible
-            TorveZaToolBarBoardDebugOptions.Visible = False
+        If VMicroToolBarBoardDebugOptions IsNot Nothing AndAlso VMicroToolBarBoardDebugOptions.Visible
+            VMicroToolBarBoardDebugOptions.Visible = False
         End If
     End Function
 
     Private Async Function TorveZaToolBarProgrammersShow() As Task
         Await Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync
         ' Set unconditionally, like the board-option toolbar.
-        If TorveZaToolBarProgrammers IsNot Nothing
-            TorveZaToolBarProgrammers.Visible = True
+        If VMicroToolBarProgrammers IsNot Nothing
+            VMicroToolBarProgrammers.Visible = True
         End If
     End Function
 
     Private Async Function TorveZaToolBarProgrammersHide() As Task
         Await Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync
-        if TorveZaToolBarProgrammers IsNot Nothing
-            TorveZaToolBarProgrammers.Visible = False
+        if VMicroToolBarProgrammers IsNot Nothing
+            VMicroToolBarProgrammers.Visible = False
         End If
+    End Function
+
+    Private Async Function UpdateUITask() As Task
+        ' The package re-queries command status, which refreshes the toolbar combos.
+        Await Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync
+        Helper.VSPackage.UiInvalidate()
+    End Function
+
+    Private Async Function UpdateEditorWindowIsopen() As Task
+        ' Checking the active project on the UI thread also tells the core which solution is open.
+        Await Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync
+        IsSketchProject(ActiveProject)
     End Function
 
     Private Async Function ReloadMcuApi() As Task

@@ -73,7 +73,7 @@ Partial Public Class AddInApp
         If _isProcessingQueue Then Return
         _isProcessingQueue = True
         ' Fire-and-forget: the caller does not wait for the queue to drain.
-        Microsoft.VisualStudio.Threading.TaskExtensions.Forget(ThreadHelper.JoinableTaskFactory.RunAsync(Async Function()
+        Microsoft.VisualStudio.Threading.TplExtensions.Forget(ThreadHelper.JoinableTaskFactory.RunAsync(Async Function()
                                                                                             Try
                                                                                                 ' Jobs are queued as factories so that none starts
                                                                                                 ' until it is dequeued.
@@ -103,19 +103,19 @@ Partial Public Class AddInApp
         ' Toolbar visibility is UI state and must be changed on the main thread.
         Await ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync()
         ' The toolbar may not exist yet; the Visible check only sets it when it changes.
-        If TorveZaToolBarBoards IsNot Nothing AndAlso Not TorveZaToolBarBoards.Visible Then TorveZaToolBarBoards.Visible = True
+        If VMicroToolBarBoards IsNot Nothing AndAlso Not VMicroToolBarBoards.Visible Then VMicroToolBarBoards.Visible = True
     End Function
     Private Async Function ToolbarboardHideAsync() As Task
         Await ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync()
-        If TorveZaToolBarBoards IsNot Nothing AndAlso TorveZaToolBarBoards.Visible Then TorveZaToolBarBoards.Visible = False
+        If VMicroToolBarBoards IsNot Nothing AndAlso VMicroToolBarBoards.Visible Then VMicroToolBarBoards.Visible = False
     End Function
     Private Async Function ToolbarProjectHideAsync() As Task
         Await ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync()
-        If TorveZaToolBarProject IsNot Nothing AndAlso TorveZaToolBarProject.Visible Then TorveZaToolBarProject.Visible = False
+        If VMicroToolBarProject IsNot Nothing AndAlso VMicroToolBarProject.Visible Then VMicroToolBarProject.Visible = False
     End Function
     Private Async Function ToolbarProjectShowAsync() As Task
         Await ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync()
-        If TorveZaToolBarProject IsNot Nothing AndAlso Not TorveZaToolBarProject.Visible Then TorveZaToolBarProject.Visible = True
+        If VMicroToolBarProject IsNot Nothing AndAlso Not VMicroToolBarProject.Visible Then VMicroToolBarProject.Visible = True
     End Function
 #End Region
 

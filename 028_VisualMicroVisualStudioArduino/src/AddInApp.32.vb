@@ -66,6 +66,11 @@ Partial Public Class AddInApp
 
 #End Region
 
+    Friend NotInheritable Class ProjectOwner
+        Public DteProject As Object
+        Public App As AddInApp
+    End Class
+
 End Class
 
 Public Class AddInBarController

@@ -402,6 +402,84 @@ Partial Public Class AddInApp
         Return True
     End Function
 
+    ''' <summary>
+    ''' Returns False when the folder cannot be created or the project wizard fails. The project
+    ''' file is named after the sketch folder, e.g. ...\Blink\Blink.ino gives ...\Blink\Blink plus
+    ''' ProjectFileExt.
+    ''' </summary>
+    Private Function CreateSketchProject(sketchName As String, sketch As FileInfo) As Boolean
+
+        Dim projectFolder As New DirectoryInfo(sketch.Directory.FullName)
+        Try
+            If Not projectFolder.Exists Then
+                projectFolder.Create()
+            End If
+        Catch ex As Exception
+            MsgBox("Unable to create project folder " & projectFolder.FullName)
+            Return False
+        End Try
+        Dim projectFile As New System.IO.FileInfo(projectFolder.FullName & "\" & sketch.Directory.Name & ProjectFileExt)
+
+        If Not projectFile.Exists Then
+            If Not App.Solution.IsOpen Then
+                Dim solutionName = sketch.Directory.Name & SolutionFileExt
+                Dim solutionFile As New System.IO.FileInfo(projectFolder.FullName & "\" & solutionName)
+                If Not solutionFile.Exists Then 'leave solution opening for next time cause the next two methods automatically open the solution.
+                    Helper.VSPackage.IDEOpenSolutionAndAddToRecentList(solutionFile.FullName)
+                End If
+            End If
+            If LaunchNewProjectWiz(sketchName, projectFile.Directory.FullName) <> -1 Then    'always true for 2012
+                Return False  'kick project creation first so TAF_Shim knows we are creating a project from the sketch
+            End If
+        End If
+
+        ' DTE collections are 1-based, so Item(Count) is the most recently added project, taken as
+        ' the sketch's project.
+        Dim lastProject = AppObject.Solution.Projects.Item(AppObject.Solution.Projects.Count)
+
+        Try
+            If AppObject.Solution.Projects.Count = 1 Then
+                ' Only for a single-project solution: switches from a debug configuration to
+                ' configuration 2 when that one is named release.
+                If AppObject.Solution.SolutionBuild.ActiveConfiguration.Name.ToLower.Contains("debug") AndAlso AppObject.Solution.SolutionBuild.SolutionConfigurations.Item(2).Name.ToLower.Contains("release") Then
+                    AppObject.Solution.SolutionBuild.SolutionConfigurations.Item(2).Activate()
+                End If
+            End If
+        Catch ex As Exception
+        End Try
+
+
+        Dim bldFile As EnvDTE.ProjectItem = Nothing 'target_folder
+        Try
+            ' The flag is raised only around the add and always cleared in Finally, even if the
+            ' add fails.
+            VmProjEventsDisabled = True
+            bldFile = lastProject.ProjectItems.AddFromFile(sketch.FullName)
+
+        Catch ex As Exception
+        Finally
+            VmProjEventsDisabled = False
+        End Try
+
+        _lastSketchProject = Nothing
+        EnsureSketchFilesInProject(lastProject)
+        Try
+            ' If the add failed, bldFile is Nothing and the resulting exception also shows this
+            ' message.
+            If Not bldFile.IsOpen() Then bldFile.Open()
+            bldFile.Document.Activate()
+        Catch ex As Exception
+            MsgBox("Unable to open and activate Arduino .ino file extensions." & Environment.NewLine & "Please ensure that .ino file extenions are registered as C++ in 'tools>options>text editor>file extensions'." & Environment.NewLine & ex.Message, MsgBoxStyle.Exclamation, VMICRO_AppShortTitle)
+        End Try
+
+        Try
+            lastProject.Save()
+        Catch ex As Exception
+        End Try
+
+        Return True
+    End Function
+
 
     Private Sub SwitchToReleaseConfiguration()
         Try

@@ -251,7 +251,7 @@ Partial Public Class AddInApp
 
     Public Function getNewSketchBuilder(ByVal oProject As Object) As SketchBuilder 'Project
 
-            Dim mainSketchFn = GetVMicroProjectNotCached(oProject).GetMasterSketchFileFullName ' LookupMasterSketch(oProject) hangs without a project mutex
+            Dim mainSketchFn = GetTorveZaProjectNotCached(oProject).GetMasterSketchFileFullName ' LookupMasterSketch(oProject) hangs without a project mutex
             If mainSketchFn = "" Then Return Nothing
 
             ' The wrapper is created only on first use.
@@ -269,10 +269,10 @@ Partial Public Class AddInApp
             SketchEditor.BuildFolderBasedOnConfigurationName = AppSettings.BuildFolderBasedOnConfigurationName
             SketchEditor.ConfigurationName = GetSolutionPlatform()
 
-            ' These are set on SketchBuilder itself, not on the instance, so they apply to every
+            ' These are shared (SketchBase), not set on the instance, so they apply to every
             ' builder.
-            SketchBuilder.BuildPath = (AppSettings.CompilerBuildTempFolderName)
-            SketchBuilder.BuildPathCores = (AppSettings.CompilerBuildCoresTempFolderName)
+            SketchBase.BuildPath = (AppSettings.CompilerBuildTempFolderName)
+            SketchBase.BuildPathCores = (AppSettings.CompilerBuildCoresTempFolderName)
             ' Board properties are applied before LoadSketch. The build.* values therefore come
             ' from the sketch the editor already holds, if any.
             ApplyProjectRuntimeBoardPropertiesForBuilder(oProject, Me.SketchEditor, lBoard)

@@ -50,9 +50,9 @@ Partial Public Class AddInApp
             Catch ex As Exception
             End Try
 
-            Dim vMProject As VMicroProject = Nothing
+            Dim vMProject As TorveZaProject = Nothing
             Try
-                vMProject = VMicroProject.VMProject(oProject, AppObject)
+                vMProject = TorveZaProject.VMProject(oProject, AppObject)
 
             Catch ex As Exception
 

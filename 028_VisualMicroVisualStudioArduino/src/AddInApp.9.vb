@@ -397,7 +397,7 @@ Partial Public Class AddInApp
         End Get
     End Property
 
-    Public ReadOnly Property thisApplication() As EnvDTE.DTE Implements IdeMessageConsumer.thisApplication
+    Public ReadOnly Property thisApplication() As EnvDTE.DTE
         Get
             Return _applicationObject
         End Get

@@ -13,8 +13,6 @@ Partial Public Class AddInApp
     Implements Global.Visual.Micro.TorneZaAPI.debug.IdeMessageConsumer
     Implements System.Windows.Forms.IWin32Window
 
-    Friend Commands As EnvDTE80.Commands2
-
     ''' <summary>
     ''' Intercepts IDE commands before they run and handles those that apply to sketch projects.
     ''' </summary>

@@ -14,7 +14,7 @@ Imports System.Threading.Tasks
 
 Partial Public Class AddInApp
     Inherits SketchAddInAppBase
-    Implements debug.IdeMessageConsumer, System.Windows.Forms.IWin32Window
+    Implements IdeMessageConsumer, System.Windows.Forms.IWin32Window
 
     Public Shared StartupIsComplete As Boolean = False
     Private Shared StartupPreMessages As New List(Of String)
@@ -22,7 +22,6 @@ Partial Public Class AddInApp
     Private Shared VSArrayIndexStart As Short = 0
 
     Public Shared ProjectIntelliRefreshRequired As Boolean = False
-    Public Shared SkipIntellisenseRefreshEvents As Boolean = False
     Private Shared HasDisplayedInvalidBoardWarning As Boolean = False
     Private Shared LastUIYieldTime As New DateTime
     Friend Shared lastBoardPortNames As New List(Of String)
@@ -169,7 +168,7 @@ Partial Public Class AddInApp
         If oProject Is Nothing Then
             Return defaultName
         End If
-        Dim vmProject = GetVMicroProjectFromCacheOrNew(oProject)
+        Dim vmProject = GetTorveZaProjectFromCacheOrNew(oProject)
         If vmProject.IsFolderOnly Then
             Return ".vs\" & defaultName
         End If
@@ -179,7 +178,6 @@ Partial Public Class AddInApp
 
     Private _lastSolChangedProject As EnvDTE.Project
 
-    Private _applicationObject As EnvDTE80.DTE2
     Private CONTEXTS_NONE As Object
     Private _PlatformExplorerToolWindow As Object
     Private _PlatformExplorerUserControl As MicroPlatformExplorer
@@ -187,7 +185,6 @@ Partial Public Class AddInApp
     Private _SerialViewerToolWindows As List(Of Object)
     Private _SerialViewerUserControl As SerialViewer
     Private _SerialViewerUserControls As List(Of Object)
-    Friend Const VMICRO_AppShortTitle As String = "Visual Micro"
     Friend SketchApp As PApplet
     Friend Const CmdNamePrefix As String = ""
     Public Const ApplicationRootClass As String = "Visual.Micro.Visual.Studio.Arduino.Helper."
@@ -243,7 +240,7 @@ Partial Public Class AddInApp
     Private SelectedPlatformChangedOnly As Boolean
 
 
-    Private _lastVMicroProject As VMicroProject
+    Private _lastVMicroProject As TorveZaProject
 
     Private HasPromptedBoardNotSupportedForDebugError As Boolean
 
@@ -315,29 +312,29 @@ Partial Public Class AddInApp
     ''' </summary>
     Friend Sub CurrentSketchCacheClear()
         _lastSketchProject = Nothing
-        VSPackage.ClearStatusbarMessage()
+        Helper.VSPackage.ClearStatusbarMessage()
         If ActiveOrStartUpProject IsNot Nothing Then
             ProjectIntelliRefreshRequired = True
         End If
     End Sub
 
     Friend Sub ClearStatusbarMessage()
-        VSPackage.ClearStatusbarMessage()
+        Helper.VSPackage.ClearStatusbarMessage()
     End Sub
 
     Friend Sub ShowLastStatusbarMessage()
-        VSPackage.ShowLastStatusbarMessage()
+        Helper.VSPackage.ShowLastStatusbarMessage()
     End Sub
 
     Friend Sub SetStatusInProgress(state As Boolean, Optional label As String = "", Optional amountComplete As Integer = 0, Optional iTotal As Integer = 0)
-        VSPackage.SetStatusInProgress(state, label, amountComplete, iTotal)
+        Helper.VSPackage.SetStatusInProgress(state, label, amountComplete, iTotal)
         ' Nothing for a DateTime is DateTime.MinValue, so the last UI yield time is reset to the
         ' earliest possible value whenever progress changes.
         LastUIYieldTime = Nothing
     End Sub
 
     Friend Sub SetStatusbarMessage(msg As String, Optional highlight As Boolean = False, Optional progressState As Boolean = False, Optional progressAmount As Integer = 0, Optional progressTotal As Integer = 0, Optional progressLabel As Integer = 0)
-        VSPackage.SetStatusbarMessage(msg, highlight, progressState, progressAmount, progressTotal, progressLabel)
+        Helper.VSPackage.SetStatusbarMessage(msg, highlight, progressState, progressAmount, progressTotal, progressLabel)
     End Sub
 
     ''' <summary>
@@ -363,7 +360,6 @@ Partial Public Class AddInApp
 
 #Region "compiler queue"
 
-    Private CancelBuildQueue As Boolean
 
 #End Region
 

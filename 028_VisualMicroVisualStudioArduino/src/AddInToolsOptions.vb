@@ -11,6 +11,7 @@ Imports Visual.Micro.ProgramConfiguration.Constants.DebugConstants
 Imports Visual.Micro.TorneZaAPI
 Imports System.Xml
 Imports System.Drawing.Design
+Imports UserConfigSettings = Visual.Micro.Visual.Studio.Arduino.AddInShared.UserConfigSettings
 
 
 ''' <summary>

@@ -110,7 +110,7 @@ Public Class DebugListener
         _AppObject.debugTraceMessage("Variable: " & varName & Chr(9) & value.ToString)
     End Sub
 
-    Friend Sub JumpToSource(ByVal bp As BreakPoint)
+    Friend Sub JumpToSource(ByVal bp As Global.Visual.Micro.BreakPointManager.BreakPoint)
 
         Dim row As Integer = 0
         Try
@@ -150,7 +150,7 @@ Public Class DebugListener
         Dim bpFileLine = ""
         Dim bpFile = ""
 
-        For Each bp As Xml.XmlNode In _ProgramSettings.BreakPoints
+        For Each bp As System.Xml.XmlNode In _ProgramSettings.BreakPoints
             If bp.Attributes("Index").Value.ToString = bpIndex.ToString Then
                 bpFileLine = bp.Attributes("FileLine").Value.ToString
                 bpFile = bp.Attributes("File").Value.ToString.ToLower
@@ -247,7 +247,7 @@ Public Class DebugListener
 
             ' Packet indexes are 1-based, while RuntimeBreakPoint is 0-based. The count check
             ' above keeps the index within range.
-            Dim bp As BreakPoint = _bpm.RuntimeBreakPoint(bpIndexNum - 1)
+            Dim bp As Global.Visual.Micro.BreakPointManager.BreakPoint = _bpm.RuntimeBreakPoint(bpIndexNum - 1)
             LastRuntimeBreakPointInBreak = bp
             bp.LastHitTime = NewBreakpointStartDate
             bp.LastHitCounter += 1

@@ -2609,7 +2609,7 @@ Public Class Helper
                                     Dim sStripValue As String = sValue.Trim().ToLower().Trim()
 
                                     If sStripValue = "buy visual micro to see this list ..." Then
-                                        Process.Start("https://www.vendor.example/page/shop.aspx")
+                                        System.Diagnostics.Process.Start("https://www.vendor.example/page/shop.aspx")
 
                                         Return
                                     Else
@@ -2837,7 +2837,7 @@ Public Class Helper
 
                                                         If Not identifiedBoard Is Nothing AndAlso Not identifiedBoard Is selectedBoard Then
                                                             If Not identifiedBoard.Mcuapp Is SketchBase.CurrentMCUApplication Then
-                                                                SketchBase.setCurrentMcuApp(identifiedBoard.Mcuapp.Name)
+                                                                SketchBase.setCurrentMcuApp(identifiedBoard.Mcuapp.getName())
                                                             End If
                                                             AddInApp.ExecCmdBoardSelected("VMBoard__" & identifiedBoard.BoardName, False, "")
                                                         End If

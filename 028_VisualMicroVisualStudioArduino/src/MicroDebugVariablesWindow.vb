@@ -255,7 +255,7 @@ Partial Public Class MicroDebugVariablesWindow
                     "Mcu Previous Ms=" & bp.McuBreakPrevMillis.ToString & Environment.NewLine & _
                     "Mcu Break Ms=" & bp.McuBreakStartedMillis.ToString & Environment.NewLine & _
                     "Mcu Time Between Ms=" & (bp.McuBreakStartedMillis - bp.McuBreakPrevMillis).ToString & Environment.NewLine & _
-                    "Mcu Ms=" & bp.McuMillis().ToString & Environment.NewLine & _
+                    "Mcu Ms=" & bp.McuMillis.ToString & Environment.NewLine & _
                     "Break=" & IIf(bp.BreakWhenHit, "Break When Hit", "Continue Execution") & Environment.NewLine & _
                     "Data=" & bp.Message & Environment.NewLine
 

@@ -128,7 +128,7 @@ Public Class MicroPlatformExplorer
                     Try
                         SetCtlStyle(c)
                         Try
-                            For Each ctl1 As Windows.Forms.Control In c.Controls
+                            For Each ctl1 As System.Windows.Forms.Control In c.Controls
                                 Try
                                     _SetToolStripStyle(ctl1)
                                 Catch ex As Exception

@@ -215,7 +215,7 @@ Partial Public Class SerialViewer
                 End Try
 
                 ' The speed combo is left untouched while debugging.
-                If (Me.DebugState = SerialViewer.DebugStates.NotDebugging) Then
+                If (Me.DebugState = SerialViewer.DebugStates.Off) Then
                     Dim nValue As Integer = 0
                     ' An explicit speed is not written back to settings. If it fails to parse,
                     ' nValue stays 0 and the saved rate is used instead.

@@ -317,7 +317,7 @@ Partial Public Class SerialViewer
             'uses the default boards configs
             Try
                 If AppObject.SketchEditor.getBoardPreferences().[get]("upload.via_ssh") = "true" Then
-                    SerialPort = New ConsolePortUtils.ConsoleSSHRensiPortBase(PortName)
+                    SerialPort = New ConsolePortUtils.ConsoleSSHPortBase(PortName)
                     If SerialPort Is Nothing Then
                         SerialMsgReceivedDelegate(String.Format("Failed to create ssh port '{0}' ", PortName) & Environment.NewLine)
                         BtnConnectDisconnect.ForeColor = textCol

@@ -58,7 +58,7 @@ Partial Public Class SerialViewer
         End If
 
         'reading data as bytes unsupported currently. it requires automatically sending stop 1 bit back
-        If SerialDataFormat = Serial.SerialFormat.[String] Then
+        If SerialDataFormat = SerialDataFormats.Text Then
             sbSerial = New IO.StringWriter
 
             Dim s As String
@@ -118,7 +118,7 @@ Partial Public Class SerialViewer
                                     Line = Line.TrimEnd(vbCrLf)
                                 End If
                             Catch e As Exception
-                                Thread.Sleep(10)
+                                System.Threading.Thread.Sleep(10)
                                 Line = SerialPort.ReadLine.TrimEnd(vbCrLf)
                             End Try
                             'in a mixed mode serial, readline can swallow the start (and therfore the detector) of a debug message, so we need to get it back somehow. take it off and send it to the outstring

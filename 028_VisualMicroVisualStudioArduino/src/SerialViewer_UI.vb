@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.IO.Ports
 Imports EnvDTE80
-Imports LibShared.SerialIO
+Imports Visual.Micro.LibShared.SerialIO
 Imports Visual.Micro.MicroManager
 Imports Visual.Micro.McuUtils
 Imports Visual.Micro.Visual.Studio.Arduino.Debug
@@ -114,7 +114,7 @@ Partial Class SerialViewer
 
             Panel1.BackColor = backCol
             Panel1.ForeColor = textCol
-            Panel1.BorderStyle = Windows.Forms.BorderStyle.None
+            Panel1.BorderStyle = System.Windows.Forms.BorderStyle.None
 
             txtSendData.BackColor = VSColorTheme.GetThemedColor(EnvironmentColors.ComboBoxBackgroundColorKey)
             txtSendData.ForeColor = VSColorTheme.GetThemedColor(EnvironmentColors.ComboBoxTextColorKey)
@@ -145,7 +145,7 @@ Partial Class SerialViewer
                     Try
                         tool.BackColor = backCol
                         tool.ForeColor = textCol
-                        tool.BorderStyle = Windows.Forms.BorderStyle.None
+                        tool.BorderStyle = System.Windows.Forms.BorderStyle.None
                     Catch ex As Exception
                     End Try
                     tool = tool.Parent
@@ -196,7 +196,7 @@ Partial Class SerialViewer
                 End If
                 ' Not every control has BorderStyle. The per-control Catch keeps the remaining
                 ' controls styled.
-                c.BorderStyle = Windows.Forms.BorderStyle.None
+                c.BorderStyle = System.Windows.Forms.BorderStyle.None
             Catch ex As Exception
             End Try
         Next
@@ -209,7 +209,6 @@ Partial Class SerialViewer
     Private Sub RefreshColors()
         SetCtlTextStyles()
     End Sub
-    Public Delegate Sub InitUIConsumer()
     ''' <summary>
     ''' InitUI creates and changes controls, so it must run on the thread that owns them. Invoke
     ''' blocks the caller until InitUI finishes.

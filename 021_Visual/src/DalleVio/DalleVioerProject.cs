@@ -61,6 +61,7 @@ namespace DalleVio
                 PrimaryFileFullName = fileOrFolderName;
                 ProjectDir = Path.GetDirectoryName(fileOrFolderName);
                 ProjectName = Path.GetFileName(ProjectDir);
+                projectReader = new DalleVioerProjectReaderFolderOnly(fileOrFolderName);
             }
             else
             {

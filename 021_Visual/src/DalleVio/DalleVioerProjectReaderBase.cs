@@ -86,7 +86,7 @@ namespace DalleVio
 		/// <summary>
 		/// The constructor does not set this, so it stays null until assigned.
 		/// </summary>
-		public SortedList<string, string> GlobalVariables;
+		public SortedList<string, string> GlobalVariables = new SortedList<string, string>();
 
 		#endregion
 	}

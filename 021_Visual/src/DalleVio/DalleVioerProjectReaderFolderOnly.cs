@@ -19,8 +19,8 @@ namespace DalleVio
             string[] inoFiles = Directory.GetFiles(primeFolder, "*.*");
             foreach (var inoFile in inoFiles)
             {
-                // Paths are lowercased before storing, so the stored names and keys differ in case
-                // from the disk names.
+                // The filters and the keys use the lowercased path; the value keeps the disk name,
+                // which a case-sensitive file system needs.
                 var fileName = inoFile.ToLower();
                 // extra filters
                 if (Path.GetDirectoryName(fileName).StartsWith(".")) //ignore hidden folders
@@ -34,7 +34,7 @@ namespace DalleVio
                 }
                 // Add throws on a duplicate key, so two files with the same name in different src
                 // subfolders make construction fail.
-                SourceFileNameList.Add(Path.GetFileName(fileName), fileName);
+                SourceFileNameList.Add(Path.GetFileName(fileName), inoFile);
             }
 
             var libraryFolder = primeFolder + "\\src";
@@ -76,7 +76,7 @@ namespace DalleVio
                     {
                         continue;
                     }
-                    SourceFileNameList.Add(Path.GetFileName(fileName), fileName);
+                    SourceFileNameList.Add(Path.GetFileName(fileName), inoFile);
                 }
             }
         }

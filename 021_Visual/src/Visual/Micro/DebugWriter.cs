@@ -3,7 +3,7 @@ using System.IO;
 using System.Xml;
 using System.Text.RegularExpressions;
 using Microsoft.Win32;
-using LibShared;
+using static Visual.Micro.LibShared;
 using System.Windows.Forms;
 using System.Collections.Generic;
 using System.Diagnostics;

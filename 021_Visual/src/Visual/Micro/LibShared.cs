@@ -12,7 +12,6 @@ using System.Windows.Forms;
 using System.Xml;
 using Microsoft.Win32;
 using Visual.Micro.TorneZaAPI;
-using Visual.Micro.TorneZaAPI.Properties;
 
 namespace Visual.Micro
 {

@@ -464,7 +464,7 @@ namespace Visual.Micro.ApplicationProperties
 		internal virtual void configSettingsChanged(ConfigSettingsChangedEventArgs e)
 		{
 			// Runs synchronously on every setProp, inside the property setter.
-			OnConfigSettingsChanged(this, e);
+			OnConfigSettingsChanged?.Invoke(this, e);
 		}
 		internal AppPropertiesBase(string subkey)
 		{

@@ -4,7 +4,6 @@ using System.Linq;
 using System.Text;
 using Visual.Micro.TorneZaAPI;
 using Visual.Micro.TorneZaAPI.debug;
-using Visual.Micro.TorneZaAPI.devices;
 using System.Collections.Concurrent;
 using System.Threading;
 

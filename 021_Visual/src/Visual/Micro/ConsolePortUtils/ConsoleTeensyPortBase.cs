@@ -7,7 +7,6 @@ using System.Text;
 using System.Threading.Tasks;
 using Visual.Micro.TorneZaAPI;
 using Visual.Micro.TorneZaAPI.debug;
-using Visual.Micro.TorneZaAPI.devices;
 using System.Collections.Concurrent;
 using System.Threading;
 

@@ -3,10 +3,8 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Reflection;
-using MicroPlatform;
 using Visual.Micro.TorneZaAPI.debug;
 using Visual.Micro.Utils;
-using Visual.Micro.Utils.IO;
 
 namespace Visual.Micro.DebugHelpers
 {

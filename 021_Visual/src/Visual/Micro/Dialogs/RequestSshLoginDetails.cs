@@ -1,6 +1,5 @@
 using Newtonsoft.Json;
 using System.Windows.Forms;
-using Visual.Micro.MCUToolUtils;
 using Visual.Micro.vTaskDialog;
 using Visual.Micro.Utils;
 using Visual.Micro.TorneZaAPI;

@@ -1,7 +1,5 @@
 using System;
 using System.IO;
-using Visual.Micro.HexPack;
-using Memory;
 
 namespace Visual.Micro.GoHex
 {

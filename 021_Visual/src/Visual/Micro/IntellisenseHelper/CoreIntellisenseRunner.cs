@@ -7,7 +7,6 @@ using System.Reflection;
 using System.Text;
 using System.Threading;
 using Visual.Micro.TorneZaAPI;
-using Visual.Micro.MCUToolUtils;
 using Visual.Micro.Utils;
 using Visual.Micro.McuUtils.MicroIO;
 using Newtonsoft.Json;
@@ -337,6 +336,7 @@ namespace Visual.Micro.IntellisenseHelper
             myProcessStartInfo.RedirectStandardError = true;
             try
             {
+                Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(myProcessStartInfo);
                 myProcess = Process.Start(myProcessStartInfo);
                 // stdout and stderr are drained on separate threads so neither pipe fills and
                 // blocks the child while the other is read.

@@ -9,11 +9,6 @@ using System.Windows.Forms;
 using Visual.Micro.TorneZaAPI.debug;
 using Newtonsoft.Json.Linq;
 using Newtonsoft.Json;
-using MonitorEjector;
-using Visual.Micro.Discovery;
-using Tamir.SharpSsh;
-using Visual.Micro.Network.Discovery.Suo;
-using Visual.Micro.Debugger.Data;
 using Visual.Micro.Utils;
 
 
@@ -28,9 +23,9 @@ namespace Visual.Micro.MCUCommHelpers
 	public class DiscoveryManager
 	{
 		public Exception serialPortLookupError = null;
-		List<MCUDiscovery> _discoverers;
+		List<MCUDiscoveryBase> _discoverers;
 
-		public List<MCUDiscovery> Discoverers
+		public List<MCUDiscoveryBase> Discoverers
 		{
 			get
 			{
@@ -40,7 +35,7 @@ namespace Visual.Micro.MCUCommHelpers
 
 		public DiscoveryManager()
 		{
-			_discoverers = new List<MCUDiscovery>();
+			_discoverers = new List<MCUDiscoveryBase>();
 			if (TorneZaAPI.SketchBase.serialFriendlyNames)
 			{
 				try

@@ -9,15 +9,9 @@ using System.Security.Cryptography;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Visual.Micro.ConsolePortUtils;
-using Visual.Micro.ConsolePortUtils.TeensyExtensions;
-using Visual.Micro.MCUCommonUtils;
-using Visual.Micro.MCUToolUtils;
 using Visual.Micro.McuUtils.MicroIO;
 using Visual.Micro.TorneZaAPI;
-using Visual.Micro.Plugins.MonitorUtils.GDBExtensions.mi2;
-using Visual.Micro.Plugins.MonitorUtils.GDBExtensions.protocol;
 using Visual.Micro.Utils;
-using static Visual.Micro.ConsolePortUtils.PJRC_HID;
 
 namespace Visual.Micro.MCUCommHelpers
 {

@@ -201,7 +201,7 @@ namespace Visual.Micro.MCUCommHelpers
 					var t = dStop - dStart;
 					// A lookup slower than 7 seconds without a debugger latches the flag. The loop
 					// still finishes, and the check after it throws.
-					if (t.TotalSeconds > 7 && !Debugger.IsAttached)
+					if (t.TotalSeconds > 7 && !System.Diagnostics.Debugger.IsAttached)
 						errorGettingPortDetails = true;
 					createUpdatePortDataProperties(obj2, sPort);
                 }

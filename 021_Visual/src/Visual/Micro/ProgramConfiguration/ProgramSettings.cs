@@ -14,12 +14,9 @@ using System.Xml.Serialization;
 using YamlDotNet.Serialization;
 using Newtonsoft.Json;
 
-using Visual.Micro.Debugger.Data.Extensions;
 using System.Windows.Forms;
 using System.Xml.XPath;
-using Visual.Micro.TaskDialog;
 
-using Visual.Micro.Network.Discovery;
 using System.Security.Principal;
 using System.IO.Compression;
 

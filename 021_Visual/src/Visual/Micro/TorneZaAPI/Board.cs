@@ -41,9 +41,9 @@ namespace Visual.Micro.TorneZaAPI
        
        string id { get { return get("runtime.vm.boardinfo.id"); } set { put("runtime.vm.boardinfo.id", value); } }
        public string DOT_H_FILENAME { get { return get("vm.core.include"); } set { put("vm.core.include", value); } }
-       public Visual.Micro.Utils.MCUTargetPlatform TargetPlatform { get { return _targetPlatform; } set { _targetPlatform = value; } }
-       public Visual.Micro.Utils.MCUTargetPackage TargetPackage { get { return _targetPackage; } set { _targetPackage = value; } }
-       public Visual.Micro.Utils.MCUApplication Mcuapp
+       public MCUTargetPlatform TargetPlatform { get { return _targetPlatform; } set { _targetPlatform = value; } }
+       public MCUTargetPackage TargetPackage { get { return _targetPackage; } set { _targetPackage = value; } }
+       public MCUApplication Mcuapp
        {
            get { return _mcuapp; }
            set

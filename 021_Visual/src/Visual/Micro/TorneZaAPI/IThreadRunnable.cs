@@ -1,4 +1,4 @@
-namespace processing.app
+namespace Visual.Micro.TorneZaAPI
 {
     /// <summary>
     /// Single entry point for work started on another thread.

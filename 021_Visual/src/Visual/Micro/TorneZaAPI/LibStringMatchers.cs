@@ -1,7 +1,7 @@
 using System;
 using System.Text.RegularExpressions;
 
-namespace processing.app
+namespace Visual.Micro.TorneZaAPI
 {
     public class LibStringMatchers
     {

@@ -1,4 +1,4 @@
-namespace processing.app {
+namespace Visual.Micro.TorneZaAPI {
 	#region imports
 	using System;
 	using System.Collections;
@@ -9,9 +9,8 @@ namespace processing.app {
 
 
 	using Visual.Micro;
-	using Visual.Micro.Network.Discovery;
 	using Visual.Micro.Utils;
-	using Visual.Micro.LibShared;
+	using static Visual.Micro.LibShared;
     using Visual.Micro.McuUtils.MicroIO;
 using Visual.Micro.McuUtils;
     using System.Windows.Forms;
@@ -23,9 +22,16 @@ using Visual.Micro.McuUtils;
 	/// Some IDE's must/should include multiple hardware targets.
 	/// </summary>
 	public class MCUApplication	{
+		/// <summary>Html of the board support url list page, read by BoardSupportUrlsIndexer.</summary>
+		public static string _cacheBoardSupportUrlHtml;
 		public bool IsInstalled = false;
+		/// <summary>Problems found while the packages were last loaded (see initPackages).</summary>
+		public List<string> global_errors;
+		/// <summary>When this application was created or last loaded its packages.</summary>
+		public DateTime LoadedTimeStamp = DateTime.Now;
+		private MCUApplications applications;
 		private string _appId;
-		private Utils.MCUPreferencesMap _appRuntimeConfig;
+		private Visual.Micro.Utils.MCUPreferencesMap _appRuntimeConfig;
 		private Preferences _preferences;
 
 		private Dictionary<string, MCUTargetPackage> _packages = null; //key is the packageName (arduino, Benel, etc)
@@ -254,6 +260,15 @@ using Visual.Micro.McuUtils;
 			}
 		}
 
+		/// <summary>
+		/// The first board whose vid/pid pairs list the port's "0xVID_0xPID", or null.
+		/// </summary>
+		public Board resolveBoardByDeviceyVendorIdProductId(string vidpid){
+			if (!HasBoards || string.IsNullOrEmpty(vidpid))
+				return null;
+			return runtimeBoardsList.BoardsList.FirstOrDefault(b => b.Is_VID_PID_Valid(vidpid));
+		}
+
 		protected string resolveDeviceByVendorIdProductId(string readVIDPID){
 			if (!HasBoards)
 				return "";
@@ -298,7 +313,7 @@ using Visual.Micro.McuUtils;
 
 		}
 
-		Utils.MCUPreferencesMap IdeHardwareRewritePropertyMap = null;
+		Visual.Micro.Utils.MCUPreferencesMap IdeHardwareRewritePropertyMap = null;
 		/// <summary>
 		/// Entries under "old" are matched to entries under "new" by the full key; the part after
 		/// the first dot is the platform key. A key is replaced only when its current value equals
@@ -307,10 +322,10 @@ using Visual.Micro.McuUtils;
 		private void RewriteIdePlatformKeys(MCUTargetPlatform plat){
 			if(IdeHardwareRewritePropertyMap == null) return;
 
-			Utils.MCUPreferencesMap theMap = IdeHardwareRewritePropertyMap;
+			Visual.Micro.Utils.MCUPreferencesMap theMap = IdeHardwareRewritePropertyMap;
 
-			Utils.MCUPreferencesMap replacingMap = theMap.createSubTree("old");
-			Utils.MCUPreferencesMap replacedMap = theMap.createSubTree("new");
+			Visual.Micro.Utils.MCUPreferencesMap replacingMap = theMap.createSubTree("old");
+			Visual.Micro.Utils.MCUPreferencesMap replacedMap = theMap.createSubTree("new");
 			foreach (KeyValuePair<string, string> entry in replacingMap) {
 				KeyValuePair<string, string> r = (KeyValuePair<string,string>)entry;
 				string key = r.Key.Substring(r.Key.IndexOf(".") + 1);
@@ -322,7 +337,7 @@ using Visual.Micro.McuUtils;
 			// "added" keys need at least two dot-separated parts, or keyBits[1] throws. A key is
 			// added only when the platform already has keys under its first part and under its
 			// first two parts, and never overwrites an existing value.
-			Utils.MCUPreferencesMap addingMap = theMap.createSubTree("added");
+			Visual.Micro.Utils.MCUPreferencesMap addingMap = theMap.createSubTree("added");
 			foreach (KeyValuePair<string, string> entry in addingMap) {
 				KeyValuePair<string, string> r = (KeyValuePair<string,string>)entry;
 				string key = r.Key;
@@ -337,7 +352,7 @@ using Visual.Micro.McuUtils;
 		private void RewriteIdePlatformKeysLoad(){
 			string mapPath = IdePath + "\\Hardware\\platform.keys.rewrite.txt";
 			if(System.IO.File.Exists(mapPath)){
-				IdeHardwareRewritePropertyMap = new Utils.MCUPreferencesMap();
+				IdeHardwareRewritePropertyMap = new Visual.Micro.Utils.MCUPreferencesMap();
 				IdeHardwareRewritePropertyMap.load(new FileInfo(mapPath));
 			}
 		}
@@ -370,7 +385,7 @@ using Visual.Micro.McuUtils;
 							if(package.HasBoards == false) continue;
                             // create board instances
 							foreach(string boardId in platform.getBoards().Keys) {
-								Utils.MCUPreferencesMap bprefs = platform.getBoards()[boardId];
+								Visual.Micro.Utils.MCUPreferencesMap bprefs = platform.getBoards()[boardId];
 								// These runtime keys are written straight into the platform's
 								// board map, so they persist across rebuilds and override any
 								// values of the same name from the boards file.
@@ -408,7 +423,7 @@ using Visual.Micro.McuUtils;
 									try {
 										cpu2 = platform.CustomMenus.get("cpu").get(boardId);
 										if(cpu2.getValues().Count == 0) {
-											Utils.MCUPreferencesMap menu = bprefs.createSubTree("menu");
+											Visual.Micro.Utils.MCUPreferencesMap menu = bprefs.createSubTree("menu");
 											if(menu.Count > 0) {
 												cpu2 = MapWithSubkeys.createFrom(menu.createSubTree("cpu"));
 												if(cpu2.getKeys().Count > 0) {
@@ -425,12 +440,12 @@ using Visual.Micro.McuUtils;
 								if(cpu2 != null && cpu2.getValues().Count > 0) {
 									string boardName = bprefs.get("name");
 									foreach(string key in cpu2.getKeys()) {
-										Utils.MCUPreferencesMap lprefs;
+										Visual.Micro.Utils.MCUPreferencesMap lprefs;
 										if(rebuildCpuMenu) {
 											lprefs = bprefs.createSubTree("menu").createSubTree("cpu").createSubTree(key); //createSubTree
 										}
 										else {
-											lprefs = new Utils.MCUPreferencesMap(cpu2.get(key).getValues());
+											lprefs = new Visual.Micro.Utils.MCUPreferencesMap(cpu2.get(key).getValues());
 										}
 										string menuDesc = key;
 										try {
@@ -499,7 +514,7 @@ using Visual.Micro.McuUtils;
 			}
 		}
 
-		public Utils.MCUPreferencesMap getAll() {
+		public Visual.Micro.Utils.MCUPreferencesMap getAll() {
 			return _appRuntimeConfig;
 		}
 
@@ -509,7 +524,7 @@ using Visual.Micro.McuUtils;
 				if(_basedOnApp == null) {
 					string b = get("ide.basedon");
 					try {
-						_basedOnApp = SketchBase.mcuApplications[get("ide.basedon")];
+						_basedOnApp = (applications ?? SketchBase.mcuApplications)[get("ide.basedon")];
 					}
 					catch {
 					}
@@ -521,7 +536,7 @@ using Visual.Micro.McuUtils;
 		bool _appHasLoaded = false;
 		DirectoryInfo librariesCoreFolder;
 
-		public MCUApplication(string appId, Utils.MCUPreferencesMap xConfig, FileInfo appConfigFile) {
+		public MCUApplication(string appId, Visual.Micro.Utils.MCUPreferencesMap xConfig, FileInfo appConfigFile) {
 			this._appId = appId;
 			this._appConfigFileFullName = appConfigFile.FullName;
 			this._appConfigLocationFullName = appConfigFile.DirectoryName;
@@ -549,6 +564,11 @@ using Visual.Micro.McuUtils;
 			}
 		}
 
+		public MCUApplication(string appId, Visual.Micro.Utils.MCUPreferencesMap xConfig, FileInfo appConfigFile, MCUApplications apps)
+			: this(appId, xConfig, appConfigFile) {
+			applications = apps;
+		}
+
 		public void LoadAppIfNotLoaded() {
 			try {
 				if(_appHasLoaded == false) {
@@ -557,6 +577,7 @@ using Visual.Micro.McuUtils;
 						// The loaded flag is set only after a successful load, so a failed load is
 						// tried again on the next call.
 						_appHasLoaded = true;
+						LoadedTimeStamp = DateTime.Now;
 					}
 				}
 			}
@@ -564,7 +585,7 @@ using Visual.Micro.McuUtils;
 			}
 		}
 
-		private string IdePreferencesFolderName {
+		public string IdePreferencesFolderPath {
 			get {
 				try {
 					return Path.GetDirectoryName(IdePreferencesFileName);
@@ -577,11 +598,13 @@ using Visual.Micro.McuUtils;
 
 		public string IdeDownloadedContributionsFolderName {
 			get {
-				string res = SketchBase.ContributionsPath;
+				string res = IdeDownloadedContributionsFolderOverride;
+				if(string.IsNullOrEmpty(res))
+					res = SketchBase.ContributionsPath;
 				if(string.IsNullOrEmpty(res))
 					res = Environment.ExpandEnvironmentVariables(@get("location.contributions"));
 				if(string.IsNullOrEmpty(res))
-					res = IdePreferencesFolderName;
+					res = IdePreferencesFolderPath;
 				// The folder is only created, or an error shown, when the resolved path changes,
 				// which avoids repeated attempts and message boxes on every read.
 				if(lastContribFolderNameCache != res) {
@@ -759,8 +782,8 @@ using Visual.Micro.McuUtils;
 			}
 		}
 
-		public cc.arduino.contributions.packages.ContributionsIndexer indexer;
-        public cc.arduino.contributions.libraries.LibrariesIndexer librariesIndexer;
+		public Visual.Micro.ContentAPI.contributions.packages.ContributionsIndexer indexer;
+        public Visual.Micro.ContentAPI.contributions.libraries.LibrariesIndexer librariesIndexer;
 
 		/// <summary>
 		/// Gets the full folder name of the IDE. eg "c:\program files (x86)\Arduino"
@@ -773,6 +796,9 @@ using Visual.Micro.McuUtils;
 				// empty result means the IDE is not installed.
 				if(@get("location.ide.path") != "")
 					return Environment.ExpandEnvironmentVariables(@get("location.ide.path"));
+				// The command-line builder's builder.ide_path names the IDE for every application.
+				else if(!string.IsNullOrEmpty(SketchBase.BuilderIdeLocation))
+					return SketchBase.BuilderIdeLocation;
 				else {
 					var ddd = @get("location.ide.winreg");
 					if(string.IsNullOrEmpty(ddd))
@@ -840,6 +866,8 @@ using Visual.Micro.McuUtils;
 			return appcaption;
 		}
 
+		public string Caption => getCaption();
+
 		public string Url
 		{
 			get {
@@ -885,6 +913,101 @@ using Visual.Micro.McuUtils;
 				SketchBase.GlobalProperties.Set("Locations", ddd, value);
 				UserConfigSettings.Set("Locations", ddd, value);
 			}
+		}
+
+		/// <summary>
+		/// A packages folder the user chose for this application instead of the IDE's own.
+		/// </summary>
+		public string IdeDownloadedContributionsFolderOverride {
+			get {
+				return (string)SketchBase.GlobalProperties.Get("Locations", getId() + " Contributions Folder", "");
+			}
+			set {
+				var ddd = getId() + " Contributions Folder";
+				SketchBase.GlobalProperties.Set("Locations", ddd, value);
+				UserConfigSettings.Set("Locations", ddd, value);
+			}
+		}
+
+		/// <summary>
+		/// The board index urls in use: the IDE's boardsmanager.additional.urls and the urls added
+		/// for this application, each once.
+		/// </summary>
+		public List<string> ActiveBoardSupportUrls {
+			get {
+				var urls = new List<string>();
+				foreach(var u in (get("boardsmanager.additional.urls") + "," + AdditionalBoardSupportUrls).Split(',')) {
+					var url = u.Trim();
+					if(url != "" && !urls.Contains(url))
+						urls.Add(url);
+				}
+				return urls;
+			}
+		}
+
+		/// <summary>
+		/// The application's config gives the IDE location itself (location.ide.path), so the
+		/// user does not choose it.
+		/// </summary>
+		public bool IsAutoIDE {
+			get { return !string.IsNullOrEmpty(get("location.ide.path")); }
+		}
+
+		/// <summary>This application's folder in the shared cache of built cores.</summary>
+		public string BuildFolderCoreCache {
+			get { return Path.Combine(SketchBase.SharedCoresCachePathRoot, getId()); }
+		}
+
+		/// <summary>Shows the problems of the last package load, if there were any.</summary>
+		public void ShowFinalListOfMessages(string title) {
+			if(global_errors != null && global_errors.Count > 0)
+				MessageBox.Show(string.Join("\r\n", global_errors), title);
+		}
+
+		/// <summary>Forgets the board support url list read from the web.</summary>
+		public void clearCachedBoardUrls() {
+			_cacheBoardSupportUrlHtml = null;
+		}
+
+		/// <summary>An application of the Arduino 2 IDE family.</summary>
+		public bool Arduino2Enabled {
+			get { return getId() == "arduino20x"; }
+		}
+
+		/// <summary>
+		/// The folder of the ctags program: the installed ctags tool, else the one in the IDE's
+		/// tools-builder folder.
+		/// </summary>
+		public string CTagsExePath {
+			get {
+				var installed = _preferences == null ? "" : _preferences.get("runtime.tools.ctags.path");
+				if(!string.IsNullOrEmpty(installed))
+					return installed;
+				var builderCtags = new DirectoryInfo(Path.Combine(IdePath, "tools-builder", "ctags"));
+				if(builderCtags.Exists) {
+					var newest = builderCtags.GetDirectories().OrderBy(d => d.Name).LastOrDefault();
+					if(newest != null)
+						return newest.FullName;
+				}
+				return "";
+			}
+		}
+
+		/// <summary>
+		/// Gives a board the IDE path and the installed tools' runtime.tools.* paths it does not
+		/// have yet.
+		/// </summary>
+		public void appendHardwareFolderPrefs(Visual.Micro.Utils.MCUPreferencesMap boardPreferences) {
+			boardPreferences.put("runtime.ide.path", IdePath);
+			if(_preferences != null)
+				boardPreferences.putAllWhereNotExists(_preferences.processingPrefsList, "runtime.tools.");
+		}
+
+		/// <summary>Creates and returns a new empty folder for temporary files.</summary>
+		public string CreateTempFolder() {
+			var dir = Path.Combine(Path.GetTempPath(), "vm_" + Guid.NewGuid().ToString("N"));
+			Directory.CreateDirectory(dir);
+			return dir;
 		}
 
 		public string getSketchbookPath {
@@ -1003,16 +1126,17 @@ using Visual.Micro.McuUtils;
 		/// <summary>
 		/// The load order matters: built-in hardware first, then contributed packages, which
 		/// replace same-id platforms, then sketchbook hardware, which only adds new package names.
-		/// Failures are collected into a list but not reported.
+		/// Failures are collected into global_errors and returned.
 		/// </summary>
-		public void initPackages() {
+		public List<string> initPackages() {
 			List<string> failure = new List<string>();
+			global_errors = failure;
 			bool indexerLoaded = false;
 			FileInfo indexFile = null;
 
 			try {
 				if (allowBoardsManager) {
-					indexer = new cc.arduino.contributions.packages.ContributionsIndexer(this);
+					indexer = new Visual.Micro.ContentAPI.contributions.packages.ContributionsIndexer(this);
 					indexFile = indexer.getIndexFile();
 					if(File.Exists(indexFile.FullName))
 						indexerLoaded = true;
@@ -1036,7 +1160,7 @@ using Visual.Micro.McuUtils;
 				}
 
 				if(indexerLoaded) {
-					indexer.parseIndex();
+					indexer.parseIndex(failure);
 					indexer.syncWithFilesystem(getHardwareFolder());
 				}
 			}
@@ -1064,9 +1188,10 @@ using Visual.Micro.McuUtils;
 			catch(Exception ex) {
 				failure.Add("Unable to load sketchbook hardware");
 			}
+			return failure;
 		}
 
-		private void loadContributedHardware(cc.arduino.contributions.packages.ContributionsIndexer indexer) {
+		private void loadContributedHardware(Visual.Micro.ContentAPI.contributions.packages.ContributionsIndexer indexer) {
 			var contributedPackages = indexer.createTargetPackages();
 			foreach(MCUTargetPackage package in contributedPackages) {
 				if(!_packages.ContainsKey(package.getId()))
@@ -1085,7 +1210,7 @@ using Visual.Micro.McuUtils;
 			}
 		}
 
-		private void createToolPreferences(cc.arduino.contributions.packages.ContributionsIndexer indexer) {
+		private void createToolPreferences(Visual.Micro.ContentAPI.contributions.packages.ContributionsIndexer indexer) {
 			string runtimeToolsPrefix = "runtime.tools.";
 			// Old tool paths are cleared first, so tools that have been uninstalled do not leave
 			// stale "runtime.tools." keys.

@@ -6,7 +6,6 @@ namespace Visual.Micro.TorneZaAPI
     using System.IO;
     using Visual.Micro;
     using Visual.Micro.Debugger;
-    using Visual.Micro.Preferences;
     using Visual.Micro.Utils;
     using Visual.Micro.vTaskDialog.Forms;
 

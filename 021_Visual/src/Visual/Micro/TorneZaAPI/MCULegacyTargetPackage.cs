@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using Visual.Micro;
-using Logger = Visual.Micro.Utils.Logger;
 
 
 namespace Visual.Micro.TorneZaAPI

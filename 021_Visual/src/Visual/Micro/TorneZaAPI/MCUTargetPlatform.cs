@@ -904,6 +904,19 @@ namespace Visual.Micro.TorneZaAPI
 
         void ApplyFinalPlatformProperties(MCUPreferencesMap _preferences)
         {
+            // The IDE's own hardware\platform.txt holds settings for every platform of that IDE
+            // (for example the ctags tool); they fill keys the platform leaves out.
+            try
+            {
+                FileInfo idePlatformTxt = new FileInfo(Path.Combine(mcuApplication.getHardwareFolder().FullName, "platform.txt"));
+                if (idePlatformTxt.Exists)
+                {
+                    MCUPreferencesMap parsingMap = new MCUPreferencesMap();
+                    parsingMap.load(idePlatformTxt);
+                    _preferences.putAllWhereNotExists(parsingMap);
+                }
+            }
+            catch { }
             if (MCUApplications.MCUAllPlatformsDefaultPreferences != null)
             {
                 // Defaults only fill keys that are still missing after every other layer.

@@ -1,9 +1,5 @@
 using System;
 using System.IO;
-using cc.arduino;
-using uk.co.interjection.processing.mcu;
-using uk.co.interjection.processing.mcu.arduino;
-using uk.co.interjection.processing;
 
 namespace Visual.Micro.TorneZaAPI
 {

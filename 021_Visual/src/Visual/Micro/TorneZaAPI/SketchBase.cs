@@ -8,17 +8,13 @@ namespace Visual.Micro.TorneZaAPI
 	using System.Linq;
 	using System.Windows.Forms;
 	using System.Reflection;
-	using BaseLibrary;
 
 	using Visual.Micro.Utils;
 	using Visual.Micro.Processing.Sketch;
 	using ContentAPI.contributions;
-	using Visual.Micro.Debugger.Serial;
 
 	using Visual.Micro.ContentAPI.contributions.packages;
 	using Visual.Micro.Utils.LicenseShared;
-	using Visual.Micro.Debugger.Shared;
-	using Visual.Micro.BoardPlatforms;
 
 	public class SketchBase
 	{

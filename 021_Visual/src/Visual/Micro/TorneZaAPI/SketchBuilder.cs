@@ -24,14 +24,10 @@ namespace Visual.Micro.TorneZaAPI {
 	using System.Linq;
 	using Visual.Micro.TorneZaAPI.debug;
 	using Visual.Micro.TorneZaAPI;
-using Visual.Micro.TorneZaAPI.Interfaces;
 using Visual.Micro.Processing.Sketch;
 using Visual.Micro.ProgramConfiguration;
-using Visual.Micro.Shell;
 using Visual.Micro.TorneZaAPI.Utils;
 	using System.Xml.Serialization;
-using Visual.Micro.TorneZaAPI.Utils.Diagnostics;
-using Visual.Micro.TorneZaAPI.Utils.SketchMetroWrapper;
 
 	public class SketchBuilder{
 public System.Collections.Generic.List<string> LastBuildExceptions;

@@ -4,9 +4,7 @@ using System.Text;
 using System.IO;
 using System.Xml;
 using Visual.Micro.ProgramConfiguration;
-using Visual.Micro.DebuggerData;
 using Visual.Micro.McuUtils.MicroIO;
-using Visual.Analytica;
 
 namespace Visual.Micro.TorneZaAPI
 {

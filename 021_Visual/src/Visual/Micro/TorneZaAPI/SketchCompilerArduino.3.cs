@@ -6,7 +6,6 @@ using Visual.Micro.TorneZaAPI.debug;
 namespace Visual.Micro.TorneZaAPI {
 	public partial class SketchCompilerArduino : SketchCompiler, MessageConsumer {
 
-        string[] deepSearchInfo_ExistingObjectFilePathInTemp;
         private string deepSearchInfo_GetObjectFileFullNameIfExsts(string name) {
             // Case-insensitive substring match anywhere after the first character, so a path that
             // begins with the name is not counted.

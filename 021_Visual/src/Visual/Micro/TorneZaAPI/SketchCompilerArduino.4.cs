@@ -9,7 +9,6 @@ namespace Visual.Micro.TorneZaAPI
     using System.Runtime.InteropServices;
     using System.IO;
     using System.Diagnostics;
-    using Visual.Micro.TorneZaAPI.upload;
     using System.Management;
     using Visual.Micro;
     using System.Threading;
@@ -17,15 +16,12 @@ namespace Visual.Micro.TorneZaAPI
     using Visual.Micro.Utils;
     using Visual.Micro.FileUtils;
     using System.Xml.XPath;
-    using Visual.Micro.Debugger.Data;
     using Renci.SshNet;
-    using Visual.Micro.Utils.Properties;
     using Visual.Micro.TorneZaAPI;
     using System.Security.Cryptography;
     using System.Security;
     using System.Windows.Forms.VisualStyles;
     using Visual.Micro.McuUtils;
-    using Visual.Micro.Network;
     using Visual.Micro.McuUtils.MicroIO;
 
     public partial class SketchCompilerArduino : SketchCompiler, MessageConsumer

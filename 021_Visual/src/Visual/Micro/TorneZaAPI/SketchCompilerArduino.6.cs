@@ -745,7 +745,7 @@ namespace Visual.Micro.TorneZaAPI
 				}
 				else
 				{
-					relative = cppSource.FullName.Replace(rootFolder, "").TrimStart( (new[] { '\\'}) );
+					relative = cppSource.FullName.Replace(rootFolder, "").TrimStart('\\', '/');
 				}
 
 				var objFolder = Path.Combine(buildPath, relative.Replace(cppSource.Name, ""));

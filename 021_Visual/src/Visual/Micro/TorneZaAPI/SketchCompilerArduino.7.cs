@@ -6,9 +6,6 @@ using System.Linq;
 using System.Text;
 using Visual.Micro.Utils;
 using Visual.Micro.McuUtils.MicroIO;
-using Visual.Micro.MCUConfigure;
-using Visual.Micro.WhyHave.com.lanroren.hardware;
-using SketchRunner;
 
 namespace Visual.Micro.TorneZaAPI
 {
@@ -193,6 +190,7 @@ namespace Visual.Micro.TorneZaAPI
 				process.EnableRaisingEvents=true;
 				}
 			
+			FileUtils.IOProcessUtils.ForThisOs(processStartInfo);
 			try
 				{
 				process.Start();
@@ -350,6 +348,7 @@ namespace Visual.Micro.TorneZaAPI
 			processStartInfo.RedirectStandardOutput = true;
 			processStartInfo.RedirectStandardError = false;
 			
+			FileUtils.IOProcessUtils.ForThisOs(processStartInfo);
 			try
 				{
 				// Process.Start(startInfo) returns a new Process; later calls use that instance.
@@ -455,6 +454,7 @@ namespace Visual.Micro.TorneZaAPI
 				}
 			processStartInfo.RedirectStandardOutput = false;
 			processStartInfo.RedirectStandardError = true;
+			FileUtils.IOProcessUtils.ForThisOs(processStartInfo);
 			
 			try
 				{

@@ -5,15 +5,10 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
-using Visual.Micro.Debugger.Data.Extensions;
-using Visual.Micro.HostedCompilers.targets.Arduino;
-using Visual.Micro.HostedCompilers.targets.Arduino.ToBeMovedToOwnProject;
-using Visual.Micro.Host.Utils;
 using Visual.Micro.Utils;
 using IOPath = System.IO.Path;
 using Renci.SshNet;
 using System.Diagnostics.PerformanceData;
-using Visual.Micro.Host.PersistModals;
 
 namespace Visual.Micro.TorneZaAPI
 {
@@ -53,9 +48,9 @@ namespace Visual.Micro.TorneZaAPI
 			{
 				shared_libraries = boardPreferences.get("vm.runtime.compiler.shared_library_paths").Split(';').ToList();
 			}
-			foreach (KeyValuePair<string, Host.SketchLibrary> libPair in sketch.getImportedLibraries())
+			foreach (KeyValuePair<string, SketchLibrary> libPair in sketch.getImportedLibraries())
 			{
-				Host.SketchLibrary library = libPair.Value;
+				SketchLibrary library = libPair.Value;
 
 				if (verbose)
 				{
@@ -436,7 +431,7 @@ namespace Visual.Micro.TorneZaAPI
 
 
 
-		private void recursiveCompileLibrary(DirectoryInfo outputPath, DirectoryInfo libraryFolder, List<string> includePaths, bool NoExec, Host.SketchLibrary library)
+		private void recursiveCompileLibrary(DirectoryInfo outputPath, DirectoryInfo libraryFolder, List<string> includePaths, bool NoExec, SketchLibrary library)
 		{
 			recursiveCompileLibrary(outputPath, libraryFolder, includePaths, NoExec, false, library);
 		}
@@ -446,7 +441,7 @@ namespace Visual.Micro.TorneZaAPI
 		/// Compiles the folder, then each subfolder depth-first into matching output subfolders. It
 		/// stops as soon as the build is cancelled.
 		/// </summary>
-		private void recursiveCompileLibrary(DirectoryInfo outputPath, DirectoryInfo libraryFolder, List<string> includePaths, bool NoExec, bool isRoot, Host.SketchLibrary library)
+		private void recursiveCompileLibrary(DirectoryInfo outputPath, DirectoryInfo libraryFolder, List<string> includePaths, bool NoExec, bool isRoot, SketchLibrary library)
 		{
 			editor.RefreshDisplay();
 
@@ -466,7 +461,7 @@ namespace Visual.Micro.TorneZaAPI
 		}
 
 
-		private DirectoryInfo compileLibFilesInFolder(DirectoryInfo outputPath, DirectoryInfo libraryFolder, List<string> includePaths, bool NoExec, bool isLibRoot, Host.SketchLibrary library)
+		private DirectoryInfo compileLibFilesInFolder(DirectoryInfo outputPath, DirectoryInfo libraryFolder, List<string> includePaths, bool NoExec, bool isLibRoot, SketchLibrary library)
 		{
 			if (!Directory.Exists(libraryFolder.FullName))
 			{
@@ -496,7 +491,7 @@ namespace Visual.Micro.TorneZaAPI
 		/// is added to the include paths and the "includes" preference only for the duration of
 		/// this library.
 		/// </summary>
-		void compileLibrary(DirectoryInfo outputPath, DirectoryInfo libraryFolder, List<string> includePaths, Host.SketchLibrary library)
+		void compileLibrary(DirectoryInfo outputPath, DirectoryInfo libraryFolder, List<string> includePaths, SketchLibrary library)
 		{
 			DirectoryInfo libOutputPath = new DirectoryInfo(outputPath + @"\" + libraryFolder.Name);
 			if (!libOutputPath.Exists)
@@ -563,7 +558,7 @@ namespace Visual.Micro.TorneZaAPI
 		/// missing. In parallel mode, it waits for all tasks before returning, except when the
 		/// build is cancelled midway.
 		/// </summary>
-		List<FileInfo> compileLibraryFiles15(string outputPath, DirectoryInfo sourcePath, bool recurse, List<string> includePaths, bool NoExec, bool skipIfEXistsInProj, Host.SketchLibrary library, bool parallelBuild = false)
+		List<FileInfo> compileLibraryFiles15(string outputPath, DirectoryInfo sourcePath, bool recurse, List<string> includePaths, bool NoExec, bool skipIfEXistsInProj, SketchLibrary library, bool parallelBuild = false)
 		{
 			if (!System.IO.Directory.Exists(sourcePath.FullName))
 			{

@@ -6,22 +6,11 @@ using System.IO;
 using System.IO.Compression;
 using System.Linq;
 using System.Management;
-using Visual.Micro.ContentAPI.datatypes;
-using Visual.Micro.ContentAPI.contribobjects;
-using Visual.Micro.ContentAPI.clients;
-using Visual.Micro.ContentAPI.contribcalculators;
-using Visual.Micro.ContentAPI.caronae;
 using Visual.Micro.McuUtils;
-using Visual.Micro.Network.Discovery;
 using Visual.Micro.Settings;
-using Visual.Micro.Settings.Objects;
-using Visual.Micro.ContentAPI.contributions.boards;
 using Visual.Micro.ContentAPI.contributions;
 using Visual.Micro.ContentAPI.contributions.libraries;
-using Visual.Micro.ContentAPI.contributions.programmers;
 using Visual.Micro.ContentAPI.contributions.packages;
-using Visual.Micro.ContentAPI.execution;
-using Visual.Micro.ContentAPI.contributions.configuration;
 using Debug = System.Diagnostics.Debug;
 
 namespace Visual.Micro.TorneZaAPI

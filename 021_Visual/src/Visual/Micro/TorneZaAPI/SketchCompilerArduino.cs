@@ -524,7 +524,7 @@ namespace Visual.Micro.TorneZaAPI
                 {
                     // Paths are stored relative to the folder, so the installed and staged copies
                     // of the same files give the same signature.
-                    relativePath = relativePath.Substring(debuggerFolder.FullName.Length).TrimStart('\\');
+                    relativePath = relativePath.Substring(debuggerFolder.FullName.Length).TrimStart('\\', '/');
                 }
 
                 sb.Append("VM_DBG_FILE=");

@@ -117,7 +117,7 @@ namespace Visual.Micro.TorneZaAPI
             }
         }
         private Board _FixedBoard = null;
-        public Utils.BoardPort boardPort;
+        public Visual.Micro.Utils.BoardPort boardPort;
 
         public bool runActions(string recipeClass)
         {
@@ -301,6 +301,7 @@ namespace Visual.Micro.TorneZaAPI
 
             try
             {
+                Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(proc.StartInfo);
                 proc.Start();
                 if (!procStart.UseShellExecute)
                 {
@@ -462,7 +463,7 @@ namespace Visual.Micro.TorneZaAPI
             _FixedBoard = brd;
         }
 
-        public Utils.Board SelectedBoard
+        public Board SelectedBoard
         {
             set
             {
@@ -470,7 +471,7 @@ namespace Visual.Micro.TorneZaAPI
             }
             get
             {
-                Utils.Board lBoard = _SelectedBoard;
+                Board lBoard = _SelectedBoard;
                 if (lBoard == null) return null;
                 // This reads through _SelectedBoard, so a fixed board set by SetFixedBoard takes
                 // precedence over the index.
@@ -500,7 +501,7 @@ namespace Visual.Micro.TorneZaAPI
                 return lBoard;
             }
         }
-        public Utils.Board _SelectedBoard
+        public Board _SelectedBoard
         {
             get
             {
@@ -546,7 +547,7 @@ namespace Visual.Micro.TorneZaAPI
                 return false;
             }
             int indx = 0;
-            foreach (Utils.Board b in SketchBase.Boards.BoardsList)
+            foreach (Board b in SketchBase.Boards.BoardsList)
             {
                 // The match ignores case and the first match wins. The index counts position in
                 // BoardsList.
@@ -560,11 +561,11 @@ namespace Visual.Micro.TorneZaAPI
             return false;
         }
         [System.Diagnostics.DebuggerStepThrough]
-        public Utils.Board getBoardPreferences()
+        public Board getBoardPreferences()
         {
             return SelectedBoard;
         }
-        public Utils.Board boardPreferences
+        public Board boardPreferences
         {
             [System.Diagnostics.DebuggerStepThrough]
             get { return getBoardPreferences(); }
@@ -742,7 +743,7 @@ namespace Visual.Micro.TorneZaAPI
             {
                 protocol = "network";
             }
-            Utils.BoardPort UploadPort = null;
+            Visual.Micro.Utils.BoardPort UploadPort = null;
             if (sedit.boardPort != null)
             {
                 if (sedit.boardPort.getPrefs() != null) UploadPort = sedit.boardPort;
@@ -802,6 +803,12 @@ namespace Visual.Micro.TorneZaAPI
             catch { }
         }
 
+
+        /// <summary>Uploads the sketch's data (www) files to the board.</summary>
+        public bool UploadFileSystem()
+        {
+            return UploadWwwFiles(VerboseUpload, false);
+        }
 
         public bool UploadWwwFiles(bool verbose, bool showBuildProperties)
         {
@@ -868,7 +875,7 @@ namespace Visual.Micro.TorneZaAPI
                     if (boardPort == null)
                     {
                         FoundUploadPort = true;
-                        boardPort = new Utils.BoardPort();
+                        boardPort = new Visual.Micro.Utils.BoardPort();
                         boardPort.setAddress(seport);
                         boardPort.setBoardName(seport);
                         boardPort.setLabel(seport);
@@ -1073,7 +1080,7 @@ namespace Visual.Micro.TorneZaAPI
                     if (programmerUsed.IndexOf(".") != -1 && programmerUsed.IndexOf(@"\\.\") == -1)
                     {
                         isFoundDiscoveredPort = true;
-                        boardPort = new Utils.BoardPort();
+                        boardPort = new Visual.Micro.Utils.BoardPort();
                         boardPort.setAddress(programmerUsed);
                         boardPort.setBoardName(programmerUsed);
                         boardPort.setLabel(programmerUsed);

@@ -51,7 +51,7 @@ namespace Visual.Micro.TorneZaAPI
         /// </summary>
         public static FileInfo OpenSketchFilePicker(MCUApplication mcuApp, dynamic VmVsPackage)
         {
-            OpenFileDialog loadDialog = new OpenFileDialog();
+            System.Windows.Forms.OpenFileDialog loadDialog = new System.Windows.Forms.OpenFileDialog();
 
             loadDialog.FileOk += OnFileOkClick;
             loadDialog.Multiselect = false;

@@ -52,6 +52,7 @@ namespace Visual.Micro.TorneZaAPI.Utils {
 			pStartInfo.RedirectStandardError = true;
 
 			try {
+				Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(pStartInfo);
 				p = Process.Start(pStartInfo);
 				// Peek returns -1 once nothing is buffered, so reading may stop before the process
 				// has written all of its errors.

@@ -12,7 +12,6 @@ using Visual.Micro.Dialogs;
 using Visual.Micro.McuUtils.MicroIO;
 using Visual.Micro.TorneZaAPI;
 using Visual.Micro.Utils;
-using Visual.Micro.Utils.Win32;
 
 namespace Visual.Micro.TorneZaAPI.debug {
 	public class AvrdudeUploader:Uploader {

@@ -101,6 +101,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 	            process.StartInfo.Arguments = args[1];
 	            process.StartInfo.UseShellExecute = false;
 	            process.StartInfo.RedirectStandardOutput = true;
+	            Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(process.StartInfo);
 	            process.Start();
 	            var writer = process.StandardOutput;
 

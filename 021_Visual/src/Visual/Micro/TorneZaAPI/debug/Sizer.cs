@@ -77,6 +77,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 				process.StartInfo.RedirectStandardOutput = true;
 				IOProcessUtils.SetOpSysPrefs(process, boardPreferences);
 				
+				Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(process.StartInfo);
 				process.Start();
 
 				// Only stdout is redirected, so the tool's stderr is not collected; firstLine
@@ -133,6 +134,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 				process.StartInfo.UseShellExecute = false;
 				process.StartInfo.RedirectStandardOutput = true;
 				IOProcessUtils.SetOpSysPrefs(process, boardPreferences);
+				Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(process.StartInfo);
 				process.Start();
 
 				StreamReader err_reader = process.StandardOutput;
@@ -188,6 +190,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 				process.StartInfo.RedirectStandardOutput = true;
 				IOProcessUtils.SetOpSysPrefs(process, boardPreferences);
 				
+				Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(process.StartInfo);
 				process.Start();
 
 				StreamReader err_reader = process.StandardOutput;
@@ -252,6 +255,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 					editor.PostBuilderMessage("# Compute Size: " + process.StartInfo.FileName
 						+ " " + process.StartInfo.Arguments);
 				}
+				Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(process.StartInfo);
 				process.Start();
 				string errStr;
 				while ((errStr = process.StandardOutput.ReadLine()) != null)
@@ -399,6 +403,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 						+ " " + process.StartInfo.Arguments);
 				}
 				process.StartInfo.RedirectStandardOutput = true;
+				Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(process.StartInfo);
 				process.Start();
 				string errStr;
 				while ((errStr = process.StandardOutput.ReadLine()) != null)

@@ -215,6 +215,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 					if (!LibShared.AdjustProcessForArduino(Editor.getBoardPreferences(), process)) Editor.PostStatusNotificationMessage("Unable to set win path for uploader: " + process.StartInfo.FileName);
 				} 
 
+				Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(process.StartInfo);
 				process.Start();
 				process.WaitForExit();
 				returnCode = process.ExitCode;
@@ -397,6 +398,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 						// IsBuilding also acts as a cancel flag: the loop below stops once it is
 						// cleared, and finally always clears it.
 						SketchBase.IsBuilding = true;
+						Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(process.StartInfo);
 						process.Start();
 		
 						process.BeginOutputReadLine();
@@ -405,7 +407,8 @@ namespace Visual.Micro.TorneZaAPI.debug
 						DateTime startTime = DateTime.Now;
 						bool ftimeOutExceeded = false;
 						
-						while (!process.HasExited && process.Responding) 
+						// Mono reports every process as not responding, so there only exit ends the wait.
+						while (!process.HasExited && (process.Responding || System.IO.Path.DirectorySeparatorChar == '/')) 
 						{
 							if ((DateTime.Now - startTime).TotalMilliseconds >= timeout) 
 							{

@@ -3,10 +3,10 @@ using System.Collections.Generic;
 using System.Linq;
 using System.IO;
 using System.Net;
-using cc.arduino.contributions.packages;
-using processing.app;
+using Visual.Micro.ContentAPI.contributions.packages;
+using Visual.Micro.TorneZaAPI;
 
-namespace cc.arduino.contributions.libraries
+namespace Visual.Micro.ContentAPI.contributions.libraries
 {
     /// <summary>
     /// One library entry from a library index, with display, filtering and HTML detail helpers.
@@ -23,7 +23,8 @@ namespace cc.arduino.contributions.libraries
         public DirectoryInfo srcFolder;
         public DirectoryInfo archFolder;
         public List<string> coreDependencies;
-        public List<string> dependencies;
+        // Names from library.properties "depends", or the {"name": ...} entries of an index.
+        public dynamic dependencies;
         public string website;
         public string category;
         public string license;
@@ -32,6 +33,21 @@ namespace cc.arduino.contributions.libraries
         public List<string> architectures;
         public List<string> types;
         public List<ContributedLibraryReference> Requires;
+        // library.properties: the whole map and the build settings read from it.
+        public Visual.Micro.Utils.MCUPreferencesMap LibraryProperties;
+        public bool precompiled;
+        public bool precompiled_full;
+        public bool autoprecompile;
+        public string ldflags = "";
+        public string dot_a_linkage = "";
+        // Folder inside the downloaded archive that holds the library, when it is not the top one.
+        public string libraryInSubFolder;
+
+        /// <summary>The library is linked as one archive (dot_a_linkage=true).</summary>
+        public bool DotALinkage
+        {
+            get { return "true".Equals(dot_a_linkage, StringComparison.OrdinalIgnoreCase); }
+        }
 
         private ContributedLibrary _associatedContributionRelease;
         private string[] _Authors = null;
@@ -201,6 +217,22 @@ namespace cc.arduino.contributions.libraries
                 return true;
             foreach (string a in reqArchs)
                 if (supportsArchitecture(a))
+                    return true;
+            return false;
+        }
+
+        public virtual bool supportsArchitecture(string[] reqArchs)
+        {
+            return supportsArchitecture(new List<string>(reqArchs));
+        }
+
+        /// <summary>
+        /// True when the library names one of the architectures itself; "*" does not count.
+        /// </summary>
+        public virtual bool supportsArchitectureExact(string[] reqArchs)
+        {
+            foreach (string a in reqArchs)
+                if (architectures.Contains(a))
                     return true;
             return false;
         }

@@ -1,6 +1,6 @@
 using System;
 
-namespace cc.arduino.contributions.libraries {
+namespace Visual.Micro.ContentAPI.contributions.libraries {
     public class ContributedLibraryReference {
 
         public String Name;

@@ -1,4 +1,4 @@
-namespace cc.arduino.contributions.libraries
+namespace Visual.Micro.ContentAPI.contributions.libraries
 {
     using System;
     using System.Collections.Generic;

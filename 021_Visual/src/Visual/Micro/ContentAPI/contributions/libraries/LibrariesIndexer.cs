@@ -2,12 +2,12 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Windows.Forms;
-using cc.pelranor.contributions;
+using Visual.Micro.ContentAPI.contributions;
 using Newtonsoft.Json;
 using System.IO;
-using processing.app;
+using Visual.Micro.TorneZaAPI;
 
-namespace cc.pelranor.contributions.libraries
+namespace Visual.Micro.ContentAPI.contributions.libraries
 {
   /// <summary>
   /// Scanning needs parseIndex, then setSketchbookLibrariesFolder, then setLibrariesFolders. The

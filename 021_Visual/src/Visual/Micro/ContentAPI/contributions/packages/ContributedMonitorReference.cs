@@ -45,8 +45,8 @@ namespace Visual.Micro.ContentAPI.contributions.packages
                         temp = tool;
                     else
                     {
-                        VersionHelper tv = VersionHelper.valueOf(tool.Version);
-                        VersionHelper ttv = VersionHelper.valueOf(temp.Version);
+                        int tv = VersionHelper.valueOf(tool.Version);
+                        int ttv = VersionHelper.valueOf(temp.Version);
                         if (tv > ttv)
                             temp = tool;
                     } // prefer "newer tools"
@@ -63,8 +63,8 @@ namespace Visual.Micro.ContentAPI.contributions.packages
                         temp = tool;
                     else
                     {
-                        VersionHelper tv = VersionHelper.valueOf(tool.Version);
-                        VersionHelper ttv = VersionHelper.valueOf(temp.Version);
+                        int tv = VersionHelper.valueOf(tool.Version);
+                        int ttv = VersionHelper.valueOf(temp.Version);
                         if (tv > ttv)
                             temp = tool;
                     } // prefer "newer tools"

@@ -1,12 +1,13 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Windows.Forms;
-using processing.app;
+using Visual.Micro.TorneZaAPI;
 using Visual.Micro.BoardSupport;
 using Visual.Micro.ZipHelpers;
 
-namespace cc.arduino.contributions.packages
+namespace Visual.Micro.ContentAPI.contributions.packages
 {
 	public class ContributionInstaller
 	{
@@ -33,9 +34,9 @@ namespace cc.arduino.contributions.packages
 			downloader = new DownloadableContributionsDownloader(indexer);
 		}
 
-		public LinkedList<string> install(ContributedPlatform platform)
+		public List<string> install(ContributedPlatform platform, object progress)
 		{
-			var errorList = new LinkedList<string>();
+			var errorList = new List<string>();
 			if (platform.isInstalled())
 			{
 				throw new Exception("Platform is already installed!");
@@ -46,19 +47,19 @@ namespace cc.arduino.contributions.packages
 			int count = 0;
 			try
 			{
-				downloader.download(platform, new ProgressBar(), "Downloading boards definitions.");
+				downloader.download(platform, progress, "Downloading boards definitions.");
 
 				count = 1;
 				foreach (var tool in toolsToInstall)
 				{
 					string message = string.Format("Downloading tools ({0}/{1}.", count, toolsToInstall.Count);
 					count++;
-					downloader.download(tool.getDownloadableContribution(), new ProgressBar(), message);
+					downloader.download(tool.getDownloadableContribution(), progress, message);
 				}
 			}
 			catch (Exception e)
 			{
-				errorList.AddLast(string.Format("Downloader failed to download platform and tools", new object[0]));
+				errorList.Add(string.Format("Downloader failed to download platform and tools", new object[0]));
 				return errorList;
 			}
 			var selectedPlatform = platform.getParentPackage();
@@ -66,7 +67,7 @@ namespace cc.arduino.contributions.packages
 			var platformFolder = new DirectoryInfo(indexer.getPackagesFolder().FullName + Path.DirectorySeparatorChar + selectedPlatform.Name);
 			if (!IsWithinFolder(indexer.getPackagesFolder(), platformFolder))
 			{
-				errorList.AddLast(String.Format("Invalid package name: {0}", selectedPlatform.Name));
+				errorList.Add(String.Format("Invalid package name: {0}", selectedPlatform.Name));
 				return errorList;
 			}
 			var toolsFolder = new DirectoryInfo(platformFolder.FullName + Path.DirectorySeparatorChar + "tools");
@@ -74,50 +75,12 @@ namespace cc.arduino.contributions.packages
 			foreach (var tool in toolsToInstall)
 			{
 				count++;
-				var dlc = tool.getDownloadableContribution();
-
-				var destFolder = new DirectoryInfo(toolsFolder.FullName + Path.DirectorySeparatorChar + tool.Name + Path.DirectorySeparatorChar + tool.Version);
-				if (!IsWithinFolder(toolsFolder, destFolder))
+				var error = unpackTool(tool, toolsFolder);
+				if (error != null)
 				{
-					errorList.AddLast(String.Format("Invalid tool name or version: {0} {1}", tool.Name, tool.Version));
+					errorList.Add(error);
 					return errorList;
 				}
-				if (destFolder.Exists)
-				{
-					try
-					{
-						destFolder.Delete(true);
-					}
-					catch
-					{
-						try
-						{
-							destFolder.Delete(true);
-						}
-						catch
-						{
-						}
-					}
-				}
-
-				Directory.CreateDirectory(destFolder.FullName);
-				destFolder = new DirectoryInfo(destFolder.FullName);
-
-				try
-				{
-					MicroArchiver.Extract(dlc.getDownloadedFile().FullName, destFolder.FullName, true);
-				}
-				catch (Exception e)
-				{
-					errorList.AddLast(String.Format("Unable to unpack new platform: {2}\r\nFile: {0}\r\nDestination: {1}",
-					                                dlc.getDownloadedFile().FullName,
-					                                destFolder.FullName,
-					                                e.Message));
-					return errorList;
-				}
-
-				dlc.setInstalled(true);
-				dlc.setInstalledFolder(destFolder);
 			}
 
 			// unpack the platform itself
@@ -125,7 +88,7 @@ namespace cc.arduino.contributions.packages
 			var dest = new DirectoryInfo(platformPackageFolder.FullName + Path.DirectorySeparatorChar + platform.getParsedVersion());
 			if (!IsWithinFolder(new DirectoryInfo(platformFolder.FullName + Path.DirectorySeparatorChar + "hardware"), dest))
 			{
-				errorList.AddLast(String.Format("Invalid platform architecture or version: {0} {1}", platform.Architecture, platform.getParsedVersion()));
+				errorList.Add(String.Format("Invalid platform architecture or version: {0} {1}", platform.Architecture, platform.getParsedVersion()));
 				return errorList;
 			}
 			Directory.CreateDirectory(dest.FullName);
@@ -135,7 +98,7 @@ namespace cc.arduino.contributions.packages
 			}
 			catch (Exception e)
 			{
-				errorList.AddLast(String.Format("Unable to unpack new platform hardware sources: {2}\r\nFile: {0}\r\nDestination: {1}",
+				errorList.Add(String.Format("Unable to unpack new platform hardware sources: {2}\r\nFile: {0}\r\nDestination: {1}",
 				                                platform.getDownloadedFile().FullName,
 				                                dest.FullName,
 				                                e.Message));
@@ -208,6 +171,122 @@ namespace cc.arduino.contributions.packages
 			return null;
 		}
 
+		/// <summary>
+		/// Unpacks a downloaded tool into toolsFolder\name\version. Returns an error message, or
+		/// null when the tool is installed.
+		/// </summary>
+		private string unpackTool(ContributedTool tool, DirectoryInfo toolsFolder)
+		{
+			var dlc = tool.getDownloadableContribution();
+
+			var destFolder = new DirectoryInfo(toolsFolder.FullName + Path.DirectorySeparatorChar + tool.Name + Path.DirectorySeparatorChar + tool.Version);
+			if (!IsWithinFolder(toolsFolder, destFolder))
+			{
+				return String.Format("Invalid tool name or version: {0} {1}", tool.Name, tool.Version);
+			}
+			if (destFolder.Exists)
+			{
+				try
+				{
+					destFolder.Delete(true);
+				}
+				catch
+				{
+					try
+					{
+						destFolder.Delete(true);
+					}
+					catch
+					{
+					}
+				}
+			}
+
+			Directory.CreateDirectory(destFolder.FullName);
+			destFolder = new DirectoryInfo(destFolder.FullName);
+
+			try
+			{
+				MicroArchiver.Extract(dlc.getDownloadedFile().FullName, destFolder.FullName, true);
+			}
+			catch (Exception e)
+			{
+				return String.Format("Unable to unpack new platform: {2}\r\nFile: {0}\r\nDestination: {1}",
+				                                dlc.getDownloadedFile().FullName,
+				                                destFolder.FullName,
+				                                e.Message);
+			}
+
+			dlc.setInstalled(true);
+			dlc.setInstalledFolder(destFolder);
+			return null;
+		}
+
+		/// <summary>
+		/// The newest version of each tool of the index's "builtin" package (discovery, monitor and
+		/// ctags tools) that is not installed.
+		/// </summary>
+		private List<ContributedTool> missingBuiltinTools()
+		{
+			var index = indexer.getIndex();
+			var pack = index == null ? null : index.getPackage("builtin");
+			if (pack == null || pack.Tools == null)
+				return new List<ContributedTool>();
+			return pack.Tools.GroupBy(t => t.Name)
+				.Select(g => g.OrderBy(t => VersionHelper.valueOf(t.Version)).Last())
+				.Where(t => t.getDownloadableContribution() != null && !t.getDownloadableContribution().isInstalled())
+				.ToList();
+		}
+
+		public bool HasMissingBuiltinTools()
+		{
+			return missingBuiltinTools().Count > 0;
+		}
+
+		/// <summary>
+		/// Downloads and unpacks the missing builtin tools. Returns a message for each tool that
+		/// could not be installed (empty when all were).
+		/// </summary>
+		public List<string> InstallMissingBuiltinTools()
+		{
+			var errors = new List<string>();
+			var toolsFolder = new DirectoryInfo(Path.Combine(indexer.getPackagesFolder().FullName, "builtin", "tools"));
+			foreach (var tool in missingBuiltinTools())
+			{
+				try
+				{
+					downloader.download(tool.getDownloadableContribution(), null, "Downloading builtin tool " + tool.Name);
+					var error = unpackTool(tool, toolsFolder);
+					if (error != null) errors.Add(error);
+				}
+				catch (Exception e)
+				{
+					errors.Add(tool.Name + " " + tool.Version + ": " + e.Message);
+				}
+			}
+			return errors;
+		}
+
+		/// <summary>True when a platform installed by the boards manager (not a read-only one) exists.</summary>
+		public bool HasInstalledWritablePlatforms()
+		{
+			var index = indexer.getIndex();
+			return index != null && index.packages != null &&
+				index.packages.Any(p => p.Platforms != null && p.Platforms.Any(pl => pl.isInstalled() && !pl.isReadOnly()));
+		}
+
+		/// <summary>
+		/// Installs a platform and its tools; reports the platform being installed to title and the
+		/// outcome to progress when asked to. Returns the errors, or null on success.
+		/// </summary>
+		public List<string> InstallPlatform(IProgress<string> progress, IProgress<string> title, ContributedPlatform platform, bool reportProgress, bool reportTitle)
+		{
+			if (reportTitle && title != null) title.Report("Installing " + platform.Name + " " + platform.getParsedVersion());
+			var errors = install(platform, null);
+			if (reportProgress && progress != null) progress.Report(errors == null ? "Installed " + platform.Name : string.Join("\r\n", errors));
+			return errors;
+		}
+
 		private static bool IsWithinFolder(DirectoryInfo baseFolder, DirectoryInfo folder)
 		{
 			var basePath = Path.GetFullPath(baseFolder.FullName).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) + Path.DirectorySeparatorChar;
@@ -229,7 +308,7 @@ namespace cc.arduino.contributions.packages
 		/// </summary>
 		/// <param name="IndexHasChanged">Whether or not the local index has changed at the end of this method</param>
 		/// <returns> A possibly empty eList with messages that shlouch be logged as errors</returns>
-		public List<string> updateIndex(ref bool IndexHasChanged)
+		public List<string> updateIndex(ref bool IndexHasChanged, bool forceCheckForUpdates = false)
 		{
 			IndexHasChanged = false;
 			var errorList = new List<string>();
@@ -286,39 +365,111 @@ namespace cc.arduino.contributions.packages
 			foreach (var u in urllist)
 			{
 				if (String.IsNullOrEmpty(u)) continue;
+				if (copyIndex(u, "", forceCheckForUpdates, errorList))
+					IndexHasChanged = true;
+			}
+
+			if (errorList.Count == 0)
+				return null;
+			return errorList;
+		}
+
+		/// <summary>Result of copying one remote board index into the local index folder.</summary>
+		public class IndexCopyResult
+		{
+			public bool IndexHasChanged;
+			public List<string> Errors = new List<string>();
+		}
+
+		/// <summary>
+		/// Downloads one board index url into the local index folder, under the url's file name
+		/// unless a name is given.
+		/// </summary>
+		public IndexCopyResult CopyRemoteBoardIndexToLocal(string url, string name)
+		{
+			var result = new IndexCopyResult();
+			result.IndexHasChanged = copyIndex(url, name, true, result.Errors);
+			return result;
+		}
+
+		/// <summary>
+		/// Downloads one index url. An index that exists locally is only fetched again when
+		/// forceCheckForUpdates is set. Returns true when the local file changed.
+		/// </summary>
+		private bool copyIndex(string u, string name, bool forceCheckForUpdates, List<string> errorList)
+		{
+			bool changed = false;
+			string task = "Downloading boards manager platform indexes...";
+			try
+			{
+				var filename = string.IsNullOrEmpty(name) ? u.Substring(1 + u.LastIndexOf("/")) : name;
+
+				if (string.IsNullOrEmpty(filename) ||
+				    !filename.Trim().StartsWith("package_") ||
+				    !filename.Trim().EndsWith("_index.json"))
+				{
+					return changed;
+				}
+
+
+				var url = new Uri(u);
+
+				FileInfo indexFile;
+				if (u == PACKAGE_INDEX_URL)
+				{
+					indexFile = indexer.getIndexFile();
+				}
+				else
+				{
+					indexFile = new FileInfo(
+						indexer.getIndexFile().DirectoryName + "\\" + filename);
+				}
+				if (!forceCheckForUpdates && indexFile.Exists)
+					return changed;
+
+				var tempIndexFile = new FileInfo(Path.GetTempFileName());
 
 				try
 				{
-					var filename = u.Substring(1 + u.LastIndexOf("/"));
-
-					if (string.IsNullOrEmpty(filename) ||
-					    !filename.Trim().StartsWith("package_") ||
-					    !filename.Trim().EndsWith("_index.json"))
-					{
-						continue;
-					}
-
-
-					var url = new Uri(u);
-
-					FileInfo indexFile;
-					if (u == PACKAGE_INDEX_URL)
-					{
-						indexFile = indexer.getIndexFile();
-					}
-					else
-					{
-						indexFile = new FileInfo(
-							indexer.getIndexFile().DirectoryName + "\\" + filename);
-					}
-
-					var tempIndexFile = new FileInfo(Path.GetTempFileName());
-
+					downloader.download(url, tempIndexFile, new ProgressBar(), task);
+				}
+				catch (Exception downloadException)
+				{
 					try
 					{
-						downloader.download(url, tempIndexFile, new ProgressBar(), task);
+						File.Delete(tempIndexFile.FullName);
 					}
-					catch (Exception downloadException)
+					catch
+					{
+					}
+
+					if (!hasNotifiedIndexDownloadError)
+					{
+						errorList.Add("The boards installer was unable to update the index. This might be caused by network connection problems.\r\n"
+						              + "The existing index will be used.\r\n\r\n"
+						              + url + "\r\n" + downloadException.Message);
+						hasNotifiedIndexDownloadError = true;
+					}
+
+					return changed;
+				}
+
+				if (File.Exists(tempIndexFile.FullName) && tempIndexFile.Length == 0)
+				{
+					File.Delete(tempIndexFile.FullName);
+					return changed;
+				}
+				hasNotifiedIndexDownloadError = false;
+
+				try
+				{
+					String oldIndexContent = "";
+					String newIndexContent = "";
+					if (indexFile.Exists)
+						oldIndexContent = File.ReadAllText(indexFile.FullName);
+
+					newIndexContent = File.ReadAllText(tempIndexFile.FullName);
+					if (newIndexContent == oldIndexContent)
 					{
 						try
 						{
@@ -327,88 +478,48 @@ namespace cc.arduino.contributions.packages
 						catch
 						{
 						}
-
-						if (!hasNotifiedIndexDownloadError)
-						{
-							errorList.Add("The boards installer was unable to update the index. This might be caused by network connection problems.\r\n"
-							              + "The existing index will be used.\r\n\r\n"
-							              + url + "\r\n" + downloadException.Message);
-							hasNotifiedIndexDownloadError = true;
-						}
-
-						continue;
+						return changed;
 					}
+					changed = true;
+				}
+				catch (Exception hashException)
+				{
+					errorList.Add("Error comparing downloaded hardware index with installed. " + hashException.Message);
+					return changed;
+				}
 
-					if (File.Exists(tempIndexFile.FullName) && tempIndexFile.Length == 0)
-					{
-						File.Delete(tempIndexFile.FullName);
-						continue;
-					}
-					hasNotifiedIndexDownloadError = false;
-
+				if (changed)
+				{
 					try
 					{
-						String oldIndexContent = "";
-						String newIndexContent = "";
 						if (indexFile.Exists)
-							oldIndexContent = File.ReadAllText(indexFile.FullName);
+							Visual.Micro.FileUtils.FileOperationWinAPI.MoveToRecycleBinSilent(indexFile.FullName);
 
-						newIndexContent = File.ReadAllText(tempIndexFile.FullName);
-						if (newIndexContent == oldIndexContent)
-						{
-							try
-							{
-								File.Delete(tempIndexFile.FullName);
-							}
-							catch
-							{
-							}
-							continue;
-						}
-						IndexHasChanged = true;
-					}
-					catch (Exception hashException)
-					{
-						errorList.Add("Error comparing downloaded hardware index with installed. " + hashException.Message);
-						continue;
-					}
+						tempIndexFile.MoveTo(indexFile.FullName);
 
-					if (IndexHasChanged)
-					{
 						try
 						{
-							if (indexFile.Exists)
-								Visual.Micro.FileUtils.FileOperationWinAPI.MoveToRecycleBinSilent(indexFile.FullName);
-
-							tempIndexFile.MoveTo(indexFile.FullName);
-
-							try
-							{
-								var sigFile = Path.Combine(indexFile.DirectoryName, indexFile.Name + ".sig");
-								if (File.Exists(sigFile)) File.Delete(sigFile);
-							}
- 							catch
-							{
-							}
+							var sigFile = Path.Combine(indexFile.DirectoryName, indexFile.Name + ".sig");
+							if (File.Exists(sigFile)) File.Delete(sigFile);
 						}
-						catch (Exception moveError)
+ 							catch
 						{
-							errorList.Add("An error occurred while updating platforms index. " + moveError.Message + "\r\n" +
-							              tempIndexFile.FullName + "\r\n" + indexFile.FullName);
-							continue;
 						}
 					}
+					catch (Exception moveError)
+					{
+						errorList.Add("An error occurred while updating platforms index. " + moveError.Message + "\r\n" +
+						              tempIndexFile.FullName + "\r\n" + indexFile.FullName);
+						return changed;
+					}
+				}
 
-				}
-				catch(Exception se)
-				{
-					errorList.Add("Unable to download index: " + u + "\r\n\r\n" + se.Message);
-				}
 			}
-
-			if (errorList.Count == 0)
-				return null;
-			return errorList;
+			catch(Exception se)
+			{
+				errorList.Add("Unable to download index: " + u + "\r\n\r\n" + se.Message);
+			}
+			return changed;
 		}
 	}
 }

@@ -6,7 +6,6 @@ using System.Xml.XPath;
 using System.Linq;
 
 using Visual.Micro.TorneZaAPI;
-using Visual.Micro.ContentAPI.contributions.packages.menuitems;
 using Visual.Micro.Utils;
 using Newtonsoft.Json;
 

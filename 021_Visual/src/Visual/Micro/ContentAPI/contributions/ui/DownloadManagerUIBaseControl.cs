@@ -2,10 +2,10 @@ using System;
 using System.Collections.Generic;
 using System.Windows.Forms;
 using System.IO;
-using cc.arduino.contributions.ui;
-using cc.arduino.contributions.packages;
+using Visual.Micro.ContentAPI.contributions.ui;
+using Visual.Micro.ContentAPI.contributions.packages;
 
-namespace cc.arduino.contributions.ui
+namespace Visual.Micro.ContentAPI.contributions.ui
 {
     /// <summary>
     /// Toolbar-and-status host for a manager panel: a searchable tree list above an HTML details
@@ -13,7 +13,7 @@ namespace cc.arduino.contributions.ui
     /// </summary>
     public class DownloadManagerUIBase : ToolStripContainer
     {
-        public processing.app.MCUApplication mcuApp;
+        public Visual.Micro.TorneZaAPI.MCUApplication mcuApp;
         internal System.Windows.Forms.SplitContainer bodyContainer;
         DownloadManagerUIList _listUI;
         private string _lastDrawnFilter = "";
@@ -24,6 +24,13 @@ namespace cc.arduino.contributions.ui
         public ToolStripTextBox SearchTextBox;
         public ToolStripButton ReloadIdeButton;
         public ToolStripButton SearchTextButton;
+        public ToolStripButton CheckForUpdatesButton;
+        /// <summary>The explorer window that hosts this panel (late bound).</summary>
+        public dynamic microPlatformExplorer;
+        /// <summary>Node colours set by the host; Color.Empty keeps the list's own colours.</summary>
+        public System.Drawing.Color Color_DataNodeFore = System.Drawing.Color.Empty;
+        public System.Drawing.Color Color_MenuNodeFore = System.Drawing.Color.Empty;
+        public System.Drawing.Color Color_MenuNodeBack = System.Drawing.Color.Empty;
         ToolStripProgressBar progressStatus;
         private ToolTip toolTip1;
 
@@ -31,7 +38,7 @@ namespace cc.arduino.contributions.ui
         /// Only stores the application reference; subclasses override it to do their own setup and
         /// report success.
         /// </summary>
-        public virtual bool initUI(processing.app.MCUApplication _mcuapp)
+        public virtual bool initUI(Visual.Micro.TorneZaAPI.MCUApplication _mcuapp)
         {
             mcuApp = _mcuapp;
             return true;
@@ -102,6 +109,18 @@ namespace cc.arduino.contributions.ui
             toolTip1.SetToolTip(ctl, stip);
         }
 
+        /// <summary>
+        /// True when the text holds every search term, ignoring case; no terms match everything.
+        /// </summary>
+        public bool isKeywordMatch(string text, string[] terms)
+        {
+            if (terms == null) return true;
+            string t = (text ?? "").ToLower();
+            foreach (string term in terms)
+                if (!string.IsNullOrEmpty(term) && !t.Contains(term.ToLower())) return false;
+            return true;
+        }
+
         public void setInfoPanelHeight(int h)
         {
             // Fixing Panel2 keeps the details pane at its set size when the control is resized;
@@ -155,7 +174,7 @@ namespace cc.arduino.contributions.ui
             //
             // listUI
             //
-            listUI = new cc.arduino.contributions.ui.DownloadManagerUIList();
+            listUI = new Visual.Micro.ContentAPI.contributions.ui.DownloadManagerUIList();
             this.listUI.BeforeSelect += new System.Windows.Forms.TreeViewCancelEventHandler(this.listUI_BeforeSelect);
             this.listUI.BorderStyle = System.Windows.Forms.BorderStyle.None;
             this.listUI.Dock = System.Windows.Forms.DockStyle.Fill;
@@ -169,7 +188,7 @@ namespace cc.arduino.contributions.ui
             //
             // ctlInfoDetail
             //
-            ctlInfoDetail = new cc.arduino.contributions.ui.InfoDetailUI();
+            ctlInfoDetail = new Visual.Micro.ContentAPI.contributions.ui.InfoDetailUI();
             ctlInfoDetail.managerUI = this;
             // The details pane is rendered HTML, so its browser context menu is turned off.
             ctlInfoDetail.IsWebBrowserContextMenuEnabled = false;
@@ -202,11 +221,17 @@ namespace cc.arduino.contributions.ui
             ReloadIdeButton.Visible = false;
             ReloadIdeButton.ToolTipText = "Click to reload allowing library installation changes to ne used in the code editor";
 
+            // Shown by the managers that can check their index for updates.
+            CheckForUpdatesButton = new ToolStripButton();
+            CheckForUpdatesButton.AutoToolTip = true;
+            CheckForUpdatesButton.Text = "Check for updates";
+            CheckForUpdatesButton.Visible = false;
+
             SearchTextBox.TextChanged += new EventHandler(OnFilterKeyWordsChanged);
             ReloadIdeButton.Click += new EventHandler(OnReloadClicked); 
             SearchTextButton.Click += new EventHandler(OnRefreshClicked);
 
-            ts.Items.AddRange(new ToolStripItem[] { lblURL, SearchTextBox, SearchTextButton, ReloadIdeButton });
+            ts.Items.AddRange(new ToolStripItem[] { lblURL, SearchTextBox, SearchTextButton, CheckForUpdatesButton, ReloadIdeButton });
 
             this.BottomToolStripPanelVisible = true;
 
@@ -331,12 +356,12 @@ namespace cc.arduino.contributions.ui
             sw.WriteLine("<meta content=\"text/html; charset=UTF-8\" http-equiv=\"content-type\">");
             // When intFeatures is 0 or the panel is disabled, the page gets a silver background
             // and a notice about limited features.
-            if (processing.app.SketchBase.intFeatures == 0 || !Enabled)
+            if (Visual.Micro.TorneZaAPI.SketchBase.intFeatures == 0 || !Enabled)
                 sw.WriteLine("<style>body{background-color:silver;overflow-y:auto;font-size:10px;line-height:12px;font-family:'Segoe UI',Tahoma,Helvetica,Sans-Serif;font-weight:400}</style>");
             else
                 sw.WriteLine("<style>body{overflow-y:auto;font-size:10px;line-height:12px;font-family:'Segoe UI',Tahoma,Helvetica,Sans-Serif;font-weight:400}</style>");
             sw.WriteLine("</head>\r\n<body>");
-            if (processing.app.SketchBase.intFeatures == 0 || !Enabled)
+            if (Visual.Micro.TorneZaAPI.SketchBase.intFeatures == 0 || !Enabled)
                 sw.WriteLine("<span style='color:red'>Some features are only available in the full version</span><br /><br />");
             sw.WriteLine(s);
             sw.WriteLine("</body>\r\n</html>");
@@ -414,7 +439,7 @@ namespace cc.arduino.contributions.ui
         public void OnReloadClicked(object sender, EventArgs e)
         {
             ShowStatus("Please wait. Reloading tool chain configuration ...");
-            processing.app.SketchBase.ToolChainReloadRequired = true;
+            Visual.Micro.TorneZaAPI.SketchBase.ToolChainReloadRequired = true;
         }
 
         /// <summary>

@@ -1,7 +1,7 @@
 using System;
 using System.Windows.Forms;
 
-namespace cc.arduino.contributions.ui
+namespace Visual.Micro.ContentAPI.contributions.ui
 {
     public class FilterJTextField : TextBox
     {

@@ -1,6 +1,6 @@
-namespace cc.arduino.contributions.ui
+namespace Visual.Micro.ContentAPI.contributions.ui
 {
-    using cc.arduino.contributions.packages;
+    using Visual.Micro.ContentAPI.contributions.packages;
     using System;
     using System.Collections.Generic;
 

@@ -1,7 +1,7 @@
-using cc.arduino.contributions.libraries.ui;
+using Visual.Micro.ContentAPI.contributions.libraries.ui;
 
 
-namespace cc.arduino.contributions.libraries.ui {
+namespace Visual.Micro.ContentAPI.contributions.libraries.ui {
   /// <summary>
   /// Holds a library and its releases for use as a tree node tag.
   /// </summary>

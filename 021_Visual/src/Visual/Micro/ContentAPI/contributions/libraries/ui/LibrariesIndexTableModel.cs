@@ -4,9 +4,6 @@ using System.Linq;
 using System.Net;
 using System.Windows.Forms;
 using Visual.Micro.ContentAPI.contributions.packages;
-using Visual.Micro.ContentAPI.contributions.storage;
-using Visual.Micro.ContentAPI.utils;
-using Visual.Micro.ContentAPI.arduino;
 
 namespace Visual.Micro.ContentAPI.contributions.libraries.ui
 {

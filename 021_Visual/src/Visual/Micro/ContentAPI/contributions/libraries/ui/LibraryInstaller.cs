@@ -4,7 +4,6 @@ using System.Windows.Forms;
 using Visual.Micro.ContentAPI.contributions.packages;
 using System.IO;
 using Visual.Micro.McuUtils.MicroIO;
-using Visual.Micro.Network.Discovery.DNSSD;
 using System.Linq;
 using System.Runtime.InteropServices;
 using Visual.Micro.ZipHelpers;
@@ -131,7 +130,7 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
 					// FileInfo.MoveTo fails when the target already exists.
 					if (File.Exists(indexFile.FullName))
 					{
-						Visual.Micro.TorneZaAPI.SketchBase.UIHostPackage.MoveToRecycleBinSilent(indexFile.FullName);
+						Visual.Micro.FileUtils.FileOperationWinAPI.MoveToRecycleBinSilent(indexFile.FullName);
 					}
 					tempFile.MoveTo(indexFile.FullName);
 				}
@@ -219,7 +218,7 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
 			{
 				if (System.Windows.Forms.MessageBox.Show(String.Format("The destination folder already exists.\r\n\r\nWould you like to remove the folder and install this library?\r\n\r\nLocation: {0}", destFolder.FullName), "Library destination exists", MessageBoxButtons.YesNo) == DialogResult.Yes)
 				{
-					Visual.Micro.TorneZaAPI.SketchBase.UIHostPackage.MoveToRecycleBinSilent(destFolder.FullName);
+					Visual.Micro.FileUtils.FileOperationWinAPI.MoveToRecycleBinSilent(destFolder.FullName);
 				}
 			}
 			// in some cases the unpacked library is contained in a subfolder 
@@ -369,7 +368,7 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
 
 			try
 			{
-				Visual.Micro.TorneZaAPI.SketchBase.UIHostPackage.MoveToRecycleBinSilent(lib.getInstalledFolder().FullName);
+				Visual.Micro.FileUtils.FileOperationWinAPI.MoveToRecycleBinSilent(lib.getInstalledFolder().FullName);
 			}
 			catch
 			{

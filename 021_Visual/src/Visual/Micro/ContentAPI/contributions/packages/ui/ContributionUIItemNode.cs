@@ -1,20 +1,20 @@
-namespace cc.arduino.contributions.packages.ui {
-    using cc.arduino.contributions.ui;
+namespace Visual.Micro.ContentAPI.contributions.packages.ui {
+    using Visual.Micro.ContentAPI.contributions.ui;
     
     
     /// <summary>
     /// Tree node that carries the platform release shown in the list, the one to install, and the
     /// group of releases it belongs to.
     /// </summary>
-    public class ContributionUIItemNode : cc.arduino.contributions.ui.DownloadManagerUISortableTreeNode {
+    public class ContributionUIItemNode : Visual.Micro.ContentAPI.contributions.ui.DownloadManagerUISortableTreeNode {
         
-        private cc.arduino.contributions.packages.ContributedPlatform _PlatformReleaseForListItem;
+        private Visual.Micro.ContentAPI.contributions.packages.ContributedPlatform _PlatformReleaseForListItem;
         
-        private cc.arduino.contributions.packages.ContributedPlatform _PlatformReleaseForInstaller;
+        private Visual.Micro.ContentAPI.contributions.packages.ContributedPlatform _PlatformReleaseForInstaller;
         
-        private cc.arduino.contributions.packages.ui.ContributionIndexTableModel.ContributedPlatformReleases _PlatformReleases;
+        private Visual.Micro.ContentAPI.contributions.packages.ui.ContributionIndexTableModel.ContributedPlatformReleases _PlatformReleases;
         
-        public cc.arduino.contributions.packages.ContributedPlatform PlatformReleaseForListItem {
+        public Visual.Micro.ContentAPI.contributions.packages.ContributedPlatform PlatformReleaseForListItem {
             get {
                 return this._PlatformReleaseForListItem;
             }
@@ -23,7 +23,7 @@ namespace cc.arduino.contributions.packages.ui {
             }
         }
         
-        public cc.arduino.contributions.packages.ContributedPlatform PlatformReleaseForInstaller {
+        public Visual.Micro.ContentAPI.contributions.packages.ContributedPlatform PlatformReleaseForInstaller {
             get {
                 return this._PlatformReleaseForInstaller;
             }
@@ -32,7 +32,7 @@ namespace cc.arduino.contributions.packages.ui {
             }
         }
         
-        public cc.arduino.contributions.packages.ui.ContributionIndexTableModel.ContributedPlatformReleases PlatformReleases {
+        public Visual.Micro.ContentAPI.contributions.packages.ui.ContributionIndexTableModel.ContributedPlatformReleases PlatformReleases {
             get {
                 return this._PlatformReleases;
             }

@@ -1,5 +1,5 @@
-namespace cc.arduino.contributions.packages.ui {
-    using cc.arduino.contributions.ui;
+namespace Visual.Micro.ContentAPI.contributions.packages.ui {
+    using Visual.Micro.ContentAPI.contributions.ui;
     using System;
     
     
@@ -7,7 +7,7 @@ namespace cc.arduino.contributions.packages.ui {
     /// Shared base for section nodes; holds the manager UI and reaches the contributions model
     /// through it.
     /// </summary>
-    public class ContributionUIListItemSectionBase : cc.arduino.contributions.ui.DownloadManagerUISortableTreeNode {
+    public class ContributionUIListItemSectionBase : Visual.Micro.ContentAPI.contributions.ui.DownloadManagerUISortableTreeNode {
         
         public ContributionManagerUI managerUI;
         
@@ -23,7 +23,7 @@ namespace cc.arduino.contributions.packages.ui {
             this.Text = "Base library ui node";
         }
         
-        public cc.arduino.contributions.packages.ContributionsIndex getIndex() {
+        public Visual.Micro.ContentAPI.contributions.packages.ContributionsIndex getIndex() {
             return this.managerUI.getContribModel().getIndex();
         }
         
