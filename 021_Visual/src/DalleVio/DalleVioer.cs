@@ -93,6 +93,7 @@ namespace DalleVio
                 if (!File.Exists(projectFileName))
                 {
                     WriteConsoleError("NOT FOUND: " + projectFileName);
+                    HasError = true;
                     return;
                 }
 
@@ -216,6 +217,7 @@ namespace DalleVio
                 if (vmArgs.getBool("builder.burn_bootloader"))
                     if (!lSketchEditor.BurnBootLoader(vmArgs.get("builder.programmer"), true))
                     {
+                        hasUploadError = true;
                         return;
                     }
             }

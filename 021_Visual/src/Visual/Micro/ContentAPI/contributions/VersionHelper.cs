@@ -24,14 +24,14 @@ namespace Visual.Micro.ContentAPI.contributions
         }
 
         /// <summary>
-        /// Packs major, minor and patch into one number, so "1.2.3" gives 100000 + 2000 + 3 =
-        /// 102003. Null or empty input gives 0.
+        /// Packs major, minor and patch into one number, so "1.2.3" gives 1000000 + 2000 + 3 =
+        /// 1002003; minor and patch below 1000 keep their order. Null or empty input gives 0.
         /// </summary>
         public static int valueOf(String ver) {
             if(string.IsNullOrEmpty(ver))
                 return 0;
             List<int> versionIntegers = getVersionIntegers(ver);
-            return (versionIntegers[0] * 100000) + (versionIntegers[1] * 1000) + versionIntegers[2];
+            return (versionIntegers[0] * 1000000) + (versionIntegers[1] * 1000) + versionIntegers[2];
         }
 
         /// <summary>

@@ -1,0 +1,57 @@
+// Host example (stubs/VisualStudio): does Visual Studio's part and no more. It loads the package
+// as the shell does, hands it the stand-in services, optionally opens a sketch folder as the
+// solution, runs each command named on the command line by the route of a menu click, and shows
+// the tool windows those commands open, each in a plain Form, until they are closed.
+//   HostExample.exe [--sketch DIR] [--exit-after SECONDS] COMMAND...
+using System;
+using System.IO;
+using System.Linq;
+using System.Windows.Forms;
+using Visual.Micro.Studio;
+using VisualStudio.StandIn;
+
+static class Program
+{
+    [STAThread]
+    static int Main(string[] args)
+    {
+        string sketch = null;
+        int exitAfter = 0;
+        var commands = new System.Collections.Generic.List<string>();
+        for (int i = 0; i < args.Length; i++)
+        {
+            if (args[i] == "--sketch") sketch = args[++i];
+            else if (args[i] == "--exit-after") exitAfter = int.Parse(args[++i]);
+            else commands.Add(args[i]);
+        }
+
+        var host = new Host(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "VisualMicroStudio.vsct"));
+        host.Load(typeof(Visual_Micro_StudioPackage));
+        if (sketch != null) host.OpenSketch(sketch);
+        foreach (var command in commands)
+            Console.WriteLine(command + ": " + (host.Exec(command) == 0 ? "done" : "not supported"));
+
+        host.Shell.Invoke(() =>
+        {
+            var forms = host.UiShell.Frames.Select(f => f.Form).Where(f => f != null && f.Visible).ToList();
+            if (forms.Count == 0) return;
+            // The shell's queued work runs from the message loop while the windows are open.
+            var timer = new Timer { Interval = 20 };
+            timer.Tick += (s, e) =>
+            {
+                host.Shell.Pump();
+                if (host.UiShell.Frames.All(f => f.Form == null || !f.Form.Visible)) Application.ExitThread();
+            };
+            timer.Start();
+            if (exitAfter > 0)
+            {
+                var stop = new Timer { Interval = exitAfter * 1000 };
+                stop.Tick += (s, e) => Application.ExitThread();
+                stop.Start();
+            }
+            Application.Run();
+        });
+        host.Close();
+        return 0;
+    }
+}

@@ -1,0 +1,106 @@
+// Stand-in for Visual Studio as the host of the package (stubs/VisualStudio): puts the DTE and
+// shell services in place, loads the package as the shell does, opens a sketch folder as a
+// solution, and sends a named command to the package by the route of a menu click.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Runtime.InteropServices;
+using EnvDTE;
+using Microsoft.VisualStudio.Shell.Interop;
+using IOleCommandTarget = Microsoft.VisualStudio.OLE.Interop.IOleCommandTarget;
+
+namespace VisualStudio.StandIn
+{
+    public sealed class Host
+    {
+        public Shell Shell { get; }
+        public Dte Dte { get; private set; }
+        public UiShell UiShell { get; } = new UiShell();
+        public object Package { get; private set; }
+        readonly List<IVsSolutionEvents> solutionSinks = new List<IVsSolutionEvents>();
+
+        public Host(string vsctPath)
+        {
+            Shell = Shell.Start();
+            Shell.Invoke(() =>
+            {
+                Dte = new Dte(Shell, new CommandTable(vsctPath));
+                Shell.Add(typeof(DTE), Dte.Object);
+                Shell.Add(typeof(SDTE), Dte.Object);
+                Shell.Add(typeof(SVsUIShell), Proxy.Of<IVsUIShell>(UiShell, typeof(IVsUIShell5)));
+                Shell.Add(typeof(SVsProfferCommands), Proxy.Of<IVsProfferCommands4>(new ProfferCommands(), typeof(IVsProfferCommands3)));
+                Shell.Add(typeof(SVsSolution), Proxy.Of<IVsSolution>(new SolutionService(this), typeof(IVsSolution2)));
+                Shell.Add(typeof(SVsSolutionBuildManager), Proxy.Of<IVsSolutionBuildManager2>(null));
+                Shell.Add(typeof(EnvDTE.IVsExtensibility), Proxy.Of<EnvDTE.IVsExtensibility>(null));
+                Shell.Add(typeof(SLocalRegistry), Proxy.Of<ILocalRegistry4>(new LocalRegistry()));
+            });
+        }
+
+        /// <summary>Creates the package and loads it as the shell does when its autoload context is met.</summary>
+        public void Load(Type packageType) => Shell.Invoke(() =>
+        {
+            Package = Activator.CreateInstance(packageType);
+            Shell.LoadPackage((IVsPackage)Package);
+        });
+
+        /// <summary>Opens the folder's sketch as a one-project solution and tells the listeners.</summary>
+        public void OpenSketch(string folder) => Shell.Invoke(() =>
+        {
+            folder = Path.GetFullPath(folder);
+            Dte.Solution.FullName = Path.Combine(folder, Path.GetFileName(folder) + ".sln");
+            Dte.Solution.ProjectFiles.Add(Path.Combine(folder, Path.GetFileName(folder) + ".vcxproj"));
+            foreach (var sink in solutionSinks.ToArray()) sink.OnAfterOpenSolution(null, 0);
+        });
+
+        /// <summary>Runs a command of the command table as a menu click does: the shell calls the package's Exec.</summary>
+        public int Exec(string commandName) => Shell.Invoke(() =>
+        {
+            var entry = Dte.Commands.Find(commandName) ?? throw new ArgumentException("No command " + commandName);
+            var guid = entry.Guid;
+            return ((IOleCommandTarget)Package).Exec(ref guid, (uint)entry.ID, 0, IntPtr.Zero, IntPtr.Zero);
+        });
+
+        /// <summary>Closes as the shell does: the DTE's shutdown event, then the package is disposed.</summary>
+        public void Close() => Shell.Invoke(() =>
+        {
+            Dte.Shutdown.BeginShutdown();
+            (Package as IDisposable)?.Dispose();
+        });
+
+        sealed class SolutionService
+        {
+            readonly Host host;
+            public SolutionService(Host host) { this.host = host; }
+            public int AdviseSolutionEvents(IVsSolutionEvents sink, out uint cookie)
+            {
+                host.solutionSinks.Add(sink);
+                cookie = (uint)host.solutionSinks.Count;
+                return 0;
+            }
+            public int UnadviseSolutionEvents(uint cookie)
+            {
+                if (cookie > 0 && cookie <= host.solutionSinks.Count) host.solutionSinks[(int)cookie - 1] = null;
+                host.solutionSinks.RemoveAll(s => s == null);
+                return 0;
+            }
+            public int OpenSolutionFile(uint options, string file) { host.OpenSketch(Path.GetDirectoryName(file)); return 0; }
+        }
+
+        /// <summary>No command bars are made here, so none is found.</summary>
+        sealed class ProfferCommands
+        {
+            public int FindCommandBar(object toolbarSet, ref Guid cmdSet, uint id, out object bar) { bar = null; return unchecked((int)0x80004005); }
+        }
+
+        /// <summary>The user settings root lies in the (Mono) registry under HKEY_CURRENT_USER.</summary>
+        sealed class LocalRegistry
+        {
+            public int GetLocalRegistryRootEx(uint regType, out uint rootHandle, out string root)
+            {
+                rootHandle = 0x80000001;
+                root = @"Software\VisualStudioStandIn\17.0";
+                return 0;
+            }
+        }
+    }
+}
