@@ -1,0 +1,106 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.IO.Compression;
+using System.Linq;
+using System.Security.Cryptography;
+using Visual.Micro.ContentAPI.contributions.libraries;
+using Visual.Micro.ContentAPI.contributions.libraries.ui;
+using Visual.Micro.ContentAPI.contributions.packages;
+using Xunit;
+
+namespace Visual.Micro.Tests
+{
+    /// <summary>Board manager: install and remove a platform from an index and an archive on disk.</summary>
+    public class ManagerTests
+    {
+        static string Sha256(string file)
+        {
+            using (var sha = SHA256.Create())
+            using (var f = File.OpenRead(file))
+                return BitConverter.ToString(sha.ComputeHash(f)).Replace("-", "");
+        }
+
+        static ContributionsIndexer IndexWith(string tmp, string archive, string checksum)
+        {
+            File.WriteAllText(Path.Combine(tmp, "package_index.json"), @"{""packages"":[{""name"":""acme"",""maintainer"":""m"",""platforms"":[
+ {""name"":""Acme Boards"",""architecture"":""acmeavr"",""version"":""1.0.2"",""url"":""" + new Uri(archive).AbsoluteUri + @""",""archiveFileName"":""acme.zip"",""checksum"":""SHA-256:" + checksum + @""",""size"":""" + new FileInfo(archive).Length + @""",""boards"":[],""toolsDependencies"":[]}],
+ ""tools"":[]}]}");
+            var app = BoardsTests.DebianArduino(tmp);
+            app.set("location.contributions", tmp);
+            var indexer = new ContributionsIndexer(app);
+            indexer.parseIndex(new List<string>());
+            return indexer;
+        }
+
+        static string Archive(string tmp)
+        {
+            var src = Directory.CreateDirectory(Path.Combine(tmp, "src", "acme-1.0.2")).FullName;
+            File.WriteAllText(Path.Combine(src, "boards.txt"), "rocket.name=Acme Rocket\nrocket.build.mcu=atmega328p\n");
+            File.WriteAllText(Path.Combine(src, "platform.txt"), "name=Acme\nversion=1.0.2\n");
+            string zip = Path.Combine(tmp, "acme.zip");
+            ZipFile.CreateFromDirectory(Path.Combine(tmp, "src"), zip);
+            return zip;
+        }
+
+        [Fact]
+        public void PlatformInstallsFromItsArchiveAndIsRemoved()
+        {
+            var tmp = BoardsTests.TempDir();
+            string zip = Archive(tmp);
+            var indexer = IndexWith(tmp, zip, Sha256(zip));
+            var platform = indexer.getIndex().getPackage("acme").findPlatform("acmeavr");
+            var installer = new ContributionInstaller(indexer);
+
+            Assert.Null(installer.install(platform, null));
+            var folder = Path.Combine(tmp, "packages", "acme", "hardware", "acmeavr", "1.0.2");
+            Assert.True(File.Exists(Path.Combine(folder, "boards.txt")));
+            Assert.True(platform.isInstalled());
+
+            installer.remove(platform);
+            Assert.False(Directory.Exists(folder));
+            Assert.False(platform.isInstalled());
+        }
+
+        [Fact]
+        public void ArchiveWithAWrongChecksumIsNotInstalled()
+        {
+            var tmp = BoardsTests.TempDir();
+            string zip = Archive(tmp);
+            var indexer = IndexWith(tmp, zip, new string('0', 64));
+            var platform = indexer.getIndex().getPackage("acme").findPlatform("acmeavr");
+
+            var errors = new ContributionInstaller(indexer).install(platform, null);
+
+            Assert.NotEmpty(errors);
+            Assert.False(Directory.Exists(Path.Combine(tmp, "packages", "acme", "hardware")));
+            Assert.False(platform.isInstalled());
+        }
+    
+        [Fact]
+        public void LibraryInstallsIntoTheSketchbookAndIsRemoved()
+        {
+            var tmp = BoardsTests.TempDir();
+            var src = Directory.CreateDirectory(Path.Combine(tmp, "src", "Blinker-1.0.0")).FullName;
+            File.WriteAllText(Path.Combine(src, "library.properties"), "name=Blinker\nversion=1.0.0\narchitectures=*\n");
+            File.WriteAllText(Path.Combine(src, "Blinker.h"), "void blinker();\n");
+            string zip = Path.Combine(tmp, "blinker.zip");
+            ZipFile.CreateFromDirectory(Path.Combine(tmp, "src"), zip);
+            File.WriteAllText(Path.Combine(tmp, "library_index.json"), @"{""libraries"":[{""name"":""Blinker"",""version"":""1.0.0"",""author"":""A"",""maintainer"":""M"",""sentence"":""s"",""architectures"":[""*""],""types"":[""Contributed""],""url"":""" + new Uri(zip).AbsoluteUri + @""",""archiveFileName"":""blinker.zip"",""size"":" + new FileInfo(zip).Length + @",""checksum"":""SHA-256:" + Sha256(zip) + @"""}]}");
+            var libs = Directory.CreateDirectory(Path.Combine(tmp, "sketchbook", "libraries"));
+            var indexer = new LibrariesIndexer(BoardsTests.DebianArduino(tmp), new DirectoryInfo(tmp));
+            indexer.parseIndex();
+            indexer.setSketchbookLibrariesFolder(libs);
+            indexer.setLibrariesFolders(new List<DirectoryInfo> { libs });
+            var lib = indexer.getIndex().find("Blinker", "1.0.0");
+
+            Assert.Null(new LibraryInstaller(indexer).install(lib, null));
+            Assert.True(File.Exists(Path.Combine(libs.FullName, "Blinker", "Blinker.h")));
+            Assert.True(lib.isInstalled());
+
+            new LibraryInstaller(indexer).remove(lib);
+            Assert.False(Directory.Exists(Path.Combine(libs.FullName, "Blinker")));
+            Assert.False(lib.isInstalled());
+        }
+    }
+}
