@@ -40,7 +40,7 @@ namespace DalleVio
                     {
                         Console.BackgroundColor = ConsoleColor.White;
                         Console.ForegroundColor = ConsoleColor.Red;
-                        Console.Error.WriteLine("NOT FOUND: builder.args_from_file " + builder_args_file);
+                        Console.Error.WriteLine("NOT FOUND: builder.args_file " + builder_args_file);
                         // Returns without waiting for a key, even when close is not set.
                         return;
                     }

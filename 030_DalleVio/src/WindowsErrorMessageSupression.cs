@@ -26,6 +26,8 @@ namespace DalleVio
 
         public static void SuppressWindowsErrorDialogs()
         {
+            // kernel32 exists only on Windows; elsewhere there are no such dialogs to suppress.
+            if (Environment.OSVersion.Platform != PlatformID.Win32NT) return;
             // The alignment-fault flag is left out, so only dialog-suppressing modes are set; the
             // previous mode that is returned is discarded.
             SetErrorMode(ErrorModes.SEM_FAILCRITICALERRORS | ErrorModes.SEM_NOGPFAULTERRORBOX | ErrorModes.SEM_NOOPENFILEERRORBOX);
