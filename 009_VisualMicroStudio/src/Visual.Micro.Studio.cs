@@ -10,6 +10,8 @@ namespace Visual.Micro.Studio
     using global::Visual.Micro.Utils;
     using global::Visual.Micro.VSInterfaces;
     using global::Visual.Micro.Visual.Studio.Arduino;
+    using global::Visual.Micro.Settings.Abstractions;
+    using global::Visual.Micro.Settings.VS;
     using Microsoft;
     using Microsoft.VisualStudio;
     using Microsoft.VisualStudio.CommandBars;
@@ -245,7 +247,7 @@ namespace Visual.Micro.Studio
                             if (user != curText)
                             {
                                 File.WriteAllText(fileName, user);
-                                Helper.AddInApp.uploadMessage("Please re-open this project if the wrong debugger attempts to launch");
+                                Helper.AddInApp.uploaderMessage("Please re-open this project if the wrong debugger attempts to launch");
                             }
                         }
                         catch
@@ -307,6 +309,9 @@ namespace Visual.Micro.Studio
             // Everything after this point touches DTE and shell services, which must be used on
             // the main thread.
             await JoinableTaskFactory.SwitchToMainThreadAsync(cancellationToken);
+
+            // The add-in's settings live in the IDE's settings store from here on.
+            Settings.Current = await VsSettingsStore.CreateAsync(cancellationToken);
 
             _listener = new SolutionEventsListener();
             _listener.OnProjectOpening += OnStartupComplete;

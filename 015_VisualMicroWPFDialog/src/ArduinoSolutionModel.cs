@@ -1,11 +1,7 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using System.Collections.Generic;
 using System.Diagnostics.CodeAnalysis;
-using Visual.Micro.ContentAPI.contributions.boards;
 using Visual.Micro.ContentAPI.contributions.packages;
-using Visual.Micro.ContentAPI.contributions.programmers;
-using Visual.Micro.ContentAPI.contributions.referencedLibraries;
-using Visual.Micro.LibraryRPC.Interface;
 
 namespace Visual.Micro.WPFDialog
 {

@@ -17,20 +17,16 @@ namespace Visual.Micro.WPFDialog
             throw new NotSupportedException();
         }
     }
-    /// <summary>
-    /// Despite its name, this returns the negated bool, not a Visibility value. ConvertBack is
-    /// symmetric, so two-way bindings round-trip.
-    /// </summary>
     public class InverseBoolToVisibilityConverter : IValueConverter
     {
         public object Convert(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture)
         {
-            return !(value is bool && (bool)value);
+            return value is bool && (bool)value ? Visibility.Collapsed : Visibility.Visible;
         }
 
         public object ConvertBack(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture)
         {
-            return !(value is bool && (bool)value);
+            return !(value is Visibility && (Visibility)value == Visibility.Visible);
         }
     }
 

@@ -1,5 +1,5 @@
 using CommunityToolkit.Mvvm.ComponentModel;
-using LibShared;
+using static Visual.Micro.LibShared;
 using System;
 using Visual.Micro.TorneZaAPI;
 

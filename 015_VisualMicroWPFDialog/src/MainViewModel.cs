@@ -1,3 +1,5 @@
+using System;
+using System.Collections;
 using System.Collections.Generic;
 using System.ComponentModel;
 using CommunityToolkit.Mvvm.ComponentModel;
@@ -8,9 +10,10 @@ namespace Visual.Micro.WPFDialog
 {
 	/// <summary>
 	/// View model for creating a portable solution. Its properties pass straight through to
-	/// ArduinoPortableSolution, and null strings are read back as "".
+	/// ArduinoPortableSolution, and null strings are read back as "". The board-package choice is
+	/// checked here (INotifyDataErrorInfo), as the ComboBox binding asks.
 	/// </summary>
-	public class MainViewModel : ObservableObject
+	public class MainViewModel : ObservableObject, INotifyDataErrorInfo
 	{
 		public IRelayCommand SaveCommand { get; }
 
@@ -68,8 +71,7 @@ namespace Visual.Micro.WPFDialog
 		{
 			SaveCommand = new RelayCommand(Save, CanSave);
 			// The setters raise no notifications themselves. Change events come from the model and
-			// are forwarded here under the same names. SelectedPlatform is not forwarded, so
-			// bindings to it are not told when the model changes it.
+			// are forwarded here under the same names.
 			ArduinoPortableSolution.PropertyChanged += delegate(object s, PropertyChangedEventArgs e)
 			{
 				switch (e.PropertyName)
@@ -83,8 +85,25 @@ namespace Visual.Micro.WPFDialog
 				case "SketchName":
 					OnPropertyChanged("SketchName");
 					break;
+				case "SelectedPlatform":
+					OnPropertyChanged("SelectedPlatform");
+					ErrorsChanged?.Invoke(this, new DataErrorsChangedEventArgs("SelectedPlatform"));
+					break;
 				}
 			};
+		}
+
+		public event EventHandler<DataErrorsChangedEventArgs> ErrorsChanged;
+
+		public bool HasErrors => SelectedPlatform?.Value == null;
+
+		public IEnumerable GetErrors(string propertyName)
+		{
+			if ((string.IsNullOrEmpty(propertyName) || propertyName == "SelectedPlatform") && HasErrors)
+			{
+				return new[] { "Board Package is required." };
+			}
+			return new string[0];
 		}
 
 		private void Save()

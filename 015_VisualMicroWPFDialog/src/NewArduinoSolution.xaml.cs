@@ -248,6 +248,7 @@ namespace Visual.Micro.WPFDialog
             MethodInfo method_CreatePortableSln = addInApp?.GetType().GetMethod("CreatePortableSolution");
 
             bool wasSuccessful = false;
+            bool failed = false;
             var parentWindow = Window.GetWindow(this);
             // The window handle is wrapped so that message boxes raised during creation have this
             // window as their owner. Without a parent window, the wrapper is passed as null.
@@ -276,19 +277,22 @@ namespace Visual.Micro.WPFDialog
                 }
                 catch (Exception ex)
                 {
-                    Dispatcher.Invoke(() =>
-                    {
-                        // Reflection wraps the callee's exception, so ex.Message here is usually
-                        // the wrapper's message rather than the real cause.
-                        ShowProgress("Error: " + ex.Message);
-                    });
+                    failed = true;
+                    // Reflection wraps the callee's exception; its own message is shown.
+                    ShowProgress("Error: " + (ex.InnerException ?? ex).Message);
                 }
             });
             Processing = false;
 
-            // HideProgress runs straight after the task, so an error message shown in the catch
-            // disappears once the buttons come back.
-            HideProgress();
+            // An error message stays in view when the buttons come back; only the progress bar goes.
+            if (failed)
+            {
+                StatusProgress.Visibility = Visibility.Hidden;
+            }
+            else
+            {
+                HideProgress();
+            }
             if (wasSuccessful)
             {
                 CloseWindow();

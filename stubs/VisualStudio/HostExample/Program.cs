@@ -30,6 +30,8 @@ static class Program
         if (sketch != null) host.OpenSketch(sketch);
         foreach (var command in commands)
             Console.WriteLine(command + ": " + (host.Exec(command) == 0 ? "done" : "not supported"));
+        Console.WriteLine("Output panes: " + string.Join(", ", host.Dte.Panes.All.Select(p => p.Name)));
+        Console.WriteLine("Status bar: " + host.Dte.StatusBar.Text);
 
         host.Shell.Invoke(() =>
         {

@@ -24,6 +24,7 @@ namespace VisualStudio.StandIn
         public StatusBarModel StatusBar { get; } = new StatusBarModel();
         public OutputPanes Panes { get; } = new OutputPanes();
         public ShutdownEvents Shutdown { get; } = new ShutdownEvents();
+        public ExtenderProviders Extenders { get; } = new ExtenderProviders();
 
         public Dte(Shell shell, CommandTable commands)
         {
@@ -46,6 +47,7 @@ namespace VisualStudio.StandIn
             public StatusBar StatusBar => Proxy.Of<StatusBar>(dte.StatusBar);
             public EnvDTE.Windows Windows => Proxy.Of<Windows2>(new WindowsModel(dte));
             public Events Events => Proxy.Of<Events2>(new EventsModel(dte));
+            public ObjectExtenders ObjectExtenders => Proxy.Of<ObjectExtenders>(dte.Extenders);
             public int QueryService(ref Guid sid, ref Guid riid, out IntPtr ppv) => ((IOleServiceProvider)dte.shell).QueryService(ref sid, ref riid, out ppv);
         }
 
@@ -91,6 +93,19 @@ namespace VisualStudio.StandIn
             public void Progress(bool inProgress, string label, int amountCompleted, int total) { }
             public void Animate(bool on, object animationType) { }
             public void Clear() => Text = "";
+        }
+
+        /// <summary>The extender providers registered for a category (CATID), by cookie.</summary>
+        public sealed class ExtenderProviders
+        {
+            public Dictionary<int, (string Catid, string Name, IExtenderProvider Provider)> Registered { get; } = new Dictionary<int, (string, string, IExtenderProvider)>();
+            int next;
+            public int RegisterExtenderProvider(string catid, string name, IExtenderProvider provider, string localizedName)
+            {
+                Registered[++next] = (catid, name, provider);
+                return next;
+            }
+            public void UnregisterExtenderProvider(int cookie) => Registered.Remove(cookie);
         }
 
         public sealed class ShutdownEvents
