@@ -2,7 +2,7 @@
 // as the shell does, hands it the stand-in services, optionally opens a sketch folder as the
 // solution, runs each command named on the command line by the route of a menu click, and shows
 // the tool windows those commands open, each in a plain Form, until they are closed.
-//   HostExample.exe [--sketch DIR] [--exit-after SECONDS] COMMAND...
+//   HostExample.exe [--sketch DIR] [--exit-after SECONDS] COMMAND... (a combo: NAME=VALUE picks, NAME? lists)
 using System;
 using System.IO;
 using System.Linq;
@@ -29,7 +29,21 @@ static class Program
         host.Load(typeof(Visual_Micro_StudioPackage));
         if (sketch != null) host.OpenSketch(sketch);
         foreach (var command in commands)
-            Console.WriteLine(command + ": " + (host.Exec(command) == 0 ? "done" : "not supported"));
+        {
+            // A combo: NAME=VALUE picks VALUE as the user does, NAME? lists its items; both print the shown text.
+            int eq = command.IndexOf('=');
+            if (eq > 0) host.Exec(command.Substring(0, eq), command.Substring(eq + 1));
+            else if (command.EndsWith("?"))
+                foreach (var item in host.Exec(command.TrimEnd('?'), null, list: true) as string[] ?? new string[0])
+                    Console.WriteLine("  " + item);
+            else
+            {
+                Console.WriteLine(command + ": " + (host.Exec(command) == 0 ? "done" : "not supported"));
+                continue;
+            }
+            string name = eq > 0 ? command.Substring(0, eq) : command.TrimEnd('?');
+            Console.WriteLine(name + ": " + host.Exec(name, null));
+        }
         Console.WriteLine("Output panes: " + string.Join(", ", host.Dte.Panes.All.Select(p => p.Name)));
         Console.WriteLine("Status bar: " + host.Dte.StatusBar.Text);
 

@@ -188,6 +188,7 @@ namespace VisualStudio.StandIn
         public sealed class Entry
         {
             public Guid Guid; public int ID; public string Name;
+            public int ListID; // a combo's item-list command (idCommandList), 0 for a button
             public string FullName => "VisualMicro." + Name;
         }
 
@@ -213,6 +214,7 @@ namespace VisualStudio.StandIn
                     Guid = guids[set],
                     ID = ids[set + "/" + (string)c.Attribute("id")],
                     Name = (string)c.Element(ns + "Strings").Element(ns + "CommandName"),
+                    ListID = c.Attribute("idCommandList") == null ? 0 : ids[set + "/" + (string)c.Attribute("idCommandList")],
                 });
             }
         }

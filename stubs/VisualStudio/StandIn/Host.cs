@@ -60,6 +60,32 @@ namespace VisualStudio.StandIn
             return ((IOleCommandTarget)Package).Exec(ref guid, (uint)entry.ID, 0, IntPtr.Zero, IntPtr.Zero);
         });
 
+        /// <summary>Drives a toolbar combo as the shell does: with a value, the user picks that item
+        /// (the VARIANT goes in by pvaIn); with none, the shell asks for the shown text, or, with
+        /// list, for the items (the combo's list command). Returns what comes back in pvaOut.</summary>
+        public object Exec(string commandName, object value, bool list = false) => Shell.Invoke(() =>
+        {
+            var entry = Dte.Commands.Find(commandName) ?? throw new ArgumentException("No command " + commandName);
+            var guid = entry.Guid;
+            IntPtr varIn = value == null ? IntPtr.Zero : Marshal.AllocHGlobal(32), varOut = IntPtr.Zero;
+            try
+            {
+                if (value != null) Marshal.GetNativeVariantForObject(value, varIn);
+                else
+                {
+                    varOut = Marshal.AllocHGlobal(32);
+                    for (int i = 0; i < 32; i++) Marshal.WriteByte(varOut, i, 0);
+                }
+                ((IOleCommandTarget)Package).Exec(ref guid, (uint)(list ? entry.ListID : entry.ID), 0, varIn, varOut);
+                return varOut == IntPtr.Zero ? null : Marshal.GetObjectForNativeVariant(varOut);
+            }
+            finally
+            {
+                if (varIn != IntPtr.Zero) Marshal.FreeHGlobal(varIn);
+                if (varOut != IntPtr.Zero) Marshal.FreeHGlobal(varOut);
+            }
+        });
+
         /// <summary>Closes as the shell does: the DTE's shutdown event, then the package is disposed.</summary>
         public void Close() => Shell.Invoke(() =>
         {
