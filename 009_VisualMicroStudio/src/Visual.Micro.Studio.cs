@@ -12,6 +12,7 @@ namespace Visual.Micro.Studio
     using global::Visual.Micro.Visual.Studio.Arduino;
     using global::Visual.Micro.Settings.Abstractions;
     using global::Visual.Micro.Settings.VS;
+    using global::Visual.Micro.WPFDialog;
     using Microsoft;
     using Microsoft.VisualStudio;
     using Microsoft.VisualStudio.CommandBars;
@@ -36,6 +37,7 @@ namespace Visual.Micro.Studio
     [PackageRegistration(UseManagedResourcesOnly = true, AllowsBackgroundLoading = true)]
     [ProvideMenuResource("Menus.ctmenu", 1)] // Loads the vsct that defines commands our add-in currently supports (see .vsct file)
     [ProvideOptionPage(typeof(AddInToolsOptions), "Visual Micro", "General", 0, 0, true)]
+    [ProvideToolWindow(typeof(NewArduinoToolWindow))]
     [ProvideAutoLoad("{ADFC4E64-0397-11D1-9F4E-00A0C911004F}", PackageAutoLoadFlags.BackgroundLoad)]
     [ProvideAutoLoad("{93694FA0-0397-11D1-9F4E-00A0C911004F}", PackageAutoLoadFlags.BackgroundLoad)]
     [ProvideAutoLoad("{ADFC4E66-0397-11D1-9F4E-00A0C911004F}", PackageAutoLoadFlags.BackgroundLoad)]
@@ -616,6 +618,36 @@ namespace Visual.Micro.Studio
             return windowFrame;
         }
 
+        /// <summary>
+        /// The control (a NewArduinoSolution) of the new portable solution tool window, once
+        /// ShowMyToolWindowAsync has shown it. Held as object, so the package loads where WPF does not.
+        /// </summary>
+        public object ArduinoWindowControl { get; private set; }
+
+        private ToolWindowPane _arduinoWindow;
+
+        /// <summary>
+        /// Shows the new portable solution tool window; the add-in then hands itself to its control.
+        /// </summary>
+        public async Task ShowMyToolWindowAsync()
+        {
+            _arduinoWindow = await ShowToolWindowAsync(typeof(NewArduinoToolWindow), 0, true, DisposalToken);
+            ArduinoWindowControl = (_arduinoWindow as NewArduinoToolWindow)?.ThemedWindow;
+        }
+
+        /// <summary>
+        /// Sets the caption of the new portable solution tool window; callable from any thread.
+        /// </summary>
+        public void SetViewTitle(string title)
+        {
+            JoinableTaskFactory.RunAsync(async delegate
+            {
+                await JoinableTaskFactory.SwitchToMainThreadAsync();
+                if (_arduinoWindow != null)
+                    _arduinoWindow.Caption = title;
+            }).FileAndForget("vs/VMUIStatus/SetViewTitle");
+        }
+
         #region Background methods
 
         private void loadVm()
@@ -633,6 +665,10 @@ namespace Visual.Micro.Studio
                     // The debug-tool flag is read after the helper has connected and before the UI
                     // refresh that depends on it.
                     _inv = Helper.AddInApp.DebugToolEnabled;
+                    // Startup is complete: the messages the add-in held back until now go to its
+                    // output pane.
+                    AddInApp.StartupIsComplete = true;
+                    Helper.AddInApp.StartupMessagesFlush();
                     UiInvalidate();
                 }
             }

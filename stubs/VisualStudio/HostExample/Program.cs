@@ -32,16 +32,17 @@ static class Program
         {
             // A combo: NAME=VALUE picks VALUE as the user does, NAME? lists its items; both print the shown text.
             int eq = command.IndexOf('=');
-            if (eq > 0) host.Exec(command.Substring(0, eq), command.Substring(eq + 1));
+            string name = eq > 0 ? command.Substring(0, eq) : command.TrimEnd('?');
+            if (!host.Available(name)) { Console.WriteLine(name + ": not available"); continue; }
+            if (eq > 0) host.Exec(name, command.Substring(eq + 1));
             else if (command.EndsWith("?"))
-                foreach (var item in host.Exec(command.TrimEnd('?'), null, list: true) as string[] ?? new string[0])
+                foreach (var item in host.Exec(name, null, list: true) as string[] ?? new string[0])
                     Console.WriteLine("  " + item);
             else
             {
-                Console.WriteLine(command + ": " + (host.Exec(command) == 0 ? "done" : "not supported"));
+                Console.WriteLine(command + ": " + (host.Exec(command) == 0 ? "done" : "not available"));
                 continue;
             }
-            string name = eq > 0 ? command.Substring(0, eq) : command.TrimEnd('?');
             Console.WriteLine(name + ": " + host.Exec(name, null));
         }
         Console.WriteLine("Output panes: " + string.Join(", ", host.Dte.Panes.All.Select(p => p.Name)));

@@ -56,6 +56,7 @@ namespace VisualStudio.StandIn
         public int Exec(string commandName) => Shell.Invoke(() =>
         {
             var entry = Dte.Commands.Find(commandName) ?? throw new ArgumentException("No command " + commandName);
+            if (!Available(commandName)) return unchecked((int)0x80040101); // OLECMDERR_E_DISABLED
             var guid = entry.Guid;
             return ((IOleCommandTarget)Package).Exec(ref guid, (uint)entry.ID, 0, IntPtr.Zero, IntPtr.Zero);
         });
@@ -66,6 +67,7 @@ namespace VisualStudio.StandIn
         public object Exec(string commandName, object value, bool list = false) => Shell.Invoke(() =>
         {
             var entry = Dte.Commands.Find(commandName) ?? throw new ArgumentException("No command " + commandName);
+            if (!Available(commandName)) return null; // a hidden or disabled combo cannot be opened
             var guid = entry.Guid;
             IntPtr varIn = value == null ? IntPtr.Zero : Marshal.AllocHGlobal(32), varOut = IntPtr.Zero;
             try
@@ -86,11 +88,30 @@ namespace VisualStudio.StandIn
             }
         });
 
+        /// <summary>Asks the package for a command's state as the shell does when it draws it; returns the OLECMDF flags.</summary>
+        public uint QueryStatus(string commandName) => Shell.Invoke(() =>
+        {
+            var entry = Dte.Commands.Find(commandName) ?? throw new ArgumentException("No command " + commandName);
+            var guid = entry.Guid;
+            var cmds = new[] { new Microsoft.VisualStudio.OLE.Interop.OLECMD { cmdID = (uint)entry.ID } };
+            ((IOleCommandTarget)Package).QueryStatus(ref guid, 1, cmds, IntPtr.Zero);
+            return cmds[0].cmdf;
+        });
+
+        /// <summary>The shell shows and runs a command only when its package does not report it
+        /// hidden (OLECMDF_INVISIBLE) or supported but disabled (OLECMDF_SUPPORTED without OLECMDF_ENABLED).</summary>
+        public bool Available(string commandName)
+        {
+            uint flags = QueryStatus(commandName);
+            return (flags & 0x10) == 0 && (flags & 3) != 1;
+        }
+
         /// <summary>Closes as the shell does: the DTE's shutdown event, then the package is disposed.</summary>
         public void Close() => Shell.Invoke(() =>
         {
             Dte.Shutdown.BeginShutdown();
             (Package as IDisposable)?.Dispose();
+            foreach (var frame in UiShell.Frames) frame.Form?.Dispose();
         });
 
         sealed class SolutionService

@@ -1,0 +1,92 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Threading;
+using Microsoft.VisualStudio.OLE.Interop;
+using Microsoft.VisualStudio.ProjectSystem;
+using Microsoft.VisualStudio.ProjectSystem.Debug;
+using Microsoft.Win32;
+using Visual.Micro.Settings.Abstractions;
+using Visual.Micro.Settings.VS;
+using Visual.Micro.Studio;
+using Visual.Micro.Visual.Studio.Arduino;
+using VisualStudio.StandIn;
+using Xunit;
+
+// The package is loaded once per process, as Visual Studio does; the tests share that start.
+public class PackageStartTests
+{
+    const int OLECMDERR_E_NOTSUPPORTED = -2147221248;
+    const int OLECMDERR_E_UNKNOWNGROUP = -2147221244;
+    static readonly Lazy<Host> started = new Lazy<Host>(Start);
+
+    static Host Start()
+    {
+        // A first start: the add-in has not run on this machine yet.
+        using (var ui = Registry.CurrentUser.CreateSubKey(@"Software\Visual Micro\Options\User Interface"))
+            foreach (var name in ui.GetValueNames().Where(n => n.StartsWith("Has Run Once")))
+                ui.DeleteValue(name);
+        var sketch = Path.Combine(Path.GetTempPath(), "vm-start-" + Guid.NewGuid().ToString("N"), "Blink");
+        Directory.CreateDirectory(sketch);
+        File.WriteAllText(Path.Combine(sketch, "Blink.ino"), "void setup() {}\nvoid loop() {}\n");
+        var host = new Host(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "VisualMicroStudio.vsct"));
+        host.Load(typeof(Visual_Micro_StudioPackage));
+        host.OpenSketch(sketch);
+        return host;
+    }
+
+    static string WaitForPane(Host host, string pane, string text)
+    {
+        for (int i = 0; i < 100 && !host.Dte.Panes.Text(pane).Contains(text); i++) Thread.Sleep(100);
+        return host.Dte.Panes.Text(pane);
+    }
+
+    [Fact]
+    public void OpeningASketchStartsTheEngineBehindTheLicence()
+    {
+        var host = started.Value;
+        Assert.NotNull(Helper.AddInApp);
+        Assert.Same(host.Package, Helper.VSPackage);
+        // The licence stand-in refuses, so the first start asks for a licence instead of enabling the tools.
+        Assert.False(Helper.AddInApp.DebugToolEnabled);
+        Assert.Contains("Please start a trial", WaitForPane(host, "Micro Build", "Please start a trial"));
+        // Settings go to the IDE's settings store.
+        Assert.IsType<VsSettingsStore>(Settings.Current);
+        Settings.Current.SetString("examples.folder", "/tmp/examples");
+        Assert.Equal("/tmp/examples", new VsSettingsStore(host.Shell, "VisualMicro").GetString("examples.folder"));
+    }
+
+    [Fact]
+    public void AMenuCommandOpensItsToolWindow()
+    {
+        var host = started.Value;
+        Assert.Equal(0, host.Exec("ToolsPlatformExplorer"));
+        var frame = host.UiShell.Frames.Single(f => f.Tool is MicroPlatformExplorer);
+        Assert.True(host.Shell.Invoke(() => frame.Form.Visible));
+    }
+
+    [Fact]
+    public void CommandsOutsideTheTableAreRefused()
+    {
+        var host = started.Value;
+        var target = (IOleCommandTarget)host.Package;
+        var set = new Guid("301e87df-4b93-4c75-9387-f1e86d69c556");
+        Assert.Equal(OLECMDERR_E_NOTSUPPORTED, host.Shell.Invoke(() => target.Exec(ref set, 0x7FFF, 0, IntPtr.Zero, IntPtr.Zero)));
+        var other = Guid.NewGuid();
+        var cmds = new[] { new OLECMD { cmdID = 0x1458 } };
+        Assert.Equal(OLECMDERR_E_UNKNOWNGROUP, host.Shell.Invoke(() => target.QueryStatus(ref other, 1, cmds, IntPtr.Zero)));
+    }
+
+    [Fact]
+    public void AFailedDebugLaunchKillsTheChildDebugProcesses()
+    {
+        started.Value.Shell.Invoke(() => { });
+        var child = Process.Start(new ProcessStartInfo("sleep", "30") { UseShellExecute = false });
+        var provider = new VisualMicroDebuggerLaunchProvider(new ConfiguredProject(new UnconfiguredProject("/tmp/Blink.vcxproj"), null));
+        // The stand-in shell has no debugger, so the launch faults.
+        var e = Assert.Throws<Exception>(() => provider.LaunchAsync(DebugLaunchOptions.None).GetAwaiter().GetResult());
+        Assert.Contains("child debug processes killed: sleep", e.Message);
+        Assert.True(child.WaitForExit(5000));
+    }
+}
