@@ -1,4 +1,5 @@
 using System;
+using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using DalleVio;
@@ -56,25 +57,68 @@ namespace Visual.Micro.Tests
             Assert.Contains(merged.dataSegments, s => s.Address == 0x7E00);
         }
 
-        [Fact]
-        public void UploadRunsTheBoardsAvrdudeRecipe()
+        /// <summary>
+        /// Starts stubs/AvrBoard's stand-in Uno on a pty (Debian's avrdude 7.1 has no dry-run
+        /// programmer, so real avrdude talks to it); it writes the flash it is sent to a file.
+        /// </summary>
+        static Process Board(string flash, out string port)
         {
-            // avrdude 7.1 has no dry-run programmer: a script standing in for it records its
-            // arguments (board.txt overrides point tools.avrdude.cmd.path at it)
-            string name = "up" + Guid.NewGuid().ToString("N").Substring(0, 8);
-            string dir = BoardsTests.TempDir();
-            string fake = Path.Combine(dir, "avrdude");
-            File.WriteAllText(fake, "#!/bin/sh\necho \"$@\" >> \"$0.args\"\n");
-            System.Diagnostics.Process.Start("chmod", "+x " + fake).WaitForExit();
-            File.WriteAllText(Path.Combine(dir, "board.txt"), "tools.avrdude.cmd.path=" + fake + "\n");
+            string script = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/AvrBoard/avr-board.py");
+            var board = Process.Start(new ProcessStartInfo("python3", "\"" + script + "\" \"" + flash + "\"") { UseShellExecute = false, RedirectStandardOutput = true });
+            port = board.StandardOutput.ReadLine();
+            return board;
+        }
 
-            var b = Build(name, "void setup()\n{\n}\nvoid loop()\n{\n}\n", "builder.upload=true",
-                "builder.serial_port=/dev/ttyS0", "builder.board.board_txt_file=" + Path.Combine(dir, "board.txt"));
+        static void AssertFlashHolds(string flash, string hexFile)
+        {
+            var hex = new Memory();
+            Assert.Null(hex.ParseIntelHex(hexFile));
+            byte[] sent = File.ReadAllBytes(flash);
+            foreach (var segment in hex.dataSegments)
+                Assert.Equal(segment.Data, sent.Skip((int)segment.Address).Take(segment.Data.Length));
+        }
 
-            Assert.False(b.hasUploadError, string.Join("\n", b.BuilderMessageOutputCache));
-            string args = File.ReadAllText(fake + ".args");
-            Assert.Contains("-patmega328p -carduino -P/dev/ttyS0 -b115200", args);
-            Assert.Contains("-Uflash:w:" + Path.Combine(BuildFolder(name), name + ".ino.hex") + ":i", args);
+        [Fact]
+        public void UploadSendsTheBuildAndThenTheLastBuildToTheBoard()
+        {
+            string name = "up" + Guid.NewGuid().ToString("N").Substring(0, 8), ino = "void setup()\n{\n}\nvoid loop()\n{\n}\n";
+            string flash = Path.Combine(BoardsTests.TempDir(), "flash.bin"), hex = Path.Combine(BuildFolder(name), name + ".ino.hex");
+            var board = Board(flash, out string port);
+            try
+            {
+                var b = Build(name, ino, "builder.upload=true", "builder.serial_port=" + port);
+                Assert.False(b.hasUploadError, string.Join("\n", b.BuilderMessageOutputCache));
+                AssertFlashHolds(flash, hex);
+
+                File.Delete(flash);
+                b = Build(name, ino, "builder.build=false", "builder.upload=true", "builder.serial_port=" + port);
+                Assert.False(b.hasUploadError, string.Join("\n", b.BuilderMessageOutputCache));
+                AssertFlashHolds(flash, hex);
+            }
+            finally { board.Kill(); }
+        }
+
+        [Fact]
+        public void BurnBootloaderWritesFusesAndTheBootloaderThroughArduinoAsIsp()
+        {
+            // Debian's optiboot_atmega328.hex is 532 bytes long and runs past the end of flash
+            // (0x8000-0x8013), which avrdude refuses; the older 2K bootloader fits
+            string dir = BoardsTests.TempDir(), flash = Path.Combine(dir, "flash.bin");
+            File.WriteAllText(Path.Combine(dir, "board.txt"), "bootloader.file=atmega/ATmegaBOOT_168_atmega328.hex\n");
+            var board = Board(flash, out string port);
+            try
+            {
+                var b = Build("burn" + Guid.NewGuid().ToString("N").Substring(0, 8), "void setup()\n{\n}\nvoid loop()\n{\n}\n",
+                    "builder.build=false", "builder.burn_bootloader=true", "builder.programmer=arduinoasisp",
+                    "builder.serial_port=" + port, "builder.board.board_txt_file=" + Path.Combine(dir, "board.txt"));
+                string log = string.Join("\n", b.BuilderMessageOutputCache);
+
+                Assert.False(b.hasUploadError, log);
+                Assert.Contains("-Uhfuse:w:0xDE:m", log); // the uno's fuses, read back by avrdude:
+                Assert.Contains("1 byte of hfuse verified", log);
+                AssertFlashHolds(flash, "/usr/share/arduino/hardware/arduino/avr/bootloaders/atmega/ATmegaBOOT_168_atmega328.hex");
+            }
+            finally { board.Kill(); }
         }
 
         [Fact]

@@ -3,7 +3,10 @@ using System.Collections.Generic;
 using System.IO;
 using System.IO.Compression;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
 using System.Security.Cryptography;
+using System.Threading.Tasks;
 using Visual.Micro.ContentAPI.contributions.libraries;
 using Visual.Micro.ContentAPI.contributions.libraries.ui;
 using Visual.Micro.ContentAPI.contributions.packages;
@@ -11,7 +14,7 @@ using Xunit;
 
 namespace Visual.Micro.Tests
 {
-    /// <summary>Board manager: install and remove a platform from an index and an archive on disk.</summary>
+    /// <summary>Board and library manager: install and remove a platform and a library from an index and an archive.</summary>
     public class ManagerTests
     {
         static string Sha256(string file)
@@ -86,7 +89,16 @@ namespace Visual.Micro.Tests
             File.WriteAllText(Path.Combine(src, "Blinker.h"), "void blinker();\n");
             string zip = Path.Combine(tmp, "blinker.zip");
             ZipFile.CreateFromDirectory(Path.Combine(tmp, "src"), zip);
-            File.WriteAllText(Path.Combine(tmp, "library_index.json"), @"{""libraries"":[{""name"":""Blinker"",""version"":""1.0.0"",""author"":""A"",""maintainer"":""M"",""sentence"":""s"",""architectures"":[""*""],""types"":[""Contributed""],""url"":""" + new Uri(zip).AbsoluteUri + @""",""archiveFileName"":""blinker.zip"",""size"":" + new FileInfo(zip).Length + @",""checksum"":""SHA-256:" + Sha256(zip) + @"""}]}");
+            // the archive is served over http from this machine (the platform test's comes from a file)
+            var free = new TcpListener(IPAddress.Loopback, 0);
+            free.Start();
+            string url = "http://127.0.0.1:" + ((IPEndPoint)free.LocalEndpoint).Port + "/";
+            free.Stop();
+            var http = new HttpListener();
+            http.Prefixes.Add(url);
+            http.Start();
+            Task.Run(() => { var c = http.GetContext(); var bytes = File.ReadAllBytes(zip); c.Response.OutputStream.Write(bytes, 0, bytes.Length); c.Response.Close(); });
+            File.WriteAllText(Path.Combine(tmp, "library_index.json"), @"{""libraries"":[{""name"":""Blinker"",""version"":""1.0.0"",""author"":""A"",""maintainer"":""M"",""sentence"":""s"",""architectures"":[""*""],""types"":[""Contributed""],""url"":""" + url + @"blinker.zip"",""archiveFileName"":""blinker.zip"",""size"":" + new FileInfo(zip).Length + @",""checksum"":""SHA-256:" + Sha256(zip) + @"""}]}");
             var libs = Directory.CreateDirectory(Path.Combine(tmp, "sketchbook", "libraries"));
             var indexer = new LibrariesIndexer(BoardsTests.DebianArduino(tmp), new DirectoryInfo(tmp));
             indexer.parseIndex();
@@ -95,6 +107,7 @@ namespace Visual.Micro.Tests
             var lib = indexer.getIndex().find("Blinker", "1.0.0");
 
             Assert.Null(new LibraryInstaller(indexer).install(lib, null));
+            http.Stop();
             Assert.True(File.Exists(Path.Combine(libs.FullName, "Blinker", "Blinker.h")));
             Assert.True(lib.isInstalled());
 

@@ -21,6 +21,8 @@ namespace Visual.Micro.Tests
                 var manager = new PortDiscoveryManager();
                 var ports = manager.discovery();
                 manager.onShutdown();
+                // the WMI lookup of friendly names (Win32_PnPEntity) cannot run here: the plain serial discovery takes over
+                Assert.IsType<NotImplementedException>(manager.serialPortLookupError); // Mono's System.Management
                 Assert.Contains(link, ports.Keys);
                 Assert.Equal(link, ports[link].getLabel());
             }
