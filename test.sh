@@ -15,7 +15,8 @@ for proj in $(dotnet sln EmbeddedBoards.sln list | grep -E '^tests/.*\.Tests\.(c
   name=$(basename "${proj%.*}")
   dll="$(dirname "$proj")/bin/Debug/net48/$name.dll"
   if [ $# -gt 0 ] && [[ " $* " != *" $name "* ]]; then continue; fi
-  run() { xvfb-run -a mono "$runner" "$dll" -noshadow -parallel none -xml "$results/$name.xml" 2>&1 | tee "$results/$name.log"; }
+  # Each assembly gets an empty HOME of its own, so Mono's registry starts empty.
+  run() { HOME=$(mktemp -d) timeout -k 10 900 xvfb-run -a mono "$runner" "$dll" -noshadow -parallel none -xml "$results/$name.xml" 2>&1 | tee "$results/$name.log"; }
   # Mono can crash while unloading the test domain when WinForms finalizers run after the
   # tests have finished (no results are written then): such a run is made once more.
   run || { grep -q "Finalization of domain .* timed out" "$results/$name.log" && run; } || status=1

@@ -37,7 +37,7 @@ namespace VisualizationExamples
                 try
                 {
                     if (DebuggerObj != null)
-                        return DebuggerObj.SerialPort.ParentSerialViewer;
+                        return DebuggerObj.ParentSerialViewer.SerialPort;
                 }
                 catch { }
                 return null;

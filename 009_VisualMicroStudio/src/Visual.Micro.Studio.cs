@@ -219,7 +219,9 @@ namespace Visual.Micro.Studio
                     return dte2.Solution.SolutionBuild.ActiveConfiguration.Name;
                 });
                 DebugLauncherHelper debug = new DebugLauncherHelper();
-                debug.LaunchPrepareLocalDebugger(this, lBuildSettings, sSolutionConfiguration, Helper.AddInApp, Helper.AddInApp.StartupOrActiveProject);
+                // The launcher reads the sketch and these settings from the engine's builder
+                // (lBuildSettings is its board's preferences map).
+                debug.LaunchPrepareLocalDebugger(this, Helper.AddInApp.BuilderWrapper, sSolutionConfiguration, Helper.AddInApp, Helper.AddInApp.StartupOrActiveProject);
                 // These are static so that the debug launcher can read them after this call
                 // returns.
                 Visual_Micro_StudioPackage.MILauncherProperties = debug.MILauncherProperties;

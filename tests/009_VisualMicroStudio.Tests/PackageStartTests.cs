@@ -4,6 +4,7 @@ using System.IO;
 using System.Linq;
 using System.Threading;
 using Microsoft.VisualStudio.OLE.Interop;
+using Microsoft.VisualStudio.Shell.Interop;
 using Microsoft.VisualStudio.ProjectSystem;
 using Microsoft.VisualStudio.ProjectSystem.Debug;
 using Microsoft.Win32;
@@ -12,6 +13,7 @@ using Visual.Micro.Settings.VS;
 using Visual.Micro.Studio;
 using Visual.Micro.Visual.Studio.Arduino;
 using VisualStudio.StandIn;
+using System.Windows.Forms;
 using Xunit;
 
 // The package is loaded once per process, as Visual Studio does; the tests share that start.
@@ -32,6 +34,13 @@ public class PackageStartTests
         File.WriteAllText(Path.Combine(sketch, "Blink.ino"), "void setup() {}\nvoid loop() {}\n");
         var host = new Host(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "VisualMicroStudio.vsct"));
         host.Load(typeof(Visual_Micro_StudioPackage));
+        // A first start opens the add-in's IDE-locations dialog; the user closes it.
+        new Thread(() =>
+        {
+            for (int i = 0; i < 600; i++, Thread.Sleep(100))
+                foreach (Form form in Application.OpenForms.Cast<Form>().ToList())
+                    if (form.Text == "Configure IDE Locations") { form.BeginInvoke((Action)form.Close); return; }
+        }) { IsBackground = true }.Start();
         host.OpenSketch(sketch);
         return host;
     }
@@ -81,12 +90,19 @@ public class PackageStartTests
     [Fact]
     public void AFailedDebugLaunchKillsTheChildDebugProcesses()
     {
-        started.Value.Shell.Invoke(() => { });
+        var shell = started.Value.Shell;
+        shell.Invoke(() => { });
         var child = Process.Start(new ProcessStartInfo("sleep", "30") { UseShellExecute = false });
         var provider = new VisualMicroDebuggerLaunchProvider(new ConfiguredProject(new UnconfiguredProject("/tmp/Blink.vcxproj"), null));
-        // The stand-in shell has no debugger, so the launch faults.
-        var e = Assert.Throws<Exception>(() => provider.LaunchAsync(DebugLaunchOptions.None).GetAwaiter().GetResult());
-        Assert.Contains("child debug processes killed: sleep", e.Message);
-        Assert.True(child.WaitForExit(5000));
+        // Without the shell's debugger the launch faults.
+        var debugger = shell.GetService(typeof(SVsShellDebugger));
+        shell.Add(typeof(SVsShellDebugger), null);
+        try
+        {
+            var e = Assert.Throws<Exception>(() => provider.LaunchAsync(DebugLaunchOptions.None).GetAwaiter().GetResult());
+            Assert.Contains("child debug processes killed: sleep", e.Message);
+            Assert.True(child.WaitForExit(5000));
+        }
+        finally { shell.Add(typeof(SVsShellDebugger), debugger); }
     }
 }

@@ -15,7 +15,7 @@ using IOleServiceProvider = Microsoft.VisualStudio.OLE.Interop.IServiceProvider;
 
 namespace VisualStudio.StandIn
 {
-    public sealed class Dte
+    public sealed partial class Dte
     {
         readonly Shell shell;
         public DTE2 Object { get; }
@@ -25,6 +25,8 @@ namespace VisualStudio.StandIn
         public OutputPanes Panes { get; } = new OutputPanes();
         public ShutdownEvents Shutdown { get; } = new ShutdownEvents();
         public ExtenderProviders Extenders { get; } = new ExtenderProviders();
+        /// <summary>A Visual Studio command run by name (DTE.ExecuteCommand); the host answers those it has.</summary>
+        public event Action<string, string> Executed;
 
         public Dte(Shell shell, CommandTable commands)
         {
@@ -48,21 +50,25 @@ namespace VisualStudio.StandIn
             public EnvDTE.Windows Windows => Proxy.Of<Windows2>(new WindowsModel(dte));
             public Events Events => Proxy.Of<Events2>(new EventsModel(dte));
             public ObjectExtenders ObjectExtenders => Proxy.Of<ObjectExtenders>(dte.Extenders);
+            public EnvDTE.Debugger Debugger => Proxy.Of<Debugger2>(dte.Debugger);
+            // The host shows no main window: dialogs owned by it get no owner window (handle 0).
+            public Window MainWindow => Proxy.Of<Window>(new MainWindowModel());
+            public void ExecuteCommand(string name, string args) => dte.Executed?.Invoke(name, args);
             public int QueryService(ref Guid sid, ref Guid riid, out IntPtr ppv) => ((IOleServiceProvider)dte.shell).QueryService(ref sid, ref riid, out ppv);
         }
 
-        public sealed class SolutionModel
+        public sealed partial class SolutionModel
         {
             public List<string> ProjectFiles { get; } = new List<string>();
             public string FullName { get; set; } = "";
             public bool IsOpen => FullName != "" || ProjectFiles.Count > 0;
             public Projects Projects => Proxy.Of<Projects>(new ListModel<Project>(ProjectFiles.Select(f => Proxy.Of<Project>(new ProjectModel(f))).ToList()), typeof(IEnumerable));
-            public SolutionBuild SolutionBuild => Proxy.Of<SolutionBuild2>(new BuildModel());
+            public SolutionBuild SolutionBuild => Proxy.Of<SolutionBuild2>(new BuildModel(this));
             public int Count => ProjectFiles.Count;
             public IEnumerator GetEnumerator() => Projects.GetEnumerator();
         }
 
-        public sealed class ProjectModel
+        public sealed partial class ProjectModel
         {
             public ProjectModel(string file) { FullName = file; }
             public string FullName { get; }
@@ -70,8 +76,14 @@ namespace VisualStudio.StandIn
             public string Name => Path.GetFileNameWithoutExtension(FullName);
         }
 
+        public sealed class MainWindowModel { public IntPtr HWnd => IntPtr.Zero; }
+
         public sealed class BuildModel
         {
+            readonly SolutionModel solution;
+            public BuildModel(SolutionModel solution) { this.solution = solution; }
+            // The solution's first project starts (F5) unless another is chosen, by its unique name.
+            public object StartupProjects => solution.ProjectFiles.Count == 0 ? null : new object[] { solution.ProjectFiles[0] };
             public SolutionConfiguration ActiveConfiguration => Proxy.Of<SolutionConfiguration2>(new ConfigurationModel());
         }
 
@@ -82,7 +94,8 @@ namespace VisualStudio.StandIn
             readonly List<T> items;
             public ListModel(List<T> items) { this.items = items; }
             public int Count => items.Count;
-            public T Item(object index) => index is int i ? items[i - 1] : throw new ArgumentException("No item " + index);
+            public T Item(object index) => index is int i ? items[i - 1]
+                : items.FirstOrDefault(x => index is string s && (x as Project)?.UniqueName == s) ?? throw new ArgumentException("No item " + index);
             public IEnumerator GetEnumerator() => items.GetEnumerator();
         }
 
@@ -119,6 +132,7 @@ namespace VisualStudio.StandIn
             readonly Dte dte;
             public EventsModel(Dte dte) { this.dte = dte; }
             public DTEEvents DTEEvents => Proxy.Of<DTEEvents>(dte.Shutdown, typeof(_dispDTEEvents_Event));
+            public CommandEvents CommandEvents => Proxy.Of<CommandEvents>(dte.CommandEvents, typeof(_dispCommandEvents_Event));
         }
 
         sealed class WindowsModel
@@ -127,6 +141,9 @@ namespace VisualStudio.StandIn
             public WindowsModel(Dte dte) { this.dte = dte; }
             public Window Item(object index)
             {
+                // Solution Explorer: its hierarchy has no nodes here.
+                if (Constants.vsWindowKindSolutionExplorer.Equals(index as string, StringComparison.OrdinalIgnoreCase))
+                    return Proxy.Of<Window2>(new { Caption = "Solution Explorer", Object = (object)Proxy.Of<UIHierarchy>(null) });
                 if (!Constants.vsWindowKindOutput.Equals(index as string, StringComparison.OrdinalIgnoreCase))
                     throw new ArgumentException("No window " + index);
                 return Proxy.Of<Window2>(new OutputWindowModel(dte));
@@ -189,7 +206,8 @@ namespace VisualStudio.StandIn
         {
             public Guid Guid; public int ID; public string Name;
             public int ListID; // a combo's item-list command (idCommandList), 0 for a button
-            public string FullName => "VisualMicro." + Name;
+            public bool Ide; // one of the IDE's own commands (Debugger.cs), named without the package's prefix
+            public string FullName => Ide ? Name : "VisualMicro." + Name;
         }
 
         public List<Entry> Entries { get; } = new List<Entry>();
@@ -217,6 +235,7 @@ namespace VisualStudio.StandIn
                     ListID = c.Attribute("idCommandList") == null ? 0 : ids[set + "/" + (string)c.Attribute("idCommandList")],
                 });
             }
+            Entries.AddRange(Dte.IdeCommands);
         }
 
         public Entry Find(string name) => Entries.FirstOrDefault(e => e.Name == name);

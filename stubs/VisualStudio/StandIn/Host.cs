@@ -4,8 +4,10 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Runtime.InteropServices;
 using EnvDTE;
+using Microsoft.VisualStudio.Shell;
 using Microsoft.VisualStudio.Shell.Interop;
 using IOleCommandTarget = Microsoft.VisualStudio.OLE.Interop.IOleCommandTarget;
 
@@ -16,6 +18,7 @@ namespace VisualStudio.StandIn
         public Shell Shell { get; }
         public Dte Dte { get; private set; }
         public UiShell UiShell { get; } = new UiShell();
+        public ShellDebugger Debugger { get; } = new ShellDebugger();
         public object Package { get; private set; }
         readonly List<IVsSolutionEvents> solutionSinks = new List<IVsSolutionEvents>();
 
@@ -25,12 +28,14 @@ namespace VisualStudio.StandIn
             Shell.Invoke(() =>
             {
                 Dte = new Dte(Shell, new CommandTable(vsctPath));
+                Dte.Executed += (name, args) => { if (name == "Tools.Options") ShowOptions(); };
                 Shell.Add(typeof(DTE), Dte.Object);
                 Shell.Add(typeof(SDTE), Dte.Object);
                 Shell.Add(typeof(SVsUIShell), Proxy.Of<IVsUIShell>(UiShell, typeof(IVsUIShell5)));
                 Shell.Add(typeof(SVsProfferCommands), Proxy.Of<IVsProfferCommands4>(new ProfferCommands(), typeof(IVsProfferCommands3)));
                 Shell.Add(typeof(SVsSolution), Proxy.Of<IVsSolution>(new SolutionService(this), typeof(IVsSolution2)));
-                Shell.Add(typeof(SVsSolutionBuildManager), Proxy.Of<IVsSolutionBuildManager2>(null));
+                Shell.Add(typeof(SVsSolutionBuildManager), Proxy.Of<IVsSolutionBuildManager2>(new SolutionBuildManager(this)));
+                Shell.Add(typeof(SVsShellDebugger), Proxy.Of<IVsDebugger4>(Debugger, typeof(IVsDebugger)));
                 Shell.Add(typeof(EnvDTE.IVsExtensibility), Proxy.Of<EnvDTE.IVsExtensibility>(null));
                 Shell.Add(typeof(SLocalRegistry), Proxy.Of<ILocalRegistry4>(new LocalRegistry()));
             });
@@ -52,6 +57,26 @@ namespace VisualStudio.StandIn
             foreach (var sink in solutionSinks.ToArray()) sink.OnAfterOpenSolution(null, 0);
         });
 
+        /// <summary>
+        /// Tools > Options: the package's option pages (ProvideOptionPage) in a property grid; OK applies
+        /// them as the options dialog does (the page's apply handler), Cancel leaves them.
+        /// </summary>
+        public void ShowOptions() => Shell.Invoke(() =>
+        {
+            var pages = Package.GetType().GetCustomAttributes(typeof(ProvideOptionPageAttribute), true).Cast<ProvideOptionPageAttribute>()
+                .Select(a => { ((IVsPackage)Package).GetAutomationObject(a.CategoryName + "." + a.PageName, out var page); return page; }).OfType<DialogPage>().ToList();
+            using (var form = new System.Windows.Forms.Form { Text = "Options", Width = 700, Height = 600 })
+            {
+                var grid = new System.Windows.Forms.PropertyGrid { Dock = System.Windows.Forms.DockStyle.Fill, SelectedObjects = pages.ToArray() };
+                var ok = new System.Windows.Forms.Button { Text = "OK", Dock = System.Windows.Forms.DockStyle.Bottom, DialogResult = System.Windows.Forms.DialogResult.OK };
+                var cancel = new System.Windows.Forms.Button { Text = "Cancel", Dock = System.Windows.Forms.DockStyle.Bottom, DialogResult = System.Windows.Forms.DialogResult.Cancel };
+                form.Controls.AddRange(new System.Windows.Forms.Control[] { grid, ok, cancel });
+                if (form.ShowDialog() != System.Windows.Forms.DialogResult.OK) return;
+                var apply = typeof(DialogPage).GetMethod("OnApply", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance);
+                foreach (var page in pages) apply.Invoke(page, new[] { Activator.CreateInstance(apply.GetParameters()[0].ParameterType, true) });
+            }
+        });
+
         /// <summary>Runs a command of the command table as a menu click does: the shell calls the package's Exec.</summary>
         public int Exec(string commandName) => Shell.Invoke(() =>
         {
@@ -60,6 +85,11 @@ namespace VisualStudio.StandIn
             var guid = entry.Guid;
             return ((IOleCommandTarget)Package).Exec(ref guid, (uint)entry.ID, 0, IntPtr.Zero, IntPtr.Zero);
         });
+
+        /// <summary>Runs one of the IDE's own commands (F5 is Debug.Start) as the IDE does: its
+        /// CommandEvents.BeforeExecute goes first; true when a handler took the command over.</summary>
+        public bool ExecIde(string commandName) => Shell.Invoke(() =>
+            Dte.CommandEvents.Raise(Dte.Commands.Find(commandName) ?? throw new ArgumentException("No command " + commandName)));
 
         /// <summary>Drives a toolbar combo as the shell does: with a value, the user picks that item
         /// (the VARIANT goes in by pvaIn); with none, the shell asks for the shown text, or, with
@@ -130,7 +160,14 @@ namespace VisualStudio.StandIn
                 host.solutionSinks.RemoveAll(s => s == null);
                 return 0;
             }
-            public int OpenSolutionFile(uint options, string file) { host.OpenSketch(Path.GetDirectoryName(file)); return 0; }
+            /// <summary>A .sln on disk opens with the projects it lists; a folder's sketch otherwise.</summary>
+            public int OpenSolutionFile(uint options, string file)
+            {
+                if (!File.Exists(file)) { host.OpenSketch(Path.GetDirectoryName(file)); return 0; }
+                host.Dte.Solution.Open(file);
+                foreach (var sink in host.solutionSinks.ToArray()) sink.OnAfterOpenSolution(null, 0);
+                return 0;
+            }
         }
 
         /// <summary>No command bars are made here, so none is found.</summary>

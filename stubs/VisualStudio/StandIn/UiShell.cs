@@ -7,6 +7,15 @@ using Microsoft.VisualStudio.Shell.Interop;
 
 namespace VisualStudio.StandIn
 {
+    /// <summary>The tool window's members the engine calls late-bound, beside IVsWindowFrame.</summary>
+    public interface IToolWindow
+    {
+        string Title { get; set; }
+        string Caption { get; set; }
+        bool Visible { get; set; }
+        void Activate();
+    }
+
     public sealed class UiShell
     {
         public List<Frame> Frames { get; } = new List<Frame>();
@@ -24,6 +33,8 @@ namespace VisualStudio.StandIn
         public int UpdateCommandUI(int immediateUpdate) => 0;
         public int GetDialogOwnerHwnd(out IntPtr hwnd) { hwnd = IntPtr.Zero; return 0; }
         public int SetWaitCursor() => 0;
+        // The environment's theme (VSColorTheme, IVsUIShell5): a light theme, opaque (0xAABBGGRR): text black, the rest light gray.
+        public uint GetThemedColor(ref Guid colorCategory, string colorName, uint colorType) => colorName.Contains("Text") ? 0xFF000000u : 0xFFF0F0F0u;
 
         public sealed class Frame
         {
@@ -33,17 +44,22 @@ namespace VisualStudio.StandIn
             {
                 Caption = caption;
                 Tool = tool;
-                Object = Proxy.Of<IVsWindowFrame>(this);
+                Object = Proxy.Of<IVsWindowFrame>(this, typeof(IToolWindow));
             }
             public IVsWindowFrame Object { get; }
-            public string Caption { get; private set; }
+            public string Caption { get => caption; set { caption = value; if (form != null) form.Text = value; } }
+            string caption;
+            // What the engine reads and sets on a tool window besides IVsWindowFrame (late-bound).
+            public string Title { get => Caption; set => Caption = value; }
+            public bool Visible { get => IsVisible() == 0; set { if (value) Show(); else Hide(); } }
+            public void Activate() => Show();
             public object Tool { get; }
             public Form Form => form;
 
             public int SetProperty(int propid, object value)
             {
                 properties[propid] = value;
-                if (propid == (int)__VSFPROPID.VSFPROPID_Caption && form != null) form.Text = Caption = (string)value;
+                if (propid == (int)__VSFPROPID.VSFPROPID_Caption) Caption = (string)value;
                 return 0;
             }
 

@@ -78,7 +78,9 @@ namespace Visual.Micro.ConsolePortUtils
 		public override StopBits StopBits { get { return port.StopBits; } set { port.StopBits = value; } }
 		public override bool DtrEnable { get { return port.DtrEnable; } set { port.DtrEnable = value; } }
 		public override bool RtsEnable { get { return port.RtsEnable; } set { port.RtsEnable = value; } }
-		public override bool DiscardNull { get { return port.DiscardNull; } set { port.DiscardNull = value; } }
+		// Mono's SerialPort does not implement DiscardNull; the setting is then kept here only.
+		public override bool DiscardNull { get { return discardNull; } set { discardNull = value; try { port.DiscardNull = value; } catch (NotImplementedException) { } } }
+		bool discardNull;
 		public override int ReadTimeout { get { return port.ReadTimeout; } set { port.ReadTimeout = value; } }
 		public override int WriteTimeout { get { return port.WriteTimeout; } set { port.WriteTimeout = value; } }
 		public override int ReadBufferSize { get { return port.ReadBufferSize; } set { port.ReadBufferSize = value; } }

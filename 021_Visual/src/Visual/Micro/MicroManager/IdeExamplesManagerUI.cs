@@ -188,7 +188,7 @@ namespace Visual.Micro.MicroManager
 			//start scanning examples - spit on lib subfolder level
 			foreach (DirectoryInfo library in PackagesRootInfo.GetDirectories())
 			{
-				DirectoryInfo libraryRootInfo = new DirectoryInfo(Path.Combine(library.FullName, "Examples"));
+				DirectoryInfo libraryRootInfo = new DirectoryInfo(Path.Combine(library.FullName, "examples"));
 				if (!libraryRootInfo.Exists)
 				{
 					continue; // library hase no example subfolder

@@ -87,7 +87,7 @@ namespace Visual.Micro.ContentAPI.contributions.libraries
     private void scanInstalledLibraries(DirectoryInfo folder, bool isSketchbook)
     {
 
-      DirectoryInfo[] files = folder.GetDirectories();
+      DirectoryInfo[] files = Directory.Exists(folder.FullName) ? folder.GetDirectories() : null;
       if (files == null)
         return;
 

@@ -1,0 +1,412 @@
+Imports System.IO
+Imports System.Linq
+Imports System.Threading
+Imports System.Windows.Forms
+Imports VisualStudio.StandIn
+Imports Visual.Micro.ProgramConfiguration
+Imports Visual.Micro.Visual.Studio.Arduino
+
+''' <summary>
+''' The serial debugger (A12), its visualizations (A13) and the GDB launch (A14), started as the
+''' user starts them: the host loads the package, opens a sketch and runs the debug commands.
+''' </summary>
+Public Class AddinDebuggerTests
+    Inherits OptionsTestBase
+
+    Private ReadOnly _root As String = Path.Combine(Path.GetTempPath(), "vm-dbg-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _sketchDir As String
+    Private ReadOnly _ino As String
+    Private ReadOnly _host As Host
+    Private _board As Process
+    Private _port As String
+    ''' <summary>The message boxes and dialogs the add-in showed, closed as a user would close them.</summary>
+    Private ReadOnly _messages As New List(Of String)
+    Private _dialogs As System.Windows.Forms.Timer
+
+    Public Sub New()
+        _sketchDir = Path.Combine(_root, "Blink")
+        _ino = Path.Combine(_sketchDir, "Blink.ino")
+        Directory.CreateDirectory(_sketchDir)
+        File.WriteAllLines(_ino, {"int x;", "void setup() {}", "void loop() { x++; }"})
+        File.WriteAllText(Path.Combine(_sketchDir, "Blink.vcxproj"), "<Project/>")
+        ' The IDE folder the user set on the options page: Debian's IDE tree.
+        Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(OptionsKey & "\Locations")
+            key.SetValue("Arduino Application", "/usr/share/arduino")
+        End Using
+        Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(OptionsKey & "\General")
+            key.SetValue("Application Name", "arduino16x")
+        End Using
+        Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(OptionsKey & "\User Interface")
+            key.SetValue("Has Run Once 3", "True")
+        End Using
+        ' A new engine for this host, as in a new Visual Studio process: the package keeps its helper in a static.
+        Helper.AddInApp = Nothing
+        Helper.McuApiLoaded = False
+        Global.Visual.Micro.TorneZaAPI.SketchBase.IsShuttingDown = False
+        GetType(Global.Visual.Micro.Studio.Visual_Micro_StudioPackage).GetField("hp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        _host = New Host(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "VisualMicroStudio.vsct"))
+        _host.Shell.Invoke(Sub() CloseDialogs())
+        _host.Load(GetType(Global.Visual.Micro.Studio.Visual_Micro_StudioPackage))
+        _host.OpenSketch(_sketchDir)
+    End Sub
+
+    ''' <summary>A timer of the shell's thread (it ticks inside a message box's own loop too).</summary>
+    Private Sub CloseDialogs()
+        _dialogs = New System.Windows.Forms.Timer With {.Interval = 100}
+        AddHandler _dialogs.Tick,
+            Sub()
+                For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Modal).ToList()
+                    Dim text = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                    SyncLock _messages
+                        _messages.Add(If(text Is Nothing, f.Text, CStr(text.GetValue(f))))
+                    End SyncLock
+                    f.Close()
+                Next
+            End Sub
+        _dialogs.Start()
+    End Sub
+
+    Public Overrides Sub Dispose()
+        Try
+            _host.Shell.Invoke(Sub() _dialogs.Dispose())
+            _host.Close()
+        Catch
+        End Try
+        Global.Visual.Micro.TorneZaAPI.SketchBase.discoveredPorts = Nothing
+        If _board IsNot Nothing Then
+            _board.Kill()
+            _board.WaitForExit()
+            File.Delete(_port)
+        End If
+        MyBase.Dispose()
+        Directory.Delete(_root, True)
+    End Sub
+
+    ''' <summary>
+    ''' What the debug build leaves for the serial debugger (it runs behind the licence check):
+    ''' the editor's breakpoint x={x} in the sketch's upload settings, debugging on the given port,
+    ''' the analog pin reports on.
+    ''' </summary>
+    Private Sub WriteDebugBuildSettings(port As String, Optional report As String = "AutoReportAnalogPins")
+        _host.Dte.Debugger.Set(_ino, 3, "x={x}")
+        Dim ps As New ProgramSettings(_ino, "Upload")
+        _host.Shell.Invoke(Sub() AddInSketchDebugInfo.GetSketchBreakPoints(_host.Dte.Object, ps, Helper.AddInApp.StartupOrActiveProject))
+        ps.SetCompileProperty("IncludeDebug", "1")
+        ps.SetDebugProperty("LocalPort", port)
+        ps.SetDebugProperty("LocalPortSpeed", "115200")
+        ps.SetDebugProperty(report, "1")
+        ps.Save()
+    End Sub
+
+    ''' <summary>A socat pty pair stands in for the board: the add-in opens one end, the test writes the board's lines into the other.</summary>
+    Private Function BoardBehindPort() As String
+        _port = "/dev/ttyUSB" & New Random().Next(100, 999)
+        Dim boardEnd = Path.Combine(_root, "board")
+        _board = Process.Start(New ProcessStartInfo("socat", "pty,raw,echo=0,link=" & _port & " pty,raw,echo=0,link=" & boardEnd) With {.UseShellExecute = False})
+        For i = 1 To 50
+            If File.Exists(_port) AndAlso File.Exists(boardEnd) Then Exit For
+            Thread.Sleep(100)
+        Next
+        Return boardEnd
+    End Function
+
+    Private Sub Send(boardEnd As String, ParamArray lines As String())
+        Using w As New StreamWriter(New FileStream(boardEnd, FileMode.Open, FileAccess.Write, FileShare.ReadWrite))
+            For Each l In lines
+                w.Write(l & vbLf)
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>Lets the shell run what the add-in queued until the condition holds or 10 s pass.</summary>
+    Private Function WaitFor(condition As Func(Of Boolean)) As Boolean
+        For i = 1 To 200
+            If _host.Shell.Invoke(Function()
+                                      Application.DoEvents()
+                                      Return condition()
+                                  End Function) Then Return True
+            Thread.Sleep(50)
+        Next
+        Return False
+    End Function
+
+    ''' <summary>What the windows, message boxes and serial monitors showed, for a failing assertion.</summary>
+    Private Function Seen() As String
+        Return _host.Shell.Invoke(Function() String.Join(", ", _host.UiShell.Frames.Select(Function(f) f.Caption)) & " / " & String.Join(" / ", _messages) & " / " &
+            String.Join(" / ", _host.UiShell.Frames.Select(Function(f) TryCast(f.Tool, Control)).Where(Function(c) c IsNot Nothing).SelectMany(Function(c) c.Controls.Find("txtSerialData", True)).Select(Function(t) t.Text)))
+    End Function
+
+    ''' <summary>
+    ''' The serial debugger as the monitor starts it when the board's port opens after a debug
+    ''' build: the add-in opens the monitor on the board's port (discovery handed it the pty's
+    ''' console) and the listener starts its debug session.
+    ''' </summary>
+    Private Function StartSerialDebugger(Optional report As String = "AutoReportAnalogPins") As String
+        Dim boardEnd = BoardBehindPort()
+        WriteDebugBuildSettings(_port, report)
+        Global.Visual.Micro.TorneZaAPI.SketchBase.discoveredPorts = New Dictionary(Of String, Global.Visual.Micro.Utils.BoardPort) From {
+            {_port, New Global.Visual.Micro.Utils.BoardPort With {.MCUPluginDiscoverer = New PtyDiscovery With {.consoleType = GetType(PtyConsolePort)}}}}
+        _host.Shell.Invoke(Sub() Helper.AddInApp.ShowSerialToolWindow(_port, "115200"))
+        Assert.True(WaitFor(Function() Helper.AddInApp.ActiveDebugListener IsNot Nothing), Seen())
+        Return boardEnd
+    End Function
+
+    Private Function Window(Of T)() As T
+        Return _host.Shell.Invoke(Function() _host.UiShell.Frames.Select(Function(f) f.Tool).OfType(Of T)().LastOrDefault())
+    End Function
+
+    ''' <summary>The control as the screen shows it.</summary>
+    Private Function Snapshot(control As Control) As Drawing.Bitmap
+        Return _host.Shell.Invoke(
+            Function()
+                control.FindForm().Activate()
+                control.Refresh()
+                Application.DoEvents()
+                Dim image As New Drawing.Bitmap(control.Width, control.Height)
+                Using g = Drawing.Graphics.FromImage(image)
+                    g.CopyFromScreen(control.PointToScreen(Drawing.Point.Empty), Drawing.Point.Empty, control.Size)
+                End Using
+                Return image
+            End Function)
+    End Function
+
+    Private Shared Function SameImage(a As Drawing.Bitmap, b As Drawing.Bitmap) As Boolean
+        For x = 0 To a.Width - 1
+            For y = 0 To a.Height - 1
+                If a.GetPixel(x, y) <> b.GetPixel(x, y) Then Return False
+            Next
+        Next
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' F5 on the sketch: the add-in takes the IDE's Debug.Start over for the debug build and upload,
+    ''' and its licence check stops an unlicensed user there (the licence stand-in refuses): no build,
+    ''' no upload, no debug session; the build pane says why.
+    ''' </summary>
+    <Fact>
+    Public Sub A12_F5_Stops_At_The_Licence_Check_Before_The_Debug_Build()
+        _host.Dte.Debugger.Set(_ino, 3, "x={x}")
+
+        Assert.True(_host.ExecIde("Debug.Start"))
+
+        Assert.True(WaitFor(Function() _host.Dte.Panes.Text("Micro Build").Contains("License has expired, or is not valid")))
+        Assert.Null(Helper.AddInApp.ActiveDebugListener)
+        Assert.False(File.Exists(Path.Combine(_sketchDir, "__vm", "Upload.vmps.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub A12_The_Serial_Debugger_Shows_The_Boards_Breakpoint_Values_In_The_Variables_Window()
+        Dim boardEnd = StartSerialDebugger()
+
+        Send(boardEnd, "VMDPV_1|1_VMDPV", "VMDPE_1:0:10000|42_VMDPE")
+
+        Dim variables = Window(Of MicroDebugVariablesWindow)()
+        Assert.True(variables IsNot Nothing, Seen())
+        Dim grid = variables.Controls.Find("VariablesList", True).OfType(Of DataGridView)().Single()
+        Assert.True(WaitFor(Function() grid.Rows.Cast(Of DataGridViewRow)().Any(Function(r) "42".Equals(r.Cells(1).Value))))
+    End Sub
+
+    ''' <summary>
+    ''' The analog pins visualization (MicroExtension.xml beside the add-in) opens as a debugger tool
+    ''' window when the session starts and draws the board's automatic analog report.
+    ''' </summary>
+    <Fact>
+    Public Sub A13_The_Analog_Pins_Visualization_Opens_With_The_Debugger_And_Draws_The_Boards_Report()
+        Dim boardEnd = StartSerialDebugger()
+        Dim graph = Window(Of Global.Visual.Micro.Debugger.Extensions.MicroDebugDataVisualizationControlBase)()
+        Assert.True(graph IsNot Nothing AndAlso graph.GetType().Name = "AnalogGraphWindow", Seen())
+        Dim waiting = Snapshot(graph)
+
+        Send(boardEnd, "VMDPR_||100:1023:800|_VMDPR", "VMDPR_||300:900:600|_VMDPR")
+
+        Assert.True(WaitFor(Function() Not SameImage(waiting, Snapshot(graph))))
+    End Sub
+
+    ''' <summary>
+    ''' The GDB launch after a debug upload (behind the licence check of F5): the engine's builder
+    ''' for the sketch, on a board whose debug tool is an external MI debugger with the project's
+    ''' debugger_launch.json; the package writes the launch settings, points the project's debugger
+    ''' at its launch provider, and the provider hands the MI engine its target.
+    ''' </summary>
+    <Fact>
+    Public Sub A14_The_Gdb_Launch_Hands_The_Projects_Launch_Settings_To_The_Debugger()
+        Dim user = Path.Combine(_sketchDir, "Blink.vcxproj.user")
+        File.WriteAllText(user, "<Project><PropertyGroup><DebuggerFlavor>WindowsLocalDebugger</DebuggerFlavor></PropertyGroup></Project>")
+        File.WriteAllText(Path.Combine(_sketchDir, "debugger_launch.json"), "{""MIMode"": ""gdb"", ""miDebuggerPath"": ""/usr/bin/avr-gdb"", ""miDebuggerServerAddress"": ""localhost:1234""}")
+
+        _host.Shell.Invoke(
+            Sub()
+                Dim app = Helper.AddInApp
+                app.BuilderWrapper = app.BuilderWrapperCreate(app.StartupOrActiveProject)
+                Dim board = app.BuilderWrapper.getBoardPreferences()
+                board.put("debug.tool", "dbg_external")
+                Helper.VSPackage.LaunchLocalDebugger(board)
+            End Sub)
+
+        Dim target = _host.Debugger.Launched.Single()
+        Assert.Equal(New Guid("ea6637c6-17df-45b5-a183-0951c54243bc"), target.guidLaunchDebugEngine)
+        Assert.Contains("localhost:1234", target.bstrOptions)
+        Assert.Contains("VisualMicroDebugger", File.ReadAllText(user))
+    End Sub
+
+    ''' <summary>While the IDE's own debugger is in a break, F5 continues it: the add-in leaves the command to the IDE.</summary>
+    <Fact>
+    Public Sub F5_In_A_Break_Of_The_Ides_Debugger_Is_Left_To_The_Ide()
+        _host.Dte.Debugger.CurrentMode = EnvDTE.dbgDebugMode.dbgBreakMode
+
+        Assert.False(_host.ExecIde("Debug.Start"))
+        Assert.DoesNotContain("License has expired", _host.Dte.Panes.Text("Micro Build"))
+    End Sub
+
+    ''' <summary>The monitor does not open the board's port while the IDE's debugger is in a break, so no debug session starts.</summary>
+    <Fact>
+    Public Sub The_Serial_Debugger_Does_Not_Start_While_The_Ides_Debugger_Is_In_A_Break()
+        _host.Dte.Debugger.CurrentMode = EnvDTE.dbgDebugMode.dbgBreakMode
+        BoardBehindPort()
+        WriteDebugBuildSettings(_port)
+
+        _host.Shell.Invoke(Sub() Helper.AddInApp.ShowSerialToolWindow(_port, "115200"))
+
+        Assert.True(WaitFor(Function() Seen().Contains("Ensure debugger is not in break mode")), Seen())
+        Assert.Null(Helper.AddInApp.ActiveDebugListener)
+    End Sub
+
+    ''' <summary>A click on a pin of the digital pins visualization (003) sends the board the toggle through the debugger's port.</summary>
+    <Fact>
+    Public Sub A13_A_Click_On_A_Pin_Of_The_Digital_Pins_Visualization_Toggles_It_On_The_Board()
+        Dim boardEnd = StartSerialDebugger("AutoReportDigitalPins")
+        Dim pins = Window(Of Global.Visual.Micro.Debugger.Extensions.MicroDebugDataVisualizationControlBase)()
+        Assert.True(pins IsNot Nothing AndAlso pins.GetType().Name = "DigitalPinsControl", Seen())
+        Dim board As New PtyConsolePort(boardEnd)
+        board.Open()
+        Dim received = ""
+        Dim waiting = Snapshot(pins)
+        Send(boardEnd, "VMDPR_|0:1:0:1||_VMDPR")
+        Assert.True(WaitFor(Function() Not SameImage(waiting, Snapshot(pins))))
+
+        ' The user clicks the first pin's tile (drawn off).
+        _host.Shell.Invoke(
+            Sub()
+                Cursor.Position = pins.PointToScreen(New Drawing.Point(7, 7))
+                GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(pins, {EventArgs.Empty})
+            End Sub)
+
+        Assert.True(WaitFor(Function()
+                                received &= board.ReadExisting()
+                                Return received.Contains("d0:1")
+                            End Function), received)
+        board.Close()
+    End Sub
+
+End Class
+
+''' <summary>Stand-in for a port discovery plug-in that found the board on a pty.</summary>
+Public Class PtyDiscovery
+    Inherits Global.Visual.Micro.MCUCommHelpers.MCUDiscoveryBase
+End Class
+
+''' <summary>
+''' Stand-in for the board's console plug-in: the pty read and written as a file. Mono's SerialPort
+''' cannot open a pty (it sets the DTR line, and a pty has no modem lines on this kernel).
+''' </summary>
+Public Class PtyConsolePort
+    Inherits Global.Visual.Micro.ConsolePortUtils.ConsolePortBase
+
+    Private _stream As FileStream
+    Private ReadOnly _received As New System.Text.StringBuilder
+
+    Public Sub New(portName As String)
+        Me.PortName = portName
+    End Sub
+
+    Public Overrides ReadOnly Property IsOpen As Boolean
+        Get
+            Return _stream IsNot Nothing
+        End Get
+    End Property
+
+    Public Overrides Property BytesToRead As Integer
+        Get
+            SyncLock _received
+                Return _received.Length
+            End SyncLock
+        End Get
+        Set(value As Integer)
+        End Set
+    End Property
+
+    Public Overrides Function TryOpen(iTimeout As Integer, rts As Boolean, dtr As Boolean) As Short
+        Open()
+        Return 1
+    End Function
+
+    Public Overrides Sub Open()
+        Dim stream As New FileStream(PortName, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+        _stream = stream
+        Dim reader As New Thread(
+            Sub()
+                Dim buf(255) As Byte
+                Try
+                    Do
+                        Dim n = stream.Read(buf, 0, buf.Length)
+                        If n <= 0 Then Exit Do
+                        SyncLock _received
+                            _received.Append(System.Text.Encoding.ASCII.GetString(buf, 0, n))
+                        End SyncLock
+                    Loop
+                Catch
+                End Try
+            End Sub) With {.IsBackground = True}
+        reader.Start()
+    End Sub
+
+    Public Overrides Sub Close()
+        _stream?.Dispose()
+        _stream = Nothing
+    End Sub
+
+    Public Overrides Sub Dispose()
+        Close()
+    End Sub
+
+    Public Overrides Sub Write(b() As Byte, start As Integer, size As Integer)
+        _stream.Write(b, start, size)
+        _stream.Flush()
+    End Sub
+
+    Public Overrides Sub Write(sText As String)
+        Dim b = System.Text.Encoding.ASCII.GetBytes(sText)
+        Write(b, 0, b.Length)
+    End Sub
+
+    Public Overrides Sub WriteLine(sText As String)
+        Write(sText & vbLf)
+    End Sub
+
+    ''' <summary>As SerialPort: the next whole line, else a timeout.</summary>
+    Public Overrides Function ReadLine() As String
+        SyncLock _received
+            Dim s = _received.ToString()
+            Dim nl = s.IndexOf(vbLf)
+            If nl < 0 Then Throw New TimeoutException()
+            _received.Remove(0, nl + 1)
+            Return s.Substring(0, nl)
+        End SyncLock
+    End Function
+
+    Public Overrides Function ReadExisting() As String
+        SyncLock _received
+            Dim s = _received.ToString()
+            _received.Clear()
+            Return s
+        End SyncLock
+    End Function
+
+    Public Overrides Sub DiscardInBuffer()
+        ReadExisting()
+    End Sub
+
+    Public Overrides Sub DiscardOutBuffer()
+    End Sub
+End Class
