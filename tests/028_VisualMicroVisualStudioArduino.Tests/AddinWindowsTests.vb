@@ -56,6 +56,8 @@ Public Class AddinWindowsHost
         ' A new engine for this host, as in a new Visual Studio process: the package keeps its helper in a
         ' static, and another class's test may leave a toolchain reload pending in the core's statics.
         Helper.AddInApp = Nothing
+        Helper.McuApiLoaded = False
+        Global.Visual.Micro.TorneZaAPI.SketchBase.IsShuttingDown = False
         Global.Visual.Micro.TorneZaAPI.SketchBase.ToolChainReloadRequired = False
         Global.Visual.Micro.TorneZaAPI.SketchBase.MCUAppsSilentRescanRequired = False
         GetType(Global.Visual.Micro.Studio.Visual_Micro_StudioPackage).GetField("hp", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)

@@ -26,6 +26,9 @@ Public Class PortSelectionTests
     <Fact>
     Public Sub A_Port_Picked_In_The_Combo_Is_Selected_And_Remembered()
         Dim app = StartedAddIn()
+        ' Friendly port names come from WMI, which Mono lacks: once the machine's ports (such as
+        ' /dev/ttyS0) have been listed, the lookup throws. The plain port list is used here.
+        app.AppSettings.ComFriendlyPortNames = False
         Dim picked As Object = "esp32.local"
         Dim handled As Boolean
 
