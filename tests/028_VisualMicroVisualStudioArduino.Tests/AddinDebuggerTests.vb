@@ -39,11 +39,7 @@ Public Class AddinDebuggerTests
         Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(OptionsKey & "\User Interface")
             key.SetValue("Has Run Once 3", "True")
         End Using
-        ' A new engine for this host, as in a new Visual Studio process: the package keeps its helper in a static.
-        Helper.AddInApp = Nothing
-        Helper.McuApiLoaded = False
-        Global.Visual.Micro.TorneZaAPI.SketchBase.IsShuttingDown = False
-        GetType(Global.Visual.Micro.Studio.Visual_Micro_StudioPackage).GetField("hp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        AddinWindowsHost.NewProcessStatics()
         _host = New Host(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "VisualMicroStudio.vsct"))
         _host.Shell.Invoke(Sub() CloseDialogs())
         _host.Load(GetType(Global.Visual.Micro.Studio.Visual_Micro_StudioPackage))

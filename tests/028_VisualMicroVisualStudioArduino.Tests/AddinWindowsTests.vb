@@ -53,14 +53,7 @@ Public Class AddinWindowsHost
             PlatformEntry("Acme Boards", "acmeavr", Nothing) & "," & PlatformEntry("Zeta Boards", "zetaavr", New String("0"c, 64)) & "],""tools"":[]}]}")
         ' No request leaves this machine: what the code fetches from the web meets a closed local port.
         Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:9", True)
-        ' A new engine for this host, as in a new Visual Studio process: the package keeps its helper in a
-        ' static, and another class's test may leave a toolchain reload pending in the core's statics.
-        Helper.AddInApp = Nothing
-        Helper.McuApiLoaded = False
-        Global.Visual.Micro.TorneZaAPI.SketchBase.IsShuttingDown = False
-        Global.Visual.Micro.TorneZaAPI.SketchBase.ToolChainReloadRequired = False
-        Global.Visual.Micro.TorneZaAPI.SketchBase.MCUAppsSilentRescanRequired = False
-        GetType(Global.Visual.Micro.Studio.Visual_Micro_StudioPackage).GetField("hp", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
+        NewProcessStatics()
         _host = New Host(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "VisualMicroStudio.vsct"))
         _host.Load(GetType(Global.Visual.Micro.Studio.Visual_Micro_StudioPackage))
         _host.Shell.Invoke(Sub()
@@ -70,6 +63,19 @@ Public Class AddinWindowsHost
                            End Sub)
         ' The shell's first status query of a command (the toolbar drawing) starts the engine.
         _host.Available("ToolsPlatformExplorer")
+    End Sub
+
+    ''' <summary>
+    ''' A new engine for the next host, as in a new Visual Studio process: the package keeps its helper in a
+    ''' static, and a host of another class's test leaves the core's shutdown flag set, or a toolchain reload pending.
+    ''' </summary>
+    Friend Shared Sub NewProcessStatics()
+        Helper.AddInApp = Nothing
+        Helper.McuApiLoaded = False
+        Global.Visual.Micro.TorneZaAPI.SketchBase.IsShuttingDown = False
+        Global.Visual.Micro.TorneZaAPI.SketchBase.ToolChainReloadRequired = False
+        Global.Visual.Micro.TorneZaAPI.SketchBase.MCUAppsSilentRescanRequired = False
+        GetType(Global.Visual.Micro.Studio.Visual_Micro_StudioPackage).GetField("hp", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
