@@ -1,10 +1,12 @@
 #!/usr/bin/env bash
 # Builds the whole solution, then runs the test assembly of every tests/*.Tests project in it
-# with the xunit console runner under Mono, inside Xvfb for the tests that open windows.
+# with the xunit console runner under Mono, inside one Xvfb for the tests that open windows.
 # Optional arguments: test assembly names to run (e.g. 013_VisualMicroSettingsAbstractions.Tests).
 set -uo pipefail
 shopt -s nullglob
 cd "$(dirname "$0")"
+# One X server for the whole run: starting one per test assembly now and then left an assembly without a display.
+[ -n "${TEST_SH_XVFB:-}" ] || TEST_SH_XVFB=1 exec xvfb-run -a "$PWD/test.sh" "$@"
 export MONO_IOMAP=all
 dotnet build EmbeddedBoards.sln -nologo -v q -clp:ErrorsOnly || exit 1
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
@@ -16,7 +18,7 @@ for proj in $(dotnet sln EmbeddedBoards.sln list | grep -E '^tests/.*\.Tests\.(c
   dll="$(dirname "$proj")/bin/Debug/net48/$name.dll"
   if [ $# -gt 0 ] && [[ " $* " != *" $name "* ]]; then continue; fi
   # Each assembly gets an empty HOME of its own, so Mono's registry starts empty.
-  run() { HOME=$(mktemp -d) timeout -k 10 900 xvfb-run -a mono "$runner" "$dll" -noshadow -parallel none -xml "$results/$name.xml" 2>&1 | tee "$results/$name.log"; }
+  run() { HOME=$(mktemp -d) timeout -k 10 900 mono "$runner" "$dll" -noshadow -parallel none -xml "$results/$name.xml" 2>&1 | tee "$results/$name.log"; }
   # Mono can crash while unloading the test domain when WinForms finalizers run after the
   # tests have finished (no results are written then): such a run is made once more.
   run || { grep -q "Finalization of domain .* timed out" "$results/$name.log" && run; } || status=1
