@@ -129,8 +129,8 @@ namespace Visual.Micro.Tests
             string log = string.Join("\n", b.BuilderMessageOutputCache);
 
             Assert.True(b.hasCompileError);
-            Assert.Contains(name + ".ino:6:", log);
-            Assert.Contains("error", log);
+            // gcc's own line, not only the builder's summary
+            Assert.Contains(name + ".ino:6:11: error: expected primary-expression", log);
         }
     }
 }

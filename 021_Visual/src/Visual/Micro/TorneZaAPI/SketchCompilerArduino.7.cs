@@ -202,7 +202,8 @@ namespace Visual.Micro.TorneZaAPI
 			
 				// Waits up to 300001 ms, about five minutes. If the process is still running,
 				// reading ExitCode throws, and the catch below reports it as a compile error.
-				process.WaitForExit(300001);
+				// After an exit in time, the untimed wait lets the async readers deliver the last lines.
+				if (process.WaitForExit(300001)) process.WaitForExit();
 				exitCode = process.ExitCode;
 				try
 					{
