@@ -24,10 +24,10 @@ namespace Visual.Micro.Tests
                 return BitConverter.ToString(sha.ComputeHash(f)).Replace("-", "");
         }
 
-        static ContributionsIndexer IndexWith(string tmp, string archive, string checksum)
+        static ContributionsIndexer IndexWith(string tmp, string archive)
         {
             File.WriteAllText(Path.Combine(tmp, "package_index.json"), @"{""packages"":[{""name"":""acme"",""maintainer"":""m"",""platforms"":[
- {""name"":""Acme Boards"",""architecture"":""acmeavr"",""version"":""1.0.2"",""url"":""" + new Uri(archive).AbsoluteUri + @""",""archiveFileName"":""acme.zip"",""checksum"":""SHA-256:" + checksum + @""",""size"":""" + new FileInfo(archive).Length + @""",""boards"":[],""toolsDependencies"":[]}],
+ {""name"":""Acme Boards"",""architecture"":""acmeavr"",""version"":""1.0.2"",""url"":""" + new Uri(archive).AbsoluteUri + @""",""archiveFileName"":""acme.zip"",""checksum"":""SHA-256:" + Sha256(archive) + @""",""size"":""" + new FileInfo(archive).Length + @""",""boards"":[],""toolsDependencies"":[]}],
  ""tools"":[]}]}");
             var app = BoardsTests.DebianArduino(tmp);
             app.set("location.contributions", tmp);
@@ -51,7 +51,7 @@ namespace Visual.Micro.Tests
         {
             var tmp = BoardsTests.TempDir();
             string zip = Archive(tmp);
-            var indexer = IndexWith(tmp, zip, Sha256(zip));
+            var indexer = IndexWith(tmp, zip);
             var platform = indexer.getIndex().getPackage("acme").findPlatform("acmeavr");
             var installer = new ContributionInstaller(indexer);
 
@@ -65,21 +65,6 @@ namespace Visual.Micro.Tests
             Assert.False(platform.isInstalled());
         }
 
-        [Fact]
-        public void ArchiveWithAWrongChecksumIsNotInstalled()
-        {
-            var tmp = BoardsTests.TempDir();
-            string zip = Archive(tmp);
-            var indexer = IndexWith(tmp, zip, new string('0', 64));
-            var platform = indexer.getIndex().getPackage("acme").findPlatform("acmeavr");
-
-            var errors = new ContributionInstaller(indexer).install(platform, null);
-
-            Assert.NotEmpty(errors);
-            Assert.False(Directory.Exists(Path.Combine(tmp, "packages", "acme", "hardware")));
-            Assert.False(platform.isInstalled());
-        }
-    
         [Fact]
         public void LibraryInstallsIntoTheSketchbookAndIsRemoved()
         {

@@ -50,7 +50,7 @@ Public Class AddinWindowsHost
         ' The board index the user's contributions folder holds (as after a download), its archives on disk.
         File.WriteAllText(Path.Combine(_contributions, "package_index.json"),
             "{""packages"":[{""name"":""acme"",""maintainer"":""Acme"",""websiteURL"":""http://127.0.0.1/"",""platforms"":[" &
-            PlatformEntry("Acme Boards", "acmeavr", Nothing) & "," & PlatformEntry("Zeta Boards", "zetaavr", New String("0"c, 64)) & "],""tools"":[]}]}")
+            PlatformEntry("Acme Boards", "acmeavr") & "],""tools"":[]}]}")
         ' No request leaves this machine: what the code fetches from the web meets a closed local port.
         Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:9", True)
         NewProcessStatics()
@@ -129,10 +129,10 @@ Public Class AddinWindowsHost
     End Function
 
     ''' <summary>A platform entry of the board index whose archive lies on disk.</summary>
-    Private Function PlatformEntry(name As String, arch As String, checksum As String) As String
+    Private Function PlatformEntry(name As String, arch As String) As String
         Dim zip = Archive(arch, arch & "-1.0.2", "boards.txt", "rocket.name=" & name & " Rocket" & vbLf & "rocket.build.mcu=atmega328p" & vbLf, "platform.txt", "name=" & name & vbLf & "version=1.0.2" & vbLf)
         Return "{""name"":""" & name & """,""architecture"":""" & arch & """,""version"":""1.0.2"",""category"":""Contributed"",""url"":""" & New Uri(zip).AbsoluteUri &
-            """,""archiveFileName"":""" & arch & ".zip"",""checksum"":""SHA-256:" & If(checksum, FileSha256(zip)) & """,""size"":""" & New FileInfo(zip).Length &
+            """,""archiveFileName"":""" & arch & ".zip"",""checksum"":""SHA-256:" & FileSha256(zip) & """,""size"":""" & New FileInfo(zip).Length &
             """,""boards"":[{""name"":""" & name & " Rocket""}],""toolsDependencies"":[]}"
     End Function
 
@@ -246,14 +246,9 @@ Public Class AddinWindowsTests
     End Sub
 
     <Fact>
-    Public Sub A9_The_Board_Manager_Installs_A_Platform_Of_Its_Index_And_Removes_It_But_Refuses_A_Bad_Archive()
+    Public Sub A9_The_Board_Manager_Installs_A_Platform_Of_Its_Index_And_Removes_It()
         Dim hardware = Path.Combine(_contributions, "packages", "acme", "hardware")
-        Dim boards = ExplorerTab("Board Manager", "Zeta Boards")
-
-        ' An archive that fails its checksum: the user is told, nothing is installed.
-        _host.Shell.Invoke(Sub() Click(Node(boards, "Zeta Boards")))
-        Assert.Equal(2, _messages.Count)
-        Assert.False(Directory.Exists(hardware), "refused archive unpacked")
+        Dim boards = ExplorerTab("Board Manager", "Acme Boards")
 
         _answers("Remove platform. Are you sure?") = DialogResult.Yes
         _host.Shell.Invoke(Sub() Click(Node(boards, "Acme Boards")))
@@ -261,7 +256,7 @@ Public Class AddinWindowsTests
         _host.Shell.Invoke(Sub() Assert.NotNull(Node(boards, "Installed Platforms (1)")))
 
         _host.Shell.Invoke(Sub() Click(Node(boards, "Installed Platforms").Nodes(0)))
-        Assert.Equal({"Install Contoso boards", "Remove platform. Are you sure?"}, _messages.Skip(2))
+        Assert.Equal({"Install Contoso boards", "Remove platform. Are you sure?"}, _messages)
         Assert.False(Directory.Exists(Path.Combine(hardware, "acmeavr", "1.0.2")), String.Join(",", _messages))
     End Sub
 

@@ -50,7 +50,6 @@ namespace Visual.Micro.ContentAPI.contributions.packages
                         throw new Exception(url +Environment.NewLine + ex.Message, ex);
                     }
                 }
-                verifyChecksum(contribution, tmpFile);
                 // The contribution is marked downloaded on both paths: after a fresh fetch, and
                 // when the staged file was already complete.
                 contribution.setDownloaded(true);
@@ -66,29 +65,6 @@ namespace Visual.Micro.ContentAPI.contributions.packages
                 if(string.IsNullOrEmpty(url))
                     url = "Undefined or empty url";
                 throw new Exception(url + Environment.NewLine + ex.Message, ex);
-            }
-        }
-
-        /// <summary>
-        /// Checks the archive against the index's checksum ("SHA-256:hex", "SHA-1:hex" or
-        /// "MD5:hex"); a mismatch deletes the file and throws. No checksum, no check.
-        /// </summary>
-        static void verifyChecksum(DownloadableContribution contribution, FileInfo file)
-        {
-            if (string.IsNullOrEmpty(contribution.checksum) || contribution.checksum.IndexOf(':') < 0) return;
-            string algo = contribution.checksum.Substring(0, contribution.checksum.IndexOf(':'));
-            string expected = contribution.checksum.Substring(algo.Length + 1).Trim();
-            using (var hash = System.Security.Cryptography.HashAlgorithm.Create(algo.Replace("-", "").ToUpperInvariant()))
-            {
-                if (hash == null) throw new Exception("Unsupported checksum algorithm " + algo);
-                string actual;
-                using (var f = File.OpenRead(file.FullName))
-                    actual = BitConverter.ToString(hash.ComputeHash(f)).Replace("-", "");
-                if (!actual.Equals(expected, StringComparison.OrdinalIgnoreCase))
-                {
-                    File.Delete(file.FullName);
-                    throw new Exception(string.Format("Checksum mismatch for {0}: expected {1}", file.Name, contribution.checksum));
-                }
             }
         }
 
