@@ -8,26 +8,35 @@ using Xunit;
 
 namespace MicroGdb.Tests
 {
-    // Runs MicroGdb.exe as the IDE does: MI commands on stdin, replies on stdout. The sketch is
-    // built here with avr-gcc the way the builder lays out its generated .cpp (core include,
-    // prototype, then the sketch text); Debian's avr-gdb debugs it and simavr, started as the
-    // board's pre-init debug server, runs its hex.
+    // Runs MicroGdb.exe as the IDE does: MI commands on stdin, replies on stdout. A two-tab sketch
+    // is built by the project's builder (DalleVio.exe) as the add-in builds it for GDB, with -Og, and
+    // DWARF at the link (Debian's gcc-avr writes stabs for -g, which its LTO drops); its board.buildinfo
+    // names simavr as the pre-init debug server. Debian's avr-gdb debugs it.
     public class MicroGdbTests : IDisposable
     {
-        const string Sketch = "volatile unsigned char counter;\n\nvoid step() {\n  counter++;\n}\n\nint main() {\n  for (;;) {\n    step();\n  }\n}\n";
         readonly string root = Path.Combine(Path.GetTempPath(), "microgdb-" + Guid.NewGuid().ToString("N"));
-        string Build => Path.Combine(root, "build");
+        string Sketch => Path.Combine(root, "Gdb");
+        // the builder's build folder: <temp>/DalleVios/<sketch>/<board>/<configuration>, its temp here is root
+        string Build => Path.Combine(root, "DalleVios", "Gdb", "uno", "Release");
         readonly List<string> replies = new List<string>();
         Process relay;
 
         public MicroGdbTests()
         {
-            Directory.CreateDirectory(Path.Combine(root, "sketch"));
-            Directory.CreateDirectory(Build);
-            File.WriteAllText(Path.Combine(root, "sketch", "sketch.ino"), Sketch);
-            File.WriteAllText(Path.Combine(Build, "sketch.cpp"), "#include <avr/io.h>\nvoid step();\n" + Sketch);
-            Run("avr-gcc", "-mmcu=atmega328p -g -O0 -o sketch.elf sketch.cpp");
-            Run("avr-objcopy", "-O ihex sketch.elf sketch.hex");
+            Directory.CreateDirectory(Sketch);
+            File.WriteAllText(Path.Combine(Sketch, "Gdb.ino"), "volatile unsigned char counter;\n\nvoid setup() {\n}\n\nvoid loop() {\n  step();\n}\n");
+            File.WriteAllText(Path.Combine(Sketch, "helpers.ino"), "void step() {\n  counter++;\n}\n");
+            var args = new[] { "builder.project_path=" + Path.Combine(Sketch, "Gdb.ino"), "builder.ide_path=/usr/share/arduino", "builder.board_id=uno",
+                "builder.build=true", "builder.close=true", "builder.closeonerror=true", "VM_ADDITIONAL_PREPROC=DECIMAL_DIG=9",
+                "VM_ADDITIONAL_COMPILER_FLAGS=-Og", "VM_ADDITIONAL_COMPILER_C_ELF_FLAGS=-gdwarf-2", "debug.tool=simavr", "tools.simavr.pre_init.tool=server",
+                "tools.simavr.server.pattern=/usr/bin/simavr -g -m atmega328p -f 16000000 {build.path}/{build.project_name}.hex", "tools.gdb.tcp=localhost:1234" };
+            var psi = new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DalleVio.exe") + "\" " + string.Join(" ", args.Select(a => "\"" + a + "\"")))
+                { UseShellExecute = false, RedirectStandardInput = true, RedirectStandardOutput = true };
+            psi.EnvironmentVariables["TMPDIR"] = root;
+            var builder = Process.Start(psi);
+            string output = builder.StandardOutput.ReadToEnd();
+            builder.WaitForExit();
+            Assert.True(builder.ExitCode == 0, output);
         }
 
         public void Dispose()
@@ -40,27 +49,6 @@ namespace MicroGdb.Tests
                     relay.Kill();
             }
             Directory.Delete(root, true);
-        }
-
-        void Run(string file, string args)
-        {
-            var p = Process.Start(new ProcessStartInfo(file, args) { WorkingDirectory = Build, UseShellExecute = false });
-            p.WaitForExit();
-            Assert.Equal(0, p.ExitCode);
-        }
-
-        // board.buildinfo as the build leaves it; the published offsets put sketch line k at .cpp line k + 2.
-        void WriteBuildInfo(bool debugServer)
-        {
-            File.WriteAllText(Path.Combine(Build, "board.buildinfo"), string.Join("\n",
-                "build.path=" + Build, "build.source.path=" + Path.Combine(root, "sketch"), "build.project_name=sketch",
-                "vm.sketch_ino_cpp_name=sketch.cpp", "PreProcessor.HeaderCount=1", "PreProcessor.PrototypeCount=2",
-                "vm.last.preproc.file.0.file=sketch.ino", "vm.last.preproc.file.0.offset=1", "vm.last.preproc.file.0.linecount=11",
-                "vm.last.preproc.file.0.prefix_lines=0", "compiler.path=/usr/bin/", "compiler.c.cmd=avr-gcc",
-                debugServer ? "debug.tool=simavr" : "",
-                "tools.simavr.pre_init.tool=server",
-                "tools.simavr.server.pattern=/usr/bin/simavr -g -m atmega328p -f 16000000 \"{build.path}/{build.project_name}.hex\"",
-                "tools.gdb.tcp=localhost:1234"));
         }
 
         void Start()
@@ -98,23 +86,24 @@ namespace MicroGdb.Tests
         [Fact]
         public void StopsAtABreakpointOnASketchLineAndReportsTheSketchLine()
         {
-            WriteBuildInfo(debugServer: true);
             Start();
             Send("1-gdb-set target-async on", "1^done");
             Send("2-gdb-set solib-search-path \"" + Build + ";\"", "2^done");
-            Send("3-file-exec-and-symbols \"/ide/sketch.elf\"", "3^done");
+            Send("3-file-exec-and-symbols \"/ide/Gdb.ino.elf\"", "3^done");
             // The relay holds the connect output back until its reset commands are done.
-            Send("4-target-select remote localhost:3333", "");
-            string bkpt = Send("5-break-insert -f sketch.ino:4", "5^done");
-            Assert.Contains("file=\"sketch.ino\",fullname=\"" + Path.Combine(root, "sketch", "sketch.ino") + "\",line=\"4\"", bkpt);
+            Send("4-target-select remote localhost:3333", "4^connected");
+            string helpers2 = "fullname=\"" + Path.Combine(Sketch, "helpers.ino") + "\",line=\"2\"";
+            Assert.Contains(helpers2, Send("5-break-insert -f helpers.ino:2", "5^done"));
             Send("6-break-insert main", "6^done");
             string stop = Send("7-exec-run", "*stopped");
             Assert.Contains("reason=\"breakpoint-hit\"", stop);
-            Assert.Contains("func=\"step\"", stop);
-            Assert.Contains("file=\"sketch.ino\",fullname=\"" + Path.Combine(root, "sketch", "sketch.ino") + "\",line=\"4\"", stop);
+            Assert.Contains(helpers2, stop);
+            string frames = Send("8-stack-list-frames", "8^done");
+            Assert.Contains(helpers2, frames);
+            Assert.Contains("fullname=\"" + Path.Combine(Sketch, "Gdb.ino") + "\",line=\"7\"", frames);
 
             // A detach with its token ends the session: the relay stops gdb and the server itself.
-            relay.StandardInput.WriteLine("8-target-detach");
+            relay.StandardInput.WriteLine("9-target-detach");
             relay.StandardInput.Flush();
             Assert.True(relay.WaitForExit(10000), "the relay did not end on -target-detach");
             Assert.Equal(0, relay.ExitCode);
@@ -123,18 +112,16 @@ namespace MicroGdb.Tests
         [Fact]
         public void AnUnknownCommandGetsGdbsErrorAndTheSessionGoesOn()
         {
-            WriteBuildInfo(debugServer: false);
             Start();
             Send("1-gdb-set solib-search-path \"" + Build + ";\"", "1^done");
-            Send("2-file-exec-and-symbols \"/ide/sketch.elf\"", "2^done");
+            Send("2-file-exec-and-symbols \"/ide/Gdb.ino.elf\"", "2^done");
             Assert.StartsWith("3^error,msg=\"Undefined MI command: foo-bar\"", Send("3-foo-bar", "3^"));
 
-            // The line table of the sketch comes back in sketch lines: step()'s body is line 4,
-            // and nothing lies past the sketch's 11 lines.
-            string lines = Send("4-symbol-list-lines sketch.ino", "4^done");
-            Assert.Contains("line=\"4\"", lines);
-            Assert.DoesNotContain("line=\"12\"", lines);
-            Assert.DoesNotContain("line=\"13\"", lines);
+            // The line table of a sketch tab comes back in its own lines: step()'s body is line 2,
+            // and nothing lies past the tab's 3 lines.
+            string lines = Send("4-symbol-list-lines helpers.ino", "4^done");
+            Assert.Contains("line=\"2\"", lines);
+            Assert.DoesNotContain("line=\"4\"", lines);
 
             relay.StandardInput.WriteLine("5-gdb-exit");
             relay.StandardInput.Flush();

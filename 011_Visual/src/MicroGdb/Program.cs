@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Diagnostics;
 using System.Threading;
+using System.Text.RegularExpressions;
 
 using Visual.Micro.Utils;
 using Visual.Micro.Builder;
@@ -635,8 +636,11 @@ namespace MicroGdb
                 GdbOutputHistory.WriteLine("null received from gdb");
                 return;
             }
-            // Each "(gdb)" prompt counts as an ack for the command that is waiting.
-            if (output.Trim() == "(gdb)")
+            // Each "(gdb)" prompt counts as an ack for the command that is waiting; for a captured
+            // command only once its result record ("^..." after any token) is in the capture, so gdb's
+            // start-up prompt or one left from an earlier command does not release it.
+            var captured = capturedOutput;
+            if (output.Trim() == "(gdb)" && (captured == null || Regex.IsMatch(captured.ToString(), @"(^|\n)\d*\^")))
             {
                 ackRecieved = true;
             }
@@ -736,8 +740,8 @@ namespace MicroGdb
         }
 
         /// <summary>
-        /// Returns an empty writer if there is no ack within 4 s. It also marks the session for
-        /// abort, and the main loop stops on its next pass.
+        /// Returns the command's own output up to its prompt, or an empty writer if there is no ack
+        /// within 4 s. It also marks the session for abort, and the main loop stops on its next pass.
         /// </summary>
         private static StringWriter WaitForACKWithCapture(string cmd)
         {
@@ -745,6 +749,8 @@ namespace MicroGdb
             try
             {
                 capturedOutput = new StringWriter();
+                // An ack left from a command no one waited for is no reply to this one.
+                ackRecieved = false;
                 GdbWriteLine(cmd);
                 if (WaitForACK(4000))
                     ret = capturedOutput;

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Text.RegularExpressions;
 
 namespace Visual.Micro.Builder
@@ -11,6 +12,8 @@ namespace Visual.Micro.Builder
     /// board.buildinfo: vm.last.preproc.file.N.{file,offset,linecount,prefix_lines} and
     /// PreProcessor.PrototypeCount. Sketch line k of file N is .cpp line
     /// k + PrototypeCount + offset + prefix_lines - 1, the rule the builder uses for compiler errors.
+    /// The project's builder writes a #line directive before each sketch file in that .cpp: gdb's
+    /// line table then is in sketch files and lines already, and nothing is mapped.
     /// </summary>
     class CppInoOffsetConverter
     {
@@ -38,6 +41,8 @@ namespace Visual.Micro.Builder
             c.cppFullName = settings.get("vm.build.sketch.cpp-file");
             if (c.cppFullName == "" && c.BuildPath != "")
                 c.cppFullName = Path.Combine(c.BuildPath, settings.get("vm.sketch_ino_cpp_name"));
+            if (File.Exists(c.cppFullName) && File.ReadLines(c.cppFullName).Any(l => l.StartsWith("#line")))
+                return c;
             int prototypes = settings.getInt("PreProcessor.PrototypeCount");
             for (int n = 0; settings.ContainsKey("vm.last.preproc.file." + n + ".file"); n++)
             {
