@@ -732,11 +732,11 @@ Public Class AddinDialogs
             If CtlAppLocationTextBox.Text = "" Then
                 Return
             End If
-            ' Quotes and slashes are stripped from both ends, so "\"c:\arduino\\\"" becomes
-            ' c:\arduino.
+            ' Quotes are stripped from both ends and slashes from the end, so "\"c:\arduino\\\""
+            ' becomes c:\arduino and a rooted path such as /usr/share/arduino keeps its root.
             CtlAppLocationTextBox.Text = CtlAppLocationTextBox.Text.Trim(Chr(34))
-            CtlAppLocationTextBox.Text = CtlAppLocationTextBox.Text.Trim("\")
-            CtlAppLocationTextBox.Text = CtlAppLocationTextBox.Text.Trim("/")
+            CtlAppLocationTextBox.Text = CtlAppLocationTextBox.Text.TrimEnd("\")
+            CtlAppLocationTextBox.Text = CtlAppLocationTextBox.Text.TrimEnd("/")
             Dim fi As New FileInfo(CtlAppLocationTextBox.Text)
             ' A path to an existing file, such as the exe itself, is reduced to its folder. A path
             ' ending in .exe is reduced to its folder even if the file does not exist.
@@ -787,8 +787,8 @@ Public Class AddinDialogs
                 Return
             End If
             CtlAppSketchBookTextBox.Text = CtlAppSketchBookTextBox.Text.Trim(Chr(34))
-            CtlAppLocationTextBox.Text = CtlAppLocationTextBox.Text.Trim("\")
-            CtlAppLocationTextBox.Text = CtlAppLocationTextBox.Text.Trim("/")
+            CtlAppLocationTextBox.Text = CtlAppLocationTextBox.Text.TrimEnd("\")
+            CtlAppLocationTextBox.Text = CtlAppLocationTextBox.Text.TrimEnd("/")
             Dim [of] As New DirectoryInfo(CtlAppSketchBookTextBox.Text)
             If [of].Exists Then
                 ' The path is normalised to FullName so the equality checks below compare like
@@ -836,8 +836,8 @@ Public Class AddinDialogs
                 Return
             End If
             CtlAppContributionsFolderTextBox.Text = CtlAppContributionsFolderTextBox.Text.Trim(Chr(34))
-            CtlAppLocationTextBox.Text = CtlAppLocationTextBox.Text.Trim("\")
-            CtlAppLocationTextBox.Text = CtlAppLocationTextBox.Text.Trim("/")
+            CtlAppLocationTextBox.Text = CtlAppLocationTextBox.Text.TrimEnd("\")
+            CtlAppLocationTextBox.Text = CtlAppLocationTextBox.Text.TrimEnd("/")
             Dim [of] As New DirectoryInfo(CtlAppContributionsFolderTextBox.Text)
             If [of].Exists Then
                 CtlAppContributionsFolderTextBox.Text = [of].FullName

@@ -34,16 +34,33 @@ public class PackageStartTests
         File.WriteAllText(Path.Combine(sketch, "Blink.ino"), "void setup() {}\nvoid loop() {}\n");
         var host = new Host(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "VisualMicroStudio.vsct"));
         host.Load(typeof(Visual_Micro_StudioPackage));
-        // A first start opens the add-in's IDE-locations dialog; the user closes it.
+        // A first start opens the add-in's IDE-locations dialog; the user types Debian's IDE folder
+        // (with a trailing '/') into the IDE location box, leaves the box and clicks Yes.
         new Thread(() =>
         {
             for (int i = 0; i < 600; i++, Thread.Sleep(100))
                 foreach (Form form in Application.OpenForms.Cast<Form>().ToList())
-                    if (form.Text == "Configure IDE Locations") { form.BeginInvoke((Action)form.Close); return; }
+                    if (form.Text == "Configure IDE Locations") { form.BeginInvoke((Action)(() => EnterIdeFolder(form, "/usr/share/arduino/"))); return; }
         }) { IsBackground = true }.Start();
         host.OpenSketch(sketch);
         return host;
     }
+
+    static void EnterIdeFolder(Form dialog, string folder)
+    {
+        var controls = All(dialog).ToList();
+        var label = controls.OfType<Label>().Single(l => l.Text.StartsWith("* Enter the IDE folder location"));
+        var table = (TableLayoutPanel)label.Parent;
+        var box = table.GetControlFromPosition(0, table.GetRow(label) + 1);
+        var yes = controls.OfType<Button>().Single(b => b.Text == "Yes");
+        box.Focus();
+        box.Text = folder;
+        yes.Focus();
+        yes.PerformClick();
+    }
+
+    static System.Collections.Generic.IEnumerable<Control> All(Control parent) =>
+        parent.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(All(c)));
 
     static string WaitForPane(Host host, string pane, string text)
     {
@@ -60,6 +77,9 @@ public class PackageStartTests
         // The licence stand-in refuses, so the first start asks for a licence instead of enabling the tools.
         Assert.False(Helper.AddInApp.DebugToolEnabled);
         Assert.Contains("Please start a trial", WaitForPane(host, "Micro Build", "Please start a trial"));
+        // The IDE folder typed on the first start is kept with its root.
+        for (int i = 0; i < 100 && new AddInToolsOptions().ArduinoDirectory == ""; i++) Thread.Sleep(100);
+        Assert.Equal("/usr/share/arduino", new AddInToolsOptions().ArduinoDirectory);
         // Settings go to the IDE's settings store.
         Assert.IsType<VsSettingsStore>(Settings.Current);
         Settings.Current.SetString("examples.folder", "/tmp/examples");
