@@ -61,8 +61,8 @@ Public Class AddinWindowsHost
                                AddHandler _dialogs.Tick, AddressOf AnswerDialogs
                                _dialogs.Start()
                            End Sub)
-        ' The shell's first status query of a command (the toolbar drawing) starts the engine.
-        _host.Available("ToolsPlatformExplorer")
+        ' The shell's status queries while idle (the toolbar drawing) start the engine.
+        _host.Idle()
     End Sub
 
     ''' <summary>

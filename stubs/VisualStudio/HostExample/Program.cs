@@ -1,6 +1,7 @@
 // Host example (stubs/VisualStudio): does Visual Studio's part and no more. It loads the package
 // as the shell does, hands it the stand-in services, optionally opens a sketch folder as the
-// solution, runs each command named on the command line by the route of a menu click, and shows
+// solution, asks for its commands' state as the shell does while idle, runs each command named
+// on the command line by the route of a menu click, and shows
 // the tool windows those commands open, each in a plain Form, until they are closed.
 //   HostExample.exe [--sketch DIR] [--exit-after SECONDS] COMMAND... (a combo: NAME=VALUE picks, NAME? lists;
 //   Debug.Start, Debug.AttachtoProcess ...: the IDE's own commands, as F5 etc.; Tools.Options: the options dialog)
@@ -29,6 +30,7 @@ static class Program
         var host = new Host(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "VisualMicroStudio.vsct"));
         host.Load(typeof(Visual_Micro_StudioPackage));
         if (sketch != null) host.OpenSketch(sketch);
+        host.Idle();
         foreach (var command in commands)
         {
             // A combo: NAME=VALUE picks VALUE as the user does, NAME? lists its items; both print the shown text.

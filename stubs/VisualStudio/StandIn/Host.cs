@@ -48,6 +48,10 @@ namespace VisualStudio.StandIn
             Shell.LoadPackage((IVsPackage)Package);
         });
 
+        /// <summary>The shell's work while idle: it asks the package for the state of the commands it shows
+        /// (the first such query starts the add-in engine, before a user can open Tools > Options).</summary>
+        public void Idle() { foreach (var entry in Dte.Commands.Entries.Where(e => !e.Ide)) QueryStatus(entry.Name); }
+
         /// <summary>Opens the folder's sketch as a one-project solution and tells the listeners.</summary>
         public void OpenSketch(string folder) => Shell.Invoke(() =>
         {
