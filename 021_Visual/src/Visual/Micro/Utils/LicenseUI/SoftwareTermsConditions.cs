@@ -132,10 +132,11 @@ namespace Visual.Micro.Utils.LicenseUI
         public string txtProxyPass { get; set; } = "";
 
         // A newer release offered by the page, how old a download may be before it is fetched
-        // again, and whether the page reported this version as expired.
+        // again, and whether this version has expired (today has reached MustUpgradeBy, as the
+        // add-in's own expiry check).
         public string newVerUrl { get; set; } = "";
         public int reDownloadAgeDays { get; set; }
-        public bool IsExp { get; set; }
+        public bool IsExp => DateTime.Today >= TorneZaAPI.SketchBase.MustUpgradeBy;
         public bool DisclaimerAccepted
         {
             get { return cbUserHadReadConditions.Checked; }
