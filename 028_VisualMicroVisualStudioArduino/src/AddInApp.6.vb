@@ -323,6 +323,7 @@ Partial Public Class AddInApp
                 .put("vm.runtime.compiler.auto_discover_includes_scons", "false") ' not used with remove scons compiler
                 .put("vm.runtime.compiler.auto_discover_includes_shallow", IIf(GetProjectAutoDiscoverIncludesShallow(oProject), "true", "false"))
                 .put("vm.runtime.compiler.auto_discover_includes_cache", IIf(GetProjectAutoDiscoverIncludesCache(oProject), "true", "false"))
+                .put("compiler.always_include_sketchfolder", IIf(AppSettings.CompilerIncludeProjectFolder, "true", ""))
             Catch : End Try
 
             ' A single Try covers the whole block. Any failure skips all of the puts below, so the

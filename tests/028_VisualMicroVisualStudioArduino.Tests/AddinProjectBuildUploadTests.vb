@@ -116,6 +116,13 @@ Public Class AddinProjectBuildUploadTests
         Return XDocument.Load(project).Descendants().First(Function(e) e.Name.LocalName = "ClCompile" AndAlso e.Parent.Name.LocalName = "ItemDefinitionGroup").Elements().First(Function(e) e.Name.LocalName = name).Value
     End Function
 
+    ''' <summary>The project's intellisense include folders, each as the full path $(ProjectDir) resolves to; every one must be on disk.</summary>
+    Private Shared Function IncludeFolders(project As String) As String()
+        Dim folders = IntellisenseSetting(project, "AdditionalIncludeDirectories").Split(";"c).Select(Function(d) Path.GetFullPath(d.Replace("$(ProjectDir)", Path.GetDirectoryName(project) & "/"))).ToArray()
+        Assert.All(folders, Sub(d) Assert.True(Directory.Exists(d), d))
+        Return folders
+    End Function
+
     <Fact>
     Public Sub A3_A15_A_New_Sketch_Project_Is_Made_On_Disk_And_In_The_Solution_With_Its_Intellisense_Data()
         Dim output = RunHostExampleAnswering("SolutionNewArduinoSketch", "Create a new arduino sketch project?", "Blinky")
@@ -126,8 +133,11 @@ Public Class AddinProjectBuildUploadTests
         Assert.Contains("void setup()", File.ReadAllText(Path.Combine(folder, "Blinky.ino")))
         Assert.Contains("<ClCompile Include=""Blinky.ino"" />", File.ReadAllText(project))
         Assert.Contains("Solution: " & Path.Combine(folder, "Blinky.sln") & " " & project, output)
-        ' A15: the board's core folder and defines, written through the project engine's compiler tool.
-        Assert.Contains("/usr/share/arduino/hardware/arduino/avr/cores/arduino", IntellisenseSetting(project, "AdditionalIncludeDirectories"))
+        ' A15: the board's core and variant folders, the sketch folder and the defines, written through the project engine's compiler tool.
+        Dim includes = IncludeFolders(project)
+        Assert.Contains("/usr/share/arduino/hardware/arduino/avr/cores/arduino", includes)
+        Assert.Contains(includes, Function(d) Path.GetDirectoryName(d) = "/usr/share/arduino/hardware/arduino/avr/variants")
+        Assert.Contains(folder, includes)
         Assert.Contains("ARDUINO=10819", IntellisenseSetting(project, "PreprocessorDefinitions"))
         Assert.Contains("F_CPU=16000000L", IntellisenseSetting(project, "PreprocessorDefinitions"))
         Assert.Equal("$(ProjectDir)__vm/.Blinky.vsarduino.h", IntellisenseSetting(project, "ForcedIncludeFiles"))
@@ -135,15 +145,18 @@ Public Class AddinProjectBuildUploadTests
     End Sub
 
     <Fact>
-    Public Sub A3_An_Existing_Sketch_Picked_In_The_Open_Dialog_Gets_Its_Project_In_The_Solution()
+    Public Sub A3_A15_An_Existing_Sketch_Picked_In_The_Open_Dialog_Gets_Its_Project_In_The_Solution()
         Dim sketch = Path.Combine(_sketchDir, "Blink.ino")
+        File.WriteAllText(sketch, "#include <EEPROM.h>" & vbLf & File.ReadAllText(sketch))
         Dim output = RunHostExampleAnswering("SolutionOpenArduinoSketch", "Open Arduino Sketch", sketch)
 
         Dim project = Path.Combine(_sketchDir, "Blink.vcxproj")
         Assert.Contains("<ClCompile Include=""Blink.ino"" />", File.ReadAllText(project))
         Assert.Contains("Solution: " & Path.Combine(_sketchDir, "Blink.sln") & " " & project, output)
+        ' A15: the folder of the library the sketch includes is among the include folders.
+        Assert.Contains("/usr/share/arduino/hardware/arduino/avr/libraries/EEPROM/src", IncludeFolders(project))
         ' The sketch itself is left as it was.
-        Assert.StartsWith("void setup() {", File.ReadAllText(sketch))
+        Assert.StartsWith("#include <EEPROM.h>" & vbLf & "void setup() {", File.ReadAllText(sketch))
     End Sub
 
     <Fact>

@@ -77,7 +77,9 @@ namespace Visual.Micro.Utils
             toPath = toPath.Replace(@"\\", @"\");
 
             Uri fromUri = new Uri(fromPath);
-            Uri toUri = new Uri(toPath);
+            // A rooted path written with '\' (\usr\share on Mono) is no Uri; with the system's own
+            // separator it is, as it always is on Windows.
+            Uri toUri = new Uri(toPath.Replace('\\', Path.DirectorySeparatorChar));
 
             Uri relativeUri = fromUri.MakeRelativeUri(toUri);
             string relativePath = Uri.UnescapeDataString(relativeUri.ToString());
