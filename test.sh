@@ -5,8 +5,9 @@
 set -uo pipefail
 shopt -s nullglob
 cd "$(dirname "$0")"
-# One X server for the whole run: starting one per test assembly now and then left an assembly without a display.
-[ -n "${TEST_SH_XVFB:-}" ] || TEST_SH_XVFB=1 exec xvfb-run -a "$PWD/test.sh" "$@"
+# One X server for the whole run, which never resets: by default Xvfb resets when its last client
+# disconnects, and a test process that connects during that reset finds no display.
+[ -n "${TEST_SH_XVFB:-}" ] || TEST_SH_XVFB=1 exec xvfb-run -a -s -noreset "$PWD/test.sh" "$@"
 export MONO_IOMAP=all
 dotnet build EmbeddedBoards.sln -nologo -v q -clp:ErrorsOnly || exit 1
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')

@@ -17,8 +17,15 @@ using System.Windows.Forms;
 using Xunit;
 
 // The package is loaded once per process, as Visual Studio does; the tests share that start.
-public class PackageStartTests
+public class PackageStartTests : IClassFixture<PackageStartTests.Exit>
 {
+    /// <summary>When the tests are done the host closes as Visual Studio exits (package, windows and
+    /// toolbars disposed on its main thread), before the test domain unloads.</summary>
+    public sealed class Exit : IDisposable
+    {
+        public void Dispose() { if (started.IsValueCreated) started.Value.Close(); }
+    }
+
     const int OLECMDERR_E_NOTSUPPORTED = -2147221248;
     const int OLECMDERR_E_UNKNOWNGROUP = -2147221244;
     static readonly Lazy<Host> started = new Lazy<Host>(Start);

@@ -145,7 +145,7 @@ namespace VisualStudio.StandIn
         {
             Dte.Shutdown.BeginShutdown();
             (Package as IDisposable)?.Dispose();
-            foreach (var frame in UiShell.Frames) frame.Form?.Dispose();
+            foreach (var frame in UiShell.Frames) { frame.Form?.Dispose(); (frame.Tool as IDisposable)?.Dispose(); }
         });
 
         sealed class SolutionService
