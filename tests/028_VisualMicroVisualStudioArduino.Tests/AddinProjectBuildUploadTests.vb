@@ -133,14 +133,16 @@ Public Class AddinProjectBuildUploadTests
         Assert.Contains("void setup()", File.ReadAllText(Path.Combine(folder, "Blinky.ino")))
         Assert.Contains("<ClCompile Include=""Blinky.ino"" />", File.ReadAllText(project))
         Assert.Contains("Solution: " & Path.Combine(folder, "Blinky.sln") & " " & project, output)
-        ' A15: the board's core and variant folders, the sketch folder and the defines, written through the project engine's compiler tool.
+        ' A15: the board's core and variant folders, the sketch folder, the toolchain's include folders gcc reports and the defines, written
+        ' through the project engine's compiler tool.
         Dim includes = IncludeFolders(project)
         Assert.Contains("/usr/share/arduino/hardware/arduino/avr/cores/arduino", includes)
         Assert.Contains(includes, Function(d) Path.GetDirectoryName(d) = "/usr/share/arduino/hardware/arduino/avr/variants")
         Assert.Contains(folder, includes)
+        Assert.Contains("/usr/lib/avr/include", includes)
         Assert.Contains("ARDUINO=10819", IntellisenseSetting(project, "PreprocessorDefinitions"))
         Assert.Contains("F_CPU=16000000L", IntellisenseSetting(project, "PreprocessorDefinitions"))
-        Assert.Equal("$(ProjectDir)__vm/.Blinky.vsarduino.h", IntellisenseSetting(project, "ForcedIncludeFiles"))
+        Assert.EndsWith(";$(ProjectDir)__vm/.Blinky.vsarduino.h", IntellisenseSetting(project, "ForcedIncludeFiles"))
         Assert.True(File.Exists(Path.Combine(folder, "__vm", ".Blinky.vsarduino.h")))
     End Sub
 
@@ -153,8 +155,10 @@ Public Class AddinProjectBuildUploadTests
         Dim project = Path.Combine(_sketchDir, "Blink.vcxproj")
         Assert.Contains("<ClCompile Include=""Blink.ino"" />", File.ReadAllText(project))
         Assert.Contains("Solution: " & Path.Combine(_sketchDir, "Blink.sln") & " " & project, output)
-        ' A15: the folder of the library the sketch includes is among the include folders.
-        Assert.Contains("/usr/share/arduino/hardware/arduino/avr/libraries/EEPROM/src", IncludeFolders(project))
+        ' A15: the folder of the library the sketch includes and the toolchain's are among the include folders.
+        Dim includes = IncludeFolders(project)
+        Assert.Contains("/usr/share/arduino/hardware/arduino/avr/libraries/EEPROM/src", includes)
+        Assert.Contains("/usr/lib/avr/include", includes)
         ' The sketch itself is left as it was.
         Assert.StartsWith("#include <EEPROM.h>" & vbLf & "void setup() {", File.ReadAllText(sketch))
     End Sub

@@ -192,12 +192,13 @@ namespace VisualStudio.StandIn
             }
         }
 
-        /// <summary>The VCProjectEngine view of the project: its configurations.</summary>
+        /// <summary>The VCProjectEngine view of the project: its keyword (the project file's Keyword, e.g. Linux) and its configurations.</summary>
         public sealed class VcProjectModel
         {
             readonly ProjectModel project;
             public VcProjectModel(ProjectModel project) { this.project = project; }
             public string ProjectFile => project.FullName;
+            public string keyword => (string)project.Xml.Descendants(project.Ns + "Keyword").FirstOrDefault() ?? "";
             public object Configurations => new Collection(name => project.Configurations.Contains(name as string) ? Proxy.Of<VCConfiguration>(new VcConfigurationModel(project, (string)name)) : null);
         }
 

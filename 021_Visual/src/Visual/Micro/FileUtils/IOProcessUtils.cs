@@ -27,13 +27,15 @@ namespace Visual.Micro.FileUtils
 		/// <summary>
 		/// Where paths are not Windows paths, the program path loses its quotes and the Windows
 		/// separators in the program path, working folder and arguments become '/' (a backslash
-		/// before a quote stays an escape), and the Windows null device "nul" becomes /dev/null. Call it
-		/// just before the process starts.
+		/// before a quote stays an escape), and the Windows null device "nul" becomes /dev/null. A batch
+		/// file runs through /bin/sh: its command, then the arguments (e.g. its redirections), adapted
+		/// the same way. Call it just before the process starts.
 		/// </summary>
 		public static void ForThisOs(ProcessStartInfo psi)
 		{
 			if (Path.DirectorySeparatorChar == '\\') return;
 			psi.FileName = psi.FileName.Trim('"').Replace('\\', '/');
+			if (psi.FileName.EndsWith(".bat")) { psi.Arguments = "-c '" + File.ReadAllText(psi.FileName) + psi.Arguments + "'"; psi.FileName = "/bin/sh"; }
 			if (!string.IsNullOrEmpty(psi.WorkingDirectory)) psi.WorkingDirectory = psi.WorkingDirectory.Replace('\\', '/');
 			if (!string.IsNullOrEmpty(psi.Arguments)) psi.Arguments = Regex.Replace(psi.Arguments, @"\\+(?!"")", "/").Replace("\"nul\"", "/dev/null");
 		}

@@ -235,8 +235,9 @@ namespace Visual.Micro.IntellisenseHelper
             // remove unexpanded properties
             newcmd = Visual.Micro.Utils.CompilerStringReplacer.deleteUnexpandedPropsFromString(newcmd);
 
-            //this allows us to access chinese characters in paths
-            newcmd = "chcp 65001 >NUL 2>NUL\r\n" + newcmd;
+            //this allows us to access chinese characters in paths (Windows' console only)
+            if (Path.DirectorySeparatorChar == '\\')
+                newcmd = "chcp 65001 >NUL 2>NUL\r\n" + newcmd;
 
             // The command is written to a batch file and run through it with stdout and stderr
             // redirected to files; the process's own return value is not used.
