@@ -9,6 +9,8 @@ cd "$(dirname "$0")"
 [ -n "${TEST_SH_XVFB:-}" ] || TEST_SH_XVFB=1 exec xvfb-run -a "$PWD/test.sh" "$@"
 export MONO_IOMAP=all
 dotnet build EmbeddedBoards.sln -nologo -v q -clp:ErrorsOnly || exit 1
+# The modem-line stand-in, preloaded into the tests so that Mono's SerialPort opens a pty.
+mkdir -p stubs/ModemLines/bin && gcc -shared -fPIC -o stubs/ModemLines/bin/modem-lines.so stubs/ModemLines/modem-lines.c -ldl || exit 1
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 results=$(mktemp -d)
@@ -18,7 +20,7 @@ for proj in $(dotnet sln EmbeddedBoards.sln list | grep -E '^tests/.*\.Tests\.(c
   dll="$(dirname "$proj")/bin/Debug/net48/$name.dll"
   if [ $# -gt 0 ] && [[ " $* " != *" $name "* ]]; then continue; fi
   # Each assembly gets an empty HOME of its own, so Mono's registry starts empty.
-  run() { HOME=$(mktemp -d) timeout -k 10 900 mono "$runner" "$dll" -noshadow -parallel none -xml "$results/$name.xml" 2>&1 | tee "$results/$name.log"; }
+  run() { HOME=$(mktemp -d) LD_PRELOAD="$PWD/stubs/ModemLines/bin/modem-lines.so" timeout -k 10 900 mono "$runner" "$dll" -noshadow -parallel none -xml "$results/$name.xml" 2>&1 | tee "$results/$name.log"; }
   # Mono can crash while unloading the test domain when WinForms finalizers run after the
   # tests have finished (no results are written then): such a run is made once more.
   run || { grep -q "Finalization of domain .* timed out" "$results/$name.log" && run; } || status=1

@@ -7,8 +7,10 @@ Imports Visual.Micro.ProgramConfiguration
 Imports Visual.Micro.Visual.Studio.Arduino
 
 ''' <summary>
-''' The serial debugger (A12), its visualizations (A13) and the GDB launch (A14), started as the
-''' user starts them: the host loads the package, opens a sketch and runs the debug commands.
+''' The serial monitor (A6), the serial debugger (A12), its visualizations (A13) and the GDB launch (A14),
+''' started as the user starts them: the host loads the package, opens a sketch and runs the commands.
+''' The board's port is a socat pty pair under a name the port discovery lists; the modem-line
+''' stand-in (stubs/ModemLines, preloaded by test.sh) lets the program's own serial port open it.
 ''' </summary>
 Public Class AddinDebuggerTests
     Inherits OptionsTestBase
@@ -133,18 +135,38 @@ Public Class AddinDebuggerTests
     End Function
 
     ''' <summary>
+    ''' The serial monitor on the board's port once the add-in's port discovery lists it; the
+    ''' monitor opens the port with the program's own serial port class (the modem-line stand-in preloaded).
+    ''' </summary>
+    Private Sub OpenSerialMonitor()
+        Assert.True(WaitFor(Function() If(Global.Visual.Micro.TorneZaAPI.SketchBase.discoveredPorts?.ContainsKey(_port), False)), "discovery did not list " & _port)
+        _host.Shell.Invoke(Sub() Helper.AddInApp.ShowSerialToolWindow(_port, "115200"))
+    End Sub
+
+    ''' <summary>
     ''' The serial debugger as the monitor starts it when the board's port opens after a debug
-    ''' build: the add-in opens the monitor on the board's port (discovery handed it the pty's
-    ''' console) and the listener starts its debug session.
+    ''' build: the add-in opens the monitor on the board's port and the listener starts its debug session.
     ''' </summary>
     Private Function StartSerialDebugger(Optional report As String = "AutoReportAnalogPins") As String
         Dim boardEnd = BoardBehindPort()
         WriteDebugBuildSettings(_port, report)
-        Global.Visual.Micro.TorneZaAPI.SketchBase.discoveredPorts = New Dictionary(Of String, Global.Visual.Micro.Utils.BoardPort) From {
-            {_port, New Global.Visual.Micro.Utils.BoardPort With {.MCUPluginDiscoverer = New PtyDiscovery With {.consoleType = GetType(PtyConsolePort)}}}}
-        _host.Shell.Invoke(Sub() Helper.AddInApp.ShowSerialToolWindow(_port, "115200"))
+        OpenSerialMonitor()
         Assert.True(WaitFor(Function() Helper.AddInApp.ActiveDebugListener IsNot Nothing), Seen())
         Return boardEnd
+    End Function
+
+    ''' <summary>What the board end of the pty receives after the user's action on the shell, until it holds the text or 10 s pass.</summary>
+    Private Function ReceivedAfter(boardEnd As String, text As String, action As Action) As String
+        Using board As New IO.Ports.SerialPort(boardEnd)
+            board.Open()
+            _host.Shell.Invoke(action)
+            Dim got = ""
+            WaitFor(Function()
+                        got &= board.ReadExisting()
+                        Return got.Contains(text)
+                    End Function)
+            Return got
+        End Using
     End Function
 
     Private Function Window(Of T)() As T
@@ -189,6 +211,29 @@ Public Class AddinDebuggerTests
         Assert.True(WaitFor(Function() _host.Dte.Panes.Text("Micro Build").Contains("License has expired, or is not valid")))
         Assert.Null(Helper.AddInApp.ActiveDebugListener)
         Assert.False(File.Exists(Path.Combine(_sketchDir, "__vm", "Upload.vmps.xml")))
+    End Sub
+
+    ''' <summary>
+    ''' The serial monitor (behind its command's licence check) on the port the add-in's discovery
+    ''' lists: it shows what the board writes, and the text the user sends reaches the board.
+    ''' </summary>
+    <Fact>
+    Public Sub A6_The_Serial_Monitor_Shows_What_The_Board_Writes_And_Sends_The_Users_Text_To_It()
+        Dim boardEnd = BoardBehindPort()
+        OpenSerialMonitor()
+        Dim monitor = Window(Of SerialViewer)()
+        Assert.True(WaitFor(Function() monitor.SerialPort IsNot Nothing AndAlso monitor.SerialPort.IsOpen), Seen())
+        Assert.IsType(Of Global.Visual.Micro.ConsolePortUtils.ConsoleSerialPortBase)(monitor.SerialPort)
+
+        Send(boardEnd, "hello from the board")
+        Assert.True(WaitFor(Function() Seen().Contains("hello from the board")), Seen())
+
+        ' The user types into the send box (first on the send bar) and clicks Send.
+        Assert.Contains("hello board", ReceivedAfter(boardEnd, "hello board",
+            Sub()
+                monitor.ToolStrip1.Items(0).Text = "hello board"
+                monitor.BtnSendData.PerformClick()
+            End Sub))
     End Sub
 
     <Fact>
@@ -274,135 +319,18 @@ Public Class AddinDebuggerTests
         Dim boardEnd = StartSerialDebugger("AutoReportDigitalPins")
         Dim pins = Window(Of Global.Visual.Micro.Debugger.Extensions.MicroDebugDataVisualizationControlBase)()
         Assert.True(pins IsNot Nothing AndAlso pins.GetType().Name = "DigitalPinsControl", Seen())
-        Dim board As New PtyConsolePort(boardEnd)
-        board.Open()
-        Dim received = ""
         Dim waiting = Snapshot(pins)
         Send(boardEnd, "VMDPR_|0:1:0:1||_VMDPR")
         Assert.True(WaitFor(Function() Not SameImage(waiting, Snapshot(pins))))
 
         ' The user clicks the first pin's tile (drawn off).
-        _host.Shell.Invoke(
+        Dim received = ReceivedAfter(boardEnd, "d0:1",
             Sub()
                 Cursor.Position = pins.PointToScreen(New Drawing.Point(7, 7))
                 GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(pins, {EventArgs.Empty})
             End Sub)
 
-        Assert.True(WaitFor(Function()
-                                received &= board.ReadExisting()
-                                Return received.Contains("d0:1")
-                            End Function), received)
-        board.Close()
+        Assert.Contains("d0:1", received)
     End Sub
 
-End Class
-
-''' <summary>Stand-in for a port discovery plug-in that found the board on a pty.</summary>
-Public Class PtyDiscovery
-    Inherits Global.Visual.Micro.MCUCommHelpers.MCUDiscoveryBase
-End Class
-
-''' <summary>
-''' Stand-in for the board's console plug-in: the pty read and written as a file. Mono's SerialPort
-''' cannot open a pty (it sets the DTR line, and a pty has no modem lines on this kernel).
-''' </summary>
-Public Class PtyConsolePort
-    Inherits Global.Visual.Micro.ConsolePortUtils.ConsolePortBase
-
-    Private _stream As FileStream
-    Private ReadOnly _received As New System.Text.StringBuilder
-
-    Public Sub New(portName As String)
-        Me.PortName = portName
-    End Sub
-
-    Public Overrides ReadOnly Property IsOpen As Boolean
-        Get
-            Return _stream IsNot Nothing
-        End Get
-    End Property
-
-    Public Overrides Property BytesToRead As Integer
-        Get
-            SyncLock _received
-                Return _received.Length
-            End SyncLock
-        End Get
-        Set(value As Integer)
-        End Set
-    End Property
-
-    Public Overrides Function TryOpen(iTimeout As Integer, rts As Boolean, dtr As Boolean) As Short
-        Open()
-        Return 1
-    End Function
-
-    Public Overrides Sub Open()
-        Dim stream As New FileStream(PortName, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-        _stream = stream
-        Dim reader As New Thread(
-            Sub()
-                Dim buf(255) As Byte
-                Try
-                    Do
-                        Dim n = stream.Read(buf, 0, buf.Length)
-                        If n <= 0 Then Exit Do
-                        SyncLock _received
-                            _received.Append(System.Text.Encoding.ASCII.GetString(buf, 0, n))
-                        End SyncLock
-                    Loop
-                Catch
-                End Try
-            End Sub) With {.IsBackground = True}
-        reader.Start()
-    End Sub
-
-    Public Overrides Sub Close()
-        _stream?.Dispose()
-        _stream = Nothing
-    End Sub
-
-    Public Overrides Sub Dispose()
-        Close()
-    End Sub
-
-    Public Overrides Sub Write(b() As Byte, start As Integer, size As Integer)
-        _stream.Write(b, start, size)
-        _stream.Flush()
-    End Sub
-
-    Public Overrides Sub Write(sText As String)
-        Dim b = System.Text.Encoding.ASCII.GetBytes(sText)
-        Write(b, 0, b.Length)
-    End Sub
-
-    Public Overrides Sub WriteLine(sText As String)
-        Write(sText & vbLf)
-    End Sub
-
-    ''' <summary>As SerialPort: the next whole line, else a timeout.</summary>
-    Public Overrides Function ReadLine() As String
-        SyncLock _received
-            Dim s = _received.ToString()
-            Dim nl = s.IndexOf(vbLf)
-            If nl < 0 Then Throw New TimeoutException()
-            _received.Remove(0, nl + 1)
-            Return s.Substring(0, nl)
-        End SyncLock
-    End Function
-
-    Public Overrides Function ReadExisting() As String
-        SyncLock _received
-            Dim s = _received.ToString()
-            _received.Clear()
-            Return s
-        End SyncLock
-    End Function
-
-    Public Overrides Sub DiscardInBuffer()
-        ReadExisting()
-    End Sub
-
-    Public Overrides Sub DiscardOutBuffer()
-    End Sub
 End Class

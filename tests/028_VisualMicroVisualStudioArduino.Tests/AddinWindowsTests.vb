@@ -67,7 +67,8 @@ Public Class AddinWindowsHost
 
     ''' <summary>
     ''' A new engine for the next host, as in a new Visual Studio process: the package keeps its helper in a
-    ''' static, and a host of another class's test leaves the core's shutdown flag set, or a toolchain reload pending.
+    ''' static, and a host of another class's test leaves the core's shutdown flag set, or a toolchain reload pending,
+    ''' or its port discovery shut down.
     ''' </summary>
     Friend Shared Sub NewProcessStatics()
         Helper.AddInApp = Nothing
@@ -75,6 +76,7 @@ Public Class AddinWindowsHost
         Global.Visual.Micro.TorneZaAPI.SketchBase.IsShuttingDown = False
         Global.Visual.Micro.TorneZaAPI.SketchBase.ToolChainReloadRequired = False
         Global.Visual.Micro.TorneZaAPI.SketchBase.MCUAppsSilentRescanRequired = False
+        GetType(Global.Visual.Micro.TorneZaAPI.SketchBase).GetField("_discoveryManager", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
         GetType(Global.Visual.Micro.Studio.Visual_Micro_StudioPackage).GetField("hp", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
     End Sub
 
