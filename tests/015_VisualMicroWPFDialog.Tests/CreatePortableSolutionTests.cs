@@ -30,7 +30,7 @@ namespace Visual.Micro.WPFDialog.Tests
                 key.SetValue("Has Run Once 3", "True");
             var host = new Host(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "VisualMicroStudio.vsct"));
             host.Load(typeof(Visual_Micro_StudioPackage));
-            host.Available("ToolsPlatformExplorer"); // the shell's first status query starts the engine
+            host.Idle(); // the shell's status queries while idle start the engine
             object addInApp = Helper.AddInApp;
 
             var parent = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "t015_" + Guid.NewGuid().ToString("N"))).FullName;
