@@ -216,11 +216,12 @@ Public Class AddinWindowsTests
                 Dim frame = _host.UiShell.Frames.Single(Function(f) TypeOf f.Tool Is MicroPlatformExplorer)
                 Dim tabControl = Find(Of TabControl)(frame.Form).Single()
                 tabNames = tabControl.TabPages.Cast(Of TabPage)().Select(Function(p) p.Text).ToArray()
+                Dim index = Array.IndexOf(tabNames, tab)
                 ' As on Windows, the page's panel has its window before the tab's Selected event builds it (Mono raises
                 ' the event first): else a panel's background work can show its message box on a worker thread, where
                 ' Mono's X11 driver deadlocks the main thread when the box closes.
-                Dim panel = tabControl.TabPages(Array.IndexOf(tabNames, tab)).Controls(0).Handle
-                tabControl.SelectedIndex = Array.IndexOf(tabNames, tab)
+                Dim panel = tabControl.TabPages(index).Controls(0).Handle
+                tabControl.SelectedIndex = index
                 Dim tree = Find(Of TreeView)(tabControl.SelectedTab).First()
                 PumpUntil(Function() ready IsNot Nothing AndAlso Node(tree, ready) IsNot Nothing, If(ready Is Nothing, 2, 15))
                 Return tree
