@@ -21,10 +21,18 @@ for proj in $(dotnet sln EmbeddedBoards.sln list | grep -E '^tests/.*\.Tests\.(c
   dll="$(dirname "$proj")/bin/Debug/net48/$name.dll"
   if [ $# -gt 0 ] && [[ " $* " != *" $name "* ]]; then continue; fi
   # Each assembly gets an empty HOME of its own, so Mono's registry starts empty.
-  run() { HOME=$(mktemp -d) LD_PRELOAD="$PWD/stubs/ModemLines/bin/modem-lines.so" timeout -k 10 900 mono "$runner" "$dll" -noshadow -parallel none -xml "$results/$name.xml" 2>&1 | tee "$results/$name.log"; }
-  # Mono can crash while unloading the test domain when WinForms finalizers run after the
-  # tests have finished (no results are written then): such a run is made once more.
-  run || { grep -q "Finalization of domain .* timed out" "$results/$name.log" && run; } || status=1
+  # Mono can crash or hang while unloading the test domain after the tests have finished (no
+  # results are written then): a run still going two minutes after the runner printed
+  # "Finished:" is stopped, and such a run is made once more.
+  run() {
+    rm -f "$results/$name.log"
+    ( HOME=$(mktemp -d) LD_PRELOAD="$PWD/stubs/ModemLines/bin/modem-lines.so" timeout -k 10 900 mono "$runner" "$dll" -noshadow -parallel none -xml "$results/$name.xml" 2>&1 &
+      pid=$!
+      ( until grep -q "^  Finished: " "$results/$name.log"; do sleep 1; done; sleep 120; kill $pid ) >/dev/null 2>&1 &
+      wait $pid; rc=$?; kill $! 2>/dev/null; exit $rc ) | tee "$results/$name.log"
+  }
+  run || { grep -q "^  Finished: " "$results/$name.log" && [ ! -e "$results/$name.xml" ] &&
+    echo "test.sh: $name ended without results after its tests had finished; run once more" && run; } || status=1
 done
 python3 - "$results" <<'PY'
 import glob, sys, xml.etree.ElementTree as ET
