@@ -30,6 +30,10 @@ public class PackageStartTests : IClassFixture<PackageStartTests.Exit>
     const int OLECMDERR_E_UNKNOWNGROUP = -2147221244;
     static readonly Lazy<Host> started = new Lazy<Host>(Start);
 
+    // Mono's registry writes a changed key out 3 s later, on a timer; timers still pending when the
+    // test domain unloads can hang the unload, so it waits for them.
+    static PackageStartTests() => AppDomain.CurrentDomain.DomainUnload += (s, e) => Thread.Sleep(3500);
+
     static Host Start()
     {
         // A first start: the add-in has not run on this machine yet.

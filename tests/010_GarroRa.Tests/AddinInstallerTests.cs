@@ -21,13 +21,16 @@ public class AddinInstallerTests : IDisposable
     static AddinInstallerTests()
     {
         // Mono keeps HKEY_CURRENT_USER in $HOME/.mono/registry, with HOME read once at start-up;
-        // its store folder is pointed at a temp folder before the first registry call instead
-        // (each test empties it first). Without a display the installer's error boxes throw
+        // its store folder is pointed at a temp folder of this run's before the first registry call
+        // instead (each test empties it first). Without a display the installer's error boxes throw
         // rather than wait for a click.
         Environment.SetEnvironmentVariable("DISPLAY", null);
         typeof(object).Assembly.GetType("Microsoft.Win32.KeyHandler")
             .GetField("user_store", BindingFlags.Static | BindingFlags.NonPublic)
-            .SetValue(null, Path.Combine(Path.GetTempPath(), "garrora-tests-registry"));
+            .SetValue(null, Path.Combine(Path.GetTempPath(), "garrora-tests-registry-" + Guid.NewGuid().ToString("N")));
+        // Mono's registry writes a changed key out 3 s later, on a timer; timers still pending when the
+        // test domain unloads can hang the unload, so it waits for them.
+        AppDomain.CurrentDomain.DomainUnload += (s, e) => System.Threading.Thread.Sleep(3500);
     }
 
     readonly string root = Path.Combine(Path.GetTempPath(), "garrora-" + Guid.NewGuid().ToString("N"));

@@ -5,6 +5,10 @@ using Xunit;
 
 public class SettingsStoreTests
 {
+    // Mono's registry writes a changed key out 3 s later, on a timer; timers still pending when the
+    // test domain unloads can hang the unload, so it waits for them.
+    static SettingsStoreTests() => AppDomain.CurrentDomain.DomainUnload += (s, e) => System.Threading.Thread.Sleep(3500);
+
     // The registry store is internal; the tests make it the way a store is made in the library.
     static ISettingsStore RegistryStore(string subKey)
     {

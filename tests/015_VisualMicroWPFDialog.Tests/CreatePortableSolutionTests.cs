@@ -20,6 +20,10 @@ namespace Visual.Micro.WPFDialog.Tests
     /// </summary>
     public class CreatePortableSolutionTests
     {
+        // Mono's registry writes a changed key out 3 s later, on a timer; timers still pending when the
+        // test domain unloads can hang the unload, so it waits for them.
+        static CreatePortableSolutionTests() => AppDomain.CurrentDomain.DomainUnload += (s, e) => System.Threading.Thread.Sleep(3500);
+
         [Fact]
         public void Create_Lays_Out_The_Portable_Solution_With_Its_First_Sketch()
         {

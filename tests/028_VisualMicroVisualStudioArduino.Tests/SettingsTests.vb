@@ -12,6 +12,12 @@ Public MustInherit Class OptionsTestBase
 
     Friend Const OptionsKey As String = "Software\Visual Micro\Options"
 
+    ' Mono's registry writes a changed key out 3 s later, on a timer; timers still pending when the
+    ' test domain unloads can hang the unload, so it waits for them.
+    Shared Sub New()
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub(s, e) Threading.Thread.Sleep(3500)
+    End Sub
+
     Protected Sub New()
         Shell.Start()
         Registry.CurrentUser.DeleteSubKeyTree(OptionsKey, False)
