@@ -20,13 +20,15 @@ for proj in $(dotnet sln EmbeddedBoards.sln list | grep -E '^tests/.*\.Tests\.(c
   name=$(basename "${proj%.*}")
   dll="$(dirname "$proj")/bin/Debug/net48/$name.dll"
   if [ $# -gt 0 ] && [[ " $* " != *" $name "* ]]; then continue; fi
-  # Each assembly gets an empty HOME of its own, so Mono's registry starts empty.
+  # Each assembly gets an empty HOME of its own, so Mono's registry starts empty. Runs of one
+  # assembly from two test.sh at once on a machine take turns (011's debug server, simavr, listens
+  # on its fixed port 1234).
   # Mono can crash or hang while unloading the test domain after the tests have finished (no
   # results are written then): a run still going two minutes after the runner printed
   # "Finished:" is stopped, and such a run is made once more.
   run() {
     rm -f "$results/$name.log"
-    ( HOME=$(mktemp -d) LD_PRELOAD="$PWD/stubs/ModemLines/bin/modem-lines.so" timeout -k 10 900 mono "$runner" "$dll" -noshadow -parallel none -xml "$results/$name.xml" 2>&1 &
+    ( HOME=$(mktemp -d) LD_PRELOAD="$PWD/stubs/ModemLines/bin/modem-lines.so" timeout -k 10 900 flock -o "/tmp/test.sh-$name.lock" mono "$runner" "$dll" -noshadow -parallel none -xml "$results/$name.xml" 2>&1 &
       pid=$!
       ( until grep -q "^  Finished: " "$results/$name.log"; do sleep 1; done; sleep 120; kill $pid ) >/dev/null 2>&1 &
       wait $pid; rc=$?; kill $! 2>/dev/null; exit $rc ) | tee "$results/$name.log"
