@@ -52,9 +52,9 @@ namespace DeployMicroWebserver
                 BadParamsText();
             }
 
-            // Built from the raw argument, while the upload file path below strips double quotes
-            // first; a quoted sketch path can therefore give two different roots.
-            deployToRoot = Path.Combine(sketchPath, "__vm", deploySubFolder);
+            // Built with double quotes stripped, as the upload file path below is, so both share
+            // the same root.
+            deployToRoot = Path.Combine(sketchPath.Replace("\"", ""), "__vm", deploySubFolder);
             //Get vmps file:
             uploadXMLDef = Path.Combine(sketchPath.Replace("\"", ""), @"__vm\Upload.vmps.xml");
 
