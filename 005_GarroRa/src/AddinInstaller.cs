@@ -266,6 +266,15 @@ namespace GarroRa
 					vs2012Helper.RemoveLookInFolders( installPath );
 				}
 
+				installed = savedState.Contains( "VS2013Installed" ) && (bool)savedState["VS2013Installed"];
+				if( installed )
+				{
+					Vs2013Helper vs2013Helper = new Vs2013Helper();
+					vs2013Helper.RemoveDefaultEditorsPDE();
+					vs2013Helper.RemoveDefaultEditorsINO();
+					vs2013Helper.RemoveLookInFolders( installPath );
+				}
+
 				// For AS61, removal undoes the extension list change and the look-in folder. The
 				// editor registrations are kept.
 				installed = (bool)savedState["AS61Installed"];
