@@ -797,7 +797,7 @@ namespace Visual.Micro.Studio
                         object inval = null;
                         if (pvaIn != IntPtr.Zero)
                         {
-                            traceMessage("Exec: Inval is not empty", inval.ToString());
+                            traceMessage("Exec: Inval is not empty", Convert.ToString(Marshal.GetObjectForNativeVariant(pvaIn)));
                         }
                         object cout = null;
                         // A list request (id differs from its owner) gets the "_1" suffix, so the
