@@ -98,7 +98,7 @@ namespace Visual.Micro.ProgramConfiguration {
         }
 
         /// <summary>
-        /// Creates the root element the first time it is needed on a new or unreadable file; throws
+        /// Creates the root element the first time it is needed on a new file; throws
         /// if SettingsXmlDoc was never assigned.
         /// </summary>
         protected internal XmlNode Root {
@@ -487,8 +487,8 @@ namespace Visual.Micro.ProgramConfiguration {
 
 
         /// <summary>
-        /// A missing, locked or malformed file is treated alike as a new, empty document, so the
-        /// previous contents are replaced on the next save.
+        /// A missing or empty file is treated as a new, empty document; any other file that cannot be
+        /// read raises an error, so its contents are not replaced on the next save.
         /// </summary>
         private void CreateOrOpenXmlSettings() {
             _SettingsXmlDoc = new XmlDocument();
@@ -496,7 +496,10 @@ namespace Visual.Micro.ProgramConfiguration {
                 SettingsXmlDoc.Load(_SettingsFullName);
                 SettingsIsNew = false;
             }
-            catch {
+            catch ( Exception ex ) {
+                if ( System.IO.File.Exists(_SettingsFullName) && new System.IO.FileInfo(_SettingsFullName).Length > 0 ) {
+                    throw new Exception("Visual Micro: Unable to read program settings file\r\n" + _SettingsFullName, ex);
+                }
                 SettingsIsNew = true;
                 SettingsXmlDoc = new XmlDocument();
             }
