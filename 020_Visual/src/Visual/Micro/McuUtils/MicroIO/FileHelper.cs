@@ -155,7 +155,7 @@ namespace Visual.Micro.McuUtils.MicroIO
             try
             {
                 List<string> lines = new List<string>();
-                using (var rd = new StreamReader(new MemoryStream(textf.Encoding.GetBytes(f.Text))))
+                using (var rd = new StreamReader(new MemoryStream(textf.Encoding.GetBytes(f.Text)), textf.Encoding))
                 {
                     while (!rd.EndOfStream)
                     {
