@@ -164,7 +164,7 @@ namespace Visual.Micro.McuUtils.MicroIO
 
 
         /// <summary>
-        /// Treats the file as closed when it can be opened read-write with no sharing; a missing
+        /// Treats the file as closed when it can be opened for reading with no sharing; a missing
         /// file counts as not closed.
         /// </summary>
         public static bool IsFileClosed(string filepath, bool wait)
@@ -178,7 +178,7 @@ namespace Visual.Micro.McuUtils.MicroIO
             {
                 try
                 {
-                    using (System.IO.File.Open(filepath, FileMode.Open, FileAccess.ReadWrite, FileShare.None)) { }
+                    using (System.IO.File.Open(filepath, FileMode.Open, FileAccess.Read, FileShare.None)) { }
                     ready = true;
                 }
                 catch (IOException) { }
