@@ -74,8 +74,11 @@ namespace Visual.Micro.McuUtils.MicroIO
 
             // CREATE_ALWAYS truncates the file on every call, so each run replaces the previous
             // output.
-            IntPtr hOutputFile = NativeMethods.CreateFile("C:\\temp\\stdout.txt", NativeMethods.GENERIC_WRITE, NativeMethods.FILE_SHARE_READ, IntPtr.Zero, NativeMethods.CREATE_ALWAYS, NativeMethods.FILE_ATTRIBUTE_NORMAL, IntPtr.Zero);
-            IntPtr hErrorFile = NativeMethods.CreateFile("C:\\temp\\stderr.txt", NativeMethods.GENERIC_WRITE, NativeMethods.FILE_SHARE_READ, IntPtr.Zero, NativeMethods.CREATE_ALWAYS, NativeMethods.FILE_ATTRIBUTE_NORMAL, IntPtr.Zero);
+            IntPtr pSaAttr = Marshal.AllocHGlobal(saAttr.nLength);
+            Marshal.StructureToPtr(saAttr, pSaAttr, false);
+            IntPtr hOutputFile = NativeMethods.CreateFile("C:\\temp\\stdout.txt", NativeMethods.GENERIC_WRITE, NativeMethods.FILE_SHARE_READ, pSaAttr, NativeMethods.CREATE_ALWAYS, NativeMethods.FILE_ATTRIBUTE_NORMAL, IntPtr.Zero);
+            IntPtr hErrorFile = NativeMethods.CreateFile("C:\\temp\\stderr.txt", NativeMethods.GENERIC_WRITE, NativeMethods.FILE_SHARE_READ, pSaAttr, NativeMethods.CREATE_ALWAYS, NativeMethods.FILE_ATTRIBUTE_NORMAL, IntPtr.Zero);
+            Marshal.FreeHGlobal(pSaAttr);
 
             startupInfo.hStdOutput = hOutputFile;
             startupInfo.hStdError = hErrorFile;
@@ -96,8 +99,11 @@ namespace Visual.Micro.McuUtils.MicroIO
                     out processInformation))
             {
 
-                // Thrown before the two file handles are closed, so they stay open on this path.
-                throw new Win32Exception(Marshal.GetLastWin32Error());
+                // The two file handles are closed before throwing on this path.
+                int createError = Marshal.GetLastWin32Error();
+                NativeMethods.CloseHandle(hErrorFile);
+                NativeMethods.CloseHandle(hOutputFile);
+                throw new Win32Exception(createError);
             }
 
             // Wait for the process to exit
