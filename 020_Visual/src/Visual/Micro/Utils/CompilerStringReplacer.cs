@@ -65,6 +65,7 @@ namespace Visual.Micro.Utils
 
                 if (recursive == false || formatted.Equals(src))
                 {
+                    src = formatted;
                     break;
                 }
 
@@ -185,7 +186,7 @@ namespace Visual.Micro.Utils
                                 tmpString = tmpString.Replace("\"", "\\\"");
                                 // For single-quoted text that holds escaped double quotes, an
                                 // extra double quote is placed just before the first escaped quote
-                                // and the text is cut right after the last one.
+                                // and another right after the last one.
                                 var i = tmpString.IndexOf("\\\"");
                                 if (i > -1)
                                 {
@@ -206,7 +207,7 @@ namespace Visual.Micro.Utils
                                     i = tmpString.LastIndexOf("\\\"");
                                     if (i > -1)
                                     {
-                                        tmpString = tmpString.Substring(0, i + 2) + "\"";
+                                        tmpString = tmpString.Substring(0, i + 2) + "\"" + tmpString.Substring(i + 2);
                                     }
                                 }
                                 else
@@ -311,7 +312,7 @@ namespace Visual.Micro.Utils
                                     i = tmpString.LastIndexOf("\\\"");
                                     if (i > -1)
                                     {
-                                        tmpString = tmpString.Substring(0, i + 2) + "\"";
+                                        tmpString = tmpString.Substring(0, i + 2) + "\"" + tmpString.Substring(i + 2);
                                     }
                                 }
                                 else
@@ -463,9 +464,10 @@ namespace Visual.Micro.Utils
 
                 var current = src;
                 // The loop repeats until no innermost {...} remains, so nested placeholders
-                // resolve from the inside out. Unknown keys are replaced with a marker so the loop
-                // always terminates.
-                while (Regex.IsMatch(current, "\\{([^{}]+)\\}"))
+                // resolve from the inside out. Unknown keys are replaced with a marker, and up to
+                // 10 passes stop a value that holds its own placeholder from looping forever.
+                var passes = 0;
+                while (passes++ < 10 && Regex.IsMatch(current, "\\{([^{}]+)\\}"))
                 {
                     foreach (Match m in Regex.Matches(current, "\\{([^{}]+)\\}"))
                     {
@@ -564,6 +566,10 @@ namespace Visual.Micro.Utils
                         {
                             kValue = map[key + ".debug"];
                         }
+                    }
+                    else if (!map.ContainsKey("debug.tool") && map.ContainsKey(key + ".release"))
+                    {
+                        kValue = map[key + ".release"];
                     }
                     else if (map.ContainsKey(key))
                     {
