@@ -565,8 +565,11 @@ namespace DalleVio
             oBoard.put("vm.preproc.lib-search.lib-in-sketch", "all");
 
             lSketchEditor.BuildFolderBasedOnConfigurationName = true;
-            // The compile always uses "Release", whatever builder.configuration_name says.
-            lSketchEditor.ConfigurationName = "Release";
+            // The compile uses builder.configuration_name, or "Release" when that is empty.
+            lSketchEditor.ConfigurationName = vmArgs.get("builder.configuration_name");
+
+            if (string.IsNullOrEmpty(lSketchEditor.ConfigurationName))
+                lSketchEditor.ConfigurationName = "Release";
 
             lSketchEditor.SerialUploadPortName = GetProjectPort(oProject);
             SetEditorForFullCompile(oProject, lSketchEditor);
