@@ -287,8 +287,8 @@ namespace ESP8266FSUpload
 					if (!spiffsDir.Exists)
 					{
 						Console.WriteLine("Local data folder not found: " + spiffsDir.FullName);
-						// This exception is not caught here and escapes run().
-						throw new SystemException("Local data folder not found: " + spiffsDir.FullName);
+						// Without a data folder there is nothing to upload.
+						return;
 					}
 					if (spiffsDir.Exists)
 					{
