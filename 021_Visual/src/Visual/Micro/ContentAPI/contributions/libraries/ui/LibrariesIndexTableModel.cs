@@ -213,7 +213,7 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
                 foreach (ContributedLibrary rel in releases)
                 {
                     if (rel.isInstalled())
-                        r.Add(rel.name + " " + rel.getParsedVersion(), rel);
+                        r[rel.name + " " + rel.getParsedVersion()] = rel;
                 }
                 if (r.Count == 0)
                 {
