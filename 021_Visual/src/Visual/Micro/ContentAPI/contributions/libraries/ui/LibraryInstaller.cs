@@ -145,7 +145,7 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
 		}
 
 		/// <summary>
-		/// Throws if the library is already installed, the download fails, the libraries folder
+		/// Throws if the library is already installed, the download or extraction fails, the libraries folder
 		/// cannot be created or a name would escape its folder; returns null on success.
 		/// </summary>
 		public List<string> install(ContributedLibrary lib, ContributedLibrary replacedLib, bool isDependency=false)
@@ -180,7 +180,7 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
 			}
 
 			// Unpack library in temporary folder
-			string tmpBase = GetTemporaryDirectory().Replace(".", "_");
+			string tmpBase = GetTemporaryDirectory();
 			DirectoryInfo tmpFolder = new DirectoryInfo(Path.Combine(tmpBase, lib.name.Replace(" ", "_")));
 			DirectoryInfo destFolder = new DirectoryInfo((Path.Combine(destpath.FullName, lib.name.Replace(" ", "_"))));
 			// Both the staging and destination folders are built from the library name, so a name
@@ -207,6 +207,7 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
 					{
 					}
 				}
+				throw new Exception("Extraction failed\r\n" + ex.Message);
 			}
 			// Built-in libraries are read-only and cannot be removed, so they stay installed
 			// alongside the new version.
