@@ -35,6 +35,7 @@ namespace Visual.Micro.ContentAPI.contributions.packages
         public ContributedTool resolve(ContributedPackage pack)
         {
             ContributedTool temp = null;
+            if (pack.Tools == null) return null;
 
             foreach (ContributedTool tool in pack.Tools)
             {
