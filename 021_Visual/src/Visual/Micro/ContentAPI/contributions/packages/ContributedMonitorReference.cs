@@ -36,6 +36,7 @@ namespace Visual.Micro.ContentAPI.contributions.packages
         public ContributedTool resolve(ContributedPackage pack)
         {
             ContributedTool temp = null;
+            if (pack.Tools == null) return null;
 
             foreach (ContributedTool tool in pack.Tools)
             {
