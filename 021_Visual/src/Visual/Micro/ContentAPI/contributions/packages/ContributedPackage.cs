@@ -88,7 +88,7 @@ namespace Visual.Micro.ContentAPI.contributions.packages
                     if (latest != null)
                         return latest;
                 }
-                catch { }
+                catch { latest = null; }
 
                 foreach (ContributedPlatform p in this.Platforms)// slower scan over installed platforms
                 {
