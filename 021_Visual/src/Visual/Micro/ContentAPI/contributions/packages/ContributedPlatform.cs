@@ -58,13 +58,13 @@ namespace Visual.Micro.ContentAPI.contributions.packages
         /// <summary>
         /// dependencies required for discoverytextal of the platform
         /// </summary>
-        [JsonConverter(typeof(SingleOrArrayConverter<ContributedToolReference>))]
+        [JsonConverter(typeof(SingleOrArrayConverter<ContributedDiscovererReference>))]
         public List<ContributedDiscovererReference> DiscoveryDependencies;
 
         /// <summary>
         /// dependencies required for monitoring the platform
         /// </summary>
-        [JsonConverter(typeof(SingleOrArrayConverter<ContributedToolReference>))]
+        [JsonConverter(typeof(SingleOrArrayConverter<ContributedMonitorReference>))]
         public List<ContributedMonitorReference> MonitorDependencies;
 
         public string OnlineHelp
