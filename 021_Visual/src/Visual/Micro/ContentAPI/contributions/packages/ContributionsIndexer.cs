@@ -652,7 +652,8 @@ namespace Visual.Micro.ContentAPI.contributions.packages{
                 foreach (ContributedTool tool in platform.getResolvedTools()) {
                     // Only tools are collected; the list of installed platforms is built but never
                     // returned.
-                    if (tool.getDownloadableContribution().isInstalled()) tools.Add(tool);
+                    var dc = tool.getDownloadableContribution();
+                    if (dc != null && dc.isInstalled()) tools.Add(tool);
                 }
             }
 
