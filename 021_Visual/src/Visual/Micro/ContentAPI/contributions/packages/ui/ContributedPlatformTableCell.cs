@@ -56,7 +56,7 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui {
             newDescription = new WebBrowser();
 
             HtmlDocument doc = newDescription.Document;
-            doc.Body.InnerHtml += "<style>body { margin: 0; padding: 0;font-family: Verdana, Geneva, Arial, Helvetica, sans-serif;font-size: 100%;font-size: 0.95em; }</style><h1>a board name!!</h1>";
+            newDescription.DocumentText = "<html><body><style>body { margin: 0; padding: 0;font-family: Verdana, Geneva, Arial, Helvetica, sans-serif;font-size: 100%;font-size: 0.95em; }</style><h1>a board name!!</h1></body></html>";
 
             panel.Controls.Add(newDescription);
             return newDescription;
