@@ -249,9 +249,9 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui {
                     var bn = htmlEncode(board.Name);
                     text += bn + ", ";
                 }
-                // Cuts at the last comma to swap the trailing ", " for a period. For example "Uno,
+                // Swaps the trailing ", " for a period, if any boards were listed. For example "Uno,
                 // Mega, " becomes "Uno, Mega.".
-                text = text.Substring(0, text.LastIndexOf(',')) + ".";
+                text = (text.EndsWith(", ") ? text.Substring(0, text.Length - 2) : text) + ".";
 
                 text += "</body></html>";
 
