@@ -221,6 +221,11 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui
                         Thread.Sleep(100);
                     }
 
+                    if (installTask.IsFaulted)
+                    {
+                        errors = new List<string> { installTask.Exception.GetBaseException().Message };
+                    }
+
                     if (errors == null)
                     {
                         //success install
