@@ -18,8 +18,8 @@ namespace Visual.Micro.ContentAPI.contributions.ui
                 string progressString = " ("+i.ToString()+sUnitName+")";
                 // Strips the previous suffix so calls replace rather than append, e.g. "Lib (5%)"
                 // becomes "Lib (10%)".
-                if (!string.IsNullOrEmpty(lastProgressString)) Name = Name.Replace(lastProgressString,"");
-                Name = Name+progressString;
+                if (!string.IsNullOrEmpty(lastProgressString)) Text = Text.Replace(lastProgressString,"");
+                Text = Text+progressString;
                 lastProgressString = progressString;
         }
         
@@ -149,8 +149,8 @@ namespace Visual.Micro.ContentAPI.contributions.ui
                 	    return;
 		    }
 
-                    string s = base.Url.ToString();
-                    // When the page has no real URL, such as about:blank, fall back to the href
+                    string s = e.Url == null ? "" : e.Url.ToString();
+                    // When the target has no real URL, such as about:blank, fall back to the href
                     // captured on click.
                     if (s == "about:blank" || s == "") s = lastClickedHRef;
                     if (s == "") return;
