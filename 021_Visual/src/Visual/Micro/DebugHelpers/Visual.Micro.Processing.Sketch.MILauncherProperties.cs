@@ -171,7 +171,7 @@ namespace Visual.Micro.DebugHelpers
                     {
                         DebugServerAddress = dbgSettings.get("vm.dbg.default.server_address");
                         if (string.IsNullOrEmpty(DebugServerAddress))
-                            DebugServerAddress = "localhost: 3333";
+                            DebugServerAddress = "localhost:3333";
                     }
                 }
             }
