@@ -20,6 +20,7 @@ namespace Visual.Micro.Dialogs
             TextBox txtPassword = new TextBox();
 
             txtPassword.Name = "pwd";
+            txtPassword.UseSystemPasswordChar = true;
 
             VDialog theDialog = new VDialog();
 
