@@ -189,10 +189,14 @@ namespace Visual.Micro.TorneZaAPI
 
 				String value = input[key];
 
-				// Keys with two parts, or more than three, are not stored.
+				// Keys with more than three parts are not stored.
 				if (keys.Length == 1)
 				{
 					output.put(keys[0], value);
+				}
+				else if (keys.Length == 2)
+				{
+					output.get(keys[0]).put(keys[1], value);
 				}
 				else if (keys.Length == 3) // ,menu,sel
 				{
