@@ -241,9 +241,9 @@ namespace Visual.Micro.GoHex
                 return startAdr;
             }
 
-            // Only bytes 4 and 5 are read, because binaryBigEndian returns at most 16 bits; bytes
-            // 6 and 7 are ignored.
-            startAdr = binaryBigEndian(bytes, 4, 8);
+            // binaryBigEndian returns at most 16 bits, so bytes 4-5 form the upper half and bytes
+            // 6-7 the lower half.
+            startAdr = ((UInt32)binaryBigEndian(bytes, 4, 6) << 16) | (UInt32)binaryBigEndian(bytes, 6, 8);
 
             return startAdr;
         }
