@@ -147,10 +147,9 @@ namespace Visual.Micro.MCUCommHelpers
                     string protocolLabel = pa["protocolLabel"].ToString();
 
                     var ps = pa["properties"];
-                    if (ps != null)
+                    if (ps != null && ps["name"] != null)
                     {
-                        // Throws if properties has no name, and the outer catch then drops the
-                        // whole event.
+                        // Properties without a name leave boardName empty.
                         boardName = ps["name"].ToString();
                     }
 
@@ -173,7 +172,10 @@ namespace Visual.Micro.MCUCommHelpers
                     {
                         port = new BoardPort();
                         port.setPrefs(new MCUPreferencesMap());
-                        _allKnownPorts.Add(pid, port);
+                        // Copy on write, so a pass already enumerating the old map stays valid.
+                        var newPorts = new Dictionary<string, BoardPort>(_allKnownPorts);
+                        newPorts.Add(pid, port);
+                        _allKnownPorts = newPorts;
                     }
                     port.setLabel(boardNameFull);
                     port.setGenericLabel(boardNameFull);
@@ -275,7 +277,11 @@ namespace Visual.Micro.MCUCommHelpers
             }
             catch (Exception)
             {
-                ct.Kill();
+                try
+                {
+                    ct.Kill();
+                }
+                catch { }
             }
         }
 
