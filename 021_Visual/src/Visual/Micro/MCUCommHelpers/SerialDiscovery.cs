@@ -129,6 +129,8 @@ namespace Visual.Micro.MCUCommHelpers
                         foreach (String k in subkeyNames)
                         {
                             Object obj = Microsoft.Win32.Registry.GetValue(@"HKEY_LOCAL_MACHINE\" + startKeyPath + "\\" + k, "AssocBdAddr", null);
+                            if (obj == null)
+                                continue;
                             StringBuilder valueBuilder = new StringBuilder();
                             // Bytes 5 down to 0 are written as hex, so the stored byte order is
                             // reversed to match the 12-character form taken from the device ID.
@@ -152,7 +154,7 @@ namespace Visual.Micro.MCUCommHelpers
                         foreach (String newkey in subkeyNames)
                         {
                             String foundPort = MineRegistryForBluetoothAddress(startKeyPath + "\\" + newkey, BluetoothAddress);
-                            if (foundPort != null)
+                            if (!String.IsNullOrEmpty(foundPort))
                                 return foundPort;
                         }
                     }
