@@ -99,7 +99,10 @@ namespace Visual.Micro.MCUCommHelpers {
 				    // keep theirs and have only their fields overwritten.
 				    port.MCUPluginDiscoverer = this;
 					port.setPrefs(new MCUPreferencesMap());
-					_allKnownPorts.Add(key, port);
+					// Copy on write, so a pass already enumerating the old map stays valid.
+					var newPorts = new Dictionary<string, BoardPort>(_allKnownPorts);
+					newPorts.Add(key, port);
+					_allKnownPorts = newPorts;
 				}
 
 				port.setLabel(friendlyLabel);
@@ -179,7 +182,12 @@ namespace Visual.Micro.MCUCommHelpers {
 
 			}
 			catch (Exception) {
-				ct.Kill();
+				try {
+					if (ct != null) ct.Kill();
+				}
+				catch {
+				}
+				ct = null;
 			}
 		}
 
@@ -192,6 +200,7 @@ namespace Visual.Micro.MCUCommHelpers {
 			}
 			catch {
 			}
+			ct = null;
 		}
 
 		public override void refresh() {
