@@ -40,10 +40,9 @@ namespace Visual.Micro.MCUCommHelpers
                             port.setProtocol("teensy");
                             port.WinDeviceID = instanceName;
                             string address = port.getAddress();
-                            // Add throws on a repeated key, so one instance name reported twice
-                            // ends the scan with an exception that the ManagementException handler
-                            // does not catch.
-                            results.Add(address, port);
+                            // An instance name reported twice keeps one entry instead of
+                            // ending the scan.
+                            results[address] = port;
                             Console.WriteLine("InstanceNameList: {0}", instanceName);
                         }
                     }
