@@ -114,6 +114,16 @@ namespace Visual.Micro.McuUtils
 				}
 			}
 
+			// Otherwise match keyId against the hex key id of each key, short or long form.
+			foreach (PgpPublicKeyRing kRing in pgpPub.GetKeyRings())
+			{
+				foreach (PgpPublicKey k in kRing.GetPublicKeys())
+				{
+					if (k.KeyId.ToString("X16").EndsWith(keyId, StringComparison.OrdinalIgnoreCase))
+						return k;
+				}
+			}
+
 			throw new Exception("Can't find encryption key in key ring.");
 		}
 	}
