@@ -114,14 +114,14 @@ namespace Visual.Micro.MicroManager
 
                 foreach (JToken jToken in jsonObject.Children())
                 {
-                    // Each top-level property name becomes a category and is used to index back
-                    // into the object. Its value must be an array of objects that each have "name"
+                    // Each top-level property name becomes a category and its items are read
+                    // from the property itself. Its value must be an array of objects that each have "name"
                     // and "url".
-                    TreeNode codeCategory = new TreeNode(jToken.Path);
-                    codeCategory.ToolTipText = jToken.Path;
+                    TreeNode codeCategory = new TreeNode(((JProperty)jToken).Name);
+                    codeCategory.ToolTipText = ((JProperty)jToken).Name;
 
 
-                    foreach (JObject codeListingItem in jsonObject[jToken.Path])
+                    foreach (JObject codeListingItem in ((JProperty)jToken).Value)
                     {
 
                         string key = codeListingItem.GetValue("name").ToString();
