@@ -18,9 +18,9 @@ namespace Visual.Micro.Processing.Sketch.JsonHelpers
 
         public override object ReadJson(JsonReader reader, Type objectType, object existingValue, JsonSerializer serializer)
         {
-            // Tokens other than an object or array start, such as null or a scalar, come back as a
-            // bare object, not a list.
-            object retVal = new Object();
+            // Tokens other than an object or array start, such as null or a scalar, come back as
+            // null.
+            object retVal = null;
             if (reader.TokenType == JsonToken.StartObject)
             {
                 T instance = (T)serializer.Deserialize(reader, typeof(T));
