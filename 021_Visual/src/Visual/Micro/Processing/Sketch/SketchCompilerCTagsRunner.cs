@@ -345,11 +345,13 @@ namespace Visual.Micro.Processing.Sketch
 
             }
 
-            // The argument list taken from the last "(" in the source must equal the ctags
-            // signature exactly. For example, "(int a)" against "(int  a)" skips the tag.
+            // The argument list taken from the last "(" before the body's "{" must equal the
+            // ctags signature exactly. For example, "(int a)" against "(int  a)" skips the tag.
             if (tag.OrigCode.Contains("(") && tag.OrigCode.Contains(")"))
             {
-                string origArgs = tag.OrigCode.Substring(tag.OrigCode.LastIndexOf("("));
+                int headEnd = tag.OrigCode.IndexOf('{');
+                string origHead = headEnd > tag.OrigCode.IndexOf("(") ? tag.OrigCode.Substring(0, headEnd) : tag.OrigCode;
+                string origArgs = origHead.Substring(origHead.LastIndexOf("("));
                 int idx = origArgs.IndexOf(")") + 1;
                 origArgs = origArgs.Remove(idx, origArgs.Length - idx);
 
@@ -457,7 +459,7 @@ namespace Visual.Micro.Processing.Sketch
         }
 
         /// <summary>
-        /// Reads the tag's file up to the tag line and prepends earlier lines while the code
+        /// Reads the tag's file up to the tag line and prepends earlier lines until the code
         /// contains "template". Returns line -1 and the code unchanged if the file is missing.
         /// </summary>
         private protoUntilTemplate getFunctionProtoUntilTemplateToken(CTag tag, string code)
@@ -482,7 +484,7 @@ namespace Visual.Micro.Processing.Sketch
                 }
 
                 // find the beginning of the template declaration
-                while (currentRow > 0 && code.Contains(TEMPLATE))
+                while (currentRow > 0 && !code.Contains(TEMPLATE))
                 {
                     --currentRow;
                     var row = functionFileRows01[currentRow];
