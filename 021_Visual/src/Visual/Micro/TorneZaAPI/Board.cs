@@ -645,7 +645,7 @@ namespace Visual.Micro.TorneZaAPI
            {
                core = splits[1];
 
-               if (TargetPlatform.ideHardwarePlatformBaseFolderFullName != null)
+               if (TargetPlatform != null && TargetPlatform.ideHardwarePlatformBaseFolderFullName != null)
                {
                    var platformCore = IO.Path.Combine(TargetPlatform.ideHardwarePlatformBaseFolderFullName, "cores" + sep + core);
                    if (IO.Directory.Exists(platformCore))
