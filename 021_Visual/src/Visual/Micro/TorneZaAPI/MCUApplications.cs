@@ -92,10 +92,10 @@ namespace Visual.Micro.TorneZaAPI
                     var arduinoVersionFile = new FileInfo(path + "\\lib\\version.txt");
 
                     if (!arduinoVersionFile.Exists) continue;
-                    // A rule with no numeric version limits claims any folder that has the exe and
-                    // version.txt, even if it sets versionStringEQ.
+                    // A rule with no numeric version limits and no versionStringEQ claims any
+                    // folder that has the exe and version.txt.
                     if (appRule.get("versionEQ") == "" && appRule.get("versionGTEQ") == "" &&
-                        appRule.get("versionLTEQ") == "") {
+                        appRule.get("versionLTEQ") == "" && appRule.get("versionStringEQ") == "") {
                             app = appRule;
                             break;
                         }
