@@ -1622,11 +1622,11 @@ namespace Visual.Micro.TorneZaAPI
                 if (file.IndexOf("/") > -1)
                     c = '/';
                 headerFilenameWithPath = file.Split(c);
-                // Headers written with a folder part are skipped here and resolved in the second
-                // loop from the header table.
-                if (headerFilenameWithPath.Length > 1)
+                // Headers written with more than one folder part are skipped here and resolved in
+                // the second loop from the header table.
+                if (headerFilenameWithPath.Length > 2)
                 {
-                    continue;//headers with a folder path are resolved by the header table further below
+                    continue;//headers with a deeper folder path are resolved by the header table further below
                 }
                 else if (headerFilenameWithPath.Length == 2)
                 {
@@ -1732,8 +1732,8 @@ namespace Visual.Micro.TorneZaAPI
                 {
                     // When the header is not in the table, the platform's own libraries folder is
                     // searched directly. The first file found decides, and a "src" folder maps to
-                    // its parent.
-                    if (!this.allLibraryHeadersTable.ContainsKey(file.ToLower()))
+                    // its parent. A header with a folder part keeps the library of that name.
+                    if (!deduceLibUnique && !this.allLibraryHeadersTable.ContainsKey(file.ToLower()))
                     {
                         string[] fff = System.IO.Directory.GetFiles(this.folder.FullName + @"\libraries", file, SearchOption.AllDirectories);
                         if (fff.Length > 0)
