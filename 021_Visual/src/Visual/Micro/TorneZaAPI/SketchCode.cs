@@ -248,6 +248,7 @@ namespace Visual.Micro.TorneZaAPI
         */
         public void load()
         {
+            String loadedText = null;
             try
             {
 
@@ -257,6 +258,7 @@ namespace Visual.Micro.TorneZaAPI
                 Visual.Micro.McuUtils.MicroIO.FileHelper.FileTextWithEncoding fte = Visual.Micro.McuUtils.MicroIO.FileHelper.ReadAllTextWithEncoding(file.FullName, null, sketchBuilder.boardPreferences.getBool("vm.compiler.use_file_own_encoding"));
                 Encoding = fte.Encoding;
                 program = fte.Text;
+                loadedText = program;
 
                 // The first file loaded fixes the builder's InoFileEncoding; later files never
                 // overwrite it, so load order decides which encoding the builder keeps.
@@ -285,6 +287,7 @@ namespace Visual.Micro.TorneZaAPI
                             //.S(c,cpp) .h .ipp
 
                             if (file.Extension.ToLower() != ".c" && 
+                                file.Extension.ToLower() != ".h" && 
                                 file.Extension.ToLower() != ".hh" && 
                                 file.Extension.ToLower() != ".hpp" && 
                                 file.Extension.ToLower() != ".ipp" && 
@@ -333,7 +336,7 @@ namespace Visual.Micro.TorneZaAPI
                                 first_file = true;
                             }
 
-                            // Unlike the Analytica path, ".h" is excluded here too, so headers are
+                            // As on the Analytica path, ".h" is excluded here too, so headers are
                             // never rewritten on this path.
                             if (file.Extension.ToLower() != ".c" &&
                                 file.Extension.ToLower() != ".h" &&
@@ -360,8 +363,10 @@ namespace Visual.Micro.TorneZaAPI
                     }
                 }
 
-			} catch (Exception)
+			} catch (Exception ex)
 			{
+				Console.WriteLine("Error while loading code " + file.Name + ": " + ex.Message);
+				program = loadedText;
 			}
         }
 
