@@ -767,7 +767,7 @@ namespace Visual.Micro.TorneZaAPI {
                                 }
                             }
                             //aded below from error LNK2019: unresolved external symbol "public: int __thiscall FlexiTimerCounter::SetPeriod(unsigned long)"
-                            includePaths.Remove(fileLib.folder.FullName + @"\utility"); //<-- remove pre 1.5 libs utility path
+                            includePaths.Remove(GetDebuggerFolderForLibrary(fileLib, fileLib.folder).FullName + @"\utility"); //<-- remove pre 1.5 libs utility path
                         }
 
                         else {
