@@ -923,7 +923,8 @@ namespace Visual.Micro.TorneZaAPI
                         SkipExistingLibraries = false;
                         try
                         {
-                            System.IO.File.WriteAllText(coreIsItSys_filename, coreDummyCacheMaker);
+                            if (core_filename != coreIsItSys_filename)
+                                System.IO.File.WriteAllText(coreIsItSys_filename, coreDummyCacheMaker);
                         }
                         catch
                         {
@@ -1681,6 +1682,7 @@ namespace Visual.Micro.TorneZaAPI
                         string[] sharedProjectPaths = boardPreferences.get("vm.runtime.compiler.shared_project_paths").Split(';');
                          foreach(string sharedProjectPath in sharedProjectPaths)
                          {
+                             if (string.IsNullOrEmpty(sharedProjectPath)) continue;
                              // A shared project folder is mapped into the build path so its
                              // objects land inside the build.
                              if (sketchFileDirectoryFullname.IndexOf(sharedProjectPath) == 0)
