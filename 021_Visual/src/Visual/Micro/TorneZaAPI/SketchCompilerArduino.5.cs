@@ -709,7 +709,7 @@ namespace Visual.Micro.TorneZaAPI {
 
         private bool isExportCompiledSketchSupported(List<string> compiledSketches, List<string> copyOfCompiledSketches) {
             return (compiledSketches != null
-                || copyOfCompiledSketches != null || copyOfCompiledSketches.Count < compiledSketches.Count)
+                && copyOfCompiledSketches != null && copyOfCompiledSketches.Count < compiledSketches.Count)
                 && (!prefs.ContainsKey("recipe.output.tmp_file") || !prefs.ContainsKey("recipe.output.save_file"));
         }
 
