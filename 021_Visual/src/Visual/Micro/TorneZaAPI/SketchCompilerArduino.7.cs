@@ -461,10 +461,11 @@ namespace Visual.Micro.TorneZaAPI
 				{
 				process = Process.Start(processStartInfo);
 
-				// Reads error lines only while Peek reports buffered data.
-				while (process.StandardError.Peek() > -1)
+				// Reads error lines until the stream ends.
+				string errorLine;
+				while ((errorLine = process.StandardError.ReadLine()) != null)
 					{
-					captureOutput = captureOutput + process.StandardError.ReadLine() + "\r\n";
+					captureOutput = captureOutput + errorLine + "\r\n";
 					}
 
 				// Waits at most 5000 ms; ExitCode throws if the process has not exited, and the
@@ -613,7 +614,7 @@ namespace Visual.Micro.TorneZaAPI
 				string[] arrProcs = additionalPreProc.Split( ';');
 				foreach (string proc in arrProcs)
                     {
-                    if (proc.Trim() != "") baseCommandCompiler.Insert(InsertAtIndex, "-D" + mergeOptionsVars(proc).Replace(" ","="));
+                    if (proc.Trim() != "") baseCommandCompiler.Insert(InsertAtIndex, "-D" + mergeOptionsVars(proc.Trim()).Replace(" ","="));
                     }
 				}
 			}
