@@ -235,6 +235,14 @@ namespace Visual.Micro.TorneZaAPI
 							//auto precompile
 							if (library.autoprecompile)
 							{
+								// The archive is built from this library's objects now, so the
+								// lookup below finds this build's archive.
+								var autoArchiveFolder = Path.Combine(buildPathFolder.FullName, library.name);
+								if (!hasCompileError && boardPreferences.get("recipe.ar.pattern") != "" && Directory.Exists(autoArchiveFolder))
+								{
+									ArchiveCompiledFiles(autoArchiveFolder, library.name + ".a", objectFiles, boardPreferences, verbose);
+									if (hasCompileError) return; //ArchiveCompiledFiles generates console errors.
+								}
 								var path1 = string.Empty;
 								// If both a .a and a .so exist, the .so wins because it is checked
 								// second.
@@ -257,6 +265,7 @@ namespace Visual.Micro.TorneZaAPI
 										Directory.CreateDirectory(FolderPath);
 									}
 
+									bool archiveCopied = false;
 									try
 									{
 										FileInfo fi1 = new FileInfo(path1);
@@ -264,6 +273,7 @@ namespace Visual.Micro.TorneZaAPI
 										// the target folder, the copy fails and only the error
 										// message is posted.
 										File.Copy(path1, Path.Combine(FolderPath, "lib" + fi1.Name));
+										archiveCopied = true;
 
 										// The message always names a .a file, even when a .so was
 										// the one copied.
@@ -274,25 +284,28 @@ namespace Visual.Micro.TorneZaAPI
 										editor.PostBuilderMessage("\tAuto-Precompile " + library.name + ": Error Copying Archive to  " + Path.Combine(FolderPath, "lib" + library.name + ".a"));
 									}
 
-									// After a successful build, the library is marked fully
+									// After the archive is copied, the library is marked fully
 									// precompiled and linked with -l<name>, and library.properties
 									// is rewritten. Later builds then take the archive path and
 									// skip compiling.
-									library.dot_a_linkage = "";
-									library.precompiled = true;
-									library.precompiled_full = true;
-									// Both branches assign the same value.
-									if (library.ldflags == "" && library.ldflags != "-l" + library.name) library.ldflags = "-l" + library.name; else library.ldflags = "-l" + library.name;
-
-									try
+									if (archiveCopied)
 									{
-										File.WriteAllText(Path.Combine(library.folder.FullName, "library.properties"), library.getLibraryPropertiesAsFileContent());
+										library.dot_a_linkage = "";
+										library.precompiled = true;
+										library.precompiled_full = true;
+										// Both branches assign the same value.
+										if (library.ldflags == "" && library.ldflags != "-l" + library.name) library.ldflags = "-l" + library.name; else library.ldflags = "-l" + library.name;
 
-										editor.PostBuilderMessage("\tAuto-Precompile " + library.name + ": Updated " + Path.Combine(library.folder.FullName, "library.properties"));
-									}
-									catch (Exception e)
-									{
-										editor.PostBuilderMessage("\tAuto-Precompile " + library.name + ": Error Updating " + Path.Combine(library.folder.FullName, "library.properties"));
+										try
+										{
+											File.WriteAllText(Path.Combine(library.folder.FullName, "library.properties"), library.getLibraryPropertiesAsFileContent());
+
+											editor.PostBuilderMessage("\tAuto-Precompile " + library.name + ": Updated " + Path.Combine(library.folder.FullName, "library.properties"));
+										}
+										catch (Exception e)
+										{
+											editor.PostBuilderMessage("\tAuto-Precompile " + library.name + ": Error Updating " + Path.Combine(library.folder.FullName, "library.properties"));
+										}
 									}
 								}
 							}
