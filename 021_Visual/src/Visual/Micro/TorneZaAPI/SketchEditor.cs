@@ -338,8 +338,12 @@ namespace Visual.Micro.TorneZaAPI
                 PostStatusNotificationMessage(e.Message.ToString());
                 if (proc != null)
                 {
+                    try
+                    {
+                        proc.Kill();
+                    }
+                    catch { }
                     proc.Close();
-                    proc.Kill();
                 }
             }
         }
@@ -872,7 +876,7 @@ namespace Visual.Micro.TorneZaAPI
                     }
                     // An address that was never discovered is registered as a network port and
                     // remembered in KnownIpAddresses.
-                    if (boardPort == null)
+                    if (!FoundUploadPort)
                     {
                         FoundUploadPort = true;
                         boardPort = new Visual.Micro.Utils.BoardPort();
@@ -1131,7 +1135,7 @@ namespace Visual.Micro.TorneZaAPI
                         }
                     }
                 }
-                catch { SketchBase.IsUploading = false; }
+                catch { SketchBase.IsUploading = false; throw; }
                 if (!isSSH)
                 {
                     // A dotted host that was not handled by SSH ends the upload here, with the
