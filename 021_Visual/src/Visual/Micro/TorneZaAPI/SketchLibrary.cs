@@ -52,7 +52,7 @@ namespace Visual.Micro.TorneZaAPI
                     // Skips any existing shared project (.vcxitems) and any path containing a
                     // folder or file whose name starts with a dot, so hidden folders and generated
                     // project files are not carried into the copy.
-                    if ((sourceFile.EndsWith("vcxitems")) || ((sourceFile.Contains(@"\."))))
+                    if ((sourceFile.EndsWith("vcxitems")) || ((sourceFile.Substring(origFolder.Length).Contains(@"\."))))
                     {
                         continue;
                     }
@@ -619,7 +619,7 @@ architectures=*";
             result += formLibProperty("architectures", String.Join(",", architectures));
             result += formLibProperty("author", author);
             result += formLibProperty("core-dependencies", String.Join(",", coreDependencies));
-            result += formLibProperty("dependencies", String.Join(",", dependencies));
+            result += formLibProperty("depends", String.Join(",", dependencies));
             result += formLibProperty("email", email);
             result += formLibProperty("paragraph", paragraph);
             result += formLibProperty("sentence", sentence);
