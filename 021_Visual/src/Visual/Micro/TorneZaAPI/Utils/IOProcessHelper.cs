@@ -54,10 +54,11 @@ namespace Visual.Micro.TorneZaAPI.Utils {
 			try {
 				Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(pStartInfo);
 				p = Process.Start(pStartInfo);
-				// Peek returns -1 once nothing is buffered, so reading may stop before the process
-				// has written all of its errors.
-				while (p.StandardError.Peek() > -1)
-					capturedErrorOut += p.StandardError.ReadLine() + "\r\n";
+				// ReadLine returns null only once the process closes its error stream, so every
+				// error line is read.
+				String errLine;
+				while ((errLine = p.StandardError.ReadLine()) != null)
+					capturedErrorOut += errLine + "\r\n";
 
 				// Waits at most 5000 ms; a process still running keeps exit code 0 and the result
 				// is returned anyway.
