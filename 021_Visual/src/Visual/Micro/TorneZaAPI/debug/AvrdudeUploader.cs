@@ -116,7 +116,7 @@ namespace Visual.Micro.TorneZaAPI.debug {
 				return b;
 			} else {
 
-				// A method of the form platform:name is split here. The part before the colon
+				// A method of the form platform:name is split here. The part after the colon
 				// indexes the target platform's programmers, and method keeps only the name.
 				if(progPrefs==null) {
 					if(method.IndexOf(':')==-1) {
@@ -124,7 +124,7 @@ namespace Visual.Micro.TorneZaAPI.debug {
 					} else {
 						string platform=method.Substring(0,method.IndexOf(':'));
 
-						progPrefs=(MCUProgrammer)Editor.getBoardPreferences().TargetPlatform.Programmers[platform];
+						progPrefs=(MCUProgrammer)Editor.getBoardPreferences().TargetPlatform.Programmers[method.Substring(method.IndexOf(':')+1)];
 						method=method.Substring(method.IndexOf(':')+1);
 					}
 				}
@@ -647,7 +647,7 @@ namespace Visual.Micro.TorneZaAPI.debug {
 						foreach(KeyValuePair<string,string> kvp in port.getPrefs()) {
 							prefs.put(SettingsUploadViaProtocol+"."+kvp.Key,kvp.Value);
 							if(verbose)
-								Editor.PostUploaderMessage("\t"+kvp.Key+"="+kvp.Value);
+								Editor.PostUploaderMessage("\t"+kvp.Key+"="+(kvp.Key=="password"?"****":kvp.Value));
 						}
 					} catch { }
 				}
@@ -878,6 +878,8 @@ namespace Visual.Micro.TorneZaAPI.debug {
 			DirectoryInfo directoryInfo2;
 			if(String.IsNullOrEmpty(bootloaderPath))
 				directoryInfo2=directoryInfo1;
+			else if(bootloaderPath.IndexOf(':')>-1)
+				directoryInfo2=new DirectoryInfo(bootloaderPath);
 			else
 				directoryInfo2=new DirectoryInfo(directoryInfo1.FullName+Path.DirectorySeparatorChar.ToString()+bootloaderPath);
 			List<string> commands2=new List<string>();
