@@ -201,7 +201,7 @@ namespace Visual.Micro.TorneZaAPI.debug {
             if ("Auth cancel".Equals(ex.Message)) {
                message("Authorization cancelled");
                return false;
-            } else if ("Auth fail".Equals(ex.Message)) {
+            } else if ("Auth fail".Equals(ex.Message) || ex is Renci.SshNet.Common.SshAuthenticationException) {
                message("Authorization failed. Did you enter the correct password?\r\nPassword will be prompted during the next upload");
                // Also clears the persisted "Ssh" setting, not just the runtime cache.
                Visual.Micro.LibShared.UserConfigSettings.Set("Ssh", getAuthorizationKey(), "");
