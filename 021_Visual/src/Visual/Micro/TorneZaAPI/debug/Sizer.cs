@@ -116,7 +116,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 			string avrBasePath = SketchBase.getAvrBasePath();
 			string[] commands = new string[] { boardPreferences.objdump_BuilderLocation, " "};
 			string elfpath = buildPath + Path.DirectorySeparatorChar + sketchName + ".elf";
-			commands[1] = "-t " + elfpath;
+			commands[1] = "-t \"" + elfpath + "\"";
 
 
 			StringWriter error = new StringWriter();
@@ -278,7 +278,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 								{
 									long tmp = 0;
 									long.TryParse(matchRes.Groups[1].Value, out tmp);
-									textSize += size;
+									textSize += tmp;
 									size += tmp;
 								}
 								regexSize = boardPreferences.get("recipe.size.regex.data");
