@@ -444,9 +444,9 @@ namespace Visual.Micro.UIDebug
                      string sGDBShareDirText = " ";
                      if (Directory.Exists(sGDBShareDir))
                      {
-                        sGDBShareDirText = " --data-directory " + sGDBShareDir + " ";
+                        sGDBShareDirText = " --data-directory \"" + sGDBShareDir + "\" ";
                      }
-                     string sGDBArgs = "-q --directory " + strBuildPath + " -l 10" + sGDBShareDirText + Debugger_File + " -ex \"source -s -v " + sGDBScriptRunOpenOCD + "\" ";
+                     string sGDBArgs = "-q --directory \"" + strBuildPath + "\" -l 10" + sGDBShareDirText + "\"" + Debugger_File + "\" -ex \"source -s -v " + sGDBScriptRunOpenOCD + "\" ";
                      strUpdatedString = strUpdatedString.Replace("$(MIDebuggerArgs)", sGDBArgs);
                      strUpdatedString = strUpdatedString.Replace("$(miDebuggerArgs)", sGDBArgs);
 
@@ -590,7 +590,11 @@ namespace Visual.Micro.UIDebug
 
 
          }
-         catch { }
+         catch (Exception ex)
+         {
+            this.MILaunchProps = "";
+            MsgConsumer.builderMessage("ERROR: Unable to launch the GDB debugger. " + ex.Message);
+         }
 
       }
 
