@@ -377,6 +377,7 @@ namespace Visual.Micro.Utils
                                 if (inString == 1)
                                 {
                                     inString = 0;
+                                    state = states.code;
                                 }
                                 else if (inString == 2)
                                 {
