@@ -69,8 +69,8 @@ namespace Visual.Micro.ContentAPI.contributions.libraries
                 else
                 {
                     string s = name;
-                    // StartsWith throws if author is null, but only on names with a space.
-                    if (s.StartsWith(author))
+                    // The author prefix is only stripped when an author is present.
+                    if (author != null && s.StartsWith(author))
                         s = s.Substring(author.Length);
                     if (s.EndsWith("Library"))
                         s = s.Substring(0, s.LastIndexOf("Library"));
