@@ -255,17 +255,16 @@ namespace cc.arduino.contributions.libraries.ui
             }
 
             /// <summary>
-            /// latest starts null and is only set inside the null check, so the loop never changes
-            /// it and the last added release is always returned.
+            /// latest takes the first release and then any release with a higher version, so the
+            /// highest version is returned.
             /// </summary>
             public ContributedLibrary getLatest()
             {
                 ContributedLibrary latest = null;
                 foreach (ContributedLibrary release in releases)
                 {
-                    if (latest != null)
-                        if (VersionHelper.valueOf(latest.version) < VersionHelper.valueOf(release.version))
-                            latest = release;
+                    if (latest == null || VersionHelper.valueOf(latest.version) < VersionHelper.valueOf(release.version))
+                        latest = release;
                 }
 
                 if (latest == null)
