@@ -169,6 +169,7 @@ namespace cc.arduino.contributions.libraries.ui
                     {
                     }
                 }
+                throw;
             }
             if (replacedLib != null)
             {
@@ -183,6 +184,10 @@ namespace cc.arduino.contributions.libraries.ui
                 if (MessageBox.Show(string.Format("The destination folder already exists.\r\n\r\nWould you like to remove the folder and install this library?\r\n\r\nLocation: {0}",userLibTargetDir.FullName), "Library destination exists",   MessageBoxButtons.YesNo) == DialogResult.Yes)
                 {
                     FileOperationWinAPI.MoveToRecycleBinSilent(userLibTargetDir.FullName);
+                }
+                else
+                {
+                    return null;
                 }
             }
 
