@@ -11,13 +11,13 @@ namespace cc.arduino.contributions.packages {
     public class ContributedPackage
     {
         public string Name;
-        [JsonConverter(typeof(Visual.Micro.Processing.Sketch.JsonHelpers.SingleOrArrayConverter<string>))]
+        [JsonConverter(typeof(Visual.Micro.Processing.Sketch.JsonHelpers.SingleOrArrayConverter<ContributedPlatform>))]
         public List<ContributedPlatform> Platforms;
         public string Maintainer;
         public string WebsiteURL;
         public string Email;
         private ContributionsIndex _sourceIndex;
-        [JsonConverter(typeof(Visual.Micro.Processing.Sketch.JsonHelpers.SingleOrArrayConverter<string>))]
+        [JsonConverter(typeof(Visual.Micro.Processing.Sketch.JsonHelpers.SingleOrArrayConverter<ContributedTool>))]
         public List<ContributedTool> Tools;
         private ContributedHelp help;
         private List<ContributedBoard> brds;
