@@ -91,9 +91,10 @@ namespace cc.arduino.contributions.packages
                 ContributedTool tool = toolReference.resolve(packages);
                 if (tool == null)
                 {
+                    continue;
                 }
 
-                // A tool reference that can't be resolved is still added as null.
+                // A tool reference that can't be resolved is not added.
                 resolvedTools.Add(tool);
             }
         }
