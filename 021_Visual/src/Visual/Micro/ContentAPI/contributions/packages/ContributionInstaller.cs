@@ -29,7 +29,7 @@ namespace Visual.Micro.ContentAPI.contributions.packages
 			}
 			else
 			{
-				PACKAGE_INDEX_URL = "http://arduino.cc/download.php?f=/packages/package_index.json";
+				PACKAGE_INDEX_URL = "https://arduino.cc/download.php?f=/packages/package_index.json";
 			}
 			downloader = new DownloadableContributionsDownloader(indexer);
 		}
