@@ -14,7 +14,7 @@ namespace cc.arduino.contributions.packages
             set { _indexFile = value; }
         }
 
-        [JsonConverter(typeof(SingleOrArrayConverter<string>))]
+        [JsonConverter(typeof(SingleOrArrayConverter<ContributedPackage>))]
         public List<ContributedPackage> packages;
 
         private List<string> categories = new List<string>();
