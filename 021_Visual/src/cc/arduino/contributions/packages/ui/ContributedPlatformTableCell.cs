@@ -47,7 +47,7 @@ namespace cc.arduino.contributions.packages.ui
         {
             WebBrowser wb = new WebBrowser();
             HtmlDocument ht = wb.Document;
-            ht.Body.InnerHtml += "<style>body {"
+            wb.DocumentText = "<style>body {"
 + " margin: 0;"
 + " padding: 0;"
 + "font-family: Verdana, Geneva, Arial, Helvetica, sans-serif;"
