@@ -2,6 +2,7 @@ using cc.arduino.contributions.packages;
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Net;
 
 namespace cc.arduino.contributions.packages.ui
 {
@@ -135,12 +136,12 @@ namespace cc.arduino.contributions.packages.ui
                 if (getInstalled() != null) installed = getInstalled().Values.Last();
 
                 string sText = "<html><body>";
-                sText += "<b>" + selected.Name + "</b>";
+                sText += "<b>" + WebUtility.HtmlEncode(selected.Name) + "</b>";
                 if (selected != null && selected.isReadOnly())
                 {
                     sText += " Built-In ";
                 }
-                string sMaintainer = selected.getParentPackage().Maintainer; if (sMaintainer != null && !string.IsNullOrEmpty(sMaintainer)) { sText += " " + string.Format("by <b>{0}</b>", sMaintainer); }
+                string sMaintainer = selected.getParentPackage().Maintainer; if (sMaintainer != null && !string.IsNullOrEmpty(sMaintainer)) { sText += " " + string.Format("by <b>{0}</b>", WebUtility.HtmlEncode(sMaintainer)); }
                 string sVersion = selected.getParsedVersion();
                 if (sVersion == null)
                 {
@@ -148,7 +149,7 @@ namespace cc.arduino.contributions.packages.ui
                 }
                 else
                 {
-                    sText += " " + string.Format("Version <b>{0}</b>", sVersion);
+                    sText += " " + string.Format("Version <b>{0}</b>", WebUtility.HtmlEncode(sVersion));
                 }
 
                 if (installed != null)
@@ -161,7 +162,7 @@ namespace cc.arduino.contributions.packages.ui
                         string classnameForReadOnly = "";
                         if (installed.isReadOnly())
                             classnameForReadOnly = "built-in ";
-                        sStatus = string.Format("{1} version {0} is installed", installed.getParsedVersion(), classnameForReadOnly);
+                        sStatus = string.Format("{1} version {0} is installed", WebUtility.HtmlEncode(installed.getParsedVersion()), classnameForReadOnly);
                     }
                     sText += string.Format("<span style='padding-left:30px;font-style:italic;'>{0}</span>", sStatus);
                 }
@@ -183,7 +184,7 @@ namespace cc.arduino.contributions.packages.ui
                             sText += "<br/>";
                             string sColourx = "gray";
                             if (installed != null) sColourx = "red";
-                            sVersion = string.Format("Version {0} is available", latest.getParsedVersion());
+                            sVersion = string.Format("Version {0} is available", WebUtility.HtmlEncode(latest.getParsedVersion()));
                             sText += string.Format("<span style='color:{1};font-style:italic;'>{0}</span>", sVersion, sColourx);
                         }
                 }
@@ -192,22 +193,25 @@ namespace cc.arduino.contributions.packages.ui
                 string sWebsite = selected.getParentPackage().WebsiteURL;
                 if (sWebsite != null && !string.IsNullOrEmpty(sWebsite))
                 {
-                    sText += " " + string.Format("<a href=\"{0}\">More info</a>", sWebsite);
+                    sText += " " + string.Format("<a href=\"{0}\">More info</a>", WebUtility.HtmlEncode(sWebsite));
                 }
                 sWebsite = selected.OnlineHelp;
                 if (sWebsite != null && !string.IsNullOrEmpty(sWebsite))
                 {
-                    sText += "&nbsp;" + string.Format("<a href=\"{0}\">Online help</a>", sWebsite);
+                    sText += "&nbsp;" + string.Format("<a href=\"{0}\">Online help</a>", WebUtility.HtmlEncode(sWebsite));
                 }
 
                 sText += "<br />";
                 sText += "Boards included in this package:-&nbsp;";
+                int iBoardsStart = sText.Length;
 
                 foreach (ContributedBoard cb in selected.Boards)
                 {
-                    sText += cb.Name + ", ";
+                    sText += WebUtility.HtmlEncode(cb.Name) + ", ";
                 }
-                sText = sText.Substring(0, sText.LastIndexOf(',')) + ".";
+                if (sText.Length > iBoardsStart)
+                    sText = sText.Substring(0, sText.Length - 2);
+                sText += ".";
                 sText += "</body></html>";
                 return sText;
             }
