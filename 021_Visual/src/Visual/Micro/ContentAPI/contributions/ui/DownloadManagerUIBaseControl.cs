@@ -126,7 +126,7 @@ namespace Visual.Micro.ContentAPI.contributions.ui
             // Fixing Panel2 keeps the details pane at its set size when the control is resized;
             // the list absorbs the change.
             bodyContainer.FixedPanel = FixedPanel.Panel2;
-            bodyContainer.SplitterDistance = h;
+            bodyContainer.SplitterDistance = bodyContainer.Height - bodyContainer.SplitterWidth - h;
         }
 
         private void CancelMouse(object sender, MouseEventArgs e)
