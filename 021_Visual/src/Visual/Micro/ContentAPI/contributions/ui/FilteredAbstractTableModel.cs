@@ -12,13 +12,14 @@ namespace Visual.Micro.ContentAPI.contributions.ui
         {
         }
         /// <summary>
-        /// Throws ArgumentException when two contributions share a parsed version. The sorted list
-        /// is never used: the last element of the input order is returned, or null when the list is
-        /// empty.
+        /// Throws ArgumentException when two contributions share a parsed version. The list is
+        /// sorted by version number, so its last element, the one with the highest version, is
+        /// returned, or null when the list is empty.
         /// </summary>
         protected static DownloadableContribution getLatestOf(List<DownloadableContribution> contribs)
         {
-            SortedList<string, DownloadableContribution> list = new SortedList<string, DownloadableContribution>();
+            SortedList<string, DownloadableContribution> list = new SortedList<string, DownloadableContribution>(
+                Comparer<string>.Create((a, b) => VersionHelper.valueOf(a).CompareTo(VersionHelper.valueOf(b))));
             foreach (DownloadableContribution a in contribs)
             {
                 list.Add(a.getParsedVersion(), a);
@@ -27,7 +28,7 @@ namespace Visual.Micro.ContentAPI.contributions.ui
             {
                 return null;
             }
-            return contribs[contribs.Count - 1];
+            return list.Values[list.Count - 1];
         }
     }
 }
