@@ -49,6 +49,11 @@ namespace Visual.Micro.ContentAPI.contributions.libraries
         MessageBox.Show(ex.ToString());
       }
 
+      // An index that cannot be read counts as an empty one, so the installed libraries are
+      // still scanned and listed.
+      if (index == null)
+        index = new LibrariesIndex { Libraries = new List<ContributedLibrary>() };
+
       foreach (var lib in index.Libraries)
       {
         lib.ParentIndex = index;
