@@ -148,7 +148,7 @@ namespace processing.app
 
 				StringWriter txt = new StringWriter();
 
-				if (HasVariant)
+				if (HasVariant && !string.IsNullOrEmpty(boardVariantFullPath))
 				{
 					DirectoryInfo varpath = new DirectoryInfo(boardVariantFullPath);
 					foreach (FileInfo finf in varpath.GetFiles("*.h"))
@@ -1233,7 +1233,7 @@ namespace processing.app
         try
         {
             // if we dont have any build.define properties, save the time of of the manipulations and return
-            if (_txt.ToString().IndexOf("build.define") == -1 && _txt.ToString().IndexOf("build.f_cpu") == -1) return _allPossibleMcuDefines;
+            if (_txt != null && _txt.ToString().IndexOf("build.define") == -1 && _txt.ToString().IndexOf("build.f_cpu") == -1) return _allPossibleMcuDefines;
 
             foreach (string s in Properties.Keys)
             {
