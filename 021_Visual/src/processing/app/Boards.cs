@@ -317,6 +317,7 @@ namespace processing.app {
                                     && (subMenuMap.Count > 0))) {
                             // Each cpu option becomes its own board keyed "board_option", e.g.
                             // "mega_atmega1280", named "Mega w/ atmega1280".
+                            Visual.Micro.Utils.MCUPreferencesMap baseProps = new Visual.Micro.Utils.MCUPreferencesMap(temp_props);
                             foreach (string subkeys in subMenuMap.Keys) {
                                 menuName = subkeys;
                                 subMenu = subMenuMap[subkeys];
@@ -328,10 +329,10 @@ namespace processing.app {
                                 boardInstance.Properties.Add("vm.boardsource.name", fileName);
                                 boardInstance.Properties.Add("vm.platformname.name", platformName);
                                 boardInstance.Properties.Add("build.arch", platformName);
-                                // Reset to the raw entry so the next option does not inherit this
-                                // one; the reset copy lacks the common and runtime values added
+                                // Reset to the base entry so the next option does not inherit this
+                                // one; the reset copy keeps the common and runtime values added
                                 // above.
-                                temp_props = new Visual.Micro.Utils.MCUPreferencesMap(boardMap[level1_key]);
+                                temp_props = new Visual.Micro.Utils.MCUPreferencesMap(baseProps);
                             }
                         }
                         else {
