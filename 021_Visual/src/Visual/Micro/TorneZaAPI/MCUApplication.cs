@@ -47,7 +47,7 @@ using Visual.Micro.McuUtils;
 			// GetTempFileName creates a file. Replacing its dots gives a different directory name,
 			// and the placeholder file is then deleted.
 			string temp = Path.GetTempFileName();
-			var tempDir = new DirectoryInfo(temp.Replace(".", "_"));
+			var tempDir = new DirectoryInfo(Path.Combine(Path.GetDirectoryName(temp), Path.GetFileName(temp).Replace(".", "_")));
 			DirectoryInfo libDir = null;
 			try {
 				tempDir.Create();
@@ -99,7 +99,7 @@ using Visual.Micro.McuUtils;
 		public string ExtractHardwareFromZip()
 		{
 			string temp = Path.GetTempFileName();
-			var tempDir = new DirectoryInfo(temp.Replace(".", "_"));
+			var tempDir = new DirectoryInfo(Path.Combine(Path.GetDirectoryName(temp), Path.GetFileName(temp).Replace(".", "_")));
 			DirectoryInfo libDir = null;
 			try {
 				tempDir.Create();
