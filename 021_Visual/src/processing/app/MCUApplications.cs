@@ -77,9 +77,8 @@ namespace processing.app
                 FileInfo fileVer = new FileInfo(path + @"\lib\version.txt");
                 if (!fileVer.Exists)
                     continue;
-                // An app with no numeric version rules matches any folder holding its exe, even
-                // before versionStringEQ is checked.
-                if (val.get("versionEQ") == "" && val.get("versionGTEQ") == "" && val.get("versionLTEQ") == "")
+                // An app with no version rules at all matches any folder holding its exe.
+                if (val.get("versionEQ") == "" && val.get("versionGTEQ") == "" && val.get("versionLTEQ") == "" && val.get("versionStringEQ") == "")
                 {
                     app = val;
                     break;
