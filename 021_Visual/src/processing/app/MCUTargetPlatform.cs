@@ -229,13 +229,18 @@ namespace processing.app
                 catch {
                 }
 
-                // Only the first existing file among these four is loaded, so a platform.local
-                // file here shadows the folder's platform.txt entirely rather than layering on it.
+                // A platform.local file found here is merged first, and the folder's own platform
+                // file is then layered beneath it.
                 pTxt = new FileInfo(_folder.FullName + Path.DirectorySeparatorChar + "platform.local.win.txt");
                 if (!pTxt.Exists)
                     pTxt = new FileInfo(_folder.FullName + Path.DirectorySeparatorChar + "platform.local.txt");
-                if (!pTxt.Exists)
-                    pTxt = new FileInfo(_folder.FullName + Path.DirectorySeparatorChar + "platform.win.txt");
+                if (pTxt.Exists)
+                {
+                    MCUPreferencesMap lp = new MCUPreferencesMap();
+                    lp.load(pTxt);
+                    this.preferences.putAllWhereNotExists(lp);
+                }
+                pTxt = new FileInfo(_folder.FullName + Path.DirectorySeparatorChar + "platform.win.txt");
                 if (!pTxt.Exists)
                     pTxt = new FileInfo(_folder.FullName + Path.DirectorySeparatorChar + "platform.txt");
 
@@ -901,9 +906,10 @@ namespace processing.app
             DirectoryInfo folder = this.folder;
             librariesFolders = new List<DirectoryInfo> ();
             librariesFolders.Add(mcuApplication.getSketchbookLibrariesFolder());
-            // When no debuggers folder exists, this is an empty path. DirectoryInfo rejects an
-            // empty path, so this method throws before caching.
-            librariesFolders.Add(new DirectoryInfo(this._debuggersRootPath));
+            // When no debuggers folder exists, this is an empty path and no folder is added.
+            string debuggersRoot = this._debuggersRootPath;
+            if (!string.IsNullOrEmpty(debuggersRoot))
+                librariesFolders.Add(new DirectoryInfo(debuggersRoot));
 
             librariesFolders.Add(new DirectoryInfo(Path.Combine(folder.FullName, "libraries")));
             if (this.ideHardwarePlatformBase != null)
@@ -1029,8 +1035,9 @@ namespace processing.app
 
                 // Skips a header already matched earlier in the list, so repeated entries are
                 // counted once.
-                if (unmatchedHeaders.IndexOf(importedHeader) == -1)
+                if (unmatchedHeaders.IndexOf(importedHeader) == -1 || this._importedSketchLibsByHeaderCached.ContainsKey(importedHeader))
                 {
+                    unmatchedHeaders.Remove(importedHeader);
                     continue;
                 }
                 string libraryname = dirComponent.ToLower();
@@ -1041,9 +1048,8 @@ namespace processing.app
 
                 SketchLibrary lib = sketchlibraries[libraryname];
                 importedLibraries.Add(lib);
-                // This throws ArgumentException if the same header string appears twice and
-                // matches both times. The check above prevents that only for the first removal,
-                // because Remove drops one occurrence.
+                // Each header string is added once, because a header already recorded is skipped
+                // by the check above.
                 this._importedSketchLibsByHeaderCached.Add(importedHeader, lib);
                 unmatchedHeaders.Remove(importedHeader);
             }
@@ -1083,7 +1089,7 @@ namespace processing.app
                     {
                         matched = true;
                         this._importedSketchLibsByHeaderCached.Add(headerImport, lib);
-                        continue;
+                        break;
                     }
                 }
                 if (!matched)
