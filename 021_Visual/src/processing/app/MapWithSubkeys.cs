@@ -94,7 +94,7 @@ namespace processing.app
 
         public void put(string key, string value)
         {
-            values.Add(key, value);
+            values[key] = value;
         }
     }
 }
