@@ -61,13 +61,12 @@ namespace processing.app
 		}
 
 		/// <summary>
-		/// An empty first alternative sits ahead of the comment patterns, so the regex can match
-		/// the empty string at positions where no comment begins.
+		/// Replaces each line or block comment with a single space.
 		/// </summary>
 		public static string stripComments(string sIn)
 		{
 			string pattern = "";
-			pattern += "|(//.*?$)|(/\\*[^*]*(?:\\*(?!/)[^*]*)*\\*/)";
+			pattern += "(//.*?$)|(/\\*[^*]*(?:\\*(?!/)[^*]*)*\\*/)";
 
 			Regex rex = new Regex(pattern, RegexOptions.Multiline);
 			return rex.Replace(sIn, " ");
