@@ -675,7 +675,7 @@ namespace processing.app {
             // names, so the compiler reports errors against those names and placeException can
             // match them directly.
             foreach (SketchCode sc in code.Values) {
-                if (sc.isExtension(".c") || sc.isExtension(".s") || sc.isExtension(".cpp") || sc.isExtension(".h")) {
+                if (sc.isExtension(".c") || sc.isExtension(".s") || sc.isExtension(".cpp") || sc.isExtension(".h") || sc.isExtension(".hh")) {
                     String filename = sc.getFileName();
                     try {
                         File.WriteAllText(buildPath + Path.DirectorySeparatorChar + filename, sc.getProgram());
