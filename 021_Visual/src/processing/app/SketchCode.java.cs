@@ -223,8 +223,9 @@ namespace processing.app
                     Console.WriteLine();
                 }
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                Console.WriteLine("Error while loading code " + file.Name + ": " + ex.Message);
                 try
                 {
                     if (reader != null)
