@@ -804,13 +804,13 @@ namespace processing.app
 
             // Create eeprom seperate image
             List<String> baseCommandObjcopy = new List<string>();
+            // Shared objcopy prefix, [tool, "-O", "-R"]. The .eep and .hex branches each adapt
+            // it in their own way.
+            baseCommandObjcopy.Add(this.boardPreferences.objcopy_BuilderLocation);
+            baseCommandObjcopy.Add("-O");
+            baseCommandObjcopy.Add("-R");
             if (this.boardPreferences.@get("build.noeep") != "true")
             {
-                // Shared objcopy prefix, [tool, "-O", "-R"]. The .eep and .hex branches each adapt
-                // it in their own way.
-                baseCommandObjcopy.Add(this.boardPreferences.objcopy_BuilderLocation);
-                baseCommandObjcopy.Add("-O");
-                baseCommandObjcopy.Add("-R");
                 {
                     // Works on a copy so the shared prefix stays [tool, "-O", "-R"] for the .hex
                     // step.
@@ -1156,6 +1156,9 @@ namespace processing.app
             try
             {
                 process = Process.Start(psi);
+                // Standard output is drained in the background so the child can't block on a
+                // full pipe.
+                process.BeginOutputReadLine();
 
                 bool isException = false;
                 // Standard error is read to the end before WaitForExit, so a process with large
