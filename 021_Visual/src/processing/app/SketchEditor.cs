@@ -422,6 +422,11 @@ namespace processing.app
             // The run command takes precedence over every upload path: when "build.command.run" is
             // set, nothing is uploaded and the serial port, programmer and network settings are
             // never consulted.
+            if (SelectedBoard == null)
+            {
+                PostUploaderMessage("Hardware board not found or a board has not been selected. Upload cancelled.");
+                return false;
+            }
             if (SelectedBoard.get("build.command.run") != "")
             {
                 // RUN Command where nothing gets uploaded
@@ -565,9 +570,8 @@ namespace processing.app
 
 
                 }
-                // Exceptions from the network branch are swallowed here, so a failed SSH attempt
-                // leaves isNetwork as it was and falls through to the checks below instead of
-                // reaching the outer handlers.
+                // Exceptions raised before isNetwork is set are swallowed here and fall through to
+                // the checks below; once the SSH attempt has started they reach the outer handlers.
                 try
                 {
                     if (ok)
@@ -609,7 +613,8 @@ namespace processing.app
                 }
                 catch
                 {
-            
+                    if (isNetwork)
+                        throw;
                 }
                 if (isNetwork == false)
                 {
