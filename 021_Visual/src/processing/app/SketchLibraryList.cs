@@ -39,9 +39,9 @@ namespace processing.app
 			foreach (KeyValuePair<string, SketchLibrary> pair in libs)
 			{
 				var lib = pair.Value;
-				// A duplicate stops the whole copy with return, not continue, so later libraries
-				// in libs are not added.
-				if (ContainsKey(lib.KeyName)) return;
+				// A duplicate is skipped with continue, so later libraries
+				// in libs are still added.
+				if (ContainsKey(lib.KeyName)) continue;
 				Add(lib.KeyName, lib);
 			}
 		}
@@ -51,9 +51,9 @@ namespace processing.app
 			{
 				var lib = pair.Value;
 				if (Exceptlibs.ContainsKey(lib.KeyName)) continue;
-				// Excepted keys are skipped, but an already present key ends the loop as in
+				// Excepted keys are skipped, and an already present key is skipped as in
 				// AddRange.
-				if (ContainsKey(lib.KeyName)) return;
+				if (ContainsKey(lib.KeyName)) continue;
 				Add(lib.KeyName, lib);
 			}
 		}
