@@ -87,11 +87,11 @@ namespace processing.app.debug
             } 
             else 
             {
-                // The text before the colon is used as the programmer key, and the text after it
-                // becomes the programmer name.
+                // The text after the colon becomes the programmer name and is used as the
+                // programmer key.
                 string pgmPlatformName = mcuProgrammerName.Substring(0,mcuProgrammerName.IndexOf(':'));
-                prog_prefs = (MCUProgrammer)Editor.getBoardPreferences().TargetPlatform.Programmers[pgmPlatformName];
                 mcuProgrammerName = mcuProgrammerName.Substring(mcuProgrammerName.IndexOf(':') + 1);
+                prog_prefs = (MCUProgrammer)Editor.getBoardPreferences().TargetPlatform.Programmers[mcuProgrammerName];
             }
         }
         // With no program.tool, a classic avrdude command line is built; otherwise the
