@@ -343,7 +343,8 @@ namespace processing.app.debug {
           if (String.IsNullOrEmpty(remoteWWWPath)) remoteWWWPath = "/www/sd"; 
           var remotePath = remoteWWWPath + "/" + className;
           verboseMessage("Copying www files to remote " + remotePath);
-          ((Tamir.SharpSsh.Scp)sshCp).To(localWWWPath, remotePath, true);
+          if (sshCp is Tamir.SharpSsh.Scp) ((Tamir.SharpSsh.Scp)sshCp).To(localWWWPath, remotePath, true);
+          else sftpPutFolder(sshCp, localWWWPath, remotePath);
         } catch (Exception ex) {
           message("Warning: Unable to upload files to the sd card. " + ex.Message);
           return false;
@@ -352,6 +353,17 @@ namespace processing.app.debug {
       }
       finally {
       }
+    }
+
+    /// <summary>
+    /// Copies a local folder and its contents to the remote path, one file at a time.
+    /// </summary>
+    private void sftpPutFolder(Tamir.SharpSsh.SshTransferProtocolBase sshCp, string localPath, string remotePath) {
+      try { sshCp.Mkdir(remotePath); } catch (Exception) { }
+      foreach (string file in Directory.GetFiles(localPath))
+        sshCp.Put(file, remotePath + "/" + Path.GetFileName(file));
+      foreach (string sub in Directory.GetDirectories(localPath))
+        sftpPutFolder(sshCp, sub, remotePath + "/" + Path.GetFileName(sub));
     }
 
     /// <summary>
