@@ -96,8 +96,8 @@ namespace processing.app.debug
 
 
         /// <summary>
-        /// Runs objdump -t to list the symbol table of the .elf file; the path is not quoted here,
-        /// so a build path with spaces splits into several arguments.
+        /// Runs objdump -t to list the symbol table of the .elf file; the path is quoted so a
+        /// build path with spaces reaches the tool as a single argument.
         /// </summary>
         public virtual string computeSizeInfoELFDetailedObjDump(string args)
         {
@@ -108,7 +108,7 @@ namespace processing.app.debug
             cmd[1] = " ";
             string fileName = buildPath + Path.DirectorySeparatorChar + sketchName + ".elf";
 
-            cmd[1] = "-t " + fileName;
+            cmd[1] = "-t \"" + fileName + "\"";
             StringWriter result = new StringWriter();
             Int32 i = 0;
             try
