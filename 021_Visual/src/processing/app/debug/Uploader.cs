@@ -267,6 +267,7 @@ namespace processing.app.debug {
 			firstErrorFound = false;
 			secondErrorFound = false;
 			notFoundError = false;
+			exception = null;
 
 			int result = 0; // pre-initialized to quiet a warning
 			string lblError = "";
@@ -380,6 +381,7 @@ namespace processing.app.debug {
 							else
 							{
 								// Timed out.
+								try { process.Kill(); } catch { }
 								process.Close();
 								// A timeout is treated as failure, even if the tool would have
 								// finished later.
