@@ -7,11 +7,13 @@ namespace Visual.Micro.ApplicationProperties
 		internal string subkey;
 		internal event ConfigSettingsChangedDelegate OnConfigSettingsChanged;
 		/// <summary>
-		/// Throws NullReferenceException when no handler is subscribed.
+		/// Does nothing when no handler is subscribed.
 		/// </summary>
 		internal virtual void configSettingsChanged(ConfigSettingsChangedEventArgs e)
 		{
-			OnConfigSettingsChanged(this, e);
+			ConfigSettingsChangedDelegate handler = OnConfigSettingsChanged;
+			if (handler != null)
+				handler(this, e);
 		}
 		
 		internal AppPropertiesBase(string subkey)
