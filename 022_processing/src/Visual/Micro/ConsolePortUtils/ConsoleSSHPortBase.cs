@@ -105,7 +105,10 @@ namespace Visual.Micro.ConsolePortUtils
             catch (Exception exx)
             {
                 // On any failure the session is closed and cleared, so IsOpen stays false and the
-                // next TryOpen starts fresh. The cause is kept as the inner exception.
+                // next TryOpen starts fresh. The cause is kept as the inner exception. A refused
+                // password is dropped from the cache, so the next open prompts again.
+                if ("Auth fail".Equals(exx.Message))
+                    SketchBase.runtimeHostCredentials.put(getAuthorizationKey(), "");
                 if (exec != null)
                 {
                     exec.Close();
