@@ -246,6 +246,9 @@ namespace Visual.Micro.Processing
         {
             get
             {
+                string _value = (string)(Get("Locations", "GCC Application", ""));
+                if (!string.IsNullOrEmpty(_value))
+                    return _value;
                 if (WinAvrBinLocation != "")
                     return WinAvrBinLocation;
                 else
