@@ -125,7 +125,7 @@ namespace processing.app
 
                 if (compOptions != "") return compOptions;
                 StringWriter sw = new StringWriter();
-                if (HasVariant)
+                if (HasVariant && !string.IsNullOrEmpty(boardVariantFullPath))
                 {
                     DirectoryInfo d = new DirectoryInfo(boardVariantFullPath);
                     foreach (FileInfo f in d.GetFiles("*.h"))
@@ -547,7 +547,7 @@ namespace processing.app
             BoardsTxtLocation = boardsTxtlocation;
 
             // The header name is stored as "vm.core.include" only when that key is absent.
-            // Otherwise DOT_H_FILENAME stays null for boards built from a map.
+            // Otherwise DOT_H_FILENAME is taken from that key for boards built from a map.
             if (get("vm.core.include") == "")
             {
                 if (File.Exists(CoreFolder + "\\arduino.h"))
@@ -556,6 +556,8 @@ namespace processing.app
                     DOT_H_FILENAME = "wprogram.h";
                 this.Add("vm.core.include", DOT_H_FILENAME);
             }
+            else
+                DOT_H_FILENAME = get("vm.core.include");
 
         }
 
@@ -944,7 +946,7 @@ namespace processing.app
             try
             {
                 // This is a quick text check on the raw board lines before scanning all keys.
-                if (_txt.ToString().IndexOf("build.define") == -1 && _txt.ToString().IndexOf("build.f_cpu") == -1)
+                if (_txt != null && _txt.ToString().IndexOf("build.define") == -1 && _txt.ToString().IndexOf("build.f_cpu") == -1)
                     return _allPossibleMcuDefines;
 
                 foreach (string k in Properties.Keys)
