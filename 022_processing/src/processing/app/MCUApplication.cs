@@ -211,6 +211,7 @@ namespace processing.app
                                 if (cpuMenuSettings != null && cpuMenuSettings.getValues().Count > 0)
                                 {
                                     string mName = misc.get("name");
+                                    MCUPreferencesMap baseMisc = new MCUPreferencesMap(misc);
                                     foreach (string itemValue in cpuMenuSettings.getKeys())
                                     {
                                         MCUPreferencesMap thisCpu;
@@ -228,9 +229,9 @@ namespace processing.app
                                         catch
                                         {
                                         }
-                                        // misc is shared across iterations and never reset. Keys
-                                        // put by an earlier variant stay visible to later ones
-                                        // unless the next variant overwrites them.
+                                        // misc is rebuilt from the board values for each variant,
+                                        // so keys put by an earlier variant do not reach later ones.
+                                        misc = new MCUPreferencesMap(baseMisc);
                                         misc.putAll(thisCpu);
                                         string tBoardId = boardsId + "_" + itemValue;
                                         // The name is rebuilt from mName captured before the loop,
@@ -893,6 +894,7 @@ namespace processing.app
                             }
                             if (cpumenuitems != null && cpumenuitems.Count > 0)
                             {
+                                MCUPreferencesMap baseMisc = new MCUPreferencesMap(misc);
                                 foreach (string itemValue in cpumenuitems.Keys)
                                 {
                                     MCUPreferencesMap thiscpu = cpumenuitems[itemValue];
@@ -904,10 +906,9 @@ namespace processing.app
                                     b.Properties.Add("vm.boardsource.name", fileName);
                                     b.Properties.Add("vm.platformname.name", platformName);
                                     b.Properties.Add("build.arch", platformName);
-                                    // misc is reset from the raw entry after each variant, so each
-                                    // variant starts from the unmodified board values. Shared
-                                    // runtime keys are not put again, though.
-                                    misc = new MCUPreferencesMap(toplevelitems[bName]);
+                                    // misc is reset after each variant, so each variant starts
+                                    // from the board values with the shared runtime keys.
+                                    misc = new MCUPreferencesMap(baseMisc);
                                 }
                             }
                             else
