@@ -34,6 +34,11 @@ namespace processing.app
                     result.put(keys[0], value);
                 }
 
+                else if (keys.Length == 2)
+                {
+                    result.get(keys[0]).put(keys[1], value);
+                }
+
                 else if (keys.Length == 3)
                 {
                     result.get(keys[0]).get(keys[1]).put(keys[2], value);
@@ -104,12 +109,11 @@ namespace processing.app
         }
 
         /// <summary>
-        /// Uses Add, so a key already present, including one that get created, throws
-        /// ArgumentException; the outcome depends on key order.
+        /// Sets the value, replacing one already present, including one that get created.
         /// </summary>
         public void put(String key, String value)
         {
-            values.Add(key, value);
+            values[key] = value;
         }
     }
 }
