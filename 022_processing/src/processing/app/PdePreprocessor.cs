@@ -43,10 +43,8 @@ namespace processing.app {
 
         static public String stripComments(String sIn) {
             String s = "";
-            // The pattern starts with an empty alternative, which matches a zero-length string at
-            // every position, so a single space is inserted between the characters it does not
-            // otherwise replace.
-            s += "|(//.*?$)|(/\\*[^*]*(?:\\*(?!/)[^*]*)*\\*/)";
+            // Each // or /* */ comment is replaced by a single space.
+            s += "(//.*?$)|(/\\*[^*]*(?:\\*(?!/)[^*]*)*\\*/)";
             RegexOptions options = RegexOptions.Multiline;
             Regex re = new Regex(s, options);
             return re.Replace(sIn, " ");
@@ -293,7 +291,7 @@ namespace processing.app {
             String s = @"\s+";
             s += @"|(/\*[^*]*(?:\*(?!/)[^*]*)*\*/)|(//.*?$)";
             // A directive continues over backslash-newline pairs.
-            s += @"|(#(?:\\\n|.)*)";
+            s += @"|(#(?:\\\r?\n|.)*)";
             RegexOptions options = RegexOptions.Multiline;
             Regex re = new Regex(s, options);
             MatchCollection mc = re.Matches(sIn);
