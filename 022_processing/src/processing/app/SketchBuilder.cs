@@ -103,7 +103,7 @@ namespace processing.app {
                 if (_editor.getBoardPreferences().HasVariant) output.Write(_editor.getBoardPreferences().boardVariantFullPath + ";");
                 if (!string.IsNullOrEmpty(_editor.getBoardPreferences().get("intellisense.include.paths.more"))) output.Write(_editor.getBoardPreferences().getMergeAndToString("intellisense.include.paths.more"));
             }
-            foreach (SketchLibrary library in builder.getImportedLibraries()) {
+            foreach (SketchLibrary library in builder.getImportedLibraries() ?? new SketchLibraryList()) {
                 foreach (DirectoryInfo srcFolder in library.getSrcFolders(builder.boardPreferences.TargetPlatform.getName())) {
                     var srcFolderPath = srcFolder.FullName;
                     output.Write(srcFolderPath + ";");
@@ -459,6 +459,7 @@ namespace processing.app {
             } catch (FileNotFoundException e) {
                 System.Console.Write(e.StackTrace.ToString());
                 String msg = "Build folder disappeared or could not be written";
+                throw new Exception(msg, e);
             } catch (Exception e) {
                 Console.WriteLine("Uncaught exception type:" + e.GetType().ToString());
                 throw e;
@@ -674,11 +675,11 @@ namespace processing.app {
             for (int i = 0; i < CodeCount; i++) {
                 SketchCode code = this.code.Values[i];
                 if ((code.getFile().Extension == ".pde") | (code.getFile().Extension == ".ino")) {
-                    // Walks every .pde/.ino in key order and keeps the last one whose offset is at
-                    // or before the error line, so codeIndex ends on the merged file that contains
-                    // that line. This depends on offsets rising in the same key order that
-                    // preprocess used when merging.
-                    if (code.PreprocOffset <= dotJavaLine) {
+                    // Walks every .pde/.ino in key order and keeps the last one that starts, after
+                    // the prototype lines, at or before the error line, so codeIndex ends on the
+                    // merged file that contains that line. This depends on offsets rising in the
+                    // same key order that preprocess used when merging.
+                    if (code.PreprocOffset <= dotJavaLine && (lineNumber == -1 || code.PreprocOffset + pdePreProcessor.nPrototypeLines <= dotJavaLine)) {
                         codeIndex = i;
                         // Lines past the generated header and prototypes are shifted back by the
                         // prototype count and the file's offset, plus one. For example, with 5
