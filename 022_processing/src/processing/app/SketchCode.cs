@@ -217,6 +217,8 @@ namespace processing.app
 				catch (Exception)
 				{
 				}
+				// Only a failed read is passed on; the text read so far is kept otherwise.
+				if (program == null) throw;
 			}
 		}
 	}
