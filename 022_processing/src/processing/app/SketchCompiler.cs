@@ -287,16 +287,15 @@ namespace processing.app
                             string sincFileName = "";
                             if (matchCompilerError.Length > 1) sincFileName = matchCompilerError.Groups[1].Value;
 
-                            string sMatchedReMessage = matchCompilerError.Groups[0].Value;
+                            string sMatchedReMessage = matchCompilerError.Groups[3].Value.Trim();
                             //  Remove the file full name from the error message
                             sMatchedReMessage = sMatchedReMessage.Replace( sincFileName + ":", "");
                             if (!String.IsNullOrEmpty(sMatchedReMessage)) re.message = sMatchedReMessage;
                         }
                     }
 
-					// These exact-text checks run after the rewrite above. They match only when no
-					// regex replaced the message, because a located message still starts with its
-					// line number.
+					// These exact-text checks run after the rewrite above. A located message has
+					// been reduced to the compiler's own text, so they can match it directly.
 					if ( re.message == "SPI.h: No such file or directory" )
 					{
 						re.message = "Please import the SPI library from the Sketch > Import Library menu.\nAs of Arduino 0019, the Ethernet library depends on the SPI library.\nYou appear to be using it or another library that depends on the SPI library.";
