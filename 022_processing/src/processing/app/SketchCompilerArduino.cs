@@ -549,12 +549,12 @@ namespace processing.app
             // x.eep". The HEX step only inserts "ihex", giving "objcopy -O ihex -R .eeprom x.elf
             // x.hex". Index positions depend on this exact three-item prefix.
             var commandBase = new List<string>();
+            commandBase.Add(boardPreferences.objcopy_BuilderLocation);
+            commandBase.Add("-O");
+            commandBase.Add("-R");
 
             if ( boardPreferences.@get("build.noeep")!="true")
             {
-                commandBase.Add(boardPreferences.objcopy_BuilderLocation);
-                commandBase.Add("-O");
-                commandBase.Add("-R");
 
                 var command = new List<string>(commandBase);
                 // A key that exists with an empty value disables the step: the command stays empty
@@ -806,6 +806,7 @@ namespace processing.app
             try
             {
                 process = Process.Start(start);
+                process.BeginOutputReadLine();
                 var resByLineScannerError=false;
                 var resString = process.StandardError.ReadToEnd();
                 if (resString != "")
@@ -1159,7 +1160,7 @@ namespace processing.app
             {
                 includePaths.Add(utilFolder.FullName);
                 Environment.SetEnvironmentVariable("SKETCH_INCLUDE_PATHS", string.Join(";", includePaths.ToArray()), EnvironmentVariableTarget.Process);
-                boardPreferences.put("includes", includepathsave += " -I\"" + utilFolder.FullName + "\"");
+                boardPreferences.put("includes", includepathsave + " -I\"" + utilFolder.FullName + "\"");
             }
 
             #region Is Lib Cache Enabled and lib recompile nessecary
