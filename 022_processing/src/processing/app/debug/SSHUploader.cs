@@ -227,6 +227,7 @@ namespace processing.app.debug
 				{
 					message("Authorization failed. Did you enter the correct password?\r\nPassword will be prompted during the next upload");
 					Visual.Micro.LibShared.UserConfigSettings.Set("Ssh", getAuthorizationKey(), (object)"");
+					SketchBase.runtimeHostCredentials.put(getAuthorizationKey(), "");
 					// Clears the password so this instance does not retry with it.
 					userServerCredentials.Pass="";
 					return false;
