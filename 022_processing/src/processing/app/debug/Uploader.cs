@@ -164,9 +164,8 @@ namespace processing.app.debug
 		}
 
 		/// <summary>
-		/// A nonzero exit code returns false with a generic message, and stdout is then not read.
-		/// Stdout is read only after the process exits, so a tool that fills the pipe can block
-		/// before it exits.
+		/// A nonzero exit code returns false with a generic message, and stdout is then not returned.
+		/// Stdout is read to the end before waiting for the process to exit.
 		/// </summary>
 		public virtual bool executeCommandPrefs(ICollection commandPrefs, out string sOuputStd, out string sOutputError)
 		{
@@ -193,6 +192,7 @@ namespace processing.app.debug
 				process.StartInfo.RedirectStandardOutput = true;
 
 				process.Start();
+				string stdOut = process.StandardOutput.ReadToEnd();
 				process.WaitForExit();
 				result = process.ExitCode;
 				if (result != 0)
@@ -200,7 +200,7 @@ namespace processing.app.debug
 					sOutputError = "Error running command of preferences";
 					return false;
 				}
-				sOuputStd = process.StandardOutput.ReadToEnd();
+				sOuputStd = stdOut;
 			}
 			catch (Exception e)
 			{
