@@ -21,7 +21,7 @@ namespace Visual.Micro.RSAKey
         public static RSAParameters ImportParams()
         {
             RSACryptoServiceProvider rsaObj = new RSACryptoServiceProvider(keySize);
-            RSAParameters rsaParam = new RSAParameters();
+            RSAParameters rsaParam = rsaObj.ExportParameters(false);
             rsaObj.ImportParameters(rsaParam);
             return rsaParam;
         }
