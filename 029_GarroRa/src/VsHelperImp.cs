@@ -77,11 +77,10 @@ namespace GarroRa
                 foreach (var ex in m_imp.regHelper.existedNames)
                 {
                     var extToolPath = m_VsRegPath + "\\" + m_imp.GetVersionString();
-                    // The value is read under each user's hive; a missing key or value throws, and
-                    // the outer catch then ends the whole loop.
-                    var dest = RegHelper.GetKeyPropValueOfUser(ex, extToolPath, "UserProjectTemplatesLocation").ToString();
+                    // The value is read under each user's hive; a user without it is skipped.
+                    var dest = Convert.ToString(RegHelper.GetKeyOfUser(ex, extToolPath)?.GetValue("UserProjectTemplatesLocation"));
                     if (string.IsNullOrEmpty(dest))
-                        return true;
+                        continue;
 
                     var source = installPath;
                     source = Path.Combine(installPath, (@"Atmel Studio\Project Templates"));
@@ -122,11 +121,10 @@ namespace GarroRa
                 foreach (var ex in m_imp.regHelper.existedNames)
                 {
                     var extToolPath = m_VsRegPath + "\\" + m_imp.GetVersionString();
-                    // Passes three strings to a method that takes a user name first, so the studio
-                    // path is used as the user name and the default location as the key.
-                    var dest = RegHelper.GetKeyPropValueOfUser(extToolPath, "UserProjectTemplatesLocation", Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "Visual Studio " + m_verName + "\\Templates\\ProjectTemplates")).ToString();
+                    // A user without the value gets the default location.
+                    var dest = Convert.ToString(RegHelper.GetKeyOfUser(ex, extToolPath)?.GetValue("UserProjectTemplatesLocation", Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "Visual Studio " + m_verName + "\\Templates\\ProjectTemplates")));
                     if (string.IsNullOrEmpty(dest))
-                        return true;
+                        continue;
                     if (!Directory.Exists(dest))
                     {
                         Directory.CreateDirectory(dest);
@@ -179,9 +177,9 @@ namespace GarroRa
                 foreach (var ex in m_imp.regHelper.existedNames)
                 {
                     var extToolPath = m_VsRegPath + "\\" + m_imp.GetVersionString();
-                    var dest = RegHelper.GetKeyPropValueOfUser(ex, extToolPath, "UserProjectTemplatesLocation").ToString();
+                    var dest = Convert.ToString(RegHelper.GetKeyOfUser(ex, extToolPath)?.GetValue("UserProjectTemplatesLocation"));
                     if (string.IsNullOrEmpty(dest))
-                        return true;
+                        continue;
 
                     if (!Directory.Exists(dest))
                     {
