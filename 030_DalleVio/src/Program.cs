@@ -42,6 +42,7 @@ namespace DalleVio
                         Console.ForegroundColor = ConsoleColor.Red;
                         Console.Error.WriteLine("NOT FOUND: builder.args_file " + builder_args_file);
                         // Returns without waiting for a key, even when close is not set.
+                        if (errorClose == true) { Environment.Exit(-1); }
                         return;
                     }
                     string[] lines = File.ReadAllLines(builder_args_file);
