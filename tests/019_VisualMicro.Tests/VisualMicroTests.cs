@@ -60,6 +60,20 @@ namespace VisualMicro.Tests
         }
 
         [Fact]
+        public void UnreadableSettingsFileIsNotReplaced()
+        {
+            string ino = Sketch("M/M.ino");
+            string file = Path.Combine(root, "M", "__vm", "Debug.vmps.xml");
+            Directory.CreateDirectory(Path.GetDirectoryName(file));
+            // a hand edit left the Board element unclosed
+            const string stored = "<VisualMicro><Program><Platform><Board name=\"uno\"></Platform></Program></VisualMicro>";
+            File.WriteAllText(file, stored);
+
+            Assert.Throws<Exception>(() => new ProgramSettingsReader(ino, "Debug") { AutoSave = true }.SetBoardProperty("name", "mega"));
+            Assert.Equal(stored, File.ReadAllText(file));
+        }
+
+        [Fact]
         public void SettingsFolderFollowsTheSketchLayout()
         {
             var inSrc = new ProgramSettingsReader(Sketch("A/src/A.ino"), "Debug");
