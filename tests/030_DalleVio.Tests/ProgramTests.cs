@@ -136,5 +136,14 @@ namespace DalleVio.Tests
             Assert.Equal(255, r.code);
             Assert.Contains("NOT FOUND: " + Path.Combine(root, "none", "none.ino"), r.errors);
         }
+
+        [Fact]
+        public void MissingArgsFileFails()
+        {
+            var r = DalleVio("builder.args_file=" + Path.Combine(root, "none.txt"), "builder.build=true");
+
+            Assert.Equal(255, r.code);
+            Assert.Contains("NOT FOUND: builder.args_file " + Path.Combine(root, "none.txt"), r.errors);
+        }
     }
 }
