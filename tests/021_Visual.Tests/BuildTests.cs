@@ -122,6 +122,16 @@ namespace Visual.Micro.Tests
         }
 
         [Fact]
+        public void FunctionWrittenOnOneLineAfterItsUseGetsAPrototype()
+        {
+            // the call's "(ms)" in pause's body must not be taken for its parameter list
+            var b = Build("oneline" + Guid.NewGuid().ToString("N").Substring(0, 8),
+                "void setup()\n{\n}\nvoid loop()\n{\n  pause(50);\n}\nvoid pause(int ms) { delay(ms); }\n");
+
+            Assert.False(b.hasCompileError, string.Join("\n", b.BuilderMessageOutputCache));
+        }
+
+        [Fact]
         public void CompileErrorIsReportedAtTheSketchLine()
         {
             string name = "broken" + Guid.NewGuid().ToString("N").Substring(0, 8);
