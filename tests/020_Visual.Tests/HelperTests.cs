@@ -75,6 +75,17 @@ namespace Visual.Micro.Helpers.Tests
         }
 
         [Fact]
+        public void AKeyGivenOnlyForReleaseExpandsWhenNotDebugging()
+        {
+            var prefs = new MCUPreferencesMap();
+            prefs.put("compiler.optimization_flags.release", "-Os");
+            prefs.put("compiler.optimization_flags.debug", "-Og");
+            prefs.put("cmd", "avr-gcc {compiler.optimization_flags} -c");
+
+            Assert.Equal(new[] { "avr-gcc", "-Os", "-c" }, prefs.getMergeAndEmpty("cmd"));
+        }
+
+        [Fact]
         public void SubkeyTreeTakesADeepKeyBeforeItsParent()
         {
             var prefs = new MCUPreferencesMap();
