@@ -86,6 +86,19 @@ namespace Visual.Micro.Helpers.Tests
         }
 
         [Fact]
+        public void ExpansionEndsWhenAValueHoldsItsOwnPlaceholder()
+        {
+            var prefs = new MCUPreferencesMap();
+            prefs.put("debug.tool", "simavr");
+            prefs.put("build.extra_flags", "{build.extra_flags}");
+            prefs.put("cmd", "avr-gcc {build.extra_flags} -c");
+
+            var expand = System.Threading.Tasks.Task.Run(() => prefs.getMergeAndEmpty("cmd", false, true));
+            Assert.True(expand.Wait(10000), "expansion hangs");
+            Assert.Equal(new[] { "avr-gcc", "-c" }, expand.Result);
+        }
+
+        [Fact]
         public void SubkeyTreeTakesADeepKeyBeforeItsParent()
         {
             var prefs = new MCUPreferencesMap();
