@@ -45,6 +45,24 @@ namespace Visual.Micro.Tests
         }
 
         [Fact]
+        public void PlatformWithOneDependencyObjectOrANullListIsRead()
+        {
+            var tmp = BoardsTests.TempDir();
+            File.WriteAllText(Path.Combine(tmp, "package_index.json"), @"{""packages"":[{""name"":""acme"",""maintainer"":""m"",""platforms"":[
+ {""name"":""Acme Boards"",""architecture"":""acmeavr"",""version"":""1.0.2"",""url"":""http://127.0.0.1/a.zip"",""archiveFileName"":""a.zip"",""checksum"":""SHA-256:00"",""size"":""1"",""boards"":null,""toolsDependencies"":[],
+  ""discoveryDependencies"":{""packager"":""builtin"",""name"":""serial-discovery""},""monitorDependencies"":{""packager"":""builtin"",""name"":""serial-monitor""}}],
+ ""tools"":[]}]}");
+            var app = BoardsTests.DebianArduino(tmp);
+            app.set("location.contributions", tmp);
+            var indexer = new ContributionsIndexer(app);
+            var errors = new List<string>();
+            indexer.parseIndex(errors);
+
+            Assert.Empty(errors);
+            Assert.NotNull(indexer.getIndex().getPackage("acme").findPlatform("acmeavr"));
+        }
+
+        [Fact]
         public void VersionsCompareByTheirNumbers()
         {
             Assert.True(VersionHelper.valueOf("1.8.10") > VersionHelper.valueOf("1.8.9"));
