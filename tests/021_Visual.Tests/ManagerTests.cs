@@ -100,5 +100,28 @@ namespace Visual.Micro.Tests
             Assert.False(Directory.Exists(Path.Combine(libs.FullName, "Blinker")));
             Assert.False(lib.isInstalled());
         }
+
+        [Fact]
+        public void LibraryWhoseArchiveCannotBeUnpackedLeavesTheInstalledReleaseInPlace()
+        {
+            var tmp = BoardsTests.TempDir();
+            var libs = Directory.CreateDirectory(Path.Combine(tmp, "sketchbook", "libraries"));
+            var old = Directory.CreateDirectory(Path.Combine(libs.FullName, "Blinker")).FullName;
+            File.WriteAllText(Path.Combine(old, "library.properties"), "name=Blinker\nversion=1.0.0\narchitectures=*\n");
+            string zip = Path.Combine(tmp, "blinker.zip");
+            File.WriteAllText(zip, "not a zip");
+            File.WriteAllText(Path.Combine(tmp, "library_index.json"), @"{""libraries"":[
+ {""name"":""Blinker"",""version"":""1.0.0"",""author"":""A"",""architectures"":[""*""],""types"":[""Contributed""],""url"":""http://127.0.0.1/old.zip"",""archiveFileName"":""old.zip"",""size"":1,""checksum"":""SHA-256:00""},
+ {""name"":""Blinker"",""version"":""1.1.0"",""author"":""A"",""architectures"":[""*""],""types"":[""Contributed""],""url"":""" + new Uri(zip).AbsoluteUri + @""",""archiveFileName"":""blinker.zip"",""size"":" + new FileInfo(zip).Length + @",""checksum"":""SHA-256:" + Sha256(zip) + @"""}]}");
+            var indexer = new LibrariesIndexer(BoardsTests.DebianArduino(tmp), new DirectoryInfo(tmp));
+            indexer.parseIndex();
+            indexer.setSketchbookLibrariesFolder(libs);
+            indexer.setLibrariesFolders(new List<DirectoryInfo> { libs });
+            var installed = indexer.getIndex().find("Blinker", "1.0.0");
+            Assert.True(installed.isInstalled());
+
+            Assert.ThrowsAny<Exception>(() => new LibraryInstaller(indexer).install(indexer.getIndex().find("Blinker", "1.1.0"), installed));
+            Assert.True(File.Exists(Path.Combine(old, "library.properties")));
+        }
     }
 }
