@@ -132,6 +132,18 @@ namespace Visual.Micro.Tests
         }
 
         [Fact]
+        public void ChangedDefinesRebuildTheCoreWithThem()
+        {
+            string name = "flags" + Guid.NewGuid().ToString("N").Substring(0, 8), ino = "void setup()\n{\n}\nvoid loop()\n{\n}\n";
+            Assert.False(Build(name, ino).hasCompileError);
+            var b = Build(name, ino, "VM_ADDITIONAL_PREPROC=DECIMAL_DIG=9;EXTRA_FLAG=1");
+            string log = string.Join("\n", b.BuilderMessageOutputCache);
+
+            Assert.False(b.hasCompileError, log);
+            Assert.Contains(log.Split('\n'), l => l.Contains("-DEXTRA_FLAG=1") && l.Contains("core/main.cpp.o"));
+        }
+
+        [Fact]
         public void CompileErrorIsReportedAtTheSketchLine()
         {
             string name = "broken" + Guid.NewGuid().ToString("N").Substring(0, 8);
