@@ -144,6 +144,23 @@ namespace Visual.Micro.Tests
         }
 
         [Fact]
+        public void SketchbookLibraryHeaderIncludedWithItsFolderIsFound()
+        {
+            // a sketchbook library whose src holds a folder of its own name, included as <Lib/part.h>
+            string lib = "Lib" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            string src = Directory.CreateDirectory(Path.Combine(Environment.GetEnvironmentVariable("HOME"), "Arduino", "libraries", lib, "src", lib)).FullName;
+            File.WriteAllText(Path.Combine(src, "..", "..", "library.properties"), "name=" + lib + "\nversion=1.0.0\narchitectures=*\n");
+            File.WriteAllText(Path.Combine(src, "..", lib + ".h"), "int part();\n");
+            File.WriteAllText(Path.Combine(src, "..", lib + ".cpp"), "#include \"" + lib + ".h\"\n#include \"" + lib + "/part.h\"\nint part() { return PART; }\n");
+            File.WriteAllText(Path.Combine(src, "part.h"), "#define PART 3\n");
+            var b = Build("inc" + Guid.NewGuid().ToString("N").Substring(0, 8), "#include <" + lib + "/part.h>\nvoid setup()\n{\n}\nvoid loop()\n{\n  delay(PART);\n}\n");
+            string log = string.Join("\n", b.BuilderMessageOutputCache);
+
+            Assert.False(b.hasCompileError, log);
+            Assert.Contains("Using library " + lib, log);
+        }
+
+        [Fact]
         public void CompileErrorIsReportedAtTheSketchLine()
         {
             string name = "broken" + Guid.NewGuid().ToString("N").Substring(0, 8);
