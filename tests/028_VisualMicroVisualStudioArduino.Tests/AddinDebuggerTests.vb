@@ -291,6 +291,41 @@ Public Class AddinDebuggerTests
         Assert.Contains("VisualMicroDebugger", File.ReadAllText(user))
     End Sub
 
+    ''' <summary>Visual Studio's macro evaluation of the launch settings (the project stand-in has none): leaves the text as it is.</summary>
+    Private Class NoMacros
+        Implements Global.Visual.Micro.VSInterfaces.IVMPropertyEvaluationVS
+        Public Function VSBuildPropertyEvaluate(project As Object, value As String) As String Implements Global.Visual.Micro.VSInterfaces.IVMPropertyEvaluationVS.VSBuildPropertyEvaluate
+            Return value
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' The GDB launch settings for a board whose debug tool names a debug server without an
+    ''' address: the debugger is pointed at the server's default address, localhost:3333.
+    ''' </summary>
+    <Fact>
+    Public Sub A14_The_Gdb_Launch_Gives_A_Debug_Server_Without_An_Address_Its_Default_Address()
+        Dim launch = Path.Combine(_sketchDir, "mi_launch.json")
+        File.WriteAllText(launch, "{""MIMode"": ""gdb"", ""miDebuggerServerAddress"": ""$(miDebuggerServerAddress)""}")
+
+        Dim options = _host.Shell.Invoke(
+            Function()
+                Dim app = Helper.AddInApp
+                app.BuilderWrapper = app.BuilderWrapperCreate(app.StartupOrActiveProject)
+                Dim board = app.BuilderWrapper.getBoardPreferences()
+                board.put("debug.tool", "test_gdb")
+                board.put("tools.test_gdb.cmd", "avr-gdb")
+                board.put("tools.test_gdb.server", "test_server")
+                board.put("tools.test_server.cmd", "openocd")
+                board.put("tools.mi.default.launch", launch)
+                Dim launcher As New Global.Visual.Micro.UIDebug.DebugLauncherHelper()
+                launcher.LaunchPrepareLocalDebugger(New NoMacros(), app.BuilderWrapper, "Release", app, app.StartupOrActiveProject)
+                Return launcher.MILaunchProps
+            End Function)
+
+        Assert.Contains("""localhost:3333""", options)
+    End Sub
+
     ''' <summary>While the IDE's own debugger is in a break, F5 continues it: the add-in leaves the command to the IDE.</summary>
     <Fact>
     Public Sub F5_In_A_Break_Of_The_Ides_Debugger_Is_Left_To_The_Ide()
