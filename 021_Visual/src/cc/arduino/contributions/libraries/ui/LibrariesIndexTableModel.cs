@@ -244,7 +244,7 @@ namespace cc.arduino.contributions.libraries.ui
                 foreach (ContributedLibrary release in releases)
                 {
                     if (release.isInstalled())
-                        releasesMap.Add(release.name + " " + release.getParsedVersion(), release);
+                        releasesMap[release.name + " " + release.getParsedVersion()] = release;
                 }
 
                 if (releasesMap.Count == 0)
