@@ -17,10 +17,10 @@ namespace cc.arduino.contributions.packages
 
         public string Architecture;
 
-        [JsonConverter(typeof(SingleOrArrayConverter<string>))]
+        [JsonConverter(typeof(SingleOrArrayConverter<ContributedToolReference>))]
         public List<ContributedToolReference> ToolsDependencies;
 
-        [JsonConverter(typeof(SingleOrArrayConverter<string>))]
+        [JsonConverter(typeof(SingleOrArrayConverter<ContributedBoard>))]
         public List<ContributedBoard> Boards;
 
         private ContributedPackage parentPackage;
