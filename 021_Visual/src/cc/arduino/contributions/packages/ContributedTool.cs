@@ -10,7 +10,7 @@ namespace cc.arduino.contributions.packages
 
         public string Version;
 
-        [JsonConverter(typeof(SingleOrArrayConverter<string>))]
+        [JsonConverter(typeof(SingleOrArrayConverter<HostDependentDownloadableContribution>))]
         public List<HostDependentDownloadableContribution> Systems;
 
         /// <summary>
