@@ -600,6 +600,10 @@ namespace processing.app.debug
         {
             bootloader = bootloaderRoot;
         } 
+        else if (path.IndexOf(':') > -1) 
+        {
+            bootloader = new DirectoryInfo(path);
+        } 
         else 
         {
             bootloader = new DirectoryInfo(bootloaderRoot.FullName + Path.DirectorySeparatorChar + path);
