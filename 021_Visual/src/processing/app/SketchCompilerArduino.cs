@@ -1313,7 +1313,7 @@ namespace processing.app
             {
                 String[] defs = additionalPreproc.Split(new char[] { ';' });
                 foreach (string def in defs)
-                    if (def.Trim() != "") baseCommandCompiler.Add("-D" + mergeOptionsVars(def).Replace(" ", "="));
+                    if (def.Trim() != "") baseCommandCompiler.Add("-D" + mergeOptionsVars(def.Trim()).Replace(" ", "="));
             }
         }
 
