@@ -33,21 +33,20 @@ namespace Visual.Micro.TorneZaAPI
         }
 
         /// <summary>
-        /// Returns at the first KeyName already present, so later entries in libs are not added.
+        /// Skips a KeyName already present, so later entries in libs are still added.
         /// </summary>
         public void AddRange(SketchLibraryList libs)
         {
             foreach (KeyValuePair<string, SketchLibrary> kvp in libs)
             {
                 SketchLibrary l = kvp.Value;
-                if (ContainsKey(l.KeyName)) return;
+                if (ContainsKey(l.KeyName)) continue;
                 this.Add(l.KeyName, l);
             }
         }
 
         /// <summary>
-        /// Names in Exceptlibs are skipped, but the first name already held here ends the whole
-        /// loop.
+        /// Names in Exceptlibs are skipped, and so are names already held here.
         /// </summary>
         public void AddRangeExcept(SketchLibraryList libs,SketchLibraryList Exceptlibs)
         {
@@ -55,7 +54,7 @@ namespace Visual.Micro.TorneZaAPI
             {
                 SketchLibrary l = kvp.Value;
                 if (Exceptlibs.ContainsKey(l.KeyName)) continue;
-                if (ContainsKey(l.KeyName)) return;
+                if (ContainsKey(l.KeyName)) continue;
                 this.Add(l.KeyName, l);
             }
         }
@@ -199,21 +198,20 @@ namespace Visual.Micro.TorneZaAPI
         }
 
         /// <summary>
-        /// Returns at the first KeyName already present, so later entries in libs are not added.
+        /// Skips a KeyName already present, so later entries in libs are still added.
         /// </summary>
         public void AddRange(SketchLibraryListUnSorted libs)
         {
             foreach (KeyValuePair<string, SketchLibrary> kvp in libs)
             {
                 SketchLibrary l = kvp.Value;
-                if (ContainsKey(l.KeyName)) return;
+                if (ContainsKey(l.KeyName)) continue;
                 this.Add(l.KeyName, l);
             }
         }
 
         /// <summary>
-        /// Names in Exceptlibs are skipped, but the first name already held here ends the whole
-        /// loop.
+        /// Names in Exceptlibs are skipped, and so are names already held here.
         /// </summary>
         public void AddRangeExcept(SketchLibraryListUnSorted libs, SketchLibraryListUnSorted Exceptlibs)
         {
@@ -221,7 +219,7 @@ namespace Visual.Micro.TorneZaAPI
             {
                 SketchLibrary l = kvp.Value;
                 if (Exceptlibs.ContainsKey(l.KeyName)) continue;
-                if (ContainsKey(l.KeyName)) return;
+                if (ContainsKey(l.KeyName)) continue;
                 this.Add(l.KeyName, l);
             }
         }
