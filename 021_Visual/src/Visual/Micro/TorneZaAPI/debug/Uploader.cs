@@ -423,8 +423,8 @@ namespace Visual.Micro.TorneZaAPI.debug
 							}
 						}
 						// A tool still running here has hit the timeout or been cancelled; both
-						// are reported as a timeout with result 1. Close releases the Process
-						// object without ending the tool.
+						// are reported as a timeout with result 1. The tool is ended before Close
+						// releases the Process object, so it does not keep holding the port.
 						if (!process.HasExited) ftimeOutExceeded = true;
 						if (!ftimeOutExceeded)
 						{
@@ -433,6 +433,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 						}
 						else
 						{
+							try { process.Kill(); } catch { }
 							try { process.Close(); } catch { }
 							result = 1;
 							uisptimeoutreason = "Upload timed out waiting for a response";
