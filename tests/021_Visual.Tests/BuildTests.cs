@@ -99,6 +99,32 @@ namespace Visual.Micro.Tests
         }
 
         [Fact]
+        public void UploadThatTimesOutEndsTheUploaderTool()
+        {
+            // a port nothing answers on: avrdude keeps trying it for about a minute
+            var line = Process.Start(new ProcessStartInfo("python3", "-c \"import os, pty, time; m, s = pty.openpty(); print(os.ttyname(s), flush=True); time.sleep(120)\"") { UseShellExecute = false, RedirectStandardOutput = true });
+            string port = line.StandardOutput.ReadLine();
+            try
+            {
+                var b = Build("tmo" + Guid.NewGuid().ToString("N").Substring(0, 8), "void setup()\n{\n}\nvoid loop()\n{\n}\n",
+                    "builder.upload=true", "builder.serial_port=" + port, "upload.timeout=1000");
+                string log = string.Join("\n", b.BuilderMessageOutputCache);
+
+                Assert.True(b.hasUploadError, log);
+                Assert.Contains("Upload timed out", log);
+                Assert.DoesNotContain(Directory.GetDirectories("/proc"), p => ReadCmdLine(p).Contains("-P" + port + "\0"));
+            }
+            finally { line.Kill(); }
+        }
+
+        static string ReadCmdLine(string proc)
+        {
+            try { return File.ReadAllText(Path.Combine(proc, "cmdline")); }
+            catch (IOException) { return ""; }
+            catch (UnauthorizedAccessException) { return ""; }
+        }
+
+        [Fact]
         public void BurnBootloaderWritesFusesAndTheBootloaderThroughArduinoAsIsp()
         {
             // Debian's optiboot_atmega328.hex is 532 bytes long and runs past the end of flash
