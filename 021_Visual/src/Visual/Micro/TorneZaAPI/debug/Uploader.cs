@@ -182,8 +182,8 @@ namespace Visual.Micro.TorneZaAPI.debug
 		
 		/// <summary>
 		/// Runs a command list whose first element is the executable, with environment variables
-		/// expanded, and waits for it to exit. A non-zero exit returns false with a generic message
-		/// and leaves stdout unread. An empty list throws and is reported as "Command error".
+		/// expanded, reads its stdout and waits for it to exit. A non-zero exit returns false with a
+		/// generic message and no stdout. An empty list throws and is reported as "Command error".
 		/// </summary>
 		public virtual bool executeCommandPrefs(ICollection commandPrefs, out string sOuputStd, out string sOutputError)
 		{
@@ -217,6 +217,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 
 				Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(process.StartInfo);
 				process.Start();
+				string stdOut = process.StandardOutput.ReadToEnd();
 				process.WaitForExit();
 				returnCode = process.ExitCode;
 				if (returnCode != 0)
@@ -225,7 +226,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 					return false;
 				}
 
-				sOuputStd = process.StandardOutput.ReadToEnd();
+				sOuputStd = stdOut;
 
 			}
 			catch (Exception e)
