@@ -597,7 +597,7 @@ namespace Visual.Micro.TorneZaAPI
             String s = "\\s+";
             s += "|(/\\*[^*]*(?:\\*(?!/)[^*]*)*\\*/)|(//.*?$)";
             // A preprocessor line continues across backslash-newline.
-            s += "|(#(?:\\\\\\n|.)*)"; // better preprocs
+            s += "|(#(?:\\\\\\r?\\n|.)*)"; // better preprocs
             Regex re = new Regex(s, RegexOptions.Multiline);
 
             MatchCollection mc = re.Matches(sIn);
