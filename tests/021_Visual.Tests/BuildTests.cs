@@ -57,6 +57,18 @@ namespace Visual.Micro.Tests
             Assert.Contains(merged.dataSegments, s => s.Address == 0x7E00);
         }
 
+        [Fact]
+        public void MacroContinuedOverWindowsLineEndsIsKeptWhole()
+        {
+            // the board keeps the prototypes at the first statement, which follows the macro
+            string name = "crlf" + Guid.NewGuid().ToString("N").Substring(0, 8), dir = BoardsTests.TempDir();
+            File.WriteAllText(Path.Combine(dir, "board.txt"), "add_prototypes_before_first_method=false\n");
+            var b = Build(name, "#define LED \\\r\n  13\r\nvoid setup()\r\n{\r\n  pinMode(LED, OUTPUT);\r\n}\r\nvoid loop()\r\n{\r\n}\r\n",
+                "builder.board.board_txt_file=" + Path.Combine(dir, "board.txt"));
+
+            Assert.False(b.hasCompileError, string.Join("\n", b.BuilderMessageOutputCache));
+        }
+
         /// <summary>
         /// Starts stubs/AvrBoard's stand-in Uno on a pty (Debian's avrdude 7.1 has no dry-run
         /// programmer, so real avrdude talks to it); it writes the flash it is sent to a file.
