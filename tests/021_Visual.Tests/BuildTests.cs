@@ -2,6 +2,7 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Threading.Tasks;
 using DalleVio;
 using Visual.Micro.GoHex;
 using Xunit;
@@ -134,6 +135,24 @@ namespace Visual.Micro.Tests
             try { return File.ReadAllText(Path.Combine(proc, "cmdline")); }
             catch (IOException) { return ""; }
             catch (UnauthorizedAccessException) { return ""; }
+        }
+
+        [Fact]
+        public void UploadGoesOnAfterABoardResetToolThatPrintsMuch()
+        {
+            string name = "rst" + Guid.NewGuid().ToString("N").Substring(0, 8), dir = BoardsTests.TempDir(), flash = Path.Combine(dir, "flash.bin");
+            // the reset tool writes more than a pipe holds
+            File.WriteAllText(Path.Combine(dir, "board.txt"), "reset.tool=big\ntools.big.reset.pattern=/usr/bin/head -c 200000 /dev/zero\n");
+            var board = Board(flash, out string port);
+            try
+            {
+                var upload = Task.Run(() => Build(name, "void setup()\n{\n}\nvoid loop()\n{\n}\n", "builder.upload=true", "builder.serial_port=" + port,
+                    "builder.board.board_txt_file=" + Path.Combine(dir, "board.txt")));
+                Assert.True(upload.Wait(120000), "the upload did not end");
+                Assert.False(upload.Result.hasUploadError, string.Join("\n", upload.Result.BuilderMessageOutputCache));
+                AssertFlashHolds(flash, Path.Combine(BuildFolder(name), name + ".ino.hex"));
+            }
+            finally { board.Kill(); }
         }
 
         [Fact]
