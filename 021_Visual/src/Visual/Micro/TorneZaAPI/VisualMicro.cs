@@ -518,6 +518,7 @@ namespace Visual.Micro.TorneZaAPI
                 }
 
 
+                string compilerText = re.Message;
                 if ((messageLines) != null)
                 {
                     if (m.Length > 1)
@@ -531,6 +532,7 @@ namespace Visual.Micro.TorneZaAPI
                         msg = msg.Replace(fileName + ":", "");
 
                         if (!string.IsNullOrEmpty(msg)) re.Message = msg;
+                        compilerText = m.Groups[3].Value.Trim();
                     }
                 }
 
@@ -555,16 +557,16 @@ namespace Visual.Micro.TorneZaAPI
                         re.Message += "\r\n                 If this is an unsupported debug board then switch the tool bar from 'Debug' to 'Release' and try the build again.";
                     }
                 }
-                // The checks below compare the whole message exactly, so they only fire once the
-                // text has been reduced to the bare compiler wording.
-                if (re.Message == "SPI.h: No such file or directory")
+                // The checks below compare the compiler's own wording, without the file, line and
+                // error prefix that the message keeps.
+                if (compilerText == "SPI.h: No such file or directory")
                 {
                     re.Message =
                         "Please import the SPI library from the Sketch > Import Library menu.\nAs of Arduino 0019, the Ethernet library depends on the SPI library.\nYou appear to be using it or another library that depends on the SPI library.";
                     InternalInfo +=
                         "\nAs of Arduino 0019, the Ethernet library depends on the SPI library.\nYou appear to be using it or another library that depends on the SPI library.";
                 }
-                if (re.Message == "'BYTE' was not declared in this scope")
+                if (compilerText == "'BYTE' was not declared in this scope")
                 {
                     // The replacement exception is built from the advice text alone. It carries
                     // none of the file or line data that placeException filled in.
@@ -573,31 +575,31 @@ namespace Visual.Micro.TorneZaAPI
                     InternalInfo +=
                         "\nAs of Arduino 1.0, the 'BYTE' keyword is no longer supported.\nPlease use Serial.write() instead.\n\n";
                 }
-                if (re.Message == "no matching function for call to 'Server::Server(int)'")
+                if (compilerText == "no matching function for call to 'Server::Server(int)'")
                 {
                     re = new RunnerException("The Server class has been renamed EthernetServer.");
                     InternalInfo +=
                         "\nAs of Arduino 1.0, the Server class in the Ethernet library has been renamed to EthernetServer.\n\n";
                 }
-                if (re.Message == "no matching function for call to 'Client::Client(byte [4], int)'")
+                if (compilerText == "no matching function for call to 'Client::Client(byte [4], int)'")
                 {
                     re = new RunnerException("The Client class has been renamed EthernetClient.");
                     InternalInfo +=
                         "\nAs of Arduino 1.0, the Client class in the Ethernet library has been renamed to EthernetClient.\n\n";
                 }
-                if (re.Message == "'Udp' was not declared in this scope")
+                if (compilerText == "'Udp' was not declared in this scope")
                 {
                     re = new RunnerException("The Udp class has been renamed EthernetUdp.");
                     InternalInfo +=
                         "\nAs of Arduino 1.0, the Udp class in the Ethernet library has been renamed to EthernetUdp.\n\n";
                 }
-                if (re.Message == "'class TwoWire' has no member named 'send'")
+                if (compilerText == "'class TwoWire' has no member named 'send'")
                 {
                     re = new RunnerException("Wire.send() has been renamed Wire.write().");
                     InternalInfo +=
                         "\nAs of Arduino 1.0, the Wire.send() function was renamed to Wire.write() for consistency with other libraries.\n\n";
                 }
-                if (re.Message == "'class TwoWire' has no member named 'receive'")
+                if (compilerText == "'class TwoWire' has no member named 'receive'")
                 {
                     re = new RunnerException("Wire.receive() has been renamed Wire.read().");
                     InternalInfo +=
