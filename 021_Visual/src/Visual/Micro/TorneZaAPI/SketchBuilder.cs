@@ -1328,6 +1328,7 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 				catch (FileNotFoundException fnfe)
 				{
 					Console.Write(fnfe.StackTrace.ToString());
+					throw new Exception("Build folder disappeared or could not be written", fnfe);
 				}
 				catch(Exception fii)
 				{
