@@ -439,6 +439,7 @@ using Visual.Micro.McuUtils;
 								// option "atmega1280" gives "mega_atmega1280".
 								if(cpu2 != null && cpu2.getValues().Count > 0) {
 									string boardName = bprefs.get("name");
+									Visual.Micro.Utils.MCUPreferencesMap boardPrefs = new Visual.Micro.Utils.MCUPreferencesMap(bprefs);
 									foreach(string key in cpu2.getKeys()) {
 										Visual.Micro.Utils.MCUPreferencesMap lprefs;
 										if(rebuildCpuMenu) {
@@ -454,9 +455,9 @@ using Visual.Micro.McuUtils;
 										}
 										catch {
 										}
-										// The same bprefs object is reused for every variant, so
-										// keys from one option remain for later options unless the
-										// later option overwrites them.
+										// bprefs is rebuilt from the board values for each variant,
+										// so keys from one option do not reach later options.
+										bprefs = new Visual.Micro.Utils.MCUPreferencesMap(boardPrefs);
 										bprefs.putAll(lprefs);
 										string vmBoardId = boardId + "_" + key;
 										try {
