@@ -518,7 +518,7 @@ namespace Visual.Micro.TorneZaAPI
 			if (utilityFolder.Exists)
 			{
 				includePaths.Add(utilityFolder.FullName);
-				boardPreferences.put("includes", includes += " -I\"" + utilityFolder.FullName + "\"");
+				boardPreferences.put("includes", includes + " -I\"" + utilityFolder.FullName + "\"");
 			}
 
 			bool skipExistingLibraries = false;
