@@ -2,6 +2,7 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Threading.Tasks;
 using DalleVio;
 using Visual.Micro.GoHex;
 using Xunit;
@@ -57,6 +58,18 @@ namespace Visual.Micro.Tests
             Assert.Contains(merged.dataSegments, s => s.Address == 0x7E00);
         }
 
+        [Fact]
+        public void MacroContinuedOverWindowsLineEndsIsKeptWhole()
+        {
+            // the board keeps the prototypes at the first statement, which follows the macro
+            string name = "crlf" + Guid.NewGuid().ToString("N").Substring(0, 8), dir = BoardsTests.TempDir();
+            File.WriteAllText(Path.Combine(dir, "board.txt"), "add_prototypes_before_first_method=false\n");
+            var b = Build(name, "#define LED \\\r\n  13\r\nvoid setup()\r\n{\r\n  pinMode(LED, OUTPUT);\r\n}\r\nvoid loop()\r\n{\r\n}\r\n",
+                "builder.board.board_txt_file=" + Path.Combine(dir, "board.txt"));
+
+            Assert.False(b.hasCompileError, string.Join("\n", b.BuilderMessageOutputCache));
+        }
+
         /// <summary>
         /// Starts stubs/AvrBoard's stand-in Uno on a pty (Debian's avrdude 7.1 has no dry-run
         /// programmer, so real avrdude talks to it); it writes the flash it is sent to a file.
@@ -99,6 +112,50 @@ namespace Visual.Micro.Tests
         }
 
         [Fact]
+        public void UploadThatTimesOutEndsTheUploaderTool()
+        {
+            // a port nothing answers on: avrdude keeps trying it for about a minute
+            var line = Process.Start(new ProcessStartInfo("python3", "-c \"import os, pty, time; m, s = pty.openpty(); print(os.ttyname(s), flush=True); time.sleep(120)\"") { UseShellExecute = false, RedirectStandardOutput = true });
+            string port = line.StandardOutput.ReadLine();
+            try
+            {
+                var b = Build("tmo" + Guid.NewGuid().ToString("N").Substring(0, 8), "void setup()\n{\n}\nvoid loop()\n{\n}\n",
+                    "builder.upload=true", "builder.serial_port=" + port, "upload.timeout=1000");
+                string log = string.Join("\n", b.BuilderMessageOutputCache);
+
+                Assert.True(b.hasUploadError, log);
+                Assert.Contains("Upload timed out", log);
+                Assert.DoesNotContain(Directory.GetDirectories("/proc"), p => ReadCmdLine(p).Contains("-P" + port + "\0"));
+            }
+            finally { line.Kill(); }
+        }
+
+        static string ReadCmdLine(string proc)
+        {
+            try { return File.ReadAllText(Path.Combine(proc, "cmdline")); }
+            catch (IOException) { return ""; }
+            catch (UnauthorizedAccessException) { return ""; }
+        }
+
+        [Fact]
+        public void UploadGoesOnAfterABoardResetToolThatPrintsMuch()
+        {
+            string name = "rst" + Guid.NewGuid().ToString("N").Substring(0, 8), dir = BoardsTests.TempDir(), flash = Path.Combine(dir, "flash.bin");
+            // the reset tool writes more than a pipe holds
+            File.WriteAllText(Path.Combine(dir, "board.txt"), "reset.tool=big\ntools.big.reset.pattern=/usr/bin/head -c 200000 /dev/zero\n");
+            var board = Board(flash, out string port);
+            try
+            {
+                var upload = Task.Run(() => Build(name, "void setup()\n{\n}\nvoid loop()\n{\n}\n", "builder.upload=true", "builder.serial_port=" + port,
+                    "builder.board.board_txt_file=" + Path.Combine(dir, "board.txt")));
+                Assert.True(upload.Wait(120000), "the upload did not end");
+                Assert.False(upload.Result.hasUploadError, string.Join("\n", upload.Result.BuilderMessageOutputCache));
+                AssertFlashHolds(flash, Path.Combine(BuildFolder(name), name + ".ino.hex"));
+            }
+            finally { board.Kill(); }
+        }
+
+        [Fact]
         public void BurnBootloaderWritesFusesAndTheBootloaderThroughArduinoAsIsp()
         {
             // Debian's optiboot_atmega328.hex is 532 bytes long and runs past the end of flash
@@ -119,6 +176,45 @@ namespace Visual.Micro.Tests
                 AssertFlashHolds(flash, "/usr/share/arduino/hardware/arduino/avr/bootloaders/atmega/ATmegaBOOT_168_atmega328.hex");
             }
             finally { board.Kill(); }
+        }
+
+        [Fact]
+        public void FunctionWrittenOnOneLineAfterItsUseGetsAPrototype()
+        {
+            // the call's "(ms)" in pause's body must not be taken for its parameter list
+            var b = Build("oneline" + Guid.NewGuid().ToString("N").Substring(0, 8),
+                "void setup()\n{\n}\nvoid loop()\n{\n  pause(50);\n}\nvoid pause(int ms) { delay(ms); }\n");
+
+            Assert.False(b.hasCompileError, string.Join("\n", b.BuilderMessageOutputCache));
+        }
+
+        [Fact]
+        public void ChangedDefinesRebuildTheCoreWithThem()
+        {
+            string name = "flags" + Guid.NewGuid().ToString("N").Substring(0, 8), ino = "void setup()\n{\n}\nvoid loop()\n{\n}\n";
+            Assert.False(Build(name, ino).hasCompileError);
+            var b = Build(name, ino, "VM_ADDITIONAL_PREPROC=DECIMAL_DIG=9;EXTRA_FLAG=1");
+            string log = string.Join("\n", b.BuilderMessageOutputCache);
+
+            Assert.False(b.hasCompileError, log);
+            Assert.Contains(log.Split('\n'), l => l.Contains("-DEXTRA_FLAG=1") && l.Contains("core/main.cpp.o"));
+        }
+
+        [Fact]
+        public void SketchbookLibraryHeaderIncludedWithItsFolderIsFound()
+        {
+            // a sketchbook library whose src holds a folder of its own name, included as <Lib/part.h>
+            string lib = "Lib" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            string src = Directory.CreateDirectory(Path.Combine(Environment.GetEnvironmentVariable("HOME"), "Arduino", "libraries", lib, "src", lib)).FullName;
+            File.WriteAllText(Path.Combine(src, "..", "..", "library.properties"), "name=" + lib + "\nversion=1.0.0\narchitectures=*\n");
+            File.WriteAllText(Path.Combine(src, "..", lib + ".h"), "int part();\n");
+            File.WriteAllText(Path.Combine(src, "..", lib + ".cpp"), "#include \"" + lib + ".h\"\n#include \"" + lib + "/part.h\"\nint part() { return PART; }\n");
+            File.WriteAllText(Path.Combine(src, "part.h"), "#define PART 3\n");
+            var b = Build("inc" + Guid.NewGuid().ToString("N").Substring(0, 8), "#include <" + lib + "/part.h>\nvoid setup()\n{\n}\nvoid loop()\n{\n  delay(PART);\n}\n");
+            string log = string.Join("\n", b.BuilderMessageOutputCache);
+
+            Assert.False(b.hasCompileError, log);
+            Assert.Contains("Using library " + lib, log);
         }
 
         [Fact]

@@ -17,10 +17,10 @@ namespace cc.arduino.contributions.packages
 
         public string Architecture;
 
-        [JsonConverter(typeof(SingleOrArrayConverter<string>))]
+        [JsonConverter(typeof(SingleOrArrayConverter<ContributedToolReference>))]
         public List<ContributedToolReference> ToolsDependencies;
 
-        [JsonConverter(typeof(SingleOrArrayConverter<string>))]
+        [JsonConverter(typeof(SingleOrArrayConverter<ContributedBoard>))]
         public List<ContributedBoard> Boards;
 
         private ContributedPackage parentPackage;
@@ -91,9 +91,10 @@ namespace cc.arduino.contributions.packages
                 ContributedTool tool = toolReference.resolve(packages);
                 if (tool == null)
                 {
+                    continue;
                 }
 
-                // A tool reference that can't be resolved is still added as null.
+                // A tool reference that can't be resolved is not added.
                 resolvedTools.Add(tool);
             }
         }
