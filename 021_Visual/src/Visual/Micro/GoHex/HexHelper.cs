@@ -50,7 +50,7 @@ namespace Visual.Micro.GoHex
             bytes[0] = (byte)(v >> 24);
             bytes[1] = (byte)(v >> 16);
             bytes[2] = (byte)(v >> 8);
-            bytes[3] = (byte)((byte)(v));
+            bytes[3] = (byte)(v);
             return bytes;
         }
 
@@ -145,7 +145,7 @@ namespace Visual.Micro.GoHex
 
             if (computedSum != storedSum)
             {
-                return new parseError(4u,
+                return new parseError(Hex._CHECKSUM_ERROR,
                     "incorrect checksum (sum = " + computedSum + " != " + storedSum + ")", 0);
             }
             return null;
@@ -157,7 +157,7 @@ namespace Visual.Micro.GoHex
             // a length of 8.
             if ((int)bytes[0] + 5 != bytes.Length)  // number data bytes + 4 initial chars + checksum
             {
-                return new parseError(3u, "incorrect data length", 0);
+                return new parseError(Hex._DATA_ERROR, "incorrect data length", 0);
             }
             return null;
         }
@@ -166,11 +166,11 @@ namespace Visual.Micro.GoHex
         {
             if (bytes[0] != 0)
             {
-                return new parseError(3u, "incorrect data length field in eof line", 0);
+                return new parseError(Hex._DATA_ERROR, "incorrect data length field in eof line", 0);
             }
             if (binaryBigEndian(bytes, 1, 3) != 0)
             {
-                return new parseError(3u, "incorrect address field in eof line", 0);
+                return new parseError(Hex._DATA_ERROR, "incorrect address field in eof line", 0);
             }
             return null;
         }
@@ -185,13 +185,13 @@ namespace Visual.Micro.GoHex
             // An extended address record must carry exactly 2 data bytes and address field 0.
             if ((uint)bytes[0] != 2)
             {
-                err = new parseError(3u,
+                err = new parseError(Hex._DATA_ERROR,
                     "incorrect data length field in extended linear address line", 0);
                 return 0;
             }
             if (binaryBigEndian(bytes, 1, 3) != 0)
             {
-                err = new parseError(3u,
+                err = new parseError(Hex._DATA_ERROR,
                     "incorrect data length field in extended linear address line", 0);
                 return 0;
             }
@@ -229,14 +229,14 @@ namespace Visual.Micro.GoHex
             // A start address record must carry 4 data bytes and address field 0.
             if (bytes[0] != 4)
             {
-                err = new parseError(3u, "incorrect data length field in start address line",
+                err = new parseError(Hex._DATA_ERROR, "incorrect data length field in start address line",
                     startAdr);
                 return startAdr;
             }
 
             if (binaryBigEndian(bytes, 1, 3) != 0)
             {
-                err = new parseError(3u, "incorrect address field in start address line",
+                err = new parseError(Hex._DATA_ERROR, "incorrect address field in start address line",
                     startAdr);
                 return startAdr;
             }
@@ -257,14 +257,14 @@ namespace Visual.Micro.GoHex
             // success.
             parseError result = new parseError();
             // Record type 1 with no data and address 0 gives the fixed end-of-file record.
-            string line = Hex.EncodeToString(makeDataLine(0, 1, new byte[0])).ToUpper();
+            string line = Hex.EncodeToString(makeDataLine(0, Hex._EOF_RECORD, new byte[0])).ToUpper();
             try
             {
                 writer.Write(string.Format(":{0}\n", line));
             }
             catch
             {
-                result.errorType = 3u;
+                result.errorType = Hex._DATA_ERROR;
                 result.message = line;
             }
 
@@ -276,14 +276,14 @@ namespace Visual.Micro.GoHex
             parseError res = null;
             byte[] bytes = new byte[4];
             bytes = binaryBigEndianPutUint32(startAdr);
-            string line = Hex.EncodeToString(makeDataLine(0, 5, bytes)).ToUpper();
+            string line = Hex.EncodeToString(makeDataLine(0, Hex._START_RECORD, bytes)).ToUpper();
             try
             {
                 writer.Write(string.Format(":{0}\n", line));
             }
             catch
             {
-                res.errorType = 3u;
+                res.errorType = Hex._DATA_ERROR;
                 res.message = line;
             }
             return res;
@@ -325,14 +325,14 @@ namespace Visual.Micro.GoHex
         public static parseError writeDataLine(StringWriter writer, UInt32 lineAdrIn, UInt32 byteAdr, byte[] lineDataIn, out UInt32 lineAdr, out byte[] lineData)
         {
             parseError res = null;
-            string line = Hex.EncodeToString(makeDataLine((ushort)(lineAdrIn & 0xFFFF), (byte)(0), lineDataIn)).ToUpper();
+            string line = Hex.EncodeToString(makeDataLine((ushort)(lineAdrIn & 0xFFFF), Hex._DATA_RECORD, lineDataIn)).ToUpper();
             try
             {
                 writer.Write(string.Format(":{0}\n", line));
             }
             catch
             {
-                res.errorType = 3u;
+                res.errorType = Hex._DATA_ERROR;
                 res.message = line;
             }
             // Returns byteAdr as the next line start and an empty buffer so the caller can begin
@@ -348,7 +348,7 @@ namespace Visual.Micro.GoHex
             // Only the upper 16 bits are written as a type 4 record, for example 0x08001234 gives
             // 0x0800.
             bytes = binaryBigEndianPutUint16((ushort)(extAdr >> 16));
-            string line = Hex.EncodeToString(makeDataLine((ushort)0, (byte)4, bytes)).ToUpper();
+            string line = Hex.EncodeToString(makeDataLine(0, Hex._ADR_32_RECORD, bytes)).ToUpper();
             writer.Write(string.Format(":{0}\n", line));
         }
 
