@@ -56,7 +56,7 @@ namespace DalleVio
             BuilderWrapper = editor;
             lSketchEditor = editor;
 
-            vmArgs = new DalleVioArgs((Dictionary<string, string>)BuilderWrapper.boardPreferences);
+            vmArgs = new DalleVioArgs(BuilderWrapper.boardPreferences);
             RunBuilder();
         }
 

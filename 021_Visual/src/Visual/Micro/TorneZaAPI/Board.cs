@@ -1454,7 +1454,7 @@ namespace Visual.Micro.TorneZaAPI
        {
            // Works on a copy so the merged extra_flags value is never written back into this
            // board's properties.
-           var temp_props = new Visual.Micro.Utils.MCUPreferencesMap(this as Visual.Micro.Utils.MCUPreferencesMap);
+           var temp_props = new Visual.Micro.Utils.MCUPreferencesMap(this);
 
 
            var extra_flags = temp_props.get("extra_flags");

@@ -327,7 +327,7 @@ using Visual.Micro.McuUtils;
 			Visual.Micro.Utils.MCUPreferencesMap replacingMap = theMap.createSubTree("old");
 			Visual.Micro.Utils.MCUPreferencesMap replacedMap = theMap.createSubTree("new");
 			foreach (KeyValuePair<string, string> entry in replacingMap) {
-				KeyValuePair<string, string> r = (KeyValuePair<string,string>)entry;
+				KeyValuePair<string, string> r = entry;
 				string key = r.Key.Substring(r.Key.IndexOf(".") + 1);
 				if( plat.getPreferences().ContainsKey(key) && r.Value.Equals(plat.getPreferences().get(key))) {
 					plat.getPreferences().put(key, replacedMap.get(r.Key));
@@ -339,7 +339,7 @@ using Visual.Micro.McuUtils;
 			// first two parts, and never overwrites an existing value.
 			Visual.Micro.Utils.MCUPreferencesMap addingMap = theMap.createSubTree("added");
 			foreach (KeyValuePair<string, string> entry in addingMap) {
-				KeyValuePair<string, string> r = (KeyValuePair<string,string>)entry;
+				KeyValuePair<string, string> r = entry;
 				string key = r.Key;
 				string[] keyBits = key.Split('.');
 				string platformsBit = keyBits[0];
@@ -403,7 +403,7 @@ using Visual.Micro.McuUtils;
                                 bprefs.put("runtime.hardware.path", hardwarePath.Parent.FullName);//arduino 1.5 stops here getFolder.getParentFile()
 								bprefs.put("originalid", boardId);
 
-								if((object)platform.getPreferences() != null) {
+								if(platform.getPreferences() != null) {
 									// Platform preferences and then the IDE "runtime.tools."
 									// preferences only fill gaps, so board values take priority
 									// over platform values, which take priority over tool paths.

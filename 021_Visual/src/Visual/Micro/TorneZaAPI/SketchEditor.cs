@@ -128,7 +128,7 @@ namespace Visual.Micro.TorneZaAPI
                 SortedList<String, String> recipeClassKeys = new SortedList<String, String>();
                 // This is a prefix match on "recipe." + recipeClass, so any class whose name
                 // starts with the given text is also picked up.
-                foreach (string key in ((Dictionary<string, string>)(boardPreferences)).Keys)
+                foreach (string key in boardPreferences.Keys)
                 {
                     if (key.StartsWith("recipe." + recipeClass) && key.EndsWith(".pattern"))
                     {
@@ -741,7 +741,7 @@ namespace Visual.Micro.TorneZaAPI
         private void performNetworkAuthUI()
         {
             SketchEditor sedit = this;
-            Board lBoard = (Board)getBoardPreferences();
+            Board lBoard = getBoardPreferences();
             string protocol = "serial";
             if (lBoard.get("serial.port").IndexOf(".") > 0 && lBoard.get("serial.port").IndexOf(@"\\.\") == -1)
             {

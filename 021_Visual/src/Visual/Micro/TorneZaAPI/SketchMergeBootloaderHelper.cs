@@ -66,7 +66,7 @@ namespace Visual.Micro.TorneZaAPI
 
             // Used when upload.maximum_size is absent; a set value is doubled, so 32256 allows
             // 64512 bytes.
-            uint maximumBinSize = (uint)(16000000);
+            uint maximumBinSize = 16000000;
             string attribute = properties.get("upload.maximum_size");
             if (attribute != null && attribute != "")
             {
@@ -108,7 +108,7 @@ namespace Visual.Micro.TorneZaAPI
             Memory merged = new Memory();
             // Start at the widest bounds so the first segment sets both; the range then covers
             // bootloader and sketch.
-            uint minAddress = (uint)(0xffffffff);
+            uint minAddress = 0xffffffff;
             uint maxAddress = 0;
             foreach (var segment in bootloader.dataSegments) {
                 try

@@ -107,7 +107,7 @@ namespace Visual.Micro.Processing.Sketch
 
             var preferences =
                 new MCUPreferencesMap(
-                    (MCUPreferencesMap)ctxBoardPrefs);
+                    ctxBoardPrefs);
 
             // The tools.ctags subtree is merged over a copy of the board preferences, so the keys
             // it sets win and the board's own map stays unchanged.

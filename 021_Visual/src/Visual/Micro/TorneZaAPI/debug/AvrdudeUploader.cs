@@ -120,7 +120,7 @@ namespace Visual.Micro.TorneZaAPI.debug {
 				// indexes the target platform's programmers, and method keeps only the name.
 				if(progPrefs==null) {
 					if(method.IndexOf(':')==-1) {
-						progPrefs=(MCUProgrammer)Editor.SelectedBoard.Programmer;
+						progPrefs=Editor.SelectedBoard.Programmer;
 					} else {
 						string platform=method.Substring(0,method.IndexOf(':'));
 

@@ -429,7 +429,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 						if (!process.HasExited) ftimeOutExceeded = true;
 						if (!ftimeOutExceeded)
 						{
-							result = (int) process.ExitCode;
+							result = process.ExitCode;
 							try { process.Close(); } catch { }
 						}
 						else

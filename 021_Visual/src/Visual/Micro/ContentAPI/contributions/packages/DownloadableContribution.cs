@@ -46,7 +46,7 @@ namespace Visual.Micro.ContentAPI.contributions.packages
         {
             try
             {
-                if ((object)this.ArchiveFileName == null) return Path.GetFileNameWithoutExtension(this.url + ".zip");
+                if (this.ArchiveFileName == null) return Path.GetFileNameWithoutExtension(this.url + ".zip");
             }
             catch { }
             return this.ArchiveFileName;
