@@ -84,7 +84,7 @@ namespace DalleVio
 		#endregion
 		#region Special Defines
 		/// <summary>
-		/// The constructor does not set this, so it stays null until assigned.
+		/// Starts empty; the constructor does not fill it.
 		/// </summary>
 		public SortedList<string, string> GlobalVariables = new SortedList<string, string>();
 
