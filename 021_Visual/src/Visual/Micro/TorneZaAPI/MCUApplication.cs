@@ -801,22 +801,22 @@ using Visual.Micro.McuUtils;
 				else if(!string.IsNullOrEmpty(SketchBase.BuilderIdeLocation))
 					return SketchBase.BuilderIdeLocation;
 				else {
-					var ddd = @get("location.ide.winreg");
-					if(string.IsNullOrEmpty(ddd))
+					var settingName = @get("location.ide.winreg");
+					if(string.IsNullOrEmpty(settingName))
 						return "";
-					var result = (string)SketchBase.GlobalProperties.Get("Locations", ddd, "");
+					var result = (string)SketchBase.GlobalProperties.Get("Locations", settingName, "");
 					if(string.IsNullOrEmpty(result)) {
-						result = MachineConfigSettings.GetStringOrEmpty("Locations", ddd);
+						result = MachineConfigSettings.GetStringOrEmpty("Locations", settingName);
 					}
 					return result;
 				}
 			}
 			set {
-				var ddd = @get("location.ide.winreg");
-				if(string.IsNullOrEmpty(ddd))
+				var settingName = @get("location.ide.winreg");
+				if(string.IsNullOrEmpty(settingName))
 					return;
-				SketchBase.GlobalProperties.Set("Locations", ddd, value);
-				UserConfigSettings.Set("Locations", ddd, value);
+				SketchBase.GlobalProperties.Set("Locations", settingName, value);
+				UserConfigSettings.Set("Locations", settingName, value);
 			}
 		}
 
@@ -884,35 +884,35 @@ using Visual.Micro.McuUtils;
 
 		public string SketchbookPathUserChoice {
 			get {
-				var ddd = @get("location.sketchbook.winreg");
-				if(string.IsNullOrEmpty(ddd))
+				var settingName = @get("location.sketchbook.winreg");
+				if(string.IsNullOrEmpty(settingName))
 					return "";
 				else
-					return (string)SketchBase.GlobalProperties.Get("Locations", ddd, "");
+					return (string)SketchBase.GlobalProperties.Get("Locations", settingName, "");
 			}
 			set {
-				var ddd = @get("location.sketchbook.winreg");
-				if(string.IsNullOrEmpty(ddd))
+				var settingName = @get("location.sketchbook.winreg");
+				if(string.IsNullOrEmpty(settingName))
 					return;
-				SketchBase.GlobalProperties.Set("Locations", ddd, value);
-				UserConfigSettings.Set("Locations", ddd, value);
+				SketchBase.GlobalProperties.Set("Locations", settingName, value);
+				UserConfigSettings.Set("Locations", settingName, value);
 			}
 		}
 
 		public string AdditionalBoardSupportUrls {
 			get {
-				var ddd = getId() + " Additional Board Support Urls";
-				if(string.IsNullOrEmpty(ddd))
+				var settingName = getId() + " Additional Board Support Urls";
+				if(string.IsNullOrEmpty(settingName))
 					return "";
 				else
-					return (string)SketchBase.GlobalProperties.Get("Locations", ddd, "");
+					return (string)SketchBase.GlobalProperties.Get("Locations", settingName, "");
 			}
 			set {
-				var ddd = getId() + " Additional Board Support Urls";
-				if(string.IsNullOrEmpty(ddd))
+				var settingName = getId() + " Additional Board Support Urls";
+				if(string.IsNullOrEmpty(settingName))
 					return;
-				SketchBase.GlobalProperties.Set("Locations", ddd, value);
-				UserConfigSettings.Set("Locations", ddd, value);
+				SketchBase.GlobalProperties.Set("Locations", settingName, value);
+				UserConfigSettings.Set("Locations", settingName, value);
 			}
 		}
 
@@ -924,9 +924,9 @@ using Visual.Micro.McuUtils;
 				return (string)SketchBase.GlobalProperties.Get("Locations", getId() + " Contributions Folder", "");
 			}
 			set {
-				var ddd = getId() + " Contributions Folder";
-				SketchBase.GlobalProperties.Set("Locations", ddd, value);
-				UserConfigSettings.Set("Locations", ddd, value);
+				var settingName = getId() + " Contributions Folder";
+				SketchBase.GlobalProperties.Set("Locations", settingName, value);
+				UserConfigSettings.Set("Locations", settingName, value);
 			}
 		}
 

@@ -1735,10 +1735,10 @@ namespace Visual.Micro.TorneZaAPI
                     // its parent. A header with a folder part keeps the library of that name.
                     if (!deduceLibUnique && !this.allLibraryHeadersTable.ContainsKey(file.ToLower()))
                     {
-                        string[] fff = System.IO.Directory.GetFiles(this.folder.FullName + @"\libraries", file, SearchOption.AllDirectories);
-                        if (fff.Length > 0)
+                        string[] headerFiles = System.IO.Directory.GetFiles(this.folder.FullName + @"\libraries", file, SearchOption.AllDirectories);
+                        if (headerFiles.Length > 0)
                         {
-                            FileInfo f = new FileInfo(fff[0]);
+                            FileInfo f = new FileInfo(headerFiles[0]);
                             string libPath = f.Directory.FullName;
                             if (f.Directory.Name.ToLower() == "src")
                                 libPath = f.Directory.Parent.FullName;

@@ -890,8 +890,8 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 		
 		public string variantPath {			
 			get {
-				Board mcuyo=Editor.getBoardPreferences();
-				string vb = mcuyo.boardVariantFullPath;
+				Board lBoard=Editor.getBoardPreferences();
+				string vb = lBoard.boardVariantFullPath;
 				if (SketchBase.SupportLocalCore)
 				{
 				try{
@@ -913,9 +913,9 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 
 		public string corePath {
 			get {
-				Board mcuyo=Editor.getBoardPreferences();
-				string coreName = mcuyo.@get("build.core");
-				string loc = mcuyo.CoreFolder;
+				Board lBoard=Editor.getBoardPreferences();
+				string coreName = lBoard.@get("build.core");
+				string loc = lBoard.CoreFolder;
 				if (SketchBase.SupportLocalCore)
 				{
 				try{
@@ -2576,8 +2576,8 @@ string totalSize="";
 				// divides by zero.
 				if(ProgramSize.dataSize==0)
 					return "";
-				var sLol=Editor.getBoardPreferences().@get("upload.maximum_data_size");
-				long.TryParse(sLol, out maximum_data_size);
+				var sMaxDataSize=Editor.getBoardPreferences().@get("upload.maximum_data_size");
+				long.TryParse(sMaxDataSize, out maximum_data_size);
 				
 					if (maximum_data_size==0)
 						return "";

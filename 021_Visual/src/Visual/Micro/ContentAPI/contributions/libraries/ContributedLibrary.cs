@@ -113,8 +113,8 @@ namespace Visual.Micro.ContentAPI.contributions.libraries
             string s = author;
             if (string.IsNullOrEmpty(s))
                 s = "Unknown";
-            string[] foo = s.Split(new char[] { ',' });
-            return foo;
+            string[] authors = s.Split(new char[] { ',' });
+            return authors;
         }
 
         public string NameWithoutSpaces

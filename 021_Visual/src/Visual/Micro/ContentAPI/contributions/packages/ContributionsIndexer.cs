@@ -470,10 +470,10 @@ namespace Visual.Micro.ContentAPI.contributions.packages{
 
             try {
                 if (hardwareFolder.Exists) {
-                    var hardfared = hardwareFolder.GetDirectories();
+                    var architectureFolders = hardwareFolder.GetDirectories();
                     // The layout is hardware/<architecture>/<version>; each version folder is
                     // matched separately.
-                    foreach (DirectoryInfo dir in hardfared) {
+                    foreach (DirectoryInfo dir in architectureFolders) {
 
                         var d = dir.GetDirectories();
                         foreach (DirectoryInfo installationFolder in d) {
