@@ -321,12 +321,12 @@ namespace Visual.Micro.ZipHelpers
         {
             bool ok = false;
             string tempDir = targetDir;
-            bool wetempit = false;
+            bool usesTempDir = false;
             if (ifResultIsOneDirThenUseTempDir & ifResultIsOneDirThenMoveContentsToTargetDir)
             {
                 // first extract to temp dir
                 tempDir = Path.GetTempFileName().Replace(".", "_");
-                wetempit = true;
+                usesTempDir = true;
             }
             try
             {
@@ -376,9 +376,9 @@ namespace Visual.Micro.ZipHelpers
                     // move all files and dirs from the (only) directory in temp to target;
                     // from a temp dir, any other layout is moved up as it stands
                     var topDirs = root.GetDirectories();
-                    if (topDirs.Length == 1 || wetempit)
+                    if (topDirs.Length == 1 || usesTempDir)
                     {
-                        var subFolder = topDirs.Length == 1 && (!wetempit || root.GetFiles().Length == 0) ? topDirs[0] : root;
+                        var subFolder = topDirs.Length == 1 && (!usesTempDir || root.GetFiles().Length == 0) ? topDirs[0] : root;
                         foreach (FileInfo file in subFolder.GetFiles())
                         {
                             try
@@ -449,7 +449,7 @@ namespace Visual.Micro.ZipHelpers
                         {
 
                         }
-                        if (wetempit)
+                        if (usesTempDir)
                         {
                             // empty and remove the temp dir
                             try
