@@ -109,7 +109,7 @@ namespace Visual.Micro.TorneZaAPI {
             try {
                 sconstoolPath = MicroToolInstallHelper.ToolInstallerValidatePath(editor.ApplicationMessageConsumer, boardPreferences.@get("runtime.tools.scons-local.path"),
                             boardPreferences, boardPreferences, false);
-                sconstoolExeFolder = CompilerStringReplacer.replaceFromMapping(boardPreferences.@get("runtime.tools.scons-local.path"), (Dictionary<string, string>)boardPreferences);
+                sconstoolExeFolder = CompilerStringReplacer.replaceFromMapping(boardPreferences.@get("runtime.tools.scons-local.path"), boardPreferences);
             } catch (Exception ex) {
                 // IsBuilding is cleared before rethrowing so a failed scan does not leave the
                 // build marked as running.
@@ -443,7 +443,7 @@ namespace Visual.Micro.TorneZaAPI {
         }
 
         private void SetPreProcsForBuld() {
-            additionalPreproc = CompilerStringReplacer.replaceFromMapping(ps.GetCompileProperty("AdditionalPreprocessor"), (Dictionary<string, string>)boardPreferences);
+            additionalPreproc = CompilerStringReplacer.replaceFromMapping(ps.GetCompileProperty("AdditionalPreprocessor"), boardPreferences);
             // An empty value stays empty; anything else gets a trailing ";" so more definitions
             // can be appended.
             if (additionalPreproc != "")

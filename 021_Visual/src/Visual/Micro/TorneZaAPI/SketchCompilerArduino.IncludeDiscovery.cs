@@ -944,7 +944,7 @@ namespace Visual.Micro.TorneZaAPI {
                      // if error exists from above, do not overwrite it with any other error
                 }
             }
-            lsketch.Editor.PostStatusProgressNotificationMessage("End", false, false, "Complete", (System.Int16)100, (System.Int16)100);
+            lsketch.Editor.PostStatusProgressNotificationMessage("End", false, false, "Complete", 100, 100);
 
             // A failed build that hit the debug-not-supported condition gets a fuller explanation;
             // otherwise the .d file can feed IntelliSense include paths, and failures there are

@@ -17,10 +17,10 @@ namespace Visual.Micro.TorneZaAPI {
             } else if (tmp.Count > 1) {
                 //make sure files form core are last.
                 if (tmp[0].ToLower().StartsWith(buildPath + "\\core\\", StringComparison.OrdinalIgnoreCase))
-                    return (tmp[1] = tmp[1]);
+                    return tmp[1];
                 // Only the first two matches are considered; a core match in first place yields
                 // the second, whatever its folder.
-                return (tmp[0] = tmp[0]);
+                return tmp[0];
             } else {//1
                 return tmp[0];
             }
