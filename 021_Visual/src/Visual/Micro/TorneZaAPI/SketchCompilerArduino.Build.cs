@@ -1410,13 +1410,13 @@ namespace Visual.Micro.TorneZaAPI
                     }
                     else
                     {
-                        List<string> lll = new List<string>();
+                        List<string> arCommandStart = new List<string>();
 
                         if (boardPreferences.get("recipe.ar.pattern") == "")
                         {
-                            lll.Add(boardPreferences.ar_BuilderLocation);
-                            lll.Add("rcs");
-                            lll.Add("\"" + coreArchive + "\"");
+                            arCommandStart.Add(boardPreferences.ar_BuilderLocation);
+                            arCommandStart.Add("rcs");
+                            arCommandStart.Add("\"" + coreArchive + "\"");
                         }
                         hasCompileError = false;
 
@@ -1433,7 +1433,7 @@ namespace Visual.Micro.TorneZaAPI
                             }
                             else
                             {
-                                archieveCommandLine.AddRange(lll);
+                                archieveCommandLine.AddRange(arCommandStart);
                                 archieveCommandLine.Add("\"" + objFile.FullName + "\"");
                             }
                             if (!string.IsNullOrEmpty(boardPreferences.get("build.vm.extra_ar_flags")))
@@ -2240,11 +2240,11 @@ namespace Visual.Micro.TorneZaAPI
 
             // this should go in definitions on a per board basis
             // specifically for beaglebone
-            string ssss = boardPreferences.BuilderPostCompilScriptEXE;
-            if (ssss != "")
+            string postCompileScriptExe = boardPreferences.BuilderPostCompilScriptEXE;
+            if (postCompileScriptExe != "")
             {
                 List<string> blist = new List<string>();
-                blist.Add(ssss);
+                blist.Add(postCompileScriptExe);
                 blist.Add(@"-board=" + boardPreferences.BoardName);
                 blist.Add(@"-tools=""" + boardPreferences.ToolsBasePath + "\"");
                 blist.Add(@"-path=""" + buildPath + "\"");
