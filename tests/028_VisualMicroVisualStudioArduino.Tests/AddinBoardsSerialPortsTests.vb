@@ -4,8 +4,8 @@ Imports System.Linq
 Imports System.Threading
 
 ''' <summary>
-''' The toolbar combos (application, board, board option: A2; port: A7) and the serial monitor
-''' (A6: its command, or a pick in the other-ports combo), run as the user runs them: the host
+''' The toolbar combos (application, board, board option, port) and the serial monitor
+''' (its command, or a pick in the other-ports combo), run as the user runs them: the host
 ''' example starts, loads the package and clicks, on Debian's IDE tree and a socat pty standing
 ''' in for a board's port. The licence stand-in always refuses, and the add-in's status check
 ''' hides these commands from an unlicensed user (Helper.QueryStatus: SketchBase.SupportBronze),
@@ -52,7 +52,7 @@ Public Class AddinBoardsSerialPortsTests
     End Function
 
     <Fact>
-    Public Sub A2_A6_A7_An_Unlicensed_User_Cannot_Open_The_Board_And_Port_Combos_Or_The_Serial_Monitor()
+    Public Sub An_Unlicensed_User_Cannot_Open_The_Board_And_Port_Combos_Or_The_Serial_Monitor()
         Assert.Contains(_port, IO.Ports.SerialPort.GetPortNames())
 
         Dim output = RunHostExample("MicroAppsComboBox?", "ArduinoBoardsComboBox?", "ArduinoBoardOptionCombo1?",

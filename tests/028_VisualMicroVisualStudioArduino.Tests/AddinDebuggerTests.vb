@@ -7,7 +7,7 @@ Imports Visual.Micro.ProgramConfiguration
 Imports Visual.Micro.Visual.Studio.Arduino
 
 ''' <summary>
-''' The serial monitor (A6), the serial debugger (A12), its visualizations (A13) and the GDB launch (A14),
+''' The serial monitor, the serial debugger, its visualizations and the GDB launch,
 ''' started as the user starts them: the host loads the package, opens a sketch and runs the commands.
 ''' The board's port is a socat pty pair under a name the port discovery lists; the modem-line
 ''' stand-in (stubs/ModemLines, preloaded by test.sh) lets the program's own serial port open it.
@@ -203,7 +203,7 @@ Public Class AddinDebuggerTests
     ''' no upload, no debug session; the build pane says why.
     ''' </summary>
     <Fact>
-    Public Sub A12_F5_Stops_At_The_Licence_Check_Before_The_Debug_Build()
+    Public Sub F5_Stops_At_The_Licence_Check_Before_The_Debug_Build()
         _host.Dte.Debugger.Set(_ino, 3, "x={x}")
 
         Assert.True(_host.ExecIde("Debug.Start"))
@@ -218,7 +218,7 @@ Public Class AddinDebuggerTests
     ''' lists: it shows what the board writes, and the text the user sends reaches the board.
     ''' </summary>
     <Fact>
-    Public Sub A6_The_Serial_Monitor_Shows_What_The_Board_Writes_And_Sends_The_Users_Text_To_It()
+    Public Sub The_Serial_Monitor_Shows_What_The_Board_Writes_And_Sends_The_Users_Text_To_It()
         Dim boardEnd = BoardBehindPort()
         OpenSerialMonitor()
         Dim monitor = Window(Of SerialViewer)()
@@ -237,7 +237,7 @@ Public Class AddinDebuggerTests
     End Sub
 
     <Fact>
-    Public Sub A12_The_Serial_Debugger_Shows_The_Boards_Breakpoint_Values_In_The_Variables_Window()
+    Public Sub The_Serial_Debugger_Shows_The_Boards_Breakpoint_Values_In_The_Variables_Window()
         Dim boardEnd = StartSerialDebugger()
 
         Send(boardEnd, "VMDPV_1|1_VMDPV", "VMDPE_1:0:10000|42_VMDPE")
@@ -253,7 +253,7 @@ Public Class AddinDebuggerTests
     ''' window when the session starts and draws the board's automatic analog report.
     ''' </summary>
     <Fact>
-    Public Sub A13_The_Analog_Pins_Visualization_Opens_With_The_Debugger_And_Draws_The_Boards_Report()
+    Public Sub The_Analog_Pins_Visualization_Opens_With_The_Debugger_And_Draws_The_Boards_Report()
         Dim boardEnd = StartSerialDebugger()
         Dim graph = Window(Of Global.Visual.Micro.Debugger.Extensions.MicroDebugDataVisualizationControlBase)()
         Assert.True(graph IsNot Nothing AndAlso graph.GetType().Name = "AnalogGraphWindow", Seen())
@@ -271,7 +271,7 @@ Public Class AddinDebuggerTests
     ''' at its launch provider, and the provider hands the MI engine its target.
     ''' </summary>
     <Fact>
-    Public Sub A14_The_Gdb_Launch_Hands_The_Projects_Launch_Settings_To_The_Debugger()
+    Public Sub The_Gdb_Launch_Hands_The_Projects_Launch_Settings_To_The_Debugger()
         Dim user = Path.Combine(_sketchDir, "Blink.vcxproj.user")
         File.WriteAllText(user, "<Project><PropertyGroup><DebuggerFlavor>WindowsLocalDebugger</DebuggerFlavor></PropertyGroup></Project>")
         File.WriteAllText(Path.Combine(_sketchDir, "debugger_launch.json"), "{""MIMode"": ""gdb"", ""miDebuggerPath"": ""/usr/bin/avr-gdb"", ""miDebuggerServerAddress"": ""localhost:1234""}")
@@ -304,7 +304,7 @@ Public Class AddinDebuggerTests
     ''' address: the debugger is pointed at the server's default address, localhost:3333.
     ''' </summary>
     <Fact>
-    Public Sub A14_The_Gdb_Launch_Gives_A_Debug_Server_Without_An_Address_Its_Default_Address()
+    Public Sub The_Gdb_Launch_Gives_A_Debug_Server_Without_An_Address_Its_Default_Address()
         Dim launch = Path.Combine(_sketchDir, "mi_launch.json")
         File.WriteAllText(launch, "{""MIMode"": ""gdb"", ""miDebuggerServerAddress"": ""$(miDebuggerServerAddress)""}")
 
@@ -350,7 +350,7 @@ Public Class AddinDebuggerTests
 
     ''' <summary>A click on a pin of the digital pins visualization (003) sends the board the toggle through the debugger's port.</summary>
     <Fact>
-    Public Sub A13_A_Click_On_A_Pin_Of_The_Digital_Pins_Visualization_Toggles_It_On_The_Board()
+    Public Sub A_Click_On_A_Pin_Of_The_Digital_Pins_Visualization_Toggles_It_On_The_Board()
         Dim boardEnd = StartSerialDebugger("AutoReportDigitalPins")
         Dim pins = Window(Of Global.Visual.Micro.Debugger.Extensions.MicroDebugDataVisualizationControlBase)()
         Assert.True(pins IsNot Nothing AndAlso pins.GetType().Name = "DigitalPinsControl", Seen())

@@ -10,8 +10,8 @@ Imports Microsoft.Win32
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Sketch projects (A3), build (A4), upload and burn bootloader (A5), intellisense data (A15) and
-''' the convert-to-Linux command (A16), run as the user runs them: the host example starts, loads
+''' Sketch projects, build, upload and burn bootloader, intellisense data and
+''' the convert-to-Linux command, run as the user runs them: the host example starts, loads
 ''' the package and clicks the commands, with Debian's IDE tree set as the Arduino location. The
 ''' licence stand-in always refuses; for such a user the add-in's status check
 ''' (Helper.QueryStatus: SketchBase.SupportBronze) hides every command but new and open sketch.
@@ -124,7 +124,7 @@ Public Class AddinProjectBuildUploadTests
     End Function
 
     <Fact>
-    Public Sub A3_A15_A_New_Sketch_Project_Is_Made_On_Disk_And_In_The_Solution_With_Its_Intellisense_Data()
+    Public Sub A_New_Sketch_Project_Is_Made_On_Disk_And_In_The_Solution_With_Its_Intellisense_Data()
         Dim output = RunHostExampleAnswering("SolutionNewArduinoSketch", "Create a new arduino sketch project?", "Blinky")
 
         ' The sketch folder under the sketchbook, with the sketch and its project.
@@ -133,7 +133,7 @@ Public Class AddinProjectBuildUploadTests
         Assert.Contains("void setup()", File.ReadAllText(Path.Combine(folder, "Blinky.ino")))
         Assert.Contains("<ClCompile Include=""Blinky.ino"" />", File.ReadAllText(project))
         Assert.Contains("Solution: " & Path.Combine(folder, "Blinky.sln") & " " & project, output)
-        ' A15: the board's core and variant folders, the sketch folder, the toolchain's include folders gcc reports and the defines, written
+        ' The board's core and variant folders, the sketch folder, the toolchain's include folders gcc reports and the defines, written
         ' through the project engine's compiler tool.
         Dim includes = IncludeFolders(project)
         Assert.Contains("/usr/share/arduino/hardware/arduino/avr/cores/arduino", includes)
@@ -147,7 +147,7 @@ Public Class AddinProjectBuildUploadTests
     End Sub
 
     <Fact>
-    Public Sub A3_A15_An_Existing_Sketch_Picked_In_The_Open_Dialog_Gets_Its_Project_In_The_Solution()
+    Public Sub An_Existing_Sketch_Picked_In_The_Open_Dialog_Gets_Its_Project_In_The_Solution()
         Dim sketch = Path.Combine(_sketchDir, "Blink.ino")
         File.WriteAllText(sketch, "#include <EEPROM.h>" & vbLf & File.ReadAllText(sketch))
         Dim output = RunHostExampleAnswering("SolutionOpenArduinoSketch", "Open Arduino Sketch", sketch)
@@ -155,7 +155,7 @@ Public Class AddinProjectBuildUploadTests
         Dim project = Path.Combine(_sketchDir, "Blink.vcxproj")
         Assert.Contains("<ClCompile Include=""Blink.ino"" />", File.ReadAllText(project))
         Assert.Contains("Solution: " & Path.Combine(_sketchDir, "Blink.sln") & " " & project, output)
-        ' A15: the folder of the library the sketch includes and the toolchain's are among the include folders.
+        ' The folder of the library the sketch includes and the toolchain's are among the include folders.
         Dim includes = IncludeFolders(project)
         Assert.Contains("/usr/share/arduino/hardware/arduino/avr/libraries/EEPROM/src", includes)
         Assert.Contains("/usr/lib/avr/include", includes)
@@ -164,7 +164,7 @@ Public Class AddinProjectBuildUploadTests
     End Sub
 
     <Fact>
-    Public Sub A3_An_Existing_Sketch_With_Its_Project_Opens_In_A_New_Solution_Saved_Beside_It()
+    Public Sub An_Existing_Sketch_With_Its_Project_Opens_In_A_New_Solution_Saved_Beside_It()
         Dim project = Path.Combine(_sketchDir, "Blink.vcxproj")
         Dim projectText = "<Project xmlns=""http://schemas.microsoft.com/developer/msbuild/2003""><ItemGroup><ClCompile Include=""Blink.ino"" /></ItemGroup></Project>"
         File.WriteAllText(project, projectText)
@@ -178,7 +178,7 @@ Public Class AddinProjectBuildUploadTests
     End Sub
 
     <Fact>
-    Public Sub A3_A4_A5_A16_An_Unlicensed_User_Cannot_Add_A_File_Build_Upload_Burn_Or_Convert()
+    Public Sub An_Unlicensed_User_Cannot_Add_A_File_Build_Upload_Burn_Or_Convert()
         ' A solution and project of the older kind, which the convert command would rewrite.
         File.WriteAllText(Path.Combine(_sketchDir, "Blink.sln"), "Microsoft Visual Studio Solution File, Format Version 12.00" & vbLf)
         File.WriteAllText(Path.Combine(_sketchDir, "Blink.vcxproj"), "<Project xmlns=""http://schemas.microsoft.com/developer/msbuild/2003""><PropertyGroup Label=""Globals""><Keyword>Win32Proj</Keyword></PropertyGroup></Project>")

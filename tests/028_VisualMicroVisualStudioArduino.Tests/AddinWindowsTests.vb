@@ -8,8 +8,8 @@ Imports VisualStudio.StandIn
 Imports Visual.Micro.Visual.Studio.Arduino
 
 ''' <summary>
-''' The add-in's windows as the user opens them from the host: the platform explorer (A8) with its
-''' board manager (A9) and library manager (A10), the options page (A11) and the licence dialog (A19).
+''' The add-in's windows as the user opens them from the host: the platform explorer with its
+''' board manager and library manager, the options page and the licence dialog.
 ''' The options hold Debian's IDE folder, and a sketchbook and contributions folder of the test's own; the
 ''' indexes name archives on disk. Message boxes are answered as the user answers them.
 ''' </summary>
@@ -231,7 +231,7 @@ Public Class AddinWindowsTests
     End Function
 
     <Fact>
-    Public Sub A8_The_Explorer_Shows_The_Boards_Reference_And_Examples_Of_Debians_IDE()
+    Public Sub The_Explorer_Shows_The_Boards_Reference_And_Examples_Of_Debians_IDE()
         Dim tabs As String() = Nothing
         Dim installed = ExplorerTab("Installed", "Arduino UNO", tabs)
 
@@ -253,7 +253,7 @@ Public Class AddinWindowsTests
     End Sub
 
     <Fact>
-    Public Sub A9_The_Board_Manager_Installs_A_Platform_Of_Its_Index_And_Removes_It()
+    Public Sub The_Board_Manager_Installs_A_Platform_Of_Its_Index_And_Removes_It()
         Dim hardware = Path.Combine(_contributions, "packages", "acme", "hardware")
         Dim boards = ExplorerTab("Board Manager", "Acme Boards")
 
@@ -268,7 +268,7 @@ Public Class AddinWindowsTests
     End Sub
 
     <Fact>
-    Public Sub A10_The_Library_Manager_Installs_A_Library_Of_Its_Index_Into_The_Sketchbook_And_Removes_It()
+    Public Sub The_Library_Manager_Installs_A_Library_Of_Its_Index_Into_The_Sketchbook_And_Removes_It()
         Dim zip = Archive("blinker", "Blinker-1.0.0", "library.properties", "name=Blinker" & vbLf & "version=1.0.0" & vbLf & "architectures=*" & vbLf, "Blinker.h", "void blinker();" & vbLf)
         File.WriteAllText(Path.Combine(_contributions, "library_index.json"),
             "{""libraries"":[{""name"":""Blinker"",""version"":""1.0.0"",""author"":""A"",""maintainer"":""M"",""sentence"":""s"",""paragraph"":""p"",""category"":""Other"",""architectures"":[""*""],""types"":[""Contributed""],""url"":""" &
@@ -285,7 +285,7 @@ Public Class AddinWindowsTests
     End Sub
 
     <Fact>
-    Public Sub A11_An_Option_Changed_On_The_Options_Page_Is_Saved_On_OK_And_Not_On_Cancel()
+    Public Sub An_Option_Changed_On_The_Options_Page_Is_Saved_On_OK_And_Not_On_Cancel()
         ' Tools > Options (the host's menu) shows the package's page in a grid; the user edits a value.
         Dim edit = Sub(button As String)
                        _f._onDialog = Sub(dialog)
@@ -305,7 +305,7 @@ Public Class AddinWindowsTests
     End Sub
 
     <Fact>
-    Public Sub A19_The_Licence_Dialog_Opens_And_Trial_And_Activation_Are_Refused_So_Gated_Commands_Stay_Off()
+    Public Sub The_Licence_Dialog_Opens_And_Trial_And_Activation_Are_Refused_So_Gated_Commands_Stay_Off()
         Dim steps As New List(Of String)
         _f._onDialog = Sub(dialog)
                         Dim terms = Find(Of Global.Visual.Micro.Utils.LicenseUI.SoftwareTermsConditions)(dialog).Single()
