@@ -406,7 +406,7 @@ namespace MultiPlotVisualization
 		// If there is no pre-configured setting assigned, the function will assign new default settings.
 		// If no appropriate plot target (chart) is found/configured for this expression, the method will return null
 		// If an unused curve setting is found automatically in side-by-side mode (of type CurveSettings.Automatic), this CurveSetting
-		// will be configured to display this curve. (from #13 requirement)
+		// will be configured to display this curve.
 
 		// Return value: id of the processed curve or null, if the input could not be associated with a chart
 		public string SetData(MultiPlot parent, DecodedExpression expression, PlotSettings.FindSettingMode findMode,
@@ -673,7 +673,7 @@ namespace MultiPlotVisualization
 			return timeSec;
 		}
 
-		// see #37: "Wrong display of asynchronous curves in log mode". remove auto-line weight when "asynchronous" joins side-by-side mode
+		// "Wrong display of asynchronous curves in log mode": remove auto-line weight when "asynchronous" joins side-by-side mode
 		// (since we don't differentiate asynchronous mode anymore)
 		private int AddOrChangeCurve(CurveSettings curveSettings, int curveIndex)
 		{
