@@ -131,14 +131,14 @@ namespace Visual.Micro.WPFDialog
 			// Clearing first means the list is always rebuilt from SketchBase.mcuApplications, one
 			// entry per key. The count check below is therefore always true here.
 			AllIDELocations.Clear();
-			int num = 0;
+			int count = 0;
 			if (AllIDELocations.Count == 0)
 			{
 				foreach (KeyValuePair<string, MCUApplication> mcuApplication in SketchBase.mcuApplications)
 				{
 					IDELocationModel item = new IDELocationModel(mcuApplication.Key);
 					AllIDELocations.Add(item);
-					num++;
+					count++;
 				}
 			}
 			// The entry matching the current application is preferred, then the first entry, then
@@ -413,20 +413,20 @@ namespace Visual.Micro.WPFDialog
 					where !string.IsNullOrWhiteSpace(e)
 					select e).ToList();
 			}
-			bool flag = false;
+			bool changed = false;
 			if (list.Count == 0)
 			{
 				if (_errors.Remove(propertyName))
 				{
-					flag = true;
+					changed = true;
 				}
 			}
 			else
 			{
 				_errors[propertyName] = list;
-				flag = true;
+				changed = true;
 			}
-			if (flag)
+			if (changed)
 			{
 				this.ErrorsChanged?.Invoke(this, new DataErrorsChangedEventArgs(propertyName));
 				OnPropertyChanged("HasErrors");
@@ -474,20 +474,20 @@ namespace Visual.Micro.WPFDialog
 			List<string> list = new List<string>();
 			// Quotes and trailing slashes are removed before comparing. For example,
 			// "\"c:\\arduino\\\"" becomes "c:\\arduino". An empty path counts as valid.
-			string text = IDEFolderLocation ?? "";
-			text = text.Replace("\"", "").TrimEnd('\\', '/');
-			if (string.IsNullOrEmpty(text))
+			string path = IDEFolderLocation ?? "";
+			path = path.Replace("\"", "").TrimEnd('\\', '/');
+			if (string.IsNullOrEmpty(path))
 			{
 				ClearErrors("IDEFolderLocation");
 				return;
 			}
-			if (!System.IO.Directory.Exists(text))
+			if (!System.IO.Directory.Exists(path))
 			{
 				list.Add("Error: This is not a valid location. Please correct or remove this folder path.");
 			}
 			// An AppxManifest.xml in the folder is treated as a sign of the Store edition of the
 			// IDE, and it is reported separately from the missing-folder error.
-			if (File.Exists(Path.Combine(text, "AppxManifest.xml")))
+			if (File.Exists(Path.Combine(path, "AppxManifest.xml")))
 			{
 				list.Add("Error: Please install the Desktop Version of Arduino IDE and retry (Windows App Store Version is not compatible with Visual Micro)");
 			}
@@ -504,24 +504,24 @@ namespace Visual.Micro.WPFDialog
 		private void ValidateSketchBookLocation()
 		{
 			List<string> list = new List<string>();
-			string text = SketchBookLocation ?? "";
-			text = text.Replace("\"", "").TrimEnd('\\', '/');
-			string text2 = ValidationHelpers.ValidateFolderPath(text);
-			string text3 = (DownloadedBoardsLocation ?? "").Replace("\"", "").TrimEnd('\\', '/');
+			string path = SketchBookLocation ?? "";
+			path = path.Replace("\"", "").TrimEnd('\\', '/');
+			string folderError = ValidationHelpers.ValidateFolderPath(path);
+			string downloadedBoardsPath = (DownloadedBoardsLocation ?? "").Replace("\"", "").TrimEnd('\\', '/');
 			// After a path passes the format check, it must differ from the other two folders.
 			// These comparisons are ordinal and case-sensitive, after the same quote and
 			// trailing-slash cleanup, and an empty path is never compared. The first clash found
 			// returns early, so only one message is shown.
-			if (string.IsNullOrEmpty(text2))
+			if (string.IsNullOrEmpty(folderError))
 			{
-				if (text3 == text && !string.IsNullOrEmpty(text.Trim()))
+				if (downloadedBoardsPath == path && !string.IsNullOrEmpty(path.Trim()))
 				{
 					list.Add("This cannot be the same as the Contributions location. Please correct or remove this folder path.");
 					SetErrors("SketchBookLocation", list.ToArray());
 					return;
 				}
-				string text4 = (IDEFolderLocation ?? "").Replace("\"", "").TrimEnd('\\', '/');
-				if (text4 == text && !string.IsNullOrEmpty(text.Trim()))
+				string ideFolderPath = (IDEFolderLocation ?? "").Replace("\"", "").TrimEnd('\\', '/');
+				if (ideFolderPath == path && !string.IsNullOrEmpty(path.Trim()))
 				{
 					list.Add("This cannot be the same as the IDE location. Please correct or remove this folder path.");
 					SetErrors("SketchBookLocation", list.ToArray());
@@ -533,7 +533,7 @@ namespace Visual.Micro.WPFDialog
 			}
 			else
 			{
-				list.Add("Error: " + text2);
+				list.Add("Error: " + folderError);
 				SetErrors("SketchBookLocation", list.ToArray());
 			}
 		}
@@ -541,20 +541,20 @@ namespace Visual.Micro.WPFDialog
 		private void ValidateDownloadedBoardsLocation()
 		{
 			List<string> list = new List<string>();
-			string text = DownloadedBoardsLocation ?? "";
-			text = text.Replace("\"", "").TrimEnd('\\', '/');
-			string text2 = ValidationHelpers.ValidateFolderPath(text);
-			if (string.IsNullOrEmpty(text2))
+			string path = DownloadedBoardsLocation ?? "";
+			path = path.Replace("\"", "").TrimEnd('\\', '/');
+			string folderError = ValidationHelpers.ValidateFolderPath(path);
+			if (string.IsNullOrEmpty(folderError))
 			{
-				string text3 = (SketchBookLocation ?? "").Replace("\"", "").TrimEnd('\\', '/');
-				if (text == text3 && !string.IsNullOrEmpty(text.Trim()))
+				string sketchBookPath = (SketchBookLocation ?? "").Replace("\"", "").TrimEnd('\\', '/');
+				if (path == sketchBookPath && !string.IsNullOrEmpty(path.Trim()))
 				{
 					list.Add("This cannot be the same as the Sketchbook location. Please correct or remove this folder path.");
 					SetErrors("DownloadedBoardsLocation", list.ToArray());
 					return;
 				}
-				string text4 = (IDEFolderLocation ?? "").Replace("\"", "").TrimEnd('\\', '/');
-				if (text4 == text && !string.IsNullOrEmpty(text.Trim()))
+				string ideFolderPath = (IDEFolderLocation ?? "").Replace("\"", "").TrimEnd('\\', '/');
+				if (ideFolderPath == path && !string.IsNullOrEmpty(path.Trim()))
 				{
 					list.Add("This cannot be the same as the IDE location. Please correct or remove this folder path.");
 					SetErrors("DownloadedBoardsLocation", list.ToArray());
@@ -566,7 +566,7 @@ namespace Visual.Micro.WPFDialog
 			}
 			else
 			{
-				list.Add("Error: " + text2);
+				list.Add("Error: " + folderError);
 				SetErrors("DownloadedBoardsLocation", list.ToArray());
 			}
 		}
