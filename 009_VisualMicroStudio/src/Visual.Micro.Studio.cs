@@ -50,8 +50,8 @@ namespace Visual.Micro.Studio
     [InstalledProductRegistration("Arduino IDE for Visual Studio by Visual Micro", "Visual Micro is an Arduino Compatible IDE for Visual Studio 2017-2019. For more information and forum please visit www.vendor.example.", "19.0")]
     public sealed class Visual_Micro_StudioPackage : AsyncPackage, IOleCommandTarget, IVMPropertyEvaluationVS
     {
-        private const int OLECMDERR_E_NOTSUPPORTED = -2147221248;
-        private const int OLECMDERR_E_UNKNOWNGROUP = -2147221244;
+        private const int OLECMDERR_E_NOTSUPPORTED = (int)Microsoft.VisualStudio.OLE.Interop.Constants.OLECMDERR_E_NOTSUPPORTED;
+        private const int OLECMDERR_E_UNKNOWNGROUP = (int)Microsoft.VisualStudio.OLE.Interop.Constants.OLECMDERR_E_UNKNOWNGROUP;
 
         private DTEEvents _EventsObj;
         public static uint CountOfToolWindows = 0;
@@ -342,24 +342,24 @@ namespace Visual.Micro.Studio
                 // Each pair is a combo id and the id the shell queries for that combo's item list;
                 // the list command records its combo as owner so Exec and QueryStatus can resolve
                 // both back to one named command.
-                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, 273, 274);
-                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, 259, 260);
-                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, 275, 276);
-                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, 277, 278);
-                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, 279, 280);
-                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, 289, 290);
-                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, 291, 292);
-                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, 293, 294);
-                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, 800, 801);
-                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, 802, 803);
-                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, 804, 805);
-                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, 806, 807);
-                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, 808, 809);
+                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, (int)PkgCmdIDList.cmdidMcuAppsList, (int)PkgCmdIDList.cmdidMcuAppsListItems);
+                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, (int)PkgCmdIDList.cmdidBoardsList, (int)PkgCmdIDList.cmdidBoardsListItems);
+                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, (int)PkgCmdIDList.cmdidSerialPortsList, (int)PkgCmdIDList.cmdidSerialPortsListItems);
+                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, (int)PkgCmdIDList.cmdidOtherSerialPortsList, (int)PkgCmdIDList.cmdidOtherSerialPortsListItems);
+                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, (int)PkgCmdIDList.cmdidProgrammersList, (int)PkgCmdIDList.cmdidProgrammersListItems);
+                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, (int)PkgCmdIDList.cmdidCoreLibraryList, (int)PkgCmdIDList.cmdidCoreLibraryListItems);
+                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, (int)PkgCmdIDList.cmdidUserLibraryList, (int)PkgCmdIDList.cmdidUserLibraryListItems);
+                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, (int)PkgCmdIDList.cmdidHardwareLibraryList, (int)PkgCmdIDList.cmdidHardwareLibraryListItems);
+                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, (int)PkgCmdIDList.cmdidDebugLocalPortsList, (int)PkgCmdIDList.cmdidDebugLocalPortsListItems);
+                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, (int)PkgCmdIDList.cmdidDebugRemotePortsList, (int)PkgCmdIDList.cmdidDebugRemotePortsListItems);
+                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, (int)PkgCmdIDList.cmdidDebugLocalSpeedList, (int)PkgCmdIDList.cmdidDebugLocalSpeedItems);
+                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, (int)PkgCmdIDList.cmdidDebugRemoteSpeedList, (int)PkgCmdIDList.cmdidDebugRemoteSpeedItems);
+                InitComboxCommand(mcs, GuidList.guidVisual_Micro_StudioCmdSet, (int)PkgCmdIDList.cmdidHwDebugLocalPortsList, (int)PkgCmdIDList.cmdidHwDebugLocalPortsListItems);
                 // The board option combos are registered as ranges of consecutive id pairs rather
                 // than one call per pair; the ranges must match the ids defined in the menu
                 // resource.
-                InitBoardOptionsComboBoxes(mcs, 512u, 22u);
-                InitBoardOptionsComboBoxes(mcs, 712u, 10u);
+                InitBoardOptionsComboBoxes(mcs, PkgCmdIDList.cmdidBoardOption1, 22u);
+                InitBoardOptionsComboBoxes(mcs, PkgCmdIDList.cmdidBoardDebugOption1, 10u);
             }
 
             try
@@ -592,10 +592,10 @@ namespace Visual.Micro.Studio
                 if (serviceshell != null)
                 {
                     toolWindowPersistenceGuid = new System.Guid(guid);
-                    // Flag 65536 and the persistence guid come from the caller; the null guids
+                    // The CTW_fInitNew flag and the persistence guid come from the caller; the null guids
                     // leave the command and tool-type guids unset.
                     hr = serviceshell.CreateToolWindow(
-                                        65536u,
+                                        (uint)__VSCREATETOOLWIN.CTW_fInitNew,
                                         TOOL_WINDOW_INSTANCE_ID,
                                         userControl,
                                         ref guidNull,
@@ -1126,7 +1126,7 @@ namespace Visual.Micro.Studio
                         Guid cmdSet = GuidList.guidVisual_Micro_StudioCmdSet;
                         // The toolbar is looked up on first access and cached. A failed lookup is
                         // not cached, so the next access tries again.
-                        if (_profferCommands.FindCommandBar(null, ref cmdSet, 8241u, out ppUnk) == VSConstants.S_OK)
+                        if (_profferCommands.FindCommandBar(null, ref cmdSet, PkgCmdIDList.IDM_BAR_VM_MINI, out ppUnk) == VSConstants.S_OK)
                         {
                             _VMicroToolBarvMicro = ppUnk as Microsoft.VisualStudio.CommandBars.CommandBar;
                             return _VMicroToolBarvMicro;
@@ -1157,7 +1157,7 @@ namespace Visual.Micro.Studio
                         await ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync();
                         object ppUnk;
                         Guid cmdSet = GuidList.guidVisual_Micro_StudioCmdSet;
-                        if (_profferCommands.FindCommandBar(null, ref cmdSet, 8225u, out ppUnk) == VSConstants.S_OK)
+                        if (_profferCommands.FindCommandBar(null, ref cmdSet, PkgCmdIDList.IDM_BAR_BOARDS, out ppUnk) == VSConstants.S_OK)
                         {
                             _VMicroToolBarBoards = ppUnk as Microsoft.VisualStudio.CommandBars.CommandBar;
                             return _VMicroToolBarBoards;
@@ -1188,7 +1188,7 @@ namespace Visual.Micro.Studio
                         await ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync();
                         object ppUnk;
                         Guid cmdSet = GuidList.guidVisual_Micro_StudioCmdSet;
-                        if (_profferCommands.FindCommandBar(null, ref cmdSet, 8230u, out ppUnk) == VSConstants.S_OK)
+                        if (_profferCommands.FindCommandBar(null, ref cmdSet, PkgCmdIDList.IDM_BAR_BOARD_OPTIONS, out ppUnk) == VSConstants.S_OK)
                         {
                             _VMicroToolBarBoardOptions = ppUnk as Microsoft.VisualStudio.CommandBars.CommandBar;
                             return _VMicroToolBarBoardOptions;
@@ -1219,7 +1219,7 @@ namespace Visual.Micro.Studio
                         await ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync();
                         object ppUnk;
                         Guid cmdSet = GuidList.guidVisual_Micro_StudioCmdSet;
-                        if (_profferCommands.FindCommandBar(null, ref cmdSet, 8229u, out ppUnk) == VSConstants.S_OK)
+                        if (_profferCommands.FindCommandBar(null, ref cmdSet, PkgCmdIDList.IDM_BAR_PROGRAMMER, out ppUnk) == VSConstants.S_OK)
                         {
                             _VMicroToolBarProgrammers = ppUnk as Microsoft.VisualStudio.CommandBars.CommandBar;
                             return _VMicroToolBarProgrammers;
@@ -1250,7 +1250,7 @@ namespace Visual.Micro.Studio
                         await ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync();
                         object ppUnk;
                         Guid cmdSet = GuidList.guidVisual_Micro_StudioCmdSet;
-                        if (_profferCommands.FindCommandBar(null, ref cmdSet, 8242u, out ppUnk) == VSConstants.S_OK)
+                        if (_profferCommands.FindCommandBar(null, ref cmdSet, PkgCmdIDList.IDM_BAR_BOARD_DEBUG_OPTIONS, out ppUnk) == VSConstants.S_OK)
                         {
                             _VMicroToolBarBoardDebugOptions = ppUnk as Microsoft.VisualStudio.CommandBars.CommandBar;
                             return _VMicroToolBarBoardDebugOptions;
@@ -1282,7 +1282,7 @@ namespace Visual.Micro.Studio
                         object ppUnk;
                         Guid cmdSet = GuidList.guidVisual_Micro_StudioCmdSet;
                         // The ports bar and the project bar use the ids kept in IDM_BAR_SERIAL and
-                        // IDM_BAR_LIBRARY; the other bars use literal ids.
+                        // IDM_BAR_LIBRARY; the other bars use PkgCmdIDList's.
                         if (_profferCommands.FindCommandBar(null, ref cmdSet, IDM_BAR_SERIAL, out ppUnk) == VSConstants.S_OK)
                         {
                             _VMicroToolBarPorts = ppUnk as Microsoft.VisualStudio.CommandBars.CommandBar;

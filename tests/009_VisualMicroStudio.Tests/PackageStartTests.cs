@@ -26,8 +26,8 @@ public class PackageStartTests : IClassFixture<PackageStartTests.Exit>
         public void Dispose() { if (started.IsValueCreated) started.Value.Close(); }
     }
 
-    const int OLECMDERR_E_NOTSUPPORTED = -2147221248;
-    const int OLECMDERR_E_UNKNOWNGROUP = -2147221244;
+    const int OLECMDERR_E_NOTSUPPORTED = (int)Microsoft.VisualStudio.OLE.Interop.Constants.OLECMDERR_E_NOTSUPPORTED;
+    const int OLECMDERR_E_UNKNOWNGROUP = (int)Microsoft.VisualStudio.OLE.Interop.Constants.OLECMDERR_E_UNKNOWNGROUP;
     static readonly Lazy<Host> started = new Lazy<Host>(Start);
 
     // Mono's registry writes a changed key out 3 s later, on a timer; timers still pending when the
