@@ -9,6 +9,7 @@ using System.Collections.Generic;
 using System.Linq;
 using EnvDTE;
 using EnvDTE80;
+using Microsoft.VisualStudio;
 using Microsoft.VisualStudio.Shell.Interop;
 
 namespace VisualStudio.StandIn
@@ -116,12 +117,12 @@ namespace VisualStudio.StandIn
         {
             string project = host.Dte.Solution.ProjectFiles.FirstOrDefault();
             string user = project + ".user";
-            if (project == null || !System.IO.File.Exists(user)) return unchecked((int)0x80004005);
+            if (project == null || !System.IO.File.Exists(user)) return VSConstants.E_FAIL;
             string flavor = System.Xml.Linq.XDocument.Load(user).Descendants().FirstOrDefault(e => e.Name.LocalName == "DebuggerFlavor")?.Value;
             var type = host.Package.GetType().Assembly.GetTypes().FirstOrDefault(t =>
                 t.GetCustomAttributes(typeof(Microsoft.VisualStudio.ProjectSystem.Debug.ExportDebuggerAttribute), false)
                  .Cast<Microsoft.VisualStudio.ProjectSystem.Debug.ExportDebuggerAttribute>().Any(a => a.DebuggerRuleName == flavor));
-            if (type == null) return unchecked((int)0x80004005);
+            if (type == null) return VSConstants.E_FAIL;
             var configured = new Microsoft.VisualStudio.ProjectSystem.ConfiguredProject(new Microsoft.VisualStudio.ProjectSystem.UnconfiguredProject(project), null);
             var provider = (Microsoft.VisualStudio.ProjectSystem.Debug.IDebugLaunchProvider)Activator.CreateInstance(type, configured);
             Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.Run(() => provider.LaunchAsync(Microsoft.VisualStudio.ProjectSystem.Debug.DebugLaunchOptions.None));

@@ -7,9 +7,11 @@ using System.IO;
 using System.Linq;
 using System.Runtime.InteropServices;
 using EnvDTE;
+using Microsoft.VisualStudio;
 using Microsoft.VisualStudio.Shell;
 using Microsoft.VisualStudio.Shell.Interop;
 using IOleCommandTarget = Microsoft.VisualStudio.OLE.Interop.IOleCommandTarget;
+using OLECMDF = Microsoft.VisualStudio.OLE.Interop.OLECMDF;
 
 namespace VisualStudio.StandIn
 {
@@ -85,7 +87,7 @@ namespace VisualStudio.StandIn
         public int Exec(string commandName) => Shell.Invoke(() =>
         {
             var entry = Dte.Commands.Find(commandName) ?? throw new ArgumentException("No command " + commandName);
-            if (!Available(commandName)) return unchecked((int)0x80040101); // OLECMDERR_E_DISABLED
+            if (!Available(commandName)) return (int)Microsoft.VisualStudio.OLE.Interop.Constants.OLECMDERR_E_DISABLED;
             var guid = entry.Guid;
             return ((IOleCommandTarget)Package).Exec(ref guid, (uint)entry.ID, 0, IntPtr.Zero, IntPtr.Zero);
         });
@@ -137,7 +139,8 @@ namespace VisualStudio.StandIn
         public bool Available(string commandName)
         {
             uint flags = QueryStatus(commandName);
-            return (flags & 0x10) == 0 && (flags & 3) != 1;
+            return (flags & (uint)OLECMDF.OLECMDF_INVISIBLE) == 0
+                && (flags & (uint)(OLECMDF.OLECMDF_SUPPORTED | OLECMDF.OLECMDF_ENABLED)) != (uint)OLECMDF.OLECMDF_SUPPORTED;
         }
 
         /// <summary>Closes as the shell does: the DTE's shutdown event, then the package is disposed.</summary>
@@ -177,7 +180,7 @@ namespace VisualStudio.StandIn
         /// <summary>No command bars are made here, so none is found.</summary>
         sealed class ProfferCommands
         {
-            public int FindCommandBar(object toolbarSet, ref Guid cmdSet, uint id, out object bar) { bar = null; return unchecked((int)0x80004005); }
+            public int FindCommandBar(object toolbarSet, ref Guid cmdSet, uint id, out object bar) { bar = null; return VSConstants.E_FAIL; }
         }
 
         /// <summary>The user settings root lies in the (Mono) registry under HKEY_CURRENT_USER.</summary>

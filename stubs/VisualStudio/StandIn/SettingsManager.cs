@@ -6,6 +6,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Xml.Linq;
+using Microsoft.VisualStudio;
 using Microsoft.VisualStudio.Shell.Interop;
 
 namespace VisualStudio.StandIn
@@ -15,7 +16,7 @@ namespace VisualStudio.StandIn
         readonly IVsWritableSettingsStore store = Proxy.Of<IVsWritableSettingsStore>(new Store(), typeof(IVsSettingsStore));
 
         public int GetWritableSettingsStore(uint scope, out IVsWritableSettingsStore writableStore) { writableStore = store; return 0; }
-        public int GetReadOnlySettingsStore(uint scope, out IVsSettingsStore readOnlyStore) { readOnlyStore = (IVsSettingsStore)store; return 0; }
+        public int GetReadOnlySettingsStore(uint scope, out IVsSettingsStore readOnlyStore) { readOnlyStore = store; return 0; }
 
         sealed class Store
         {
@@ -53,7 +54,7 @@ namespace VisualStudio.StandIn
                 value = default;
                 var c = Collection(path, false);
                 if (c == null || !c.TryGetValue(name, out var o)) return E_NOTFOUND;
-                if (!(o is T t)) return unchecked((int)0x8000FFFF);
+                if (!(o is T t)) return VSConstants.E_UNEXPECTED;
                 value = t;
                 return 0;
             }

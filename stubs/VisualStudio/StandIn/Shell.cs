@@ -9,6 +9,7 @@ using System.Reflection;
 using System.Runtime.InteropServices;
 using System.Threading;
 using System.Threading.Tasks;
+using Microsoft.VisualStudio;
 using Microsoft.VisualStudio.Shell;
 using Microsoft.VisualStudio.Shell.Interop;
 using Microsoft.VisualStudio.Threading;
@@ -20,7 +21,6 @@ namespace VisualStudio.StandIn
 {
     public sealed class Shell : IOleServiceProvider, IServiceProvider
     {
-        const int E_NOINTERFACE = unchecked((int)0x80004002);
         static Shell current;
         readonly Dictionary<Guid, object> services = new Dictionary<Guid, object>();
         readonly MainThreadQueue queue = new MainThreadQueue();
@@ -76,7 +76,7 @@ namespace VisualStudio.StandIn
         int IOleServiceProvider.QueryService(ref Guid sid, ref Guid riid, out IntPtr ppv)
         {
             ppv = IntPtr.Zero;
-            if (!services.TryGetValue(sid, out var o)) return E_NOINTERFACE;
+            if (!services.TryGetValue(sid, out var o)) return VSConstants.E_NOINTERFACE;
             ppv = Marshal.GetIUnknownForObject(o);
             return 0;
         }
