@@ -164,9 +164,9 @@ Public Class AddInToolsOptions
 
         If (String.IsNullOrEmpty(just)) Then
 
-            Return CStr(oDefault)
+            Return oDefault
         Else
-            Return CStr(just)
+            Return just
         End If
     End Function
 
@@ -188,9 +188,9 @@ Public Class AddInToolsOptions
 
         If (String.IsNullOrEmpty(just)) Then
 
-            Return CStr(oDefault)
+            Return oDefault
         Else
-            Return CStr(just)
+            Return just
         End If
     End Function
 

@@ -158,7 +158,7 @@ Public Class Helper
             ' Created once per process and shared by all Helper instances.
             If AddInApp Is Nothing Then
                 Try
-                    AddInApp = New AddInApp(_applicationObject, CType(_addInInstance, AddIn))
+                    AddInApp = New AddInApp(_applicationObject, _addInInstance)
                 Catch ex As Exception
                     Try
                         AddInApp.statusMessage("There was an error creating an instance of the Arduino Extension. Please report this to https://www.vendor.example" &
@@ -171,7 +171,7 @@ Public Class Helper
                 End Try
 
                 If Not AddInApp Is Nothing Then
-                    SketchBase.ParentWin32window = CType(AddInApp, System.Windows.Forms.IWin32Window)
+                    SketchBase.ParentWin32window = AddInApp
 
                     If AddInApp.AppSettings.AutoHideBoardsBar = False Or AddInApp.AppSettings.AutoHideSerialBar = False Then
                         AddInApp.TraceWrite("Application", "Loading on-demand because it was required by a toolbar or project. tip: vMicro > Toolbar Auto Visbility.", False)
