@@ -284,8 +284,8 @@ Public Class AddInToolsOptions
         Get
             ' The stored value may come back as the enum itself, a number, or its name as
             ' text, depending on how the settings store round-tripped it. A direct conversion
-            ' is tried first, then parsing by name, and Counter is used if both fail.
-            Dim oReallyResult As Object = [Get]("Debug Settings", "Hit Counter", DebugConstants.HitCounterType.Counter)
+            ' is tried first, then parsing by name, and Milliseconds is used if both fail.
+            Dim oReallyResult As Object = [Get]("Debug Settings", "Hit Counter", DebugConstants.HitCounterType.Milliseconds)
             Dim oResult As DebugConstants.HitCounterType
 
             Try
@@ -294,7 +294,7 @@ Public Class AddInToolsOptions
                 Try
                     oResult = [Enum].Parse(GetType(DebugConstants.HitCounterType), oReallyResult.ToString)
                 Catch ee As Exception
-                    oResult = DebugConstants.HitCounterType.Counter
+                    oResult = DebugConstants.HitCounterType.Milliseconds
                 End Try
             End Try
 
