@@ -466,7 +466,7 @@ Public Class Helper : Implements IDTExtensibility2
                             Dim cbname As String = cmdNoPrefix.Replace("BoardOption_", "")
                             Dim items As Dictionary(Of String, String) = Nothing
                             Dim vmb As Board = AddInApp.SketchEditor.SelectedBoard
-                            If Not vmb.TargetPlatform Is Nothing And Not vmb.TargetPlatform.CustomMenus Is Nothing Then
+                            If Not vmb.TargetPlatform Is Nothing AndAlso Not vmb.TargetPlatform.CustomMenus Is Nothing Then
 
 
                                 items = vmb.TargetPlatform.CustomMenus.getValues
@@ -489,7 +489,7 @@ Public Class Helper : Implements IDTExtensibility2
                             ' some code that stops by lib menu from being selectable when you havent open a project 
                             Try
                                 If (_applicationObject.ActiveSolutionProjects.Length = 0) Then
-                                    status = status + vsCommandStatus.vsCommandStatusInvisible
+                                    status = status Or vsCommandStatus.vsCommandStatusInvisible
                                 End If
 
                                 If cmdNoPrefix.IndexOf("_VMP_") > 0 Then
@@ -500,7 +500,7 @@ Public Class Helper : Implements IDTExtensibility2
                                         current = AddInApp.DefaultBoard.get("vm.platformname.name")
                                     End If
                                     If current <> "" AndAlso Not cmdNoPrefix.ToLower.EndsWith(current) Then
-                                        status = status + vsCommandStatus.vsCommandStatusInvisible
+                                        status = status Or vsCommandStatus.vsCommandStatusInvisible
                                     End If
                                 End If
 
@@ -950,7 +950,7 @@ Public Class Helper : Implements IDTExtensibility2
                                 ' A picked label is turned back into a port name by its index. A
                                 ' label that is not in the list is treated as handled, and the
                                 ' selected port stays unchanged.
-                                If SketchBase.discoveryManagerAvailable() Then
+                                If SketchBase.discoveryManagerAvailable() And AddInApp.AppSettings.AllowNetworkDiscovery Then
                                     Dim id As Integer = AddInApp.lastBoardPortLabels.IndexOf(portSelected)
                                     If id > -1 Then
                                         portSelected = AddInApp.lastBoardPortNames(id)
