@@ -84,6 +84,16 @@ Public Class MicroPlatformExplorer
 
     Friend Function RequestRefreshPlatform() As Boolean
 
+        If InvokeRequired Then
+            ' Calls from another thread are re-run on the UI thread and return False at once;
+            ' the result of the UI-thread run is discarded.
+            Try
+                Me.Invoke(New emptyParamActionConsumer(AddressOf RequestRefreshPlatform))
+            Catch ex As Exception
+            End Try
+            Return False
+        End If
+
         HideDocumentation()
 
         Dim current_caption As String = ""
@@ -91,13 +101,6 @@ Public Class MicroPlatformExplorer
         Dim idx As Integer = -1, idxTab As Integer = -1
 
         Try
-            If InvokeRequired Then
-                ' Calls from another thread are re-run on the UI thread and return False at once;
-                ' the result of the UI-thread run is discarded.
-                Me.Invoke(New emptyParamActionConsumer(AddressOf RequestRefreshPlatform))
-                Return False
-            End If
-
             If Not currentPlatform Is Nothing Then
                 idxTab = currentPlatform.PExplorerTabPages.SelectedIndex
             End If
@@ -128,6 +131,9 @@ Public Class MicroPlatformExplorer
         UIPlatformContainer.Padding = New Padding(5)
         ' This also removes every platform view and the doc viewer, so currentPlatform is reset
         ' with them.
+        For Each ctl As Control In UIPlatformContainer.Controls.Cast(Of Control)().ToList()
+            If ctl IsNot DocViewerControl Then ctl.Dispose()
+        Next
         UIPlatformContainer.Controls.Clear()
         currentPlatform = Nothing
 
