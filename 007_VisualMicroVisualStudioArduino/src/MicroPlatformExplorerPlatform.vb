@@ -473,12 +473,13 @@ Public Class MicroPlatformExplorerPlatform
         If e.X > e.Node.Bounds.X + e.Node.Bounds.Width Then Return
 
         If Not (e.Node.Tag Is Nothing) Then
-            Dim p As Process = New Process()
-            ' The tag holds a full path to an html file. Shell execute opens it in the default
-            ' handler. Group nodes have no tag and are ignored.
-            p.StartInfo.FileName = CStr(e.Node.Tag)
-            p.StartInfo.UseShellExecute = True
-            p.Start()
+            Using p As Process = New Process()
+                ' The tag holds a full path to an html file. Shell execute opens it in the default
+                ' handler. Group nodes have no tag and are ignored.
+                p.StartInfo.FileName = CStr(e.Node.Tag)
+                p.StartInfo.UseShellExecute = True
+                p.Start()
+            End Using
         End If
     End Sub
     Private Sub listBoxHelp_AfterSelect(ByVal sender As System.Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles listBoxHelp.AfterSelect
@@ -499,6 +500,7 @@ Public Class MicroPlatformExplorerPlatform
                     appObject.AppObject.ExecuteCommand("File.OpenFile", """" & tag & """")
                     parentExplorer.ParentWindow.Activate()
                 Catch ex As Exception
+                    MsgBox("Unable to open " & tag & vbCrLf & ex.Message, MsgBoxStyle.Information)
 
                 Finally
                     appObject.SilentFileOpen = False
@@ -526,9 +528,9 @@ Public Class MicroPlatformExplorerPlatform
                                 If newFolder.Exists Then
                                     If vTaskDialog.Forms.VDialog.Show("A sketch or folder with this name already exists. Would you like to try to open it?", "Visual Micro", System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then
                                         Dim masterSketch As FileInfo
-                                        masterSketch = New FileInfo(folderToOpen.FullName & "\" & folderToOpen.Name & ".ino")
+                                        masterSketch = New FileInfo(newFolder.FullName & "\" & folderToOpen.Name & ".ino")
                                         If Not masterSketch.Exists Then
-                                            masterSketch = New FileInfo(folderToOpen.FullName & "\" & folderToOpen.Name & ".pde")
+                                            masterSketch = New FileInfo(newFolder.FullName & "\" & folderToOpen.Name & ".pde")
                                         End If
                                         If Not masterSketch.Exists Then
                                             MsgBox("Unable to open this example because a master sketch file can not be found" & vbCrLf & "Tip: The sketch folder name and a sketch source file must match", MsgBoxStyle.Information, "Visual micro unable to open example")
