@@ -91,6 +91,8 @@ Partial Public Class SerialViewer
     End Property
 
     Private _SerTextBuffer As IO.StringWriter
+    Private ReadOnly SerTextBufferLock As New Object
+    Private SerialCloseThread As Threading.Thread
     ''' <summary>
     ''' Created on first use and replaced by a fresh writer after each flush, so it only holds
     ''' text not yet shown.
@@ -139,7 +141,9 @@ Partial Public Class SerialViewer
     End Property
 
     Friend Sub SerTextBuffer_Append(ByVal s As String)
-        SerTextBuffer.Write(s)
+        SyncLock SerTextBufferLock
+            SerTextBuffer.Write(s)
+        End SyncLock
     End Sub
 
     Private _SerPortOpenedAtTime As Date
@@ -180,7 +184,7 @@ Partial Public Class SerialViewer
             End If
 
             ' The app-wide listener is cleared before stopping. Debugging restarts only when
-            ' the project has symbols, and any exception ends the restart silently.
+            ' the project has symbols, and any exception ends the restart with a message.
             _AppObject.ActiveDebugListener = Nothing
             DebugListener.DebugStop()
             DebugState = SerialViewer.DebugStates.Off
@@ -191,9 +195,14 @@ Partial Public Class SerialViewer
                 DebugListener.DebugStart()
                 DebugState = SerialViewer.DebugStates.On
                 OnUIDebugStarted()
+            Else
+                OnUIDebugStopped()
             End If
         Catch ex As Exception
-
+            Try
+                SerialMsgReceivedDelegate.Invoke("Unable to restart debugging: " & ex.Message & Environment.NewLine)
+            Catch
+            End Try
         End Try
     End Sub
 
@@ -361,6 +370,10 @@ Partial Public Class SerialViewer
 
         'ensure in a known state by closing the port
         SerialEnd()
+        Dim closeThread As Threading.Thread = SerialCloseThread
+        While closeThread IsNot Nothing AndAlso closeThread.IsAlive AndAlso Not closeThread.Join(10)
+            Application.DoEvents()
+        End While
         BtnConnectDisconnect.ForeColor = System.Drawing.Color.Orange
 
         'open the serial port
@@ -606,12 +619,14 @@ Partial Public Class SerialViewer
     Public Delegate Sub SerialMsgBytesRequestWrite(ByVal o As Object)
     Public SerialMsgBytesRequestWriteDelegate As SerialMsgBytesRequestWrite = Nothing
 
+    Private _SerUtf8Decoder As System.Text.Decoder = System.Text.Encoding.UTF8.GetDecoder()
     Sub SerialMsgBytesReceivedHandler(ByVal b() As Byte)
         If (IsCloseing) Then Exit Sub
         If b.Length = 0 Then Exit Sub
-        ' Each array is decoded on its own, so a UTF-8 character split across two arrays does
-        ' not join up.
-        Dim s As String = (New String(System.Text.Encoding.UTF8.GetChars(b)))
+        ' Arrays share one decoder, so a UTF-8 character split across two arrays is joined up.
+        Dim chars(_SerUtf8Decoder.GetCharCount(b, 0, b.Length) - 1) As Char
+        _SerUtf8Decoder.GetChars(b, 0, b.Length, chars, 0)
+        Dim s As String = New String(chars)
 
         ' Same line-ending rule as the read loop: CR is removed and LF becomes CR LF.
         SerTextBuffer_Append(s.Replace(vbCr, "").Replace(vbLf, vbCrLf))
@@ -920,9 +935,13 @@ Partial Public Class SerialViewer
         If IsCloseing Then Exit Sub
         'see if anything has to be sent to the UI
         If cbAutoScroll.Checked And _SerTextHasNewTextInBuffer Then
-            AppendTextToSerialDataTextBox(SerTextBuffer.ToString)
-            _SerTextHasNewTextInBuffer = False
-            _SerTextBuffer = New System.IO.StringWriter
+            Dim pendingText As String
+            SyncLock SerTextBufferLock
+                pendingText = SerTextBuffer.ToString
+                _SerTextHasNewTextInBuffer = False
+                _SerTextBuffer = New System.IO.StringWriter
+            End SyncLock
+            AppendTextToSerialDataTextBox(pendingText)
             Try
                 Application.DoEvents()
             Catch ex As Exception
@@ -989,7 +1008,7 @@ Partial Public Class SerialViewer
     Private Sub AppendTextToSerialDataTextBox(ByVal s As String)
 
         If (txtSerialData.InvokeRequired) Then
-            txtSerialData.Invoke(New AppendTextToSerialDataTextBoxConsumer(AddressOf AppendTextToSerialDataTextBox), New Object() {Text})
+            txtSerialData.Invoke(New AppendTextToSerialDataTextBoxConsumer(AddressOf AppendTextToSerialDataTextBox), New Object() {s})
         Else
 
             ' The placeholders <<d>>, <<t>> and <<dt>> in incoming text become the current
@@ -1026,7 +1045,7 @@ Partial Public Class SerialViewer
         'the Uploader object to take over. The uploaderobject is responsible 
         'for managing all serial operations during an upload
         Me.UploaderObject = UploaderObject
-        If Not cbAutoScroll.Checked Then cbAutoScroll.Checked = True
+        If Not cbAutoScroll.Checked Then SetCheckboxState(cbAutoScroll, True)
         ' The upload runs inside the close started here, so it only happens when this viewer's
         ' port is open. SerialEnd returns before the upload ends.
         SerialEnd()
@@ -1151,6 +1170,7 @@ Partial Public Class SerialViewer
                         CloseSerialThreaded()
                     Else
                         Dim t As New Threading.Thread(AddressOf CloseSerialThreaded)
+                        SerialCloseThread = t
                         t.Start()
                     End If
                 End If
@@ -1265,7 +1285,7 @@ Partial Public Class SerialViewer
 
 
     Private Sub manualSendRequested()
-        If DiscardInboundWhenSendingToolStripMenuItem.Checked Then SerialPort.DiscardInBuffer()
+        If DiscardInboundWhenSendingToolStripMenuItem.Checked AndAlso SerialPort IsNot Nothing AndAlso SerialPort.IsOpen Then SerialPort.DiscardInBuffer()
     End Sub
 
     Private Sub BtnSend_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles BtnSend.Click
