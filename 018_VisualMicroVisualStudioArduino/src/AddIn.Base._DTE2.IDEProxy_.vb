@@ -71,7 +71,7 @@ Partial Public Class AddInApp
             Dim oMap As Global.Visual.Micro.Utils.MCUPreferencesMap
 
             Dim curMenu As Dictionary(Of String, String) = Nothing
-            If Not oBoard.TargetPlatform Is Nothing And Not oBoard.TargetPlatform.CustomMenus Is Nothing Then
+            If Not oBoard.TargetPlatform Is Nothing AndAlso Not oBoard.TargetPlatform.CustomMenus Is Nothing Then
                 curMenu = oBoard.TargetPlatform.CustomMenus.getValues()
             End If
 
