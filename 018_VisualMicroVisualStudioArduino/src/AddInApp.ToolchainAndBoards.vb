@@ -116,7 +116,11 @@ Partial Public Class AddInApp
         End If
         If ArduinoCore Is Nothing Then Return Nothing
 
-        res = ArduinoCore.ProjectItems.Item(GroupName)
+        Try
+            res = ArduinoCore.ProjectItems.Item(GroupName)
+        Catch e As Exception
+
+        End Try
         If res Is Nothing Then
             res = ArduinoCore.ProjectItems.AddFolder(GroupName, EnvDTE.Constants.vsProjectItemKindVirtualFolder)
         End If
@@ -170,7 +174,7 @@ Partial Public Class AddInApp
                 If lastProjectToolChainOptions.CCompiler.MiscellaneousSettings.IndexOf("-include=arduino.h") > -1 Then
                     lastProjectToolChainOptions.CCompiler.MiscellaneousSettings = lastProjectToolChainOptions.CCompiler.MiscellaneousSettings.Replace("-include=arduino.h", "")
                 End If
-                If lastProjectToolChainOptions.CppCompiler.MiscellaneousSettings.IndexOf("-include=arduino.h") > -1 Then
+                If lastProjectToolChainOptions.CppCompiler IsNot Nothing AndAlso lastProjectToolChainOptions.CppCompiler.MiscellaneousSettings.IndexOf("-include=arduino.h") > -1 Then
                     lastProjectToolChainOptions.CppCompiler.MiscellaneousSettings = lastProjectToolChainOptions.CppCompiler.MiscellaneousSettings.Replace("-include=arduino.h", "")
                 End If
                 bRequiresUpdate = True
@@ -353,7 +357,11 @@ Partial Public Class AddInApp
 
                 End If
 
-                Dim existingFolder As EnvDTE.ProjectItem = pi.ProjectItems.Item(f.Name)
+                Dim existingFolder As EnvDTE.ProjectItem = Nothing
+                Try
+                    existingFolder = pi.ProjectItems.Item(f.Name)
+                Catch ex As Exception
+                End Try
                 If (existingFolder Is Nothing) Then existingFolder = pi.ProjectItems.AddFolder(f.Name, EnvDTE.Constants.vsProjectItemKindPhysicalFolder)
 
 
@@ -383,7 +391,7 @@ Partial Public Class AddInApp
 
                 Next
                 'recursive until files are exhausted
-                AddSourcesRecurring(existingFolder, New System.IO.DirectoryInfo(f.FullName))
+                AddSourcesRecurring(existingFolder, New System.IO.DirectoryInfo(f.FullName), link)
             Next
 
         Catch e As Exception
