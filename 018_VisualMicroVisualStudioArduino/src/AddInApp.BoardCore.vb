@@ -67,7 +67,11 @@ Partial Public Class AddInApp
         ' forceShowExtraFiles.
         If Not IsShowingAllFiles(oProject, nickName) And Not forceShowExtraFiles And linkFiles Then Return
 
-        Dim oSrcFolder As ProjectItem = oProject.ProjectItems.Item("src")
+        Dim oSrcFolder As ProjectItem = Nothing
+        Try
+            oSrcFolder = oProject.ProjectItems.Item("src")
+        Catch ex As Exception
+        End Try
         Dim targetFolder As String
         Dim oVariantsFolder As ProjectItem
 
@@ -88,7 +92,10 @@ Partial Public Class AddInApp
 
         ' In link mode the board node is removed and rebuilt from scratch. In copy mode the
         ' existing node is reused so earlier copies stay in the project.
-        oBoardFolder = oSrcFolder.ProjectItems.Item(nickName)
+        Try
+            oBoardFolder = oSrcFolder.ProjectItems.Item(nickName)
+        Catch ex As Exception
+        End Try
         If oBoardFolder IsNot Nothing And linkFiles Then
             oBoardFolder.Remove()
             oBoardFolder = Nothing
@@ -191,7 +198,10 @@ Partial Public Class AddInApp
         End If
 
         Try
-            oCoreFolder = oBoardFolder.ProjectItems.Item("core")
+            Try
+                oCoreFolder = oBoardFolder.ProjectItems.Item("core")
+            Catch ex As Exception
+            End Try
             If oCoreFolder Is Nothing Then
                 oCoreFolder = oBoardFolder.ProjectItems.AddFolder("core", "{6BB5F8EF-4483-11D3-8BCF-00C04F8EC28C}")
             End If
@@ -199,6 +209,7 @@ Partial Public Class AddInApp
             Dim coreDir As New DirectoryInfo(coreFolder)
             Try
                 For Each coreFile As FileInfo In coreDir.GetFiles("*.*")
+                  Try
                     ' Semicolon delimiters stop partial matches, e.g. ".hpp" is not taken as ".h".
                     ' Lowercasing lets ".CPP" match.
                     If ";.cpp;.c;.s;.h;".IndexOf(";" & coreFile.Extension.ToLower() & ";") <> -1 Then
@@ -215,6 +226,9 @@ Partial Public Class AddInApp
                             projectHandle.AddFile(coreFile.FullName, oCoreFolder.FileNames(0), linkFiles)
                         End If
                     End If
+                  Catch ex As Exception
+                    builderMessage("Unable to add core file '" & coreFile.Name & "' to this project" & vbCrLf & ex.Message)
+                  End Try
                 Next
             Catch ex As Exception
             End Try
@@ -239,7 +253,10 @@ Partial Public Class AddInApp
             End If
 
             Try
-                oVariantsFolder = oBoardFolder.ProjectItems.Item("variants")
+                Try
+                    oVariantsFolder = oBoardFolder.ProjectItems.Item("variants")
+                Catch ex As Exception
+                End Try
                 ' Unlike core and libraries, the variants node is always removed and rebuilt.
                 If oVariantsFolder IsNot Nothing Then
                     oVariantsFolder.Remove()
@@ -308,7 +325,10 @@ Partial Public Class AddInApp
                 AS_AddToolchainDirectory(oProject, librariesPath, "")
             End If
             Try
-                oLibrariesFolder = oBoardFolder.ProjectItems.Item("libraries")
+                Try
+                    oLibrariesFolder = oBoardFolder.ProjectItems.Item("libraries")
+                Catch ex As Exception
+                End Try
                 If oLibrariesFolder Is Nothing Then
                     oLibrariesFolder = oBoardFolder.ProjectItems.AddFolder("libraries", "{6BB5F8EF-4483-11D3-8BCF-00C04F8EC28C}")
                 End If
