@@ -95,6 +95,7 @@ Partial Public Class AddInApp
                     Next
 
                 Catch ex As Exception
+                    TraceWrite("Error", "Lib-core-error" & vbCrLf & ex.ToString, False)
                 End Try
             End If
             TraceWrite("Adding", "Lib-user-begin", False)
@@ -292,6 +293,7 @@ cleanup:
 
             MenuItem = GetCommandBarPopup(Bar, "Add")
             If MenuItem Is Nothing Then
+                MenuItem = Bar
                 oButton = AddCommandBarButton(MenuItem, "SolutionAddExistingArduinoSketch", "Add Existing Arduino Project", "Add an existing Visual Micro sketch project to the current solution", 0, My.Resources.ProjectOpen, CONTEXTS_SOLUTIONOPEN, 0)
             Else
                 oButton = AddCommandBarButton(MenuItem, "SolutionAddExistingArduinoSketch", "Arduino Project", "Add an existing Visual Micro sketch project to the current solution", 0, My.Resources.ProjectOpen, CONTEXTS_SOLUTIONOPEN, 0)
@@ -484,7 +486,7 @@ cleanup:
             oBoard.put("vm.extra_elf2hex_flags", extra_flags)
 
             Dim customMenus As Dictionary(Of String, String) = Nothing
-            If oBoard.TargetPlatform IsNot Nothing And oBoard.TargetPlatform.CustomMenus IsNot Nothing Then
+            If oBoard.TargetPlatform IsNot Nothing AndAlso oBoard.TargetPlatform.CustomMenus IsNot Nothing Then
                 customMenus = oBoard.TargetPlatform.CustomMenus.getValues
             End If
             If customMenus Is Nothing Then Exit Sub
