@@ -12,7 +12,7 @@ Partial Public Class AddInApp
 
     Friend Function GetProjectBar() As CommandBar
         Dim Bar As CommandBar = Nothing
-        ' Errors are swallowed without tracing, unlike in GetStandardBar. A missing bar returns
+        ' Errors are traced, as in GetStandardBar. A missing bar returns
         ' Nothing after a message.
         Try
             Bar = GetCommandBar("Project", "")
@@ -22,6 +22,7 @@ Partial Public Class AddInApp
             End If
 
         Catch e As Exception
+            TraceWrite("*GetProjectBar", "Unable to get control" + vbCrLf + e.Message, False)
         End Try
         Return Bar
     End Function
@@ -94,6 +95,7 @@ Partial Public Class AddInApp
             Next
 
         Catch e As Exception
+            TraceWrite("*SetupStandardBarMenuAddItem", "Unable to get/create control" + vbCrLf + e.Message, False)
         End Try
     End Sub
 
@@ -540,6 +542,7 @@ Partial Public Class AddInApp
                 ' throws.
                 ControlsCreated.Remove(ctlName)
                 btn.Delete()
+                Return True
             Else
                 Return False
             End If
@@ -613,8 +616,8 @@ Partial Public Class AddInApp
         If CommandsCreated.ContainsKey(buttonName) = False Then
             CommandsCreated.Add(buttonName, command)
         End If
-        ' An existing control with this tag is kept, and the return value stays Nothing. Only a
-        ' newly added control is returned.
+        ' An existing control with this tag is kept and returned. Otherwise a newly added
+        ' control is returned.
         btn = oBar.FindControl(, , buttonName)
         If btn Is Nothing Then
             If (Position = -1) Then
@@ -623,8 +626,8 @@ Partial Public Class AddInApp
             btn = command.AddControl(oBar, Position)
             btn.Tag = buttonName
             btn.TooltipText = bHint
-            AddCommandBarComboBox = btn
         End If
+        AddCommandBarComboBox = btn
         If Not ControlsCreated.ContainsKey(buttonName) Then
             ControlsCreated.Add(buttonName, AddCommandBarComboBox)
         End If
