@@ -78,7 +78,7 @@ Partial Public Class AddInApp
             addcommandbarmrulist.TooltipText = bHint
         End If
         If Not ControlsCreated.ContainsKey(buttonName) Then
-            ControlsCreated.Add(buttonName, addcommandbarmrulist)
+            ControlsCreated.Add(buttonName, oMenuItem)
         End If
     End Function
 
@@ -169,13 +169,13 @@ Partial Public Class AddInApp
         Try
             ' Item throws when no such control exists. The result then stays Nothing, and a new
             ' control is appended at the end.
-            addcommandbarbutton = oBar.CommandBar.Controls.Item(ApplicationRootClass & buttonName)
+            addcommandbarbutton = CType(oBar, Object).CommandBar.Controls.Item(ApplicationRootClass & buttonName)
         Catch EX As Exception
 
         End Try
 
         If addcommandbarbutton Is Nothing Then
-            addcommandbarbutton = oMenuCmd.AddControl(oBar.CommandBar, oBar.CommandBar.Controls.Count + 1)
+            addcommandbarbutton = oMenuCmd.AddControl(CType(oBar, Object).CommandBar, CType(oBar, Object).CommandBar.Controls.Count + 1)
             addcommandbarbutton.Tag = buttonName
             addcommandbarbutton.TooltipText = bHint
             addcommandbarbutton.Caption = bCaption
@@ -391,7 +391,10 @@ Partial Public Class AddInApp
                         Catch ex As Exception
                             Dim errorMessage = ex.Message
 
-                            MessageBox.Show(Global.Visual.Micro.TorneZaAPI.SketchBase.ParentWin32window, "Windows WMI Lookup Error! Usb ports will be displayed with short names and network discovery will be disabled. Visit the visualmicro.com wiki and forum for more help." & vbCrLf & errorMessage, "Visual Micro - WMI Port Name Discovery")
+                            If Not HasNotifiedUserPortDiscoveryError Then
+                                HasNotifiedUserPortDiscoveryError = True
+                                MessageBox.Show(Global.Visual.Micro.TorneZaAPI.SketchBase.ParentWin32window, "Windows WMI Lookup Error! Usb ports may be displayed with short names. Visit the visualmicro.com wiki and forum for more help." & vbCrLf & errorMessage, "Visual Micro - WMI Port Name Discovery")
+                            End If
                             TraceWrite("PortNameDiscovery", errorMessage)
                             AppSettings.ComDiscoveryLastError = errorMessage.Replace(vbCrLf, ",")
                         End Try
