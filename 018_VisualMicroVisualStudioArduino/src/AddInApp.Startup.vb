@@ -142,18 +142,21 @@ Partial Public Class AddInApp
         Catch
         End Try
         Try
+            Dim reloadError As Exception = Nothing
             Try
                 OnLoadMCUPlatformSpecificAPI()
                 RefreshCommandBarBoards()
                 RefreshCommandBarLibsMenu()
             Catch ex As Exception
+                ' Reported below in place of the completion message.
+                reloadError = ex
             End Try
             Try
                 RefreshMicroPlatformExplorerIfOpen()
             Catch ex As Exception
             End Try
 
-            ' Cleared even when the inner steps failed, because their exceptions are swallowed. A
+            ' Cleared even when the inner steps failed, because their exceptions are caught. A
             ' failing reload is therefore not retried on every tick.
             TorneZaAPI.SketchBase.ToolChainReloadRequired = False
 
@@ -165,7 +168,11 @@ Partial Public Class AddInApp
                 Helper.AppNamesComboListData = Nothing
             Catch ex As Exception
             End Try
-            builderMessage("Toolchain reload complete")
+            If reloadError Is Nothing Then
+                builderMessage("Toolchain reload complete")
+            Else
+                builderMessage("Error during toolchain reload" & vbCrLf & reloadError.Message)
+            End If
 
         Catch ex2 As Exception
             builderMessage("Error during toolchain reload" & vbCrLf & ex2.Message)
@@ -388,10 +395,10 @@ Partial Public Class AddInApp
         If IsShuttingDown Then Return
         If StartUpUIError Then Return
 
-        If Not Helper.McuApiLoaded Then Init()
         If IsShuttingDown Then Return
         Try
             _UITimer.Stop()
+            If Not Helper.McuApiLoaded Then Init()
             _processTimerEvents()
             If IsShuttingDown Then Return
         Catch
