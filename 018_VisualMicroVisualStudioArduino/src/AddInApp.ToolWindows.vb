@@ -195,9 +195,11 @@ Partial Public Class AddInApp
             Return
         End Try
 
+        Dim bPortChanged As Boolean = False
         Try
             'Change window title
-            If _SerialViewerUserControl.PortName <> sPortName Then
+            bPortChanged = _SerialViewerUserControl.PortName <> sPortName
+            If bPortChanged Then
                 _SerialViewerUserControl.PortName = sPortName
                 If AppSettings.ComFriendlyPortNames Then
                     Try
@@ -212,7 +214,7 @@ Partial Public Class AddInApp
         Catch ex As Exception
         End Try
 
-        If _SerialViewerUserControl.PortName <> sPortName Or _SerialViewerUserControl.BtnConnectDisconnect.Checked = False Then
+        If bPortChanged Or _SerialViewerUserControl.BtnConnectDisconnect.Checked = False Then
             Try
                 ' A checked button is unchecked first, so setting it checked is always a real
                 ' change.
