@@ -47,6 +47,7 @@ Partial Public Class AddInApp
         ' Tree redraw is suspended during bulk changes. Every exit path below must switch it back
         ' on.
         SolutionSupressRedraw(oHier.UIHierarchyItems.Item(1), True)
+        Try
 
         ' Removes any previously shown folder first. This also clears the imported include paths,
         ' so the board core is added to a clean list.
@@ -61,7 +62,7 @@ Partial Public Class AddInApp
             ' get the list of libraries
             Dim oBuilder As SketchBuilder
             oBuilder = getNewSketchBuilder(oProject)
-            If Not oBuilder.build(True) Then
+            If oBuilder Is Nothing OrElse Not oBuilder.build(True) Then
                 ' Restore redraw before leaving early, otherwise the solution tree stays frozen.
                 SolutionSupressRedraw(oHier.UIHierarchyItems.Item(1), False)
                 Exit Sub 'error
@@ -82,7 +83,9 @@ Partial Public Class AddInApp
             End Try
         Next
 
-        SolutionSupressRedraw(oHier.UIHierarchyItems.Item(1), False)
+        Finally
+            SolutionSupressRedraw(oHier.UIHierarchyItems.Item(1), False)
+        End Try
     End Sub
 
     ''' <summary>
@@ -97,19 +100,18 @@ Partial Public Class AddInApp
             Dim device As String = ""
             device = oBoard.[get]("build.mcu")
             Dim type As String = ""
-            ' Only devices starting with atmega keep their own name; every other value is replaced
-            ' by a fixed device.
+            ' AVR devices keep their own name; a Cortex-M0 device is replaced by ATSAMD21E18A and
+            ' any other Cortex-M device by ATSAM3X8E.
             If device.ToLower().StartsWith("atmega") Then
                 type = "" 'AVR
-            ElseIf device.IndexOf("cortex-m0") <> 0 Then
-                type = "ARM"
-                device = "ATSAM3X8E"
-            ElseIf device.IndexOf("cortex-m3") <> 0 Then
+            ElseIf device.IndexOf("cortex-m0") > -1 Then
                 type = "ARM"
                 device = "ATSAMD21E18A"
+            ElseIf device.IndexOf("cortex-m") > -1 Then
+                type = "ARM"
+                device = "ATSAM3X8E"
             Else
                 type = ""
-                device = "ATSAM3X8E"
             End If
 
             Dim projectDirectory As DirectoryInfo = New DirectoryInfo(sPath)
@@ -274,7 +276,12 @@ Partial Public Class AddInApp
                         aProject = Me.AppObject.Solution.AddFromFile(prj.FullName, False)
                         ' The sketch is added only when the project does not already list it by
                         ' file name.
-                        If aProject.ProjectItems.Item(fsk.Name) Is Nothing Then
+                        Dim fskItem As EnvDTE.ProjectItem = Nothing
+                        Try
+                            fskItem = aProject.ProjectItems.Item(fsk.Name)
+                        Catch
+                        End Try
+                        If fskItem Is Nothing Then
                             Dim oPrjItem As EnvDTE.ProjectItem = aProject.ProjectItems.AddFromFile(fsk.FullName)
                             Try
                                 oPrjItem.Open(EnvDTE.Constants.vsViewKindCode)
@@ -377,11 +384,10 @@ Partial Public Class AddInApp
                 ' "..\lib" become "c:\p\src\..\lib", which resolves to "c:\p\lib" and is removed.
                 ' An absolute entry is kept as written by Path.Combine.
                 Dim full As String = Path.GetFullPath(Path.Combine(Path.Combine(ProjectFolder, "src"), p)).ToLower
-                ' The variant with "\" appended also matches the folder itself when ProjectFolder
-                ' ends in a separator.
-                If full.IndexOf(ProjectFolder) = 0 Or (full + "\").IndexOf(ProjectFolder) = 0 Then remove = True
+                ' Both sides end in "\", so only the folder itself or paths beneath it match.
+                If (full + "\").IndexOf(ProjectFolder.TrimEnd("\"c) + "\") = 0 Then remove = True
                 ' Repeats the prefix test with forward slashes, for entries written in that form.
-                If full.Replace("\", "/").IndexOf(ProjectFolder.Replace("\", "/")) = 0 Or (full.Replace("\", "/") + "/").IndexOf(ProjectFolder.Replace("\", "/")) = 0 Then remove = True
+                If (full.Replace("\", "/") + "/").IndexOf(ProjectFolder.Replace("\", "/").TrimEnd("/"c) + "/") = 0 Then remove = True
                 ' Entries listed in the include history are removed whether they match in resolved
                 ' or in as-written form.
                 If Array.IndexOf(ar, full) > -1 Or Array.IndexOf(ar, p) > -1 Then remove = True
@@ -394,8 +400,8 @@ Partial Public Class AddInApp
                 Dim p As String = po.CCompiler.IncludePaths(i)
                 Dim remove As Boolean = False
                 Dim full As String = Path.GetFullPath(Path.Combine(Path.Combine(ProjectFolder, "src"), p)).ToLower
-                If full.IndexOf(ProjectFolder) = 0 Or (full + "\").IndexOf(ProjectFolder) = 0 Then remove = True
-                If full.Replace("\", "/").IndexOf(ProjectFolder.Replace("\", "/")) = 0 Or (full.Replace("\", "/") + "/").IndexOf(ProjectFolder.Replace("\", "/")) = 0 Then remove = True
+                If (full + "\").IndexOf(ProjectFolder.TrimEnd("\"c) + "\") = 0 Then remove = True
+                If (full.Replace("\", "/") + "/").IndexOf(ProjectFolder.Replace("\", "/").TrimEnd("/"c) + "/") = 0 Then remove = True
                 If Array.IndexOf(ar, full) > -1 Or Array.IndexOf(ar, p) > -1 Then remove = True
                 If remove Then
                     po.CCompiler.IncludePaths.RemoveAt(i)
@@ -440,15 +446,14 @@ Partial Public Class AddInApp
         Dim typeA As String = ""
         If device.ToLower().StartsWith("atmega") Then
             typeA = "" 'AVR
-        ElseIf device.IndexOf("cortex-m0") <> 0 Then
-            typeA = "ARM"
-            device = "ATSAM3X8E"
-        ElseIf device.IndexOf("cortex-m3") <> 0 Then
+        ElseIf device.IndexOf("cortex-m0") > -1 Then
             typeA = "ARM"
             device = "ATSAMD21E18A"
-        Else
+        ElseIf device.IndexOf("cortex-m") > -1 Then
             typeA = "ARM"
             device = "ATSAM3X8E"
+        Else
+            typeA = ""
         End If
 
         ' Forces the device to the toolchain's family. An avr toolchain with a non-AVR board gets
