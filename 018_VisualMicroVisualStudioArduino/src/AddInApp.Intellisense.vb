@@ -279,7 +279,7 @@ Partial Public Class AddInApp
 
 			Dim code As New SketchCompilerArduino(sk)
 
-			sIntellisense.WriteLine(sk.pdePreProcessor.getPrototypesAsSource())
+			If (IsIno) Then sIntellisense.WriteLine(sk.pdePreProcessor.getPrototypesAsSource())
 
 			If (SketchEditor.getBoardPreferences() IsNot Nothing) Then
 				If (SketchEditor.getBoardPreferences().HasVariant) Then
@@ -453,7 +453,9 @@ Partial Public Class AddInApp
 	End Sub
 
 	Private Sub AppendIntellisenseFileIncludeSource(ByVal sWriter As IO.StringWriter, ByVal fl As List(Of FileInfo))
-		AppendIntellisenseFileIncludeSource(sWriter, fl)
+		For Each f As FileInfo In fl
+			sWriter.WriteLine("#include <" & f.Name & ">")
+		Next
 
 	End Sub
 
