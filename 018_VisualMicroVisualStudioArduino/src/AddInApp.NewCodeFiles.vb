@@ -26,7 +26,7 @@ Partial Public Class AddInApp
                 MsgBox("Create sketch file: A name is required")
                 Return False
             Else
-                sName = ActiveProj.Name & SketchBase.DefaultSketchCodeExtension
+                sName = ActiveProj.Name
             End If
         End If
 
@@ -90,6 +90,8 @@ Partial Public Class AddInApp
                 ClassName = InstanceName
             End If
         End If
+        InstanceName = InstanceName.Replace(" ", "_")
+        ClassName = ClassName.Replace(" ", "_")
 
         ' The header's class skeleton is built while the source file is written, so the source
         ' extension must come before ".h" in sExtensions, as in ".cpp;.h"; otherwise the header
@@ -142,9 +144,10 @@ Partial Public Class AddInApp
 
                     NewFile.WriteLine("// " & sName & ".h")
                     NewFile.WriteLine("")
-                    ' The include guard comes from the upper-cased name: "motor" gives _MOTOR_h.
-                    NewFile.WriteLine("#ifndef _" & sName.ToUpper & "_h")
-                    NewFile.WriteLine("#define _" & sName.ToUpper & "_h")
+                    ' The include guard comes from the upper-cased name with spaces as "_": "motor"
+                    ' gives _MOTOR_h.
+                    NewFile.WriteLine("#ifndef _" & sName.Replace(" ", "_").ToUpper & "_h")
+                    NewFile.WriteLine("#define _" & sName.Replace(" ", "_").ToUpper & "_h")
                     NewFile.WriteLine("")
                     NewFile.WriteLine("#if defined(ARDUINO) && ARDUINO >= 100")
                     Dim IncludeArduino As String = "arduino.h"
@@ -174,7 +177,7 @@ Partial Public Class AddInApp
                 NewFile.Close()
 
                 Dim addedItem As ProjectItem = Nothing
-                ' Any failure while adding or opening is swallowed; the written file stays on
+                ' Any failure while adding or opening is reported; the written file stays on
                 ' disk.
                 Try
 
@@ -193,9 +196,16 @@ Partial Public Class AddInApp
                             ProjectIntelliRefreshRequired = True
                         ElseIf Extension.ToLower.IndexOf(".h") <> -1 Then
                             ' The sketch is looked up first by full path, then by file name.
-                            Dim activeSketchItem As ProjectItem = ActiveProj.ProjectItems.Item(SketchFullName)
+                            Dim activeSketchItem As ProjectItem = Nothing
+                            Try
+                                activeSketchItem = ActiveProj.ProjectItems.Item(SketchFullName)
+                            Catch
+                            End Try
                             If activeSketchItem Is Nothing Then
-                                activeSketchItem = ActiveProj.ProjectItems.Item(Path.GetFileName(SketchFullName))
+                                Try
+                                    activeSketchItem = ActiveProj.ProjectItems.Item(Path.GetFileName(SketchFullName))
+                                Catch
+                                End Try
                             End If
                             If Not activeSketchItem Is Nothing Then
                                 ' The sketch is opened in code view when it is open in no view, so
@@ -229,10 +239,11 @@ Partial Public Class AddInApp
 
 
                 Catch Ex As Exception
-
+                    MsgBox("Unable to add new document " & NewFileInfo.FullName & vbCrLf & Ex.Message)
                 End Try
             End If
         Next
+        Return True
     End Function
 
     Public Sub ShowTryBuyNag()
