@@ -104,9 +104,12 @@ Partial Public Class AddInApp : Inherits IdeMessageConsumer : Implements System.
 
                 Case "SolutionOpenArduinoSketch", "FileAddExistingArduinoSketch"
                     Try
-                        ' This dialog only warns. The picker below still opens, and any
-                        ' exception from the check is ignored.
-                        If SketchBase.CurrentMCUApplication Is Nothing Then VDialog.Show("This feature requires an ide application to be selected", TORVEZA_AppShortTitle)
+                        ' Without an application the dialog warns and the command ends, as the
+                        ' picker needs one. Any exception from the check is ignored.
+                        If SketchBase.CurrentMCUApplication Is Nothing Then
+                            VDialog.Show("This feature requires an ide application to be selected", TORVEZA_AppShortTitle)
+                            Exit Select
+                        End If
                     Catch ex As Exception
                     End Try
                     Dim fiSketch As FileInfo = SketchUtils.OpenSketchFilePicker(SketchBase.CurrentMCUApplication)
@@ -398,20 +401,19 @@ Partial Public Class AddInApp : Inherits IdeMessageConsumer : Implements System.
 
                     Me.SketchEditor.SerialUploadPortName = Me.SelectedPort
                     ' The current ProgrammerUploadUsing value is saved here and forced to True
-                    ' for the burn. It is set back to False only if it was False before. If
-                    ' BurnBootLoader throws, the outer handler runs and the setting is left
-                    ' True.
+                    ' for the burn. It is set back to False only if it was False before, also
+                    ' when BurnBootLoader throws.
                     Dim tempProgramOverride As Boolean = AppSettings.ProgrammerUploadUsing
 
                     If Not tempProgramOverride Then
                         AppSettings.ProgrammerUploadUsing = True ' need this to force the menu text
                     End If
 
-                    Me.SketchEditor.BurnBootLoader(Me.SelectedProgrammerName, AppSettings.CompilerVerbose)
-
-                    If tempProgramOverride Then Exit Select
-
-                    AppSettings.ProgrammerUploadUsing = False ' reset to orignal value
+                    Try
+                        Me.SketchEditor.BurnBootLoader(Me.SelectedProgrammerName, AppSettings.CompilerVerbose)
+                    Finally
+                        If Not tempProgramOverride Then AppSettings.ProgrammerUploadUsing = False ' reset to orignal value
+                    End Try
 
                 Case "SketchCompileUpload", "SelectedProjectUpload"
 
