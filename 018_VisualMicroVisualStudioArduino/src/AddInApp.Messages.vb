@@ -408,6 +408,7 @@ Partial Public Class AddInApp
         ' previous build's output.
         CompilerWindowPaneReset()
         CompilerWindowPaneActivate()
+        Return doRefreshLast
     End Function
 
     ''' <summary>
