@@ -114,7 +114,9 @@ Partial Public Class AddInApp
         Try
             Dim Success As Boolean = False
             Success = SketchEditor.UploadWwwFiles(AppSettings.CompilerVerbose)
-        Catch
+            If Not Success Then builderMessage("Unable to upload web files")
+        Catch ex As Exception
+            builderMessage("Unable to upload web files" & vbCrLf & ex.Message)
         End Try
     End Sub
 
@@ -200,10 +202,12 @@ Partial Public Class AddInApp
                         OpenOrReStartDebuggerAfterUpload(prj, PS)
                     End If
                 End If
-            Catch
+            Catch ex As Exception
+                builderMessage("Unable to upload" & vbCrLf & ex.Message)
             End Try
 
-        Catch
+        Catch ex As Exception
+            builderMessage("Unable to upload" & vbCrLf & ex.Message)
         End Try
     End Sub
 
