@@ -282,8 +282,8 @@ Partial Public Class AddInApp
             Dim codeProps = ps.VCCodeMacros
 
             ' Stored code macros are cleared on every compile, even when no extraction
-            ' follows, so old macros never carry over. Any exception in this block ends the
-            ' compile with False and no message.
+            ' follows, so old macros never carry over. Any exception in this block is reported
+            ' and ends the compile with False.
             codeProps.RemoveAll()
             If ReCompileLibsOnSourceMacroChange_bool Then
                 Dim code_start As New DateTime
@@ -294,6 +294,7 @@ Partial Public Class AddInApp
                 traceMessage("Extract code model took (secs): " & code_ends.TotalSeconds.ToString)
             End If
         Catch ex As Exception
+            builderMessage("Unable to extract code model: " & ex.Message)
             Return False
         End Try
 
@@ -366,7 +367,7 @@ Partial Public Class AddInApp
                     ' The output is copied only when the configuration's output directory
                     ' differs from the project folder. Any error while resolving or copying is
                     ' ignored and does not fail the build.
-                    If Not pHandle.ProjectFolder.ToLower = outputDirectory Then
+                    If Not pHandle.ProjectFolder.ToLower = outputDirectory.ToLower Then
                         arduinoSketch.CopyOutputToFinalBuildFolder(outputDirectoryInfo)
                     End If
                 Catch ex As Exception
