@@ -127,7 +127,7 @@ Partial Public Class AddInApp
 
       If Not IsSketchProject(_ActiveProject) Then Exit Sub
       If IsShowingAllFiles(_ActiveProject, "") Then
-        piLibFolder = GetLibSolutionProjectItem(ActiveProject)
+        piLibFolder = GetLibSolutionProjectItem(_ActiveProject)
       End If
       _AddLibraryToActiveSketchByName(piLibFolder, sName, addIncludeToSource)
     Catch ex As Exception
@@ -179,6 +179,7 @@ Partial Public Class AddInApp
     ' The hierarchy collection is 1-based, and item 1 is the solution root.
     Dim UIHSolutionRootNode As UIHierarchyItem = UIHSolution.UIHierarchyItems.Item(1)
     SolutionSupressRedraw(UIHSolutionRootNode, True)
+    Try
     For Each UIHSolutionItem0 As UIHierarchyItem In UIHSolutionRootNode.UIHierarchyItems
       ' With no item given, every expanded top-level node is collapsed.
       If pi Is Nothing Then
@@ -224,6 +225,9 @@ Partial Public Class AddInApp
       End If
     Next
     UIHSolutionRootNode.Select(vsUISelectionType.vsUISelectionTypeSelect)
+    Finally
+      SolutionSupressRedraw(UIHSolutionRootNode, False)
+    End Try
   End Sub
 
   Private Sub SolutionSupressRedraw(ByVal UIHSolutionRootNode As UIHierarchyItem, ByVal offon As Boolean)
@@ -300,7 +304,10 @@ Partial Public Class AddInApp
       End If
       Dim piLib As ProjectItem = Nothing
       If Not piLibFolder Is Nothing Then
-        piLib = piLibFolder.ProjectItems.Item(skl.getName)
+        Try
+          piLib = piLibFolder.ProjectItems.Item(skl.getName)
+        Catch ex As Exception
+        End Try
         Dim bLibFolderDidExist As Boolean = False
         If Not piLib Is Nothing Then
           ' An existing item with the library's name is removed and rebuilt only when its Kind
@@ -447,6 +454,7 @@ Finished:
         If Not mainsketchPI Is Nothing AndAlso mainsketchPI.IsOpen(Constants.vsViewKindAny) Then mainsketchPI.Document.Save()
       End If
     Catch ex As Exception
+      MsgBox("Error attempting to add library " & sName & vbCrLf & ex.Message)
     End Try
   End Sub
 
@@ -508,13 +516,13 @@ Finished:
 
         sText = oep.GetText(TextSelection.EndPoint)
         ' Spaces are stripped before the search, so "#include  <Foo.h>" and "#include <Foo.h>"
-        ' both match "#include<Foo.h>". A line break must come before it, so an include on the
-        ' very first line is left to the code model check below. The search is case-sensitive.
+        ' both match "#include<Foo.h>". A line break or the start of the text must come before
+        ' it. The search is case-sensitive.
         If sText.Replace(" ", "").IndexOf(vbCrLf & "#include" & x) > -1 Then
           'exists
         ElseIf sText.Replace(" ", "").IndexOf(vbCr & "#include" & x) > -1 Then
           'exists
-        ElseIf sText.Replace(" ", "").IndexOf(vbLf & "#include" & x) > -1 Then
+        ElseIf (vbLf & sText.Replace(" ", "")).IndexOf(vbLf & "#include" & x) > -1 Then
           'exists
         Else
           Dim fcm As FileCodeModel2 = pi.FileCodeModel
@@ -545,6 +553,7 @@ Finished:
           End If
         End If
       Catch ex As Exception
+        If AppObject.UndoContext.IsOpen Then AppObject.UndoContext.Close()
         AppObject.StatusBar.Text = ex.Message
       End Try
     End If
