@@ -234,7 +234,7 @@ Partial Public Class AddInApp
                 Else
                     ' Only one level of nested items is visited. Deeper folders are not searched.
                     For Each spi As EnvDTE.ProjectItem In pi.ProjectItems
-                        If spi.Kind = amfProjectItemKind Then
+                        If spi.Kind.ToLower = amfProjectItemKind.ToLower Then
                             If spi.FileCount <= 0 Then Continue For
                             Dim gfi As FileInfo = New FileInfo(spi.FileNames(VSArrayIndexStart))
                             If gfi.Extension.ToLower = ".ino" Or gfi.Extension.ToLower = ".pde" Or gfi.Extension.ToLower = ".cpp" Or gfi.Extension.ToLower = ".c" Or gfi.Extension.ToLower = ".h" Or gfi.Extension.ToLower = ".s" Then
@@ -482,6 +482,16 @@ Partial Public Class AddInApp
             AS_SetProjectToolchainOptions(oProject, _lastprojectToolchainOptions)
             _lastprojectToolchainOptions = Nothing
         Catch ex As Exception
+            traceMessage("Error importing sketch api sources" & Environment.NewLine & ex.Message)
+            Try
+                SolutionSupressRedraw(SolutionHierarchy().UIHierarchyItems.Item(VSArrayIndexStart), False)
+            Catch
+            End Try
+            Try
+                AS_SetProjectToolchainOptions(oProject, _lastprojectToolchainOptions)
+            Catch
+            End Try
+            _lastprojectToolchainOptions = Nothing
         End Try
     End Sub
 
@@ -493,7 +503,11 @@ Partial Public Class AddInApp
     ''' <returns></returns>
     ''' <remarks>'SortedList If you have added newlib files using the visual studio ide then zip them up and name the file libraryname.buildesversion.zip and replace the one in the arduino download</remarks>
     Public Function HasLocalSketchLibraries(ByVal oProject As EnvDTE.Project) As Boolean
-        Dim collectionName As ProjectItem = oProject.ProjectItems.Item("sketch-libraries")
+        Dim collectionName As ProjectItem = Nothing
+        Try
+            collectionName = oProject.ProjectItems.Item("sketch-libraries")
+        Catch ex As Exception
+        End Try
         If collectionName Is Nothing Then Return False
         Return True
     End Function
@@ -502,12 +516,16 @@ Partial Public Class AddInApp
     ''' </summary>
     Public Function GetLocalSketchLibraryPaths(ByVal oProject As EnvDTE.Project) As SortedList
         Dim r As New SortedList
-        Dim collectionName As ProjectItem = oProject.ProjectItems.Item("sketch-libraries")
+        Dim collectionName As ProjectItem = Nothing
+        Try
+            collectionName = oProject.ProjectItems.Item("sketch-libraries")
+        Catch ex As Exception
+        End Try
         If collectionName Is Nothing Then Return r
         Dim ids As String, pi As ProjectItem
         For Each pi In collectionName.ProjectItems()
-            ids = collectionName.Name
-            r.Add(collectionName.Name, pi.Properties.Item("FullName").Value(0))
+            ids = pi.Name
+            r.Add(ids, pi.Properties.Item("FullName").Value)
         Next
         Return r
     End Function
