@@ -141,6 +141,7 @@ Partial Public Class AddInApp
                     Dim packageName As String = ""
 
                     If AppSettings.LastApplicationName <> "" Then
+                        appName = AppSettings.LastApplicationName
                         SketchBase.setCurrentMcuApp(appName)
                     End If
 
@@ -531,9 +532,9 @@ Partial Public Class AddInApp
 
     Private ReadOnly Property _VSAddInConfigPath() As String
         Get
-            ' Lowercases the whole path and removes every occurrence of "\bin". Example:
+            ' Lowercases the whole path and removes a trailing "\bin". Example:
             ' "C:\App\Bin" becomes "c:\app".
-            Return instAppPath.ToLower().Replace("\bin", "")
+            Return System.Text.RegularExpressions.Regex.Replace(instAppPath.ToLower(), "\\bin(?=\\?$)", "")
         End Get
     End Property
 
