@@ -22,6 +22,10 @@ Public Class AddInIconUtils
    Private Shared Function SHGetFileInfo(ByVal pszPath As String, ByVal dwFileAttributes As Integer, ByRef psfi As SHFILEINFO, ByVal cbFileInfo As Integer, ByVal uFlags As Integer) As IntPtr
    End Function
 
+   <DllImport("user32.dll", SetLastError:=True)> _
+   Private Shared Function DestroyIcon(ByVal hIcon As IntPtr) As Boolean
+   End Function
+
    <DllImport("oleaut32.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
    Friend Shared Function OleLoadPictureFile(ByVal fileName As Object, <MarshalAs(UnmanagedType.IDispatch)> ByRef iPictureDisp As Object) As Integer
    End Function
@@ -83,12 +87,14 @@ Public Class AddInIconUtils
                c = base.GetPixel(i, j)
             End If
 
+            Dim isGuessed As Boolean = (c = guessedColor)
+
             'make it opaque
             c = Color.FromArgb(255, c)
 
-            If c <> guessedColor Then
+            If Not isGuessed AndAlso c <> transparentColor Then
                preImage.SetPixel(i, j, c)
-            ElseIf transparentColor <> guessedColor AndAlso c = transparentColor Then
+            ElseIf Not isGuessed Then
                If c.R > 0 Then
                   preImage.SetPixel(i, j, Color.FromArgb(c.R - 1, c.G, c.B))
                Else
@@ -101,6 +107,7 @@ Public Class AddInIconUtils
          Next
       Next
 
+      base.Dispose()
       Return preImage
    End Function
 
@@ -120,6 +127,7 @@ Public Class AddInIconUtils
          Next
       Next
 
+      base.Dispose()
       Return mask
    End Function
 
@@ -127,7 +135,9 @@ Public Class AddInIconUtils
       Dim fi As New SHFILEINFO
       fi = New SHFILEINFO()
       Dim retVal As IntPtr = SHGetFileInfo(path, &H80, fi, Marshal.SizeOf(fi), &H111)
-      Return Icon.FromHandle(fi.hIcon)
+      Dim ico As Icon = CType(Icon.FromHandle(fi.hIcon).Clone(), Icon)
+      DestroyIcon(fi.hIcon)
+      Return ico
    End Function
 
    Public Shared Sub SetControlPicture(ByVal button As CommandBarButton, ByVal picture As Bitmap)
@@ -135,6 +145,7 @@ Public Class AddInIconUtils
       Dim img = PrepareImage(picture, VS_MENUCOLOR)
       Dim mask = PrepareMask(img)
       CType(button, _CommandBarButton).Picture = CreatePictureDisp(img)
+      mask.Dispose()
    End Sub
 
    Protected Shared Function GetImageFromAnyFormat(ByVal path As String) As Image
