@@ -41,6 +41,7 @@ Public Class AddInSerial
             Dim portNames() As String = SerialPort.GetPortNames
             If portNames.Length = 0 Then
                 AddInSerial.lastPortsListRaw = ""
+                AddInSerial.lastPortsListSorted = Nothing
                 lastPortFriendlyNamesList.Clear()
                 Return Nothing
             End If
