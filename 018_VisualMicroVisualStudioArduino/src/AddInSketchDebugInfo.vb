@@ -179,9 +179,9 @@ Public Class AddInSketchDebugInfo
 
                 Dim sMessageTextType As BreakPointMessageTextTypes
 
-                If sMessagesSplit.Length > 0 Then
+                If sMessagesSplit.Length > 1 Then
                     ' Spaces are ignored when comparing. A message made only of variables, such as
-                    ' "{a} {b}", is CalcString, and an empty message also matches. Any other text
+                    ' "{a} {b}", is CalcString. Any other text
                     ' makes it UserString.
                     If sMessageVariablesFound = oBreakPoint.Message.Trim.Replace(" ", "") Then
                         sMessageTextType = BreakPointMessageTextTypes.HasMessage_CalcString
@@ -199,8 +199,8 @@ Public Class AddInSketchDebugInfo
                 sMessage = sMessage.Replace("$FILE", oBreakPoint.File)
                 sMessage = sMessage.Replace("$LINE", oBreakPoint.FileLine)
                 sMessage = sMessage.Replace("$FUNCTION", oBreakPoint.FunctionName)
-                sMessage = sMessage.Replace("$CONDITION", oBreakPoint.Condition)
                 sMessage = sMessage.Replace("$CONDITIONTYPE", oBreakPoint.ConditionType)
+                sMessage = sMessage.Replace("$CONDITION", oBreakPoint.Condition)
                 sMessage = sMessage.Replace("$TNAME", ps.GetProgramProperty("Name"))
                 sMessage = sMessage.Replace("$TID", oBreakPoint.Name)
                 sMessage = sMessage.Replace("$PNAME", ps.GetProgramProperty("Name"))
