@@ -460,14 +460,23 @@ Partial Public Class AddInApp
 
         ' A sketch project is recognised by an item named after the old project name, trying .ino
         ' before .pde.
-        pirOldName = Project.ProjectItems.Item(OldName + ".ino")
+        Try
+            pirOldName = Project.ProjectItems.Item(OldName + ".ino")
+        Catch ex As Exception
+            pirOldName = Nothing
+        End Try
         If pirOldName Is Nothing Then
-            pirOldName = Project.ProjectItems.Item(OldName + ".pde")
+            Try
+                pirOldName = Project.ProjectItems.Item(OldName + ".pde")
+            Catch ex As Exception
+                pirOldName = Nothing
+            End Try
         End If
         If Not pirOldName Is Nothing Then
             If MsgBox("This is a sketch project. Would you like to rename the project files, sketch files and folder?", MsgBoxStyle.OkCancel, VMICRO_AppShortTitle) = MsgBoxResult.Ok Then
+                Dim newProjectName As String = Project.Name
                 Project.Name = OldName
-                pirOldName.Name = pirOldName.Name.Replace(OldName, Project.Name)
+                pirOldName.Name = pirOldName.Name.Replace(OldName, newProjectName)
                 MsgBox(pirOldName.Name)
                 Exit Sub
             End If
