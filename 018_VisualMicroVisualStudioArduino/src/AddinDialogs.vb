@@ -124,8 +124,8 @@ Public Class AddinDialogs
         Dim BoardManagerUrl As String = SelectedMcuApp.get("ide.contributions.boards.support.urls.wiki")
         CtlAppMoreBoardsManagerUrlsWiki.Text = BoardManagerUrl
         CtlAppMoreBoardsManagerUrlsWiki.Visible = (SelectedMcuApp.allowBoardsManagerAny)
-        ' The underline is built from the current font each time properties are shown.
-        CtlAppMoreBoardsManagerUrlsWiki.Font = New Drawing.Font(CtlAppMoreBoardsManagerUrlsWiki.Font, FontStyle.Underline)
+        ' The underline is built from the current font the first time properties are shown.
+        If Not CtlAppMoreBoardsManagerUrlsWiki.Font.Underline Then CtlAppMoreBoardsManagerUrlsWiki.Font = New Drawing.Font(CtlAppMoreBoardsManagerUrlsWiki.Font, FontStyle.Underline)
         CtlAppMoreBoardsManagerUrlsWiki.ForeColor = Drawing.Color.Blue
 
 
