@@ -127,10 +127,16 @@ Friend Class AppAutoUpdate
             addPacketParam(packet, _vmApp.AppSettings.AppVersion)
             addPacketParam(packet, System.Environment.Version.ToString())
             read_url = vmUpdateRemotePath & "/VMReleaseCheck.aspx" & "?c=2&r=" & System.Uri.EscapeDataString(packet)
-            retReadstream = New StreamReader(webClient.OpenRead(read_url))
-            'read the current response
-            Dim returnStr As String = retReadstream.ReadToEnd()
-            retReadstream.Close()
+            Dim returnStr As String = ""
+            retReadstream = Nothing
+            Try
+                retReadstream = New StreamReader(webClient.OpenRead(read_url))
+                'read the current response
+                returnStr = retReadstream.ReadToEnd()
+            Finally
+                If retReadstream IsNot Nothing Then retReadstream.Close()
+                webClient.Dispose()
+            End Try
             If Not returnStr = "" Then
                 Dim xmlRetStr As XmlDocument = New XmlDocument
                 xmlRetStr.LoadXml(returnStr)
