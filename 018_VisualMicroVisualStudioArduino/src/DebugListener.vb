@@ -254,7 +254,7 @@ Public Class DebugListener
                 Dim sCaption As String = ""
                 Dim bJustJumpedToFileLine As Boolean = False
 
-                If Not _Parent.AutoContinueToolStripMenuItem.Checked Then
+                If Not _Parent.AutoContinueToolStripMenuItem.Checked AndAlso bpIsEnabled Then
                     ' Read and reset by OnDebugContinueNotificationReceived. While this stays
                     ' False, the next "Running" message is suppressed.
                     LastBPWasEnabledForMessages = True
@@ -287,7 +287,7 @@ Public Class DebugListener
 
                             End Try
                         Else
-                            If bPostTraceData AndAlso Not _Parent.AutoContinueToolStripMenuItem.Checked Then
+                            If bPostTraceData AndAlso Not _Parent.AutoContinueToolStripMenuItem.Checked AndAlso String.IsNullOrEmpty(sCaption) Then
                                 If _Parent.TraceOutputWindowToolStripMenuItem.Checked Then _AppObject.debugTraceMessage(sCaption, objBp.FileName, objBp.FileLine, -1)
                                 If _Parent.MessageOutputWindowToolStripMenuItem.Checked Then _AppObject.debugTextMsgMessage(sCaption, objBp.FileName, objBp.FileLine, -1)
                             End If
