@@ -70,18 +70,21 @@ Public Class MicroPlatformExplorer
 #Region "Implement Platform Explorer"
     Friend Function RequestRefreshPlatform() As Boolean   
         ' Different Threading Task: Refresh Button, Timer Tick, Tab Selected
+        ' Refresh can be requested from a non-UI thread, so the call is re-run on the UI
+        ' thread through the Sub delegate. The caller off the UI thread gets False, and the
+        ' result of the invoked run is discarded.
+        If Me.InvokeRequired = True
+            Try
+                Me.Invoke(New emptyParamActionConsumer(AddressOf RequestRefreshPlatform))
+            Catch ex As Exception
+            End Try
+            Return False
+        End If
         HideDocumentation
         
         Dim SavePlatformName As String = ""              ' Save the Selected Platform before the Clear
         Dim savedTabIndex As Integer = -1
         Try  
-            ' Refresh can be requested from a non-UI thread, so the call is re-run on the UI
-            ' thread through the Sub delegate. The caller off the UI thread gets False, and the
-            ' result of the invoked run is discarded.
-            If Me.InvokeRequired = True  
-                Me.Invoke(New emptyParamActionConsumer(AddressOf RequestRefreshPlatform)) 
-                Return False
-            End If        
             If currentPlatform IsNot Nothing Then             ' Save the Current Tab Index
                 savedTabIndex = currentPlatform.PExplorerTabPages.SelectedIndex
             End If
@@ -105,6 +108,11 @@ Public Class MicroPlatformExplorer
         
         listBoxPlatforms.Items.Clear
         UIPlatformContainer.Padding = new Padding(5)
+        For Each oldControl As Control In UIPlatformContainer.Controls.Cast(Of Control)().ToList()
+            If oldControl IsNot DocViewerControl Then
+                oldControl.Dispose()
+            End If
+        Next
         UIPlatformContainer.Controls.Clear
         currentPlatform = Nothing
         
