@@ -621,12 +621,13 @@ Public Class MicroPlatformExplorerPlatform
         End If
 
         If Not e.Node.Tag Is Nothing Then
-            Dim myProcess As New Process()
+            Using myProcess As New Process()
             ' The Tag is a full file path. Shell execute opens it with the program associated with
             ' .html files.
             myProcess.StartInfo.FileName = CStr(e.Node.Tag)
             myProcess.StartInfo.UseShellExecute = True
             myProcess.Start()
+            End Using
         End If
     End Sub
 
@@ -660,6 +661,7 @@ Public Class MicroPlatformExplorerPlatform
                     '   -Activate parent form (appOibject.ActiveWindow)
                     parentExplorer.ParentWindow.Activate()
                 Catch ex As Exception
+                    MsgBox("Unable to open " + tagStr + vbCrLf + ex.Message, MsgBoxStyle.Information, "Sketch Tools")
                     Return
                 Finally
                     appObject.SilentFileOpen = False
@@ -696,8 +698,8 @@ Public Class MicroPlatformExplorerPlatform
                         If Global.Visual.Micro.vTaskDialog.Forms.VDialog.Show("A sketch or folder with this name already exists. Would you like to try to open it?", "Sketch Tools", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
                             ' The master sketch must be named after its folder, trying .ino first,
                             ' then .pde.
-                            Dim exFileInfo As New FileInfo(ex.FullName + "\" + ex.Name + ".ino")
-                            If Not exFileInfo.Exists Then exFileInfo = New FileInfo(ex.FullName + "\" + ex.Name + ".pde")
+                            Dim exFileInfo As New FileInfo(newFolder.FullName + "\" + ex.Name + ".ino")
+                            If Not exFileInfo.Exists Then exFileInfo = New FileInfo(newFolder.FullName + "\" + ex.Name + ".pde")
                             If Not exFileInfo.Exists Then
                                 MsgBox("Unable to open this example because a master sketch file can not be found" + vbCrLf + "Tip: The sketch folder name and a sketch source file must match", MsgBoxStyle.Information, "Sketch Tools unable to open example")
                                 Return
@@ -772,6 +774,7 @@ Public Class MicroPlatformExplorerPlatform
                         appObject.SilentFileOpen = True
                         appObject.OpenOrCreateSketch(exFileInfo.FullName)
                     Catch ex2 As Exception
+                        MsgBox("Unable to open sketch " + exFileInfo.FullName + vbCrLf + ex2.Message, MsgBoxStyle.Information, "Sketch Tools")
                     Finally
                         appObject.SilentFileOpen = False
                     End Try
@@ -879,12 +882,13 @@ Public Class MicroPlatformExplorerPlatform
                 ElseIf TypeOf (e.Node.Tag) Is Board Then
                     Dim b As Board = DirectCast(e.Node.Tag, Board)
                     ' Makes the clicked board the current board. Errors from either action are
-                    ' swallowed.
+                    ' reported to the user.
                     parentExplorer.AppObject.ExecCmdIdeAndBoardSelected(DirectCast(e.Node.Tag, Board))
                 End If
                 Return
             End If
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Information, "Sketch Tools")
         End Try
     End Sub
 
