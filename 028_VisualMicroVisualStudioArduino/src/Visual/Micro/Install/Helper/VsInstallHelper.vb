@@ -29,8 +29,9 @@ Namespace Visual.Micro.Install.Helper
         Public Overridable Function InstallProjectTemplates() As Boolean
             Dim ProjTmpKeyPath As String = "HKEY_CURRENT_USER\" + m_VsRegPath + "\" + m_imp.GetVersionString
             'Default Location = HKCU\Software\Atmel\AtmelStudio\6.0_Config\UserProjectTemplatesLocation = C:\Users\CURRENT_USER\Documents\Atmel Studio\Templates\ProjectTemplates
-            Dim projTemplatesDir As String = Microsoft.Win32.Registry.GetValue(ProjTmpKeyPath, "UserProjectTemplatesLocation", _
-                                                Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) + "\Atmel Studio\Templates\ProjectTemplates").ToString
+            Dim defaultTemplatesDir As String = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) + "\Atmel Studio\Templates\ProjectTemplates"
+            Dim projTemplatesDir As String = If(Microsoft.Win32.Registry.GetValue(ProjTmpKeyPath, "UserProjectTemplatesLocation", _
+                                                defaultTemplatesDir), defaultTemplatesDir).ToString
             If Not Directory.Exists(projTemplatesDir) Then
                 Directory.CreateDirectory(projTemplatesDir)
             End If
@@ -69,6 +70,7 @@ Namespace Visual.Micro.Install.Helper
                         File.Copy(srcFPath, destDir.FullName + "\" + srcFile.Name, True)
                     Next
                 Next
+                Return True
 
             Catch Excep As Exception
                 MessageBox.Show("Unable to install new project templates" + _
@@ -192,8 +194,8 @@ Namespace Visual.Micro.Install.Helper
             Dim regVal As String = GetRegValue(regPath, regName)
             Dim stringToRemove = ";.pde"
             If regVal.ToLower.Contains(stringToRemove.ToLower) Then
-                Dim newVal = regVal.Replace(stringToRemove, "")
-                SetRegValue(regPath, regName, newVal, RegistryValueKind.String)
+                regVal = regVal.Replace(stringToRemove, "")
+                SetRegValue(regPath, regName, regVal, RegistryValueKind.String)
             End If
             stringToRemove = ";.ino"
             If regVal.ToLower.Contains(stringToRemove.ToLower) Then
