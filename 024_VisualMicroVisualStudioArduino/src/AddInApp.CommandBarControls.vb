@@ -290,6 +290,8 @@ Partial Public Class AddInApp
 
             ' Width defaults to Nothing, which is 0, and then the host's own width is kept.
             If width > 0 Then oControl.Width = width
+        Else
+            oControl = foundControl
         End If
         If Not ControlsCreated.ContainsKey(buttonName) Then ControlsCreated.Add(buttonName, oControl)
         Return oControl
@@ -331,6 +333,8 @@ Partial Public Class AddInApp
             oControl = foundControl
             oControl.Tag = buttonName
             oControl.TooltipText = bHint
+        Else
+            oControl = foundControl
         End If
         If Not ControlsCreated.ContainsKey(buttonName) Then ControlsCreated.Add(buttonName, oControl)
         Return oControl
@@ -363,7 +367,7 @@ Partial Public Class AddInApp
                 If bIcon > 0 Then
                     oPic = bIcon
                     bNamedIcon = True
-                    cmdStyle = (cmdStyle = vsCommandStyle.vsCommandStylePictAndText)
+                    cmdStyle = vsCommandStyle.vsCommandStylePictAndText
                 Else
                     'messes with icons/text when on a toolbar
                     cmdStyle = vsCommandStyle.vsCommandStyleText
