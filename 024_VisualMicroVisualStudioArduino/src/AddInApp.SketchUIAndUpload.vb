@@ -12,7 +12,7 @@ Partial Public Class AddInApp
 
     Private Function FindPropertyByName(ByVal oProperties As EnvDTE.Properties, ByVal sName As String) As EnvDTE.Property
         Try
-            Return oProperties.Item(sName).Value
+            Return oProperties.Item(sName)
         Catch ex As Exception
         End Try
         Return Nothing
@@ -397,6 +397,7 @@ Partial Public Class AddInApp
                         End If
                     End If
                 Catch ex As Exception
+                    MsgBox("Upload failed: " & ex.Message, MsgBoxStyle.Exclamation)
                 End Try
             Catch ex As Exception
             End Try
