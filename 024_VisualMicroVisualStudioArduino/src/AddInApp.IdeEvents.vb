@@ -595,12 +595,22 @@ Partial Public Class AddInApp
         If UIBusy_IgnoreAllEvents Then Exit Sub
         If VMConfigIsNotValid Then Exit Sub
 
-        Dim projectItem As ProjectItem = Project.ProjectItems.Item(OldName & ".ino")
-        If projectItem Is Nothing Then projectItem = Project.ProjectItems.Item(OldName & ".pde")
+        Dim projectItem As ProjectItem = Nothing
+        Try
+            projectItem = Project.ProjectItems.Item(OldName & ".ino")
+        Catch ex As System.Exception
+        End Try
+        If projectItem Is Nothing Then
+            Try
+                projectItem = Project.ProjectItems.Item(OldName & ".pde")
+            Catch ex As System.Exception
+            End Try
+        End If
         If projectItem IsNot Nothing Then
             If (MsgBox("This is a sketch project. Would you like to rename the project files, sketch files and folder?", MsgBoxStyle.OkCancel, VMICRO_AppShortTitle) = MsgBoxResult.Ok) Then
+                Dim newName As String = Project.Name
                 Project.Name = OldName
-                projectItem.Name = projectItem.Name.Replace(OldName, Project.Name)
+                projectItem.Name = projectItem.Name.Replace(OldName, newName)
                 MsgBox(projectItem.Name)
 
                 Exit Sub
