@@ -105,8 +105,9 @@ Partial Public Class AddInApp
                         End If
                     End If
                 ElseIf Not item.Name.StartsWith(".") Then
-                    For Each subItem As ProjectItem In item.ProjectItems
-                        If subItem.Kind = fileKind AndAlso subItem.FileCount > 0 Then
+                    For subIndex As Integer = item.ProjectItems.Count To 1 Step -1
+                        Dim subItem As ProjectItem = item.ProjectItems.Item(subIndex)
+                        If subItem.Kind.ToLower() = fileKind.ToLower() AndAlso subItem.FileCount > 0 Then
                             Dim subFile As New FileInfo(subItem.FileNames(VSArrayIndexStart))
                             If subFile.Extension.ToLower() = ".ino" Or subFile.Extension.ToLower() = ".pde" Or subFile.Extension.ToLower() = ".cpp" Or subFile.Extension.ToLower() = ".c" Or subFile.Extension.ToLower() = ".h" Or subFile.Extension.ToLower() = ".s" Then
                                 If Not subFile.Exists Then
@@ -355,7 +356,7 @@ Partial Public Class AddInApp
                     End If
                     Try
                         proj = AppObject.Solution.AddFromFile(projectFile.FullName, False)
-                        If proj.ProjectItems.Item(sketchFile.Name) Is Nothing Then
+                        If FindProjectItem(proj, sketchFile.FullName) Is Nothing Then
                             proj.ProjectItems.AddFromFile(sketchFile.FullName)
                         End If
                         EnsureSketchFilesInProject(proj)
