@@ -113,7 +113,8 @@ Partial Public Class AddInApp
             Dim srcDI As DirectoryInfo = New DirectoryInfo(projectFilename.Directory.FullName & "\.vmprogram")
             Dim destDI As DirectoryInfo = New DirectoryInfo(projectFilename.Directory.FullName & "\Visual Micro")
             ' The old ".vmprogram" folder is renamed to "Visual Micro" when that folder is
-            ' absent. Otherwise its contents are copied in, and copy errors are ignored.
+            ' absent. Otherwise its contents are copied in and it is then deleted; a copy error
+            ' is ignored and leaves it in place.
             If (srcDI.Exists) Then
                 If (Not destDI.Exists) Then
                     ' RenameDirectory takes only the new name, not a path, so destDI.Name is
@@ -122,6 +123,7 @@ Partial Public Class AddInApp
                 Else
                     Try
                         FileIO.FileSystem.CopyDirectory(srcDI.FullName, destDI.FullName)
+                        srcDI.Delete(True)
                     Catch ex As Exception
                     End Try
                 End If
@@ -316,7 +318,7 @@ Partial Public Class AddInApp
 
             Dim pdeProcessor As SketchCompilerArduino = New SketchCompilerArduino(sk)
 
-            sWriter.WriteLine(sk.pdePreProcessor.getPrototypesAsSource())
+            If Not sk.pdePreProcessor Is Nothing Then sWriter.WriteLine(sk.pdePreProcessor.getPrototypesAsSource())
 
             If Not SketchEditor.getBoardPreferences() Is Nothing Then
                 If SketchEditor.getBoardPreferences().get("build.nocore") <> "true" Then
