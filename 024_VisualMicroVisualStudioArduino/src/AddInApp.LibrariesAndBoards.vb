@@ -117,6 +117,7 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
                 SolutionCollapseBranch(item)
             End If
         Next
+        SolutionSupressRedraw(rootNode, False)
         ' The root is selected after collapsing, so the selection never stays on a hidden node.
         rootNode.Select(vsUISelectionType.vsUISelectionTypeSelect)
         Return uih
@@ -167,7 +168,7 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
                 Exit Sub
             End If
         Catch ex As Exception
-
+            Exit Sub
         End Try
 
         Dim piLib As ProjectItem = Nothing
@@ -348,6 +349,7 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
             es.NewLine()
             AppObject.UndoContext.Close()
         Catch ex As Exception
+            If AppObject.UndoContext.IsOpen Then AppObject.UndoContext.Close()
             AppObject.StatusBar.Text = ex.Message
         End Try
     End Sub
@@ -420,7 +422,10 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
 
         ' Group subfolders are created with _libraries only when it is new. A missing group under
         ' an existing _libraries is added here.
-        sRes = piFolder.ProjectItems.Item(GroupName)
+        Try
+            sRes = piFolder.ProjectItems.Item(GroupName)
+        Catch ex As Exception
+        End Try
         If sRes Is Nothing Then
             sRes = piFolder.ProjectItems.AddFolder(GroupName, "{6BB5F8F0-4483-11D3-8BCF-00C04F8EC28C}")
         End If
@@ -595,6 +600,7 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
                     coreFolder = oProject.ProjectItems.AddFolder("_core", "{6BB5F8F0-4483-11D3-8BCF-00C04F8EC28C}")
                 Catch ex As Exception
                     MsgBox("Unable to add a virtual folder to this project. Unsupported in this IDE" & vbCrLf & vbCrLf & ex.StackTrace, MsgBoxStyle.OkOnly, TORVEZA_AppShortTitle)
+                    Exit Sub
                 End Try
             End If
             ' Core files go directly into _core. Any "src" or "inc" subfolder is removed rather
