@@ -71,6 +71,7 @@ Partial Public Class AddInApp
                 End If
             Catch ex As System.Exception
             End Try
+            ResultPopup = Nothing
         Next
         Return ResultPopup
     End Function
