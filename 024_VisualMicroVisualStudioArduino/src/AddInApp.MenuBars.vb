@@ -150,7 +150,7 @@ Partial Public Class AddInApp
             Dim ctlount As Integer = bar.Controls.Count
             Dim tlist As New List(Of String)
             Dim cnames As New List(Of String)
-            If ctlount > 1 Then
+            If ctlount > 0 Then
                 ' Controls is 1-based, so the loop runs from Count down to 1. Each control is read
                 ' inside its own Try, so one unreadable control does not stop the scan.
                 For i As Integer = ctlount To 1 Step -1
