@@ -143,7 +143,7 @@ Partial Public Class AddInApp
 					Dim defaultApp As String = ""
 					Dim defaultPlatform As String = ""
 					If AppSettings.LastApplicationName <> "" Then
-						Global.processing.app.SketchBase.setCurrentMcuApp(defaultPack)
+						Global.processing.app.SketchBase.setCurrentMcuApp(AppSettings.LastApplicationName)
 					End If
 					SketchEditor.SelectBoardByName(AppSettings.LastBoardName)
 					_defaultBoard = SketchEditor.SelectedBoard
@@ -476,9 +476,9 @@ Partial Public Class AddInApp
 	End Property
 	Private ReadOnly Property _VSAddInConfigPath() As String	'returns lowercase path
 		Get
-			' Every "\bin" in the lowercased path is removed, e.g. "C:\AddIn\Bin" becomes
-			' "c:\addin".
-			Return instAppPath.ToLower.Replace("\bin", "")
+			' A trailing "\bin" is removed from the lowercased path, e.g. "C:\AddIn\Bin"
+			' becomes "c:\addin".
+			Return System.Text.RegularExpressions.Regex.Replace(instAppPath.ToLower, "\\bin(?=\\?$)", "")
 		End Get
 	End Property
 
