@@ -530,9 +530,8 @@ Public Class AddInToolsOptions
     End Get
     Set(ByVal value As Boolean)
       [Set]("Compile", "Use Temporary Folder", value)
-      ' The cached key uses section "Compile" while the direct write uses section "Compiler". The
-      ' two are separate entries in the store.
-      AddInShared.UserConfigSettings.Set("Compiler", "Use Temporary Folder", value)
+      ' Persisted immediately under the same "Compile" section that the getter reads.
+      AddInShared.UserConfigSettings.Set("Compile", "Use Temporary Folder", value)
     End Set
   End Property
 
@@ -545,9 +544,8 @@ Public Class AddInToolsOptions
     End Get
     Set(ByVal value As Boolean)
       [Set]("Compile", "Verbose Warnings", value)
-      ' Cached under "Compile" and written immediately under "Compiler", as with the temporary
-      ' folder setting.
-      AddInShared.UserConfigSettings.Set("Compiler", "Verbose Warnings", value)
+      ' Cached and written immediately under "Compile", as with the temporary folder setting.
+      AddInShared.UserConfigSettings.Set("Compile", "Verbose Warnings", value)
     End Set
   End Property
 
@@ -584,9 +582,8 @@ Public Class AddInToolsOptions
     End Get
     Set(ByVal value As Boolean)
       [Set]("Compile", "Show Build Folder", value)
-      ' Cached under "Compile" and written immediately under "Compiler", as with the temporary
-      ' folder setting.
-      AddInShared.UserConfigSettings.Set("Compiler", "Show Build Folder", value)
+      ' Cached and written immediately under "Compile", as with the temporary folder setting.
+      AddInShared.UserConfigSettings.Set("Compile", "Show Build Folder", value)
     End Set
   End Property
 
