@@ -469,7 +469,7 @@ Public Class DebugListener
         Try
             For Each ai As MicroDebugDataExtensionAssemblyInfo In MicroDebugDataExtensionsFinder.GetWhenDebugStartsExtensionList()
                 Try
-                    If ai.WatchAllBreakpoints = True Then
+                    If ai.WatchAllBreakpoints = True AndAlso ai.Enabled Then
                         Dim w As DebugToolWindowInfo = OpenOrGetVisualizationExtension(ai, True, True)
 
                         ' If OpenOrGetVisualizationExtension returned Nothing, this line throws
