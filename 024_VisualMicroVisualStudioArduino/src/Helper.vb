@@ -98,8 +98,8 @@ Partial Public Class Helper
     Sub OnBeginShutdown(ByRef custom As System.Array) Implements Extensibility.IDTExtensibility2.OnBeginShutdown
         ' Set before the shutdown work so QueryStatus stops answering while it runs. The 500 ms
         ' sleep gives pending UI work time to finish.
-        AddInApp.IsShuttingDown = True
         Try
+            AddInApp.IsShuttingDown = True
             AddInApp.OnBeginShutdown()
             AddInApp.UIYield()
             System.Threading.Thread.Sleep(500)
@@ -503,8 +503,9 @@ Partial Public Class Helper
                     Dim i As Integer = AddInApp.ExecCmd(commandName)
                     If i = -1 Then
                         handled = False
+                    Else
+                        handled = True
                     End If
-                    handled = True
                     Return
                 End If
             End If
