@@ -25,6 +25,10 @@ Public Class AddInIconUtils
     Private Shared Function SHGetFileInfo(ByVal pszPath As String, ByVal dwFileAttributes As Integer, ByRef psfi As SHFILEINFO, ByVal cbFileInfo As Integer, ByVal uFlags As Integer) As IntPtr
     End Function
 
+    <DllImport("user32.dll", SetLastError:=True)>
+    Private Shared Function DestroyIcon(ByVal hIcon As IntPtr) As Boolean
+    End Function
+
     <DllImport("oleaut32.dll", CharSet:=CharSet.Auto, SetLastError:=True)>
     Friend Shared Function OleLoadPictureFile(ByVal fileName As Object, <MarshalAs(UnmanagedType.IDispatch)> ByRef iPictureDisp As Object) As Integer
     End Function
@@ -81,12 +85,14 @@ Public Class AddInIconUtils
             For y As Integer = 0 To outputBitmap.Height - 1
                 Dim pixelColor As Color = cornerColor
                 If x < inputBitmap.Width AndAlso y < inputBitmap.Height Then pixelColor = inputBitmap.GetPixel(x, y)
+                ' The corner test uses the colour as read, alpha included.
+                Dim isCorner As Boolean = (pixelColor = cornerColor)
                 ' Alpha is forced to 255 because the output has no alpha channel, and the
                 ' comparisons below use this opaque colour.
                 pixelColor = Color.FromArgb(255, pixelColor)
-                If pixelColor <> cornerColor Then
+                If Not isCorner AndAlso pixelColor <> transparentColor Then
                     outputBitmap.SetPixel(x, y, pixelColor)
-                ElseIf transparentColor <> cornerColor AndAlso pixelColor = transparentColor Then
+                ElseIf Not isCorner Then
                     If pixelColor.R > 0 Then
                         pixelColor = Color.FromArgb(pixelColor.R - 1, pixelColor.G, pixelColor.B)
                     Else
@@ -101,6 +107,7 @@ Public Class AddInIconUtils
             Next
         Next
 
+        inputBitmap.Dispose()
         Return outputBitmap
     End Function
 
@@ -122,6 +129,7 @@ Public Class AddInIconUtils
             Next
         Next
 
+        inputBitmap.Dispose()
         Return outputBitmap
     End Function
 
@@ -132,10 +140,14 @@ Public Class AddInIconUtils
         Const SHGFI_LARGEICON As Integer = &H0 ' 32 x 32 pixel
         Const SHGFI_SMALLICON As Integer = &H1 ' 16 x 16 pixel
         Const SHGFI_USEFILEATTRIBUTES As Integer = &H10
-        ' SHGFI_USEFILEATTRIBUTES with attribute &H80 asks the shell for the icon by file
-        ' type, so the path need not exist.
-        SHGetFileInfo(path, &H80, fi, Marshal.SizeOf(fi), SHGFI_ICON Or SHGFI_USEFILEATTRIBUTES Or SHGFI_SMALLICON)
-        Return Icon.FromHandle(fi.hIcon)
+        ' When the path does not exist, SHGFI_USEFILEATTRIBUTES with attribute &H80 asks the
+        ' shell for the icon by file type, so the path need not exist.
+        Dim flags As Integer = SHGFI_ICON Or SHGFI_SMALLICON
+        If Not System.IO.File.Exists(path) Then flags = flags Or SHGFI_USEFILEATTRIBUTES
+        SHGetFileInfo(path, &H80, fi, Marshal.SizeOf(fi), flags)
+        Dim result As Icon = CType(Icon.FromHandle(fi.hIcon).Clone(), Icon)
+        DestroyIcon(fi.hIcon)
+        Return result
     End Function
 
     ''' <summary>
@@ -148,6 +160,8 @@ Public Class AddInIconUtils
         Dim picture_ As Object = CreatePictureDisp(output)
         Dim controlVS As Microsoft.VisualStudio.CommandBars._CommandBarButton = CType(button, Microsoft.VisualStudio.CommandBars._CommandBarButton)
         controlVS.Picture = CType(picture_, stdole.StdPicture)
+        mask.Dispose()
+        output.Dispose()
     End Sub
 
     Protected Shared Function GetImageFromAnyFormat(ByVal path As String) As System.Drawing.Image
