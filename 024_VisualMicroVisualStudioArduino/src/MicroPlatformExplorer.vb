@@ -32,8 +32,14 @@ Partial Public Class MicroPlatformExplorer
         If PlatformObjects IsNot Nothing Then PlatformObjects.Clear()
         PlatformObjects = New List(Of MicroPlatformExplorerPlatform)
         listBoxPlatforms.Items.Clear()
+        listBoxApplications.Items.Clear()
 
         UIPlatformContainer.Padding = New Padding(5)
+        ' The old platform views are disposed; disposing a control also removes it from the
+        ' container, so the loop runs backwards.
+        For i As Integer = UIPlatformContainer.Controls.Count - 1 To 0 Step -1
+            UIPlatformContainer.Controls(i).Dispose()
+        Next
         UIPlatformContainer.Controls.Clear()
         currentPlatform = Nothing
         Dim currentApp As Integer = 0
