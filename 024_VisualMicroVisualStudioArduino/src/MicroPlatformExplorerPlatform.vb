@@ -379,20 +379,22 @@ Public Class MicroPlatformExplorerPlatform
         Me.listBoxHelp.Nodes.Clear()
         Me.listBoxHelp.ForeColor = Drawing.Color.Gray
 
-        ' Unlike the two folders below, this one has no Exists check; if it is missing, GetFiles
-        ' throws, the catch in doTabSelected swallows it, and only the root node remains.
+        ' Like the two folders below, this one is listed only if it exists; the root node is
+        ' always added.
         Dim refDir As New DirectoryInfo(mcuApplication.IdePath & "\reference")
 
         Dim rootNodeh As New TreeNode("Reference")
         listBoxHelp.Nodes.Add(rootNodeh)
 
 
-        For Each refFile In refDir.GetFiles("*.html")
-            Dim refNode As New TreeNode(refFile.Name)
-            refNode.ForeColor = Drawing.Color.Blue
-            refNode.Tag = refFile.FullName
-            rootNodeh.Nodes.Add(refNode)
-        Next
+        If refDir.Exists Then
+            For Each refFile In refDir.GetFiles("*.html")
+                Dim refNode As New TreeNode(refFile.Name)
+                refNode.ForeColor = Drawing.Color.Blue
+                refNode.Tag = refFile.FullName
+                rootNodeh.Nodes.Add(refNode)
+            Next
+        End If
 
         ' Optional docs under the hardware path; a root node appears only if the folder exists.
         refDir = New DirectoryInfo(processing.app.SketchBase.getHardwarePath & "\tools\avr\doc\avr-libc\avr-libc-user-manual")
@@ -462,13 +464,14 @@ Public Class MicroPlatformExplorerPlatform
                 path = path.Replace("EXAMPLE_SOURCE_", "")
                 Try
                     ' SilentFileOpen stays set only for the open call and is reset in Finally even
-                    ' if the open fails. Open errors are swallowed.
+                    ' if the open fails. Open errors are shown in a message box.
                     appObject.SilentFileOpen = True
                     ' The path is quoted so that spaces survive command argument parsing.
                     appObject.AppObject.ExecuteCommand("File.OpenFile", """" + path + """")
                     ' Brings the tool window back to the front after the editor opens the file.
                     parentExplorer.ParentWindow.Activate()
                 Catch ex As Exception
+                    MsgBox("Unable to open " & path & vbCrLf & ex.Message, MsgBoxStyle.Information, "Sketch Tools")
                 Finally
                     appObject.SilentFileOpen = False
                 End Try
@@ -498,14 +501,14 @@ Public Class MicroPlatformExplorerPlatform
 
                     Dim shFolder As New DirectoryInfo(processing.app.SketchBase.Preferences.getSketchbookFolder.FullName & "\My Examples\" & folder.Name)
                     ' The copy goes to sketchbook\My Examples\<example name>. If that folder
-                    ' exists and the user says Yes, the master file is looked up in the example's
-                    ' source folder, not in the existing copy. Answering No does nothing.
+                    ' exists and the user says Yes, the master file is looked up in the existing
+                    ' copy. Answering No does nothing.
                     If shFolder.Exists Then
                         If VDialog.Show("A sketch or folder with this name already exists. Would you like to try to open it?", "Sketch Tools", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes Then
                             ' <name>.ino is tried first, then <name>.pde; the file name must match
                             ' the folder name.
-                            Dim file As New FileInfo(folder.FullName & "\" & folder.Name & ".ino")
-                            If Not file.Exists Then file = New FileInfo(folder.FullName & "\" & folder.Name & ".pde")
+                            Dim file As New FileInfo(shFolder.FullName & "\" & folder.Name & ".ino")
+                            If Not file.Exists Then file = New FileInfo(shFolder.FullName & "\" & folder.Name & ".pde")
                             If Not file.Exists Then
                                 MsgBox("Unable to open this example because a master sketch file can not be found" & vbCrLf & _
                                        "Tip: The sketch folder name and a sketch source file must match", _
@@ -551,6 +554,7 @@ Public Class MicroPlatformExplorerPlatform
                                 appObject.SilentFileOpen = True
                                 appObject.OpenOrCreateSketch(sketchPath)
                             Catch ex As Exception
+                                MsgBox("Unable to open sketch " & sketchPath & vbCrLf & ex.Message, MsgBoxStyle.Information, "Sketch Tools")
                             Finally
                                 appObject.SilentFileOpen = False
                             End Try
