@@ -91,7 +91,7 @@ Partial Public Class AddInApp
             If oProject Is Nothing Then Exit Sub
             If Not AddInApp.IsSketchProject(oProject) Then Exit Sub
 
-            If AddInApp.IsShowingAllFiles(oProject) Then piLibFolder = GetLibSolutionProjectItem(Me.ActiveProject)
+            If AddInApp.IsShowingAllFiles(oProject) Then piLibFolder = GetLibSolutionProjectItem(oProject)
             _AddLibraryToActiveSketchByName(piLibFolder, sName, addIncludeToSource)
         Catch ex As System.Exception
             MsgBox("Error attempting to #include library in the active sketch project " & vbCrLf & ex.Message)
@@ -131,6 +131,7 @@ Partial Public Class AddInApp
         ' UIHierarchy collections are 1-based, and item 1 is the solution root node.
         Dim UIHSolutionRootNode As UIHierarchyItem = uiHierarchy.UIHierarchyItems.Item(1)
         SolutionSupressRedraw(UIHSolutionRootNode, True)
+        Try
         ' With no item given, every expanded top-level node is collapsed. Otherwise nodes are
         ' matched by name alone, down to five levels. At levels one to four the first match ends
         ' the search, while at level five every match is collapsed.
@@ -155,6 +156,9 @@ Partial Public Class AddInApp
         Next
 
         UIHSolutionRootNode.Select(EnvDTE.vsUISelectionType.vsUISelectionTypeSelect)
+        Finally
+            SolutionSupressRedraw(UIHSolutionRootNode, False)
+        End Try
     End Sub
 
     Private Sub SolutionSupressRedraw(ByVal UIHSolutionRootNode As EnvDTE.UIHierarchyItem, ByVal offon As Boolean)
@@ -176,11 +180,12 @@ Partial Public Class AddInApp
                 Dim pi As EnvDTE.ProjectItem = lItem.ProjectItems.AddFolder(subDir.Name, Constants.vsProjectItemKindPhysicalFolder)
                 Dim fi As FileInfo
                 For Each fi In subDir.GetFiles()
-                    If Not fi.Name.StartsWith(".") And _
+                    If link And Not fi.Name.StartsWith(".") And _
                         (fi.Extension.ToLower = ".hh" Or fi.Extension.ToLower = ".c" Or fi.Extension.ToLower = ".cpp" Or fi.Extension.ToLower = ".h" Or fi.Extension.ToLower = ".s" Or fi.Extension.ToLower = ".htm" Or fi.Extension.ToLower = ".html" Or fi.Extension.ToLower = ".txt" Or fi.Extension.ToLower = ".xml") Then
                         pi.ProjectItems.AddFromFile(fi.FullName)
                     End If
                 Next
+                addLibRecurringFolderToSolution(pi, subDir, link)
             Catch ex As Exception
             End Try
         Next
@@ -219,7 +224,10 @@ Partial Public Class AddInApp
             ' contents are rebuilt. Any other kind of item with that name ends the add before any
             ' include is written.
             If Not piLibFolder Is Nothing Then
-                pi = piLibFolder.ProjectItems.Item(skl.getName)
+                Try
+                    pi = piLibFolder.ProjectItems.Item(skl.getName)
+                Catch ex As Exception
+                End Try
                 Dim wasremoved As Boolean = False
                 If Not pi Is Nothing Then
                     If pi.Kind = Constants.vsProjectItemKindPhysicalFolder Then
@@ -342,6 +350,7 @@ Partial Public Class AddInApp
             End If
 
         Catch ex As Exception
+            MsgBox("Error attempting to add library " & sName & vbCrLf & ex.Message)
         End Try
     End Sub
 
@@ -398,11 +407,11 @@ Partial Public Class AddInApp
 
                 Dim code As String = ep.GetText(td.EndPoint)
                 ' The existing-include check removes every space first, so "# include <Servo.h>"
-                ' still matches "#include<Servo.h>". The match must follow a line break, and the
+                ' still matches "#include<Servo.h>". The match must start the text or follow a line break, and the
                 ' CR, LF and CRLF forms cover whichever line ending the file uses.
                 If code.Replace(" ", "").IndexOf(vbCrLf & "#include" & k) > -1 Then Exit Sub
                 If code.Replace(" ", "").IndexOf(vbCr & "#include" & k) > -1 Then Exit Sub
-                If code.Replace(" ", "").IndexOf(vbLf & "#include" & k) > -1 Then Exit Sub
+                If (vbLf & code.Replace(" ", "")).IndexOf(vbLf & "#include" & k) > -1 Then Exit Sub
 
                 ' When a code model is available, the include goes just before the first code
                 ' element rather than at the very top of the document. This path returns without
@@ -433,6 +442,7 @@ Partial Public Class AddInApp
                 AppObject.UndoContext.Close()
 
             Catch ex As Exception
+                If AppObject.UndoContext.IsOpen Then AppObject.UndoContext.Close()
                 AppObject.StatusBar.Text = ex.Message
             End Try
         End If
@@ -500,7 +510,10 @@ Partial Public Class AddInApp
 
         If piLib Is Nothing Then Return Nothing
 
-        piSubFolder = piLib.ProjectItems.Item(GroupName)
+        Try
+            piSubFolder = piLib.ProjectItems.Item(GroupName)
+        Catch ex As Exception
+        End Try
         If piSubFolder Is Nothing Then
             piSubFolder = piLib.ProjectItems.AddFolder(GroupName, Constants.vsProjectItemKindPhysicalFolder) 'return new folder
         End If
