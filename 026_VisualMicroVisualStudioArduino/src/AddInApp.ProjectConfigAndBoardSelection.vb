@@ -314,7 +314,11 @@ Partial Public Class AddInApp
 				End If
 
 				' An existing project folder of the same name is reused rather than added again.
-				Dim f As EnvDTE.ProjectItem = pi.ProjectItems.Item(di.Name)
+				Dim f As EnvDTE.ProjectItem = Nothing
+				Try
+					f = pi.ProjectItems.Item(di.Name)
+				Catch exi As Exception
+				End Try
 				If f Is Nothing Then f = pi.ProjectItems.AddFolder(di.Name, Constants.vsProjectItemKindPhysicalFolder)
 
 				For Each fi As System.IO.FileInfo In di.GetFiles("*.*")
@@ -368,6 +372,7 @@ Partial Public Class AddInApp
 					arduinoProject = oProject.ProjectItems.AddFolder("_core", Constants.vsProjectItemKindPhysicalFolder)
 				Catch E As Exception
 					MsgBox("Unable to add a virtual folder to this project. Unsupported in this IDE" & vbCrLf & vbCrLf & E.StackTrace, , TORVEZA_AppShortTitle)
+					Return
 				End Try
 			End If
 			arduinoProjectItem = arduinoProject
