@@ -98,7 +98,7 @@ Partial Public Class AddInApp
                         End Try
                     Next
                 Catch ex As Exception
-
+                    TraceWrite("Error", "Lib-core-error" & vbCrLf & ex.ToString, False)
                 End Try
             End If
 
@@ -305,6 +305,7 @@ Partial Public Class AddInApp
 
             solutionMenuAdd = GetCommandBarPopup(fileMenuCmd, "Add")
             If solutionMenuAdd Is Nothing Then
+                solutionMenuAdd = fileMenuCmd
                 toBtn = AddCommandBarButton(solutionMenuAdd, "SolutionAddExistingArduinoSketch", "Add Existing Arduino Project", "Add an existing Visual Micro sketch project to the current solution", 0, My.Resources.ProjectOpen, CONTEXTS_SOLUTIONOPEN, 0)
             Else
                 toBtn = AddCommandBarButton(solutionMenuAdd, "SolutionAddExistingArduinoSketch", "Arduino Project", "Add an existing Visual Micro sketch project to the current solution", 0, My.Resources.ProjectOpen, CONTEXTS_SOLUTIONOPEN, 0)
@@ -320,8 +321,7 @@ Partial Public Class AddInApp
         If varControl.InvokeRequired Then
             Return varControl.Invoke(Function() readCheckboxState(varControl))
         End If
-        Dim t As CheckState = varControl.Checked   'Looks like CheckState=-1=checked  CheckState=0=uncked
-        Return t
+        Return If(varControl.Checked, CheckState.Checked, CheckState.Unchecked)
     End Function
     Public Shared Function readControlText(varControl As Control) As String
         ' Same thread hand-off as readCheckboxState.
