@@ -384,9 +384,6 @@ Partial Public Class AddInApp
                     End If
                 End If
             Else
-                If cmdStyle = 0 Then
-                    cmdStyle = vsCommandStyle.vsCommandStyleText
-                End If
                 ' bIcon is then passed as the picture with MSOButton True, so it is read as a
                 ' built-in icon ID; 0 counts, only a negative value means no icon.
                 If bIcon > -1 Then
@@ -395,6 +392,9 @@ Partial Public Class AddInApp
                     If cmdStyle = 0 Then
                         cmdStyle = vsCommandStyle.vsCommandStylePictAndText
                     End If
+                End If
+                If cmdStyle = 0 Then
+                    cmdStyle = vsCommandStyle.vsCommandStyleText
                 End If
             End If
             'DECLARE 
@@ -459,6 +459,7 @@ Partial Public Class AddInApp
             ' the table.
             ControlsCreated.Remove(ctlName)
             ctl.Delete()
+            Return True
         Catch ex As Exception
         End Try
         Return False
@@ -531,8 +532,8 @@ Partial Public Class AddInApp
             cbc = CType(cmdB.AddControl(oBar, Position), CommandBarComboBox)
             cbc.Tag = buttonName
             cbc.TooltipText = bHint
-            cbcb = cbc
         End If
+        cbcb = cbc
         If Not ControlsCreated.ContainsKey(buttonName) Then ControlsCreated.Add(buttonName, cbcb)
 
         Return cbcb
