@@ -53,11 +53,11 @@ Partial Public Class AddInApp : Implements IdeMessageConsumer, Windows.Forms.IWi
     End Function
 
     ''' <summary>
-    ''' Returns Nothing when the property is missing or its value is not a Property.
+    ''' Returns Nothing when the property is missing.
     ''' </summary>
     Private Function FindPropertyByName(ByVal oProperties As EnvDTE.Properties, ByVal sName As String) As EnvDTE.Property
         Try
-            Return CType(oProperties.Item(sName).Value, EnvDTE.Property)
+            Return oProperties.Item(sName)
         Catch e As Exception
         End Try
         Return Nothing
@@ -464,9 +464,10 @@ Partial Public Class AddInApp : Implements IdeMessageConsumer, Windows.Forms.IWi
                             End If
                         End If
                     End If
-                    ' Upload exceptions are swallowed, so a failed upload ends here silently.
+                    ' Upload exceptions are reported to the user below.
                     Return
                 Catch ex As Exception
+                    MsgBox("Upload failed: " & ex.Message, MsgBoxStyle.Exclamation)
                 End Try
 
             Catch ex As System.Exception
