@@ -475,9 +475,16 @@ Partial Public Class AddInApp
     Private Sub _AppEvents_ProjectRenamed(ByVal [project] As [Project], ByVal oldName As String)
         If UIBusy_IgnoreAllEvents = True Then Return
         If VMConfigIsNotValid Then Return
-        Dim oldProject As ProjectItem = [project].ProjectItems.Item(oldName & ".ino")
+        Dim oldProject As ProjectItem = Nothing
+        Try
+            oldProject = [project].ProjectItems.Item(oldName & ".ino")
+        Catch ex As Exception
+        End Try
         If (oldProject Is Nothing) Then
-            oldProject = [project].ProjectItems.Item(oldName & ".pde")
+            Try
+                oldProject = [project].ProjectItems.Item(oldName & ".pde")
+            Catch ex As Exception
+            End Try
         End If
 
         ' Only a project holding a sketch file named after its old name asks to rename the
@@ -486,8 +493,9 @@ Partial Public Class AddInApp
             Dim result = MsgBox("This is a sketch project. Would you like to rename the project files, sketch files and folder?", _
                         MsgBoxStyle.OkCancel, VMICRO_AppShortTitle)
             If result = MsgBoxResult.Ok Then
+                Dim newName As String = [project].Name
                 [project].Name = oldName
-                oldProject.Name = oldProject.Name.Replace(oldName, [project].Name)
+                oldProject.Name = oldProject.Name.Replace(oldName, newName)
                 MsgBox(oldProject.Name)
                 Return
             End If
