@@ -158,6 +158,7 @@ Partial Public Class AddInApp
             Exit Sub
         End Try
 
+        Dim bPortChanged As Boolean = _SerialViewerUserControl.PortName <> sPortName
         Try
             ' Reused windows are renamed to the new port. Caption errors are ignored so the
             ' connect step still runs.
@@ -178,7 +179,7 @@ Partial Public Class AddInApp
 
         ' If a connection is open, it is turned off first so the reconnect starts from a closed
         ' port.
-        If _SerialViewerUserControl.PortName <> sPortName Or _SerialViewerUserControl.BtnConnectDisconnect.Checked = False Then
+        If bPortChanged Or _SerialViewerUserControl.BtnConnectDisconnect.Checked = False Then
             Try
                 If _SerialViewerUserControl.BtnConnectDisconnect.Checked Then
                     _SerialViewerUserControl.SetCheckboxState(_SerialViewerUserControl.BtnConnectDisconnect, False)
