@@ -180,7 +180,7 @@ Partial Public Class AddInApp
                         Continue For
                     End If
                     For Each oI As ProjectItem In pi.ProjectItems
-                        If oI.Kind = phyFileKind Then
+                        If oI.Kind.ToLower = phyFileKind.ToLower Then
                             If oI.FileCount <= 0 Then Continue For
                             Dim oFullFile = New FileInfo(oI.FileNames(VSArrayIndexStart))
                             If (oFullFile.Extension.ToLower = ".ino" Or oFullFile.Extension.ToLower = ".pde" Or
@@ -258,9 +258,13 @@ Partial Public Class AddInApp
     End Function
 
     Public Function HasLocalSketchLibraries(oProject As Project) As Boolean
-        Dim pLibs = oProject.ProjectItems.Item("sketch-libraries")
-        If pLibs Is Nothing Then Return False
-        Return True
+        Try
+            Dim pLibs = oProject.ProjectItems.Item("sketch-libraries")
+            If pLibs Is Nothing Then Return False
+            Return True
+        Catch ex As Exception
+        End Try
+        Return False
     End Function
 
     Public Function GetLocalSketchLibraryPaths(oProject As Project) As SortedList
@@ -273,7 +277,7 @@ Partial Public Class AddInApp
         For Each pLibrary As ProjectItem In pLibs.ProjectItems
             srcFolder = pLibs.Name
             ' Keys are library folder names. SortedList.Add throws if two libraries share a name.
-            sorted.Add(pLibrary.Name, pLibrary.Properties.Item("FullName").Value(0))
+            sorted.Add(pLibrary.Name, pLibrary.Properties.Item("FullName").Value)
         Next
         Return sorted
     End Function
@@ -340,10 +344,26 @@ Partial Public Class AddInApp
             ' This is the Solution Explorer window kind.
             Dim w As Window2 = CType(AppObject.Windows.Item("{3AE79031-E1BC-11D0-8F78-00A0C9110057}"), Window2)
             Dim uiHS As EnvDTE.UIHierarchy = CType(w.Object, UIHierarchy)
-            Return uiHS.GetItem(pi.FileNames(0))
+            Return uiHS.GetItem(GetSolutionExplorerPath(pi))
         Catch ex As Exception
         End Try
         Return Nothing
+    End Function
+
+    Private Function GetSolutionExplorerPath(pi As ProjectItem) As String
+        Dim sPath As String = pi.Name
+        Dim parent As Object = pi.Collection.Parent
+        While TypeOf parent Is ProjectItem
+            sPath = CType(parent, ProjectItem).Name & "\" & sPath
+            parent = CType(parent, ProjectItem).Collection.Parent
+        End While
+        Dim p As Project = pi.ContainingProject
+        sPath = p.Name & "\" & sPath
+        While p.ParentProjectItem IsNot Nothing
+            p = p.ParentProjectItem.ContainingProject
+            sPath = p.Name & "\" & sPath
+        End While
+        Return AppObject.Solution.Properties.Item("Name").Value & "\" & sPath
     End Function
 
     Friend Function GetSelectedSolutionExplorerItem() As UIHierarchyItem
@@ -389,6 +409,7 @@ Partial Public Class AddInApp
         ' Redraw is suppressed on the solution's root item. Every exit after this point must
         ' re-enable it, as at the build-failure exit and the end.
         SolutionSupressRedraw(uiHS.UIHierarchyItems.Item(1), True)
+        Try
 
 
         ' this shows all the core files as per build system so that we can their definitions
@@ -419,7 +440,9 @@ Partial Public Class AddInApp
                 addlibToSolution(oLibs, pLib.getFolder().FullName, False, True, Nothing, pLib)
             End Try
         Next entry
-        SolutionSupressRedraw(uiHS.UIHierarchyItems.Item(1), False)
+        Finally
+            SolutionSupressRedraw(uiHS.UIHierarchyItems.Item(1), False)
+        End Try
     End Sub
 
     Private Function LaunchNewProjectWiz(sName As String, sPath As String) As Integer
@@ -452,6 +475,16 @@ Partial Public Class AddInApp
         End Try
     End Function
 
+    Private Function FindOpenProjectByFile(sFile As String) As Project
+        For Each p As Project In AppObject.Solution.Projects
+            Try
+                If String.Equals(p.FullName, sFile, StringComparison.OrdinalIgnoreCase) Then Return p
+            Catch ex As Exception
+            End Try
+        Next
+        Return Nothing
+    End Function
+
     Friend Function CreateNewSketchProject(sketchName As String, sketch As FileInfo) As Boolean
         Dim proj As Project
         Dim projName = sketchName
@@ -481,11 +514,15 @@ Partial Public Class AddInApp
             If LaunchNewProjectWiz(sketchName, projFile.Directory.FullName) <> -1 Then
                 Return False
             End If
+        Else
+            ' An existing project file is taken from the solution, or added to it when not loaded.
+            proj = FindOpenProjectByFile(projFile.FullName)
+            If proj Is Nothing Then proj = AppObject.Solution.AddFromFile(projFile.FullName)
         End If
 
-        ' This takes the last project in the 1-based Solution.Projects as the new sketch project.
-        ' That holds whether the wizard just ran or the project file already existed.
-        proj = AppObject.Solution.Projects.Item(AppObject.Solution.Projects.Count)
+        ' When the wizard just ran, this takes the last project in the 1-based Solution.Projects
+        ' as the new sketch project.
+        If proj Is Nothing Then proj = AppObject.Solution.Projects.Item(AppObject.Solution.Projects.Count)
         Dim oItem As ProjectItem = Nothing
         Try
             ' Project events are muted only while the sketch file is added. Finally turns them
