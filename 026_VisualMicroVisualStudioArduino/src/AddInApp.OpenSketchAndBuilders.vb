@@ -51,7 +51,11 @@ Partial Public Class AddInApp
                         ' that solution.
                         oProject = AppObject.Solution.AddFromFile(fiSK.FullName, False)
 
-                        Dim oItem = oProject.ProjectItems.Item(fi.Name)
+                        Dim oItem As EnvDTE.ProjectItem = Nothing
+                        Try
+                            oItem = oProject.ProjectItems.Item(fi.Name)
+                        Catch ex As Exception
+                        End Try
                         If oItem Is Nothing Then
                             Dim oProjectItem = oProject.ProjectItems.AddFromFile(fi.FullName)
                             Try
