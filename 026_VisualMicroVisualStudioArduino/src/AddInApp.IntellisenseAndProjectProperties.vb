@@ -105,13 +105,15 @@ Partial Public Class AddInApp
             Dim oldVAFolder As New DirectoryInfo(String.Concat(tf.Directory.FullName, "\.vmprogram"))
             Dim newVaFolder As New DirectoryInfo(String.Concat(tf.Directory.FullName, "\Visual Micro"))
             ' The legacy ".vmprogram" folder is renamed when "Visual Micro" does not exist yet.
-            ' Otherwise its contents are copied in, and copy errors are ignored.
+            ' Otherwise its contents are copied in and it is then deleted; a copy error is
+            ' ignored and leaves it in place.
             If oldVAFolder.Exists Then
                 If Not newVaFolder.Exists Then
                     FileIO.FileSystem.RenameDirectory(oldVAFolder.FullName, newVaFolder.Name)
                 Else
                     Try
                             FileIO.FileSystem.CopyDirectory(oldVAFolder.FullName, newVaFolder.FullName)
+                            oldVAFolder.Delete(True)
                     Catch ex As Exception
                         'no problem
                     End Try
@@ -453,7 +455,9 @@ Partial Public Class AddInApp
     ''' Overload for a plain list of files.
     ''' </summary>
     Private Sub AppendIntellisenseFileIncludeSource(sWriter As StringWriter, fl As List(Of FileInfo))
-        AppendIntellisenseFileIncludeSource(sWriter, fl)
+        For Each f As FileInfo In fl
+            sWriter.WriteLine("#include <" & f.Name & ">")
+        Next
     End Sub
 
     Private Sub AppendIntellisenseFileIncludeSource(sWriter As StringWriter, sk As SketchBuilder)
