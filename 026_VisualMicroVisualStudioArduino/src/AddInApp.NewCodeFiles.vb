@@ -166,6 +166,8 @@ Partial Public Class AddInApp
             End If
             sClassName = sObjectInstance + "Class"
         End If
+        sObjectInstance = sObjectInstance.Replace(" ", "_")
+        sClassName = sClassName.Replace(" ", "_")
 
         For Each sExt As String In aExts
             ' Files that already exist are skipped: not overwritten, not added to the project, and
@@ -209,10 +211,10 @@ Partial Public Class AddInApp
                 If sExt.ToLower.IndexOf(".h") > -1 Then
                     swObject.WriteLine("// " + sName + ".h")
                     swObject.WriteLine("")
-                    ' Guard name comes from the upper-cased file name, e.g. "motor" gives
-                    ' _MOTOR_h.
-                    swObject.WriteLine("#ifndef _" + sName.ToUpper() + "_h")
-                    swObject.WriteLine("#define _" + sName.ToUpper() + "_h")
+                    ' Guard name comes from the upper-cased file name with spaces as "_", e.g.
+                    ' "motor" gives _MOTOR_h.
+                    swObject.WriteLine("#ifndef _" + sName.Replace(" ", "_").ToUpper() + "_h")
+                    swObject.WriteLine("#define _" + sName.Replace(" ", "_").ToUpper() + "_h")
                     swObject.WriteLine("")
                     swObject.WriteLine("#if defined(ARDUINO) && ARDUINO >= 100")
                     ' Any failure reading the board setting, or an empty value, keeps the default
@@ -254,9 +256,16 @@ Partial Public Class AddInApp
                             Me.ProjectIntelliRefreshRequired = True
                         ElseIf sExt.ToLower.IndexOf(".h") <> -1 Then
                             ' Sketch item is looked up by full path first, then by file name.
-                            Dim pitem As ProjectItem = myProject.ProjectItems.Item(sSketchFullName)
+                            Dim pitem As ProjectItem = Nothing
+                            Try
+                                pitem = myProject.ProjectItems.Item(sSketchFullName)
+                            Catch
+                            End Try
                             If pitem Is Nothing Then
-                                pitem = myProject.ProjectItems.Item(IO.Path.GetFileName(sSketchFullName))
+                                Try
+                                    pitem = myProject.ProjectItems.Item(IO.Path.GetFileName(sSketchFullName))
+                                Catch
+                                End Try
                             End If
                             If Not pitem Is Nothing Then
                                 If Not pitem.IsOpen(EnvDTE.Constants.vsViewKindAny) Then
@@ -291,14 +300,14 @@ Partial Public Class AddInApp
                     End If
 
                 Catch ex As Exception
-
+                    MsgBox(String.Concat("Unable to add new document ", fiTest.FullName, ": ", ex.Message))
                 End Try
 
             End If
 
         Next
 
-
+        Return True
     End Function
 
 
