@@ -54,6 +54,7 @@ Partial Public Class AddInApp
                     Try
                         If SketchBase.CurrentMCUApplication Is Nothing Then
                             MsgBox("This feature requires an ide application to be selected", MsgBoxStyle.OkOnly, TORVEZA_AppShortTitle)
+                            Exit Function
                         End If
                     Catch ex As Exception
                     End Try
@@ -351,8 +352,11 @@ Partial Public Class AddInApp
                     ' already on is left unchanged.
                     Dim defaultProgrammerUpload = AppSettings.ProgrammerUploadUsing
                     If Not defaultProgrammerUpload Then AppSettings.ProgrammerUploadUsing = True
-                    SketchEditor.BurnBootLoader(SelectedProgrammerName, AppSettings.CompilerVerbose)
-                    If Not defaultProgrammerUpload Then AppSettings.ProgrammerUploadUsing = False
+                    Try
+                        SketchEditor.BurnBootLoader(SelectedProgrammerName, AppSettings.CompilerVerbose)
+                    Finally
+                        If Not defaultProgrammerUpload Then AppSettings.ProgrammerUploadUsing = False
+                    End Try
 
                 Case "SketchCompileUpload", "SelectedProjectUpload"
                     Dim currentProj As EnvDTE.Project = StartupOrActiveProject
