@@ -108,7 +108,8 @@ Partial Public Class AddInApp
                 End If
                 Return
             Catch ex As Exception
-                ' Upload failures end the method silently.
+                ' Upload failures are reported to the user and end the method.
+                MsgBox("Upload failed: " & ex.Message, MsgBoxStyle.OkOnly, TORVEZA_AppShortTitle)
                 Return
             End Try
         Catch ex As Exception
