@@ -312,7 +312,7 @@ Partial Public Class AddInApp
                     Dim LastSelectedOption As String = ""
 
                     If AppSettings.LastApplicationName <> "" Then
-                        SketchBase.setCurrentMcuApp(LastTemplateName)
+                        SketchBase.setCurrentMcuApp(AppSettings.LastApplicationName)
                     End If
 
                     SketchEditor.SelectBoardByName(AppSettings.LastBoardName)
@@ -765,12 +765,12 @@ Partial Public Class AddInApp
     End Property
 
     ''' <summary>
-    ''' Lowercases the whole path and removes every "\bin", not just a trailing one. For example,
+    ''' Lowercases the whole path and removes a trailing "\bin". For example,
     ''' "C:\App\Bin" becomes "c:\app".
     ''' </summary>
     Private ReadOnly Property _VSAddInConfigPath() As String
         Get
-            Return instAppPath.ToLower().Replace("\bin", "")
+            Return System.Text.RegularExpressions.Regex.Replace(instAppPath.ToLower(), "\\bin(?=\\?$)", "")
         End Get
     End Property
 
