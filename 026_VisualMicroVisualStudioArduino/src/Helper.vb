@@ -87,13 +87,14 @@ Partial Public Class Helper
       Try
          AddinKickOff()
       Catch ex As Exception
-
+         If AddInApp IsNot Nothing Then AddInApp.TraceWrite("Error", "KickOff - Failed " & ex.ToString, False)
       End Try
    End Sub
 
    Public Sub OnBeginShutdown(ByRef custom As System.Array) Implements Extensibility.IDTExtensibility2.OnBeginShutdown
       ' This is set before the Try, so QueryStatus stops answering even if the shutdown work
       ' throws.
+      If AddInApp Is Nothing Then Return
       AddInApp.IsShuttingDown = True
       Try
          AddInApp.OnBeginShutdown()
@@ -321,7 +322,7 @@ Partial Public Class Helper
                         Dim ValueList As Dictionary(Of String, String) = Nothing
                         Dim dbg As Object = command.Replace("BoardOption_", "")
                         Dim _board As Board = AddInApp.SketchEditor.SelectedBoard
-                        If _board.TargetPlatform IsNot Nothing And _board.TargetPlatform.CustomMenus IsNot Nothing Then
+                        If _board.TargetPlatform IsNot Nothing AndAlso _board.TargetPlatform.CustomMenus IsNot Nothing Then
                            ValueList = _board.TargetPlatform.CustomMenus.getValues()
                            Dim xm As String = AddInApp.RevertMacroFriendlyBoardName(dbg)
                            If Not ValueList.ContainsKey(xm) Then
@@ -350,7 +351,7 @@ Partial Public Class Helper
                               End If
                               If nextguid <> "" Then
                                  If Not command.ToLower.EndsWith(nextguid) Then
-                                    status = status + vsCommandStatus.vsCommandStatusInvisible
+                                    status = status Or vsCommandStatus.vsCommandStatusInvisible
                                  End If
                               End If
                            End If
@@ -710,7 +711,7 @@ Partial Public Class Helper
                      ' load the selected port
                      If Not varIn Is Nothing Then
                         Dim portName As String = CType(varIn, String)
-                        If SketchBase.discoveryManagerAvailable Then
+                        If SketchBase.discoveryManagerAvailable And AddInApp.AppSettings.AllowNetworkDiscovery Then
                            ' lastBoardPortLabels and lastBoardPortNames are parallel lists: the
                            ' label shown in the combo is turned back into the real port name by
                            ' its index. A label that is not found is ignored.
@@ -765,9 +766,8 @@ Partial Public Class Helper
                AddInApp.traceMessage("ExecCommand: " & commandName)
                ' Any command not handled above goes to ExecCmd.
                Dim retVal As Integer = AddInApp.ExecCmd(commandName)
-               If retVal = -1 Then handled = False
+               If retVal = -1 Then handled = False Else handled = True
 
-               handled = True
                Return
 
             End If
