@@ -10,6 +10,7 @@ Public Class MicroDebugI2CDevices
         listDevices = New System.Windows.Forms.TextBox
         listDevices.Multiline = True
         listDevices.Dock = DockStyle.Fill
+        Me.Controls.Add(listDevices)
     End Sub
 
     Private Sub MicroDebugI2CDevices_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
