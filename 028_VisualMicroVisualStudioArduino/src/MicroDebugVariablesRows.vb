@@ -27,7 +27,9 @@ Public Class MicroDebugVariablesDigitalPinsRow
             For I As Integer = 0 To styles.Length - 1
                 ' Each value gets its index label and a 20 px gap before its squares, so a full
                 ' value spans 20 + 8 × 6 = 68 px.
-                graphics.DrawString(I.ToString, New Font("Small Fonts", 6), Brushes.BlueViolet, New PointF(pinBounds.X - 5, pinBounds.Y - 5))
+                Using labelFont As New Font("Small Fonts", 6)
+                    graphics.DrawString(I.ToString, labelFont, Brushes.BlueViolet, New PointF(pinBounds.X - 5, pinBounds.Y - 5))
+                End Using
                 pinBounds.X += 20
                 Dim style As String = styles(I)
                 ' An empty value keeps its label and gap but draws no squares.
@@ -53,7 +55,9 @@ Public Class MicroDebugVariablesDigitalPinsRow
         Catch ex As Exception
 
             Try
-                graphics.DrawString("Digital Pins Error", New Font("Arial", 10), Brushes.BlueViolet, New PointF(rowBounds.X + 10, rowBounds.Y + 3))
+                Using errorFont As New Font("Arial", 10)
+                    graphics.DrawString("Digital Pins Error", errorFont, Brushes.BlueViolet, New PointF(rowBounds.X + 10, rowBounds.Y + 3))
+                End Using
             Catch ex2 As Exception
             End Try
 
@@ -71,7 +75,9 @@ Public Class MicroDebugVariablesAnalogPinsRow
         Try
             graphics.FillRectangle(Brushes.White, rowBounds)
             ' Any failure here is swallowed, leaving the row without text.
-            graphics.DrawString(Me.Tag, New Font("Arial", 10), Brushes.DarkSeaGreen, New PointF(rowBounds.X + 10, rowBounds.Y + 3))
+            Using textFont As New Font("Arial", 10)
+                graphics.DrawString(Me.Tag, textFont, Brushes.DarkSeaGreen, New PointF(rowBounds.X + 10, rowBounds.Y + 3))
+            End Using
 
         Catch ex As Exception
         End Try
