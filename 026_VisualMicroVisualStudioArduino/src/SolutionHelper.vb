@@ -210,7 +210,7 @@ Public Class AddInSketchDebugInfo
                 End If
 
                 Dim messageTextType As BreakPointManager.BreakPointMessageTextTypes
-                If bits.Length > 0 Then
+                If bits.Length > 1 Then
                     ' Custom means the message holds nothing but placeholders once spaces are
                     ' removed. For example, "{a} {b}" matches "{a}{b}".
                     If newmessage = bp.Message.Trim.Replace(" ", "") Then
@@ -228,8 +228,8 @@ Public Class AddInSketchDebugInfo
                 procmessage = procmessage.Replace("$FILE", bp.File)
                 procmessage = procmessage.Replace("$LINE", bp.FileLine)
                 procmessage = procmessage.Replace("$FUNCTION", bp.FunctionName)
-                procmessage = procmessage.Replace("$CONDITION", bp.Condition)
                 procmessage = procmessage.Replace("$CONDITIONTYPE", bp.ConditionType)
+                procmessage = procmessage.Replace("$CONDITION", bp.Condition)
                 procmessage = procmessage.Replace("$TNAME", ps.GetProgramProperty("Name"))
                 procmessage = procmessage.Replace("$TID", bp.Name)
 
