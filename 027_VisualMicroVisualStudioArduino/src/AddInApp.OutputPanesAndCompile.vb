@@ -430,10 +430,11 @@ Private Sub UploadWwwFiles()
         ' responsive. Any Invoke the task makes back onto this thread can still run, whereas a
         ' blocking Wait would stall it.
         While Not uploadTask.IsCompleted
-            ' A fault inside the task ends this loop without throwing. The Catch below only
-            ' sees failures from setup and task start.
+            ' A fault inside the task ends this loop without throwing; the Wait below then
+            ' rethrows it into the Catch.
             System.Windows.Forms.Application.DoEvents()
         End While
+        uploadTask.Wait()
     Catch ex As Exception
         builderMessage("Failed to create micro file system on " & activeSketch.getBoardPreferences().get("name"))
         If AppSettings.UploadVerbose Then builderMessage(ex.ToString)
