@@ -150,7 +150,7 @@ Partial Public Class AddInApp
             If Not IsSketchProject(oProject) Then Exit Sub
 
             If (Me.IsShowingAllFiles(oProject)) Then
-                piLibFolder = GetLibSolutionProjectItem(ActiveProject, True)
+                piLibFolder = GetLibSolutionProjectItem(oProject, True)
             End If
 
             _AddLibraryToActiveSketchByName(piLibFolder, sName, addIncludeToSource)
@@ -223,6 +223,7 @@ Partial Public Class AddInApp
         ' UIHierarchyItems is 1-based, and item 1 is the solution root node.
         Dim UIHSolutionRootNode As UIHierarchyItem = SolutionHierarchy.UIHierarchyItems.Item(1)
         SolutionSupressRedraw(UIHSolutionRootNode, True)
+        Try
         For Each UIHRootSubNode As UIHierarchyItem In UIHSolutionRootNode.UIHierarchyItems
             ' With no item given, every expanded top-level branch is collapsed.
             If pi Is Nothing Then
@@ -273,6 +274,9 @@ Partial Public Class AddInApp
         Next
 
         UIHSolutionRootNode.Select(vsUISelectionType.vsUISelectionTypeSelect)
+        Finally
+            SolutionSupressRedraw(UIHSolutionRootNode, False)
+        End Try
     End Sub
 
 
