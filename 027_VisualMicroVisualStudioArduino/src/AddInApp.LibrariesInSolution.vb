@@ -146,7 +146,10 @@ Partial Public Class AddInApp
             Dim piLibraryFolder As EnvDTE.ProjectItem = Nothing
             If Not [shared] Then
                 If (Not piLibFolder Is Nothing) Then
-                    piLibraryFolder = piLibFolder.ProjectItems.Item(skl.getName())
+                    Try
+                        piLibraryFolder = piLibFolder.ProjectItems.Item(skl.getName())
+                    Catch ex As Exception
+                    End Try
                     System.Windows.Forms.Application.DoEvents()
                     If Not (piLibraryFolder Is Nothing) Then
                         ' Only a physical folder of this name is replaced; any other item kind
@@ -294,7 +297,7 @@ Partial Public Class AddInApp
                                                 piLibraryFolder.ProjectItems.AddFromFile(child.FullName)
                                             Else
                                                 Dim mainsrc As String = Path.GetDirectoryName(piLibraryFolder.ContainingProject.FullName) & "\src\_micro-api\libraries\" & fName
-                                                child.FullName.Replace(child.DirectoryName, mainsrc)
+                                                piLibraryFolder.ProjectItems.AddFromFile(child.FullName.Replace(child.DirectoryName, mainsrc))
                                             End If
                                         Catch ex As Exception
                                         End Try
@@ -425,14 +428,14 @@ Partial Public Class AddInApp
 
                             Dim fulltext As String = textDoc.StartPoint.CreateEditPoint().GetText(textDoc.EndPoint)
 
-                            ' include already added, abort
+                            ' include already added (after a line break or at the start of the text), abort
                             If (fulltext.Replace(" ", "").IndexOf("" & vbCrLf & "#include" + include) > -1) Then
                                 Exit Sub
                             End If
                             If (fulltext.Replace(" ", "").IndexOf("" + vbCr + "#include" + include) > -1) Then
                                 Exit Sub
                             End If
-                            If (fulltext.Replace(" ", "").IndexOf("" & vbLf & "#include" + include) > -1) Then
+                            If ((vbLf & fulltext.Replace(" ", "")).IndexOf("" & vbLf & "#include" + include) > -1) Then
                                 Exit Sub
                             End If
 
@@ -455,11 +458,14 @@ Partial Public Class AddInApp
                             Else
                                 ' update the VC file
                                 AppObject.UndoContext.Open("Arduino Library Include", False)
-                                Dim sel As EnvDTE.TextSelection = DirectCast(win.Document.Selection, TextSelection)
-                                sel.StartOfDocument()
-                                sel.Text = String.Concat("#include ", include)
-                                sel.NewLine()
-                                AppObject.UndoContext.Close()
+                                Try
+                                    Dim sel As EnvDTE.TextSelection = DirectCast(win.Document.Selection, TextSelection)
+                                    sel.StartOfDocument()
+                                    sel.Text = String.Concat("#include ", include)
+                                    sel.NewLine()
+                                Finally
+                                    AppObject.UndoContext.Close()
+                                End Try
                             End If
                         End With
                     Catch ex As Exception
