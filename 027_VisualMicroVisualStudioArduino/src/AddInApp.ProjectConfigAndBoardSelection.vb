@@ -53,7 +53,11 @@ Partial Public Class AddInApp
 
 		If oLibs Is Nothing Then Return Nothing
 
-		oSubLibs = oLibs.ProjectItems.Item(GroupName)
+		Try
+			oSubLibs = oLibs.ProjectItems.Item(GroupName)
+		Catch ex As Exception
+
+		End Try
 		If oSubLibs Is Nothing Then oSubLibs = oLibs.ProjectItems.AddFolder(GroupName, EnvDTE.Constants.vsProjectItemKindVirtualFolder)
 
 		Return oSubLibs
@@ -444,8 +448,11 @@ ErrHandler:
 						End Try
 					End If
 
-					Dim newPi As ProjectItem =
-							pi.ProjectItems.Item(di.Name)
+					Dim newPi As ProjectItem = Nothing
+					Try
+						newPi = pi.ProjectItems.Item(di.Name)
+					Catch ex As Exception
+					End Try
 					If newPi Is Nothing Then
 						newPi = pi.ProjectItems.AddFolder(di.Name, EnvDTE.Constants.vsProjectItemKindVirtualFolder)
 						Application.DoEvents()
@@ -466,7 +473,7 @@ ErrHandler:
 									If Fi.Extension.ToLower() = ".c" Then Continue For
 									newPi.ProjectItems.AddFromFile(Fi.FullName)
 								Else
-									newPi.ProjectItems.AddFromFile(Fi.FullName.Replace(arduinoFolder.FullName, dirPath))
+									newPi.ProjectItems.AddFromFile(Fi.FullName.Replace(di.FullName, dirPath))
 								End If
 								Application.DoEvents()
 								System.Threading.Tasks.Task.Yield()
