@@ -200,7 +200,11 @@ Partial Public Class AddInApp
         'issue - the src and (_api-folder ) are no longer virtual when using (shared projects)
         'if using a shared project dont create folders or add files do that in the shared project
         If Not useShared Then
-            fldr = oProject.ProjectItems.Item("src")
+            Try
+                fldr = oProject.ProjectItems.Item("src")
+            Catch ex As Exception
+
+            End Try
             If fldr Is Nothing Then
                 Try
                     fldr = oProject.ProjectItems.AddFolder("src", Constants.vsProjectItemKindVirtualFolder)
@@ -216,7 +220,11 @@ Partial Public Class AddInApp
             End If
             If fldr Is Nothing Then Return
 
-            Folder8 = fldr.ProjectItems.Item(nickName)
+            Try
+                Folder8 = fldr.ProjectItems.Item(nickName)
+            Catch ex As Exception
+
+            End Try
             ' When linking, the nickName folder is removed and rebuilt so no stale links
             ' remain. When copying, an existing folder is reused.
             If Not Folder8 Is Nothing And linkFiles Then
@@ -238,7 +246,11 @@ Partial Public Class AddInApp
             ' under the shared project root.
             Folder8 = oProject
         End If
-        pieCore = Folder8.ProjectItems.Item("core")
+        Try
+            pieCore = Folder8.ProjectItems.Item("core")
+        Catch ex As Exception
+
+        End Try
         If pieCore Is Nothing Then pieCore = Folder8.ProjectItems.AddFolder("core", Constants.vsProjectItemKindVirtualFolder)
 
         Dim Folder9 As ProjectItem = Nothing
@@ -358,7 +370,11 @@ Partial Public Class AddInApp
             targetVariantName = New DirectoryInfo(oBoard.boardVariantFullPath).Name
             targetVariantRootPath = System.IO.Path.Combine(projectDI.FullName, "src\" + nickName + "\variants\" + targetVariantName)
         End If
-        fldr = oProject.ProjectItems.Item("src")
+        Try
+            fldr = oProject.ProjectItems.Item("src")
+        Catch ex As Exception
+
+        End Try
         If fldr Is Nothing Then
             Try
                 fldr = oProject.ProjectItems.AddFolder("src", Constants.vsProjectItemKindVirtualFolder)
@@ -373,7 +389,11 @@ Partial Public Class AddInApp
 
 
         If Not fldr Is Nothing Then
-            Folder8 = fldr.ProjectItems.Item(nickName)
+            Try
+                Folder8 = fldr.ProjectItems.Item(nickName)
+            Catch ex As Exception
+
+            End Try
             If Not Folder8 Is Nothing And linkFiles Then
                 Folder8.Remove()
                 Folder8 = Nothing
@@ -388,10 +408,18 @@ Partial Public Class AddInApp
             End Try
 
             If Not Folder8 Is Nothing Then
-                pieCore = Folder8.ProjectItems.Item("core")
+                Try
+                    pieCore = Folder8.ProjectItems.Item("core")
+                Catch ex As Exception
+
+                End Try
                 If pieCore Is Nothing Then pieCore = Folder8.ProjectItems.AddFolder("core", Constants.vsProjectItemKindVirtualFolder)
                 If oBoard.HasVariant Then
-                    pieVariant = pieCore
+                    Try
+                        pieVariant = Folder8.ProjectItems.Item("variants")
+                    Catch ex As Exception
+
+                    End Try
                     If pieVariant Is Nothing Then pieVariant = Folder8.ProjectItems.AddFolder("variants", Constants.vsProjectItemKindVirtualFolder)
                 End If
                 Dim Folder9 As ProjectItem = Nothing
