@@ -39,7 +39,7 @@ Partial Public Class AddInApp
 
 
     Friend Sub AddBoardCoreVariantToProject(ByVal oProject As Object, ByVal oBoard As Board, Optional ByVal forceShowExtraFiles As Boolean = False, Optional ByVal nickName As String = "_micro-api-readonly", Optional ByVal linkFiles As Boolean = True, Optional ByVal incLibFolder As Boolean = True)
-        If Not oBoard.HasVariant Then Exit Sub
+        If oBoard Is Nothing OrElse Not oBoard.HasVariant Then Exit Sub
         If oProject Is Nothing Then Exit Sub
         If oBoard Is Nothing Then Exit Sub
 
@@ -332,7 +332,7 @@ Partial Public Class AddInApp
             ' A VB True converts to -1, so it is negated to give 1, which is CheckState.Checked.
             Return varControl.Invoke(New Func(Of CheckState)(Function() CType(-CInt(varControl.Checked), CheckState)))
         Else
-            Return CInt(varControl.Checked)
+            Return CType(-CInt(varControl.Checked), CheckState)
         End If
     End Function
 
