@@ -251,6 +251,9 @@ Partial Public Class AddInApp
         End Try
     End Sub
 
+    Private ReadOnly _uiTimerReloadLock As New Object()
+    Private _uiTimerReloadActive As Boolean = False
+
     Friend Sub ReloadMcuApiCore()
         Try
             ' Reloads must run on the UI thread, so a call from another thread is marshalled
@@ -268,17 +271,24 @@ Partial Public Class AddInApp
         Try
             ' The UI timer is paused so its events cannot run during a reload. The Finally block
             ' re-enables it even when the reload fails.
-            If Not _UITimer Is Nothing Then
-                _UITimer.Enabled = False
-            End If
+            SyncLock _uiTimerReloadLock
+                _uiTimerReloadActive = True
+                If Not _UITimer Is Nothing Then
+                    _UITimer.Enabled = False
+                End If
+            End SyncLock
 
             BuilderWrapper = Nothing
 
+            Dim reloadError As Exception = Nothing
             Try
                 OnLoadMCUPlatformSpecificAPI()
                 RefreshCommandBarBoards()
             Catch ex As Exception
-
+                ' The error is reported below in place of the completion message. The request
+                ' flags are still cleared, so the UI timer does not retry a failing reload on
+                ' every tick.
+                reloadError = ex
             End Try
 
             Try
@@ -302,14 +312,21 @@ Partial Public Class AddInApp
 
             End Try
 
-            builderMessage("Toolchain reload complete")
+            If reloadError Is Nothing Then
+                builderMessage("Toolchain reload complete")
+            Else
+                builderMessage("Error during toolchain reload" & vbCrLf & reloadError.Message)
+            End If
 
         Catch ex As Exception
             builderMessage("Error during toolchain reload" & vbCrLf & ex.Message)
         Finally
-            If Not _UITimer Is Nothing Then
-                _UITimer.Enabled = True
-            End If
+            SyncLock _uiTimerReloadLock
+                _uiTimerReloadActive = False
+                If Not _UITimer Is Nothing Then
+                    _UITimer.Enabled = True
+                End If
+            End SyncLock
         End Try
 
     End Sub
@@ -567,8 +584,9 @@ Partial Public Class AddInApp
 
     Private WithEvents _UITimer As System.Timers.Timer
     Public Sub SetupUITimer()
-        ' The timer is one-shot and is re-armed at the end of each tick, so ticks never overlap.
-        ' The first tick comes after 500 ms and later ones every 1000 ms.
+        ' The timer is one-shot and is re-armed at the end of each tick, or by a reload running
+        ' meanwhile, so ticks never overlap. The first tick comes after 500 ms and later ones
+        ' every 1000 ms.
         _UITimer = New System.Timers.Timer(500)
         _UITimer.AutoReset = False
         _UITimer.Start()
@@ -598,8 +616,12 @@ Partial Public Class AddInApp
 
             End Try
 
-            _UITimer.Interval = 1000
-            _UITimer.Start()
+            SyncLock _uiTimerReloadLock
+                If Not _uiTimerReloadActive Then
+                    _UITimer.Interval = 1000
+                    _UITimer.Start()
+                End If
+            End SyncLock
         End Try
     End Sub
 
