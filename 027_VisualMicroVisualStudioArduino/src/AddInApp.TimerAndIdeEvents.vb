@@ -98,7 +98,7 @@ Partial Public Class AddInApp
                 ' Each library is added on its own so one failure does not skip the rest. The list
                 ' is cleared even when adding includes is turned off, so the same libraries are
                 ' not handled again.
-                If LibrariesJustInstalled.Count > 1 Then
+                If LibrariesJustInstalled.Count > 0 Then
                     If AppSettings.AddIncludesWhenInstallingLibs Then
                         For Each si As String In LibrariesJustInstalled
                             Try
@@ -180,7 +180,7 @@ Partial Public Class AddInApp
             If IsShuttingDown Then Exit Sub
             ' The sketch check runs only when a later step needs it. Otherwise
             ' hasSketchActiveProject stays False.
-            If ProjectIntelliRefreshRequired Or AppSettings.AutoHideBoardsBar Or AppSettings.AutoHideBoardOptionsBar Or AppSettings.AutoHideBoardDebugOptionsBar Or AppSettings.AutoHideSerialBar Then
+            If ProjectIntelliRefreshRequired Or AppSettings.AutoHideBoardsBar Or AppSettings.AutoHidevMicroBar Or AppSettings.AutoHideProgrammersBar Or AppSettings.AutoHideBoardOptionsBar Or AppSettings.AutoHideBoardDebugOptionsBar Or AppSettings.AutoHideSerialBar Then
                 hasSketchActiveProject = IsSketchProject(ActiveProject)
             End If
             If AppTimerDelayUntil > Date.Now Then Exit Sub
@@ -419,7 +419,7 @@ Partial Public Class AddInApp
     Private Function FindPropertyByName(ByVal oProperties As EnvDTE.Properties, ByVal sName As String) As EnvDTE.Property
         'Throws exception if property does not exist
         Try
-            Return oProperties.Item(sName).Value
+            Return oProperties.Item(sName)
         Catch ex As Exception
         End Try
         Return Nothing
