@@ -108,7 +108,7 @@ Partial Public Class AddInApp
                         ' Only direct children of each top-level folder are checked. Items nested
                         ' deeper are neither removed nor retyped.
                         For Each child As ProjectItem In item.ProjectItems
-                            If child.Kind <> knownFolderKind0 Then
+                            If child.Kind.ToLower() <> knownFolderKind0.ToLower() Then
                                 Continue For
                             End If
                             'PhysicalFile{6BB5F8EE-4483-11D3-8BCF-00C04F8EC28C}
@@ -165,10 +165,10 @@ Partial Public Class AddInApp
                 If (sourceFile.Extension.ToLower() = ".ino" Or sourceFile.Extension.ToLower() = ".pde") AndAlso isInRoot = False Then
                     Continue For
                 End If
-                If (sourceFile.DirectoryName.StartsWith(".") = False) _
+                If (sourceFile.DirectoryName.Substring(sketchFolder.FullName.Length).IndexOf("\.") <= -1) _
                     AndAlso sourceFile.Name.StartsWith(".") = False _
                     AndAlso sourceFile.DirectoryName.ToLower().IndexOf("\__vm") <= -1 _
-                    AndAlso sourceFile.DirectoryName.ToLower() <> "\visual micro" _
+                    AndAlso sourceFile.DirectoryName.Substring(sketchFolder.FullName.Length).ToLower() <> "\visual micro" _
                     AndAlso sourceFile.DirectoryName.ToLower().IndexOf("\_micro-api") <= -1 Then
                     ' This extension test is case-sensitive, unlike the pruning pass above, so a
                     ' file named X.CPP is not added.
@@ -249,7 +249,7 @@ Partial Public Class AddInApp
         ' Nothing is copied unless both folders already exist.
         If Directory.Exists(fromFolder) AndAlso Directory.Exists(toFolder) Then
             For Each dir As String In Directory.GetDirectories(fromFolder, "*.*", System.IO.SearchOption.AllDirectories)
-                If Path.GetFileNameWithoutExtension(dir).StartsWith(".") Then
+                If Path.GetFileName(dir).StartsWith(".") Then
                     Continue For
                 End If
                 ' The path is mapped by text replacement. With from C:\a and to D:\b, C:\a\x\y
@@ -266,7 +266,7 @@ Partial Public Class AddInApp
                 End If
 
                 ' Only the file's immediate parent folder name is tested for a leading dot.
-                If Path.GetFileNameWithoutExtension(Path.GetDirectoryName(dir)).StartsWith(".") Then
+                If Path.GetFileName(Path.GetDirectoryName(dir)).StartsWith(".") Then
                     Continue For
                 End If
 
@@ -357,6 +357,7 @@ Partial Public Class AddInApp
             End If
 
         Catch ex As Exception
+            CompilerOutputWindowPane.OutputString(String.Concat(ex.Message, vbCrLf))
         End Try
     End Sub
     'check that core is listed within the project
@@ -500,12 +501,13 @@ Partial Public Class AddInApp
             End If
 
 
+            Dim srcItem As EnvDTE.ProjectItem = item
             item = item.ProjectItems.Item("_micro-api-readonly")
             If item IsNot Nothing Then
                 item.Remove()
             Else
                 'support this for backward compat.
-                item = item.ProjectItems.Item("core")
+                item = srcItem.ProjectItems.Item("core")
 
                 If item IsNot Nothing AndAlso item.Name.ToLower() = "core" Then
                     item.Remove()
@@ -559,6 +561,7 @@ Partial Public Class AddInApp
                 SkipIntellisenseRefreshEvents = True
                 ShowAllExtraFiles(oProject)
             Catch ex As Exception
+                SetStatusbarMessage("Unable to add linked files: " & ex.Message, False, False, 0, 0, 0)
             End Try
             SkipIntellisenseRefreshEvents = False
         End If
