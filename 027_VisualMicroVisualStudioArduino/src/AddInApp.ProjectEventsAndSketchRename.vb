@@ -297,9 +297,16 @@ updated:
       Dim item As EnvDTE.ProjectItem = Nothing
       ' The .ino name is tried before .pde. The name checks below reject an item that does not
       ' match exactly.
-      item = Project.ProjectItems.Item(OldName & ".ino") ' try first means new type of sketch
+      Try
+         item = Project.ProjectItems.Item(OldName & ".ino") ' try first means new type of sketch
+      Catch ex As Exception
+      End Try
       If item Is Nothing Then
-         item = Project.ProjectItems.Item(OldName & ".pde")
+         Try
+            item = Project.ProjectItems.Item(OldName & ".pde")
+         Catch ex As Exception
+         End Try
+         If item Is Nothing Then GoTo nope ' nope not a sketch file
          If item.Name <> OldName & ".pde" Then Exit Sub ' nope not a sketch file
       Else
          If item.Name <> OldName & ".ino" Then Exit Sub ' nope not a sketch file
@@ -308,8 +315,9 @@ updated:
       If item Is Nothing Then GoTo nope ' nope not a sketch file
       If MsgBox("This is a sketch project. Would you like to rename the project files, sketch files and folder?", MsgBoxStyle.OkCancel, TORVEZA_AppShortTitle) <> MsgBoxResult.Ok Then GoTo nope
 
+      Dim newName As String = Project.Name
       Project.Name = OldName
-      item.Name = item.Name.Replace(OldName, Project.Name)
+      item.Name = item.Name.Replace(OldName, newName)
       MsgBox(item.Name)
 
       Exit Sub
