@@ -156,6 +156,7 @@ Partial Public Class AddInApp
             Exit Sub
         End Try
 
+        Dim bPortChanged As Boolean = _SerialViewerUserControl.PortName <> sPortName
         Try
             ' The caption is rewritten only when a reused viewer switches to a different port. Any
             ' failure here is ignored and does not stop the connect step below.
@@ -184,7 +185,7 @@ Partial Public Class AddInApp
 
         ' Setting the button off and then on forces a fresh connection on sPortName. An existing
         ' connection is dropped first.
-        If _SerialViewerUserControl.PortName <> sPortName Or Not _SerialViewerUserControl.BtnConnectDisconnect.Checked Then
+        If bPortChanged Or Not _SerialViewerUserControl.BtnConnectDisconnect.Checked Then
             Try
                 If _SerialViewerUserControl.BtnConnectDisconnect.Checked Then
                     _SerialViewerUserControl.SetCheckboxState(_SerialViewerUserControl.BtnConnectDisconnect, False)
