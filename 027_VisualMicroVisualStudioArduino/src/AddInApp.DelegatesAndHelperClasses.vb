@@ -105,6 +105,7 @@ Public Class AddInSerial
             ' Nothing.
             If lPorts.Length = 0 Then
                 lastPortsListRaw = ""
+                lastPortsListSorted = Nothing
                 lastPortFriendlyNamesList.Clear()
                 Return Nothing
             End If
@@ -344,7 +345,7 @@ Public Class AddInShared
         End Class
 
         Public Class WindowPaneGUID
-            Public Const Trace As String = "{FC076020-078A-11D1-A7DF-00A0C9110051)"
+            Public Const Trace As String = "{FC076020-078A-11D1-A7DF-00A0C9110051}"
         End Class
     End Class
 
