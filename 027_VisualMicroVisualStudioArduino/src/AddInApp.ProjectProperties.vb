@@ -381,6 +381,7 @@ Partial Public Class AddInApp
         projectFileItem.Document.Activate()
       End If
     Catch ex As Exception
+      MsgBox("Unable to create or open board.txt: " & ex.Message)
     End Try
   End Sub
 #End Region
@@ -444,6 +445,7 @@ Partial Public Class AddInApp
         projectFileItem.Document.Activate()
       End If
     Catch ex As Exception
+      MsgBox("Unable to create or open the debugger launch file: " & ex.Message)
     End Try
   End Sub
 End Class
