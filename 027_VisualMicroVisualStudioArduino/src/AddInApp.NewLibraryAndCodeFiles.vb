@@ -192,8 +192,9 @@ Partial Public Class AddInApp
                 ' finished file on disk.
                 sr.Close()
 
+                Dim pi As EnvDTE.ProjectItem = Nothing
                 Try
-                    Dim pi As EnvDTE.ProjectItem = p.ProjectItems.AddFromFile(fi.FullName)
+                    pi = p.ProjectItems.AddFromFile(fi.FullName)
                     Try
                         pi.Open("{7651A701-06E5-11D1-8EBD-00A0C90F26EA}").Activate()
                     Catch ex As Exception
@@ -204,8 +205,17 @@ Partial Public Class AddInApp
                         Me.ProjectIntelliRefreshRequired = True
                     ElseIf s.ToLower.IndexOf(".h") <> -1 Then
                         ' The sketch is looked up by full path first, then by bare file name.
-                        Dim iSrc As ProjectItem = p.ProjectItems.Item(sPrimaryFile)
-                        If iSrc Is Nothing Then iSrc = p.ProjectItems.Item(Path.GetFileName(sPrimaryFile))
+                        Dim iSrc As ProjectItem = Nothing
+                        Try
+                            iSrc = p.ProjectItems.Item(sPrimaryFile)
+                        Catch
+                        End Try
+                        If iSrc Is Nothing Then
+                            Try
+                                iSrc = p.ProjectItems.Item(Path.GetFileName(sPrimaryFile))
+                            Catch
+                            End Try
+                        End If
                         If iSrc IsNot Nothing Then
                             ' The sketch is opened in an editor if it is not open in any view,
                             ' before its code model is edited.
@@ -238,7 +248,11 @@ Partial Public Class AddInApp
 
                     End If
                 Catch ex As Exception
-
+                    ' Only a failed add is reported. Later failures (include insertion, opening)
+                    ' leave the added file in the project and stay silent.
+                    If pi Is Nothing Then
+                        MsgBox("Unable to add the new file to the project " & fi.FullName & " " & ex.Message, MsgBoxStyle.OkOnly, TORVEZA_AppShortTitle)
+                    End If
                 End Try
             End If
 
@@ -247,6 +261,7 @@ Partial Public Class AddInApp
 
         ' This is set whenever the checks pass, even if every file already existed.
         Me.ProjectIntelliRefreshRequired = True
+        Return True
 
     End Function
 
@@ -337,6 +352,8 @@ Partial Public Class AddInApp
                 sCleanClassName = sCleanName
             End If
         End If
+        sCleanName = sCleanName.Replace(" ", "_")
+        sCleanClassName = sCleanClassName.Replace(" ", "_")
 
         For Each s In sa
 
@@ -379,9 +396,9 @@ Partial Public Class AddInApp
                 If s.ToLower.IndexOf(".h") > -1 Then
                     sr.WriteLine("// " & sName & ".h")
                     sr.WriteLine("")
-                    ' Here the guard uses sName upper-cased directly: "motor" gives "_MOTOR_h".
-                    sr.WriteLine("#ifndef _" & sName.ToUpper & "_h")
-                    sr.WriteLine("#define _" & sName.ToUpper & "_h")
+                    ' Here the guard uses sName with spaces as "_", upper-cased: "motor" gives "_MOTOR_h".
+                    sr.WriteLine("#ifndef _" & sName.Replace(" ", "_").ToUpper & "_h")
+                    sr.WriteLine("#define _" & sName.Replace(" ", "_").ToUpper & "_h")
                     sr.WriteLine("")
                     sr.WriteLine("#if defined(ARDUINO) && ARDUINO >= 100")
                     Dim include As String = "Arduino.h"
@@ -399,16 +416,17 @@ Partial Public Class AddInApp
                     sr.WriteLine("")
                     sr.WriteLine("#endif")
                 End If
-                ' This test is case-sensitive, unlike the others, so ".S" gets no assembly
-                ' template.
-                If (s.IndexOf(".s") > -1) Then
+                ' The extension is tested in lower case, like the others, so ".S" gets the
+                ' assembly template too.
+                If (s.ToLower.IndexOf(".s") > -1) Then
                     sr.Write(My.Resources.DotSExample)
                 End If
                 sr.WriteLine()
                 sr.Close()
 
+                Dim pi As EnvDTE.ProjectItem = Nothing
                 Try
-                    Dim pi As EnvDTE.ProjectItem = p.ProjectItems.AddFromFile(fi.FullName)
+                    pi = p.ProjectItems.AddFromFile(fi.FullName)
                     Try
                         pi.Open("{7651A701-06E5-11D1-8EBD-00A0C90F26EA}").Activate()
                     Catch ex As Exception
@@ -421,8 +439,17 @@ Partial Public Class AddInApp
                             Me.ProjectIntelliRefreshRequired = True
                             pi.Properties.Item("FileType").Value = 0
                         ElseIf s.ToLower.IndexOf(".h") <> -1 Then
-                            Dim iSrc As ProjectItem = p.ProjectItems.Item(sPrimaryFile)
-                            If iSrc Is Nothing Then iSrc = p.ProjectItems.Item(Path.GetFileName(sPrimaryFile))
+                            Dim iSrc As ProjectItem = Nothing
+                            Try
+                                iSrc = p.ProjectItems.Item(sPrimaryFile)
+                            Catch
+                            End Try
+                            If iSrc Is Nothing Then
+                                Try
+                                    iSrc = p.ProjectItems.Item(Path.GetFileName(sPrimaryFile))
+                                Catch
+                                End Try
+                            End If
                             If iSrc IsNot Nothing Then
                                 If Not iSrc.IsOpen("{FFFFFFFF-FFFF-FFFF-FFFF-FFFFFFFFFFFF}") Then
                                     Dim x = iSrc.FileCodeModel
@@ -442,8 +469,17 @@ Partial Public Class AddInApp
                             End If
 
                         ElseIf s.ToLower.IndexOf(".s") <> -1 Then
-                            Dim iSrc As ProjectItem = p.ProjectItems.Item(sPrimaryFile)
-                            If iSrc Is Nothing Then iSrc = p.ProjectItems.Item(System.IO.Path.GetFileName(sPrimaryFile))
+                            Dim iSrc As ProjectItem = Nothing
+                            Try
+                                iSrc = p.ProjectItems.Item(sPrimaryFile)
+                            Catch
+                            End Try
+                            If iSrc Is Nothing Then
+                                Try
+                                    iSrc = p.ProjectItems.Item(System.IO.Path.GetFileName(sPrimaryFile))
+                                Catch
+                                End Try
+                            End If
                             If iSrc IsNot Nothing Then
                                 If Not iSrc.IsOpen("{FFFFFFFF-FFFF-FFFF-FFFF-FFFFFFFFFFFF}") Then
                                     Dim x = iSrc.FileCodeModel
@@ -470,11 +506,16 @@ Partial Public Class AddInApp
                         pi.Open("{7651A701-06E5-11D1-8EBD-00A0C90F26EA}").Activate()
                     End If
                 Catch ex As Exception
-
+                    ' Only a failed add is reported. Later failures (include insertion, opening)
+                    ' leave the added file in the project and stay silent.
+                    If pi Is Nothing Then
+                        MsgBox("Unable to add the new file to the project " & fi.FullName & " " & ex.Message, MsgBoxStyle.OkOnly, TORVEZA_AppShortTitle)
+                    End If
                 End Try
             End If
         Next
 
+        Return True
     End Function
 
     Sub ShowTryBuyNag()
