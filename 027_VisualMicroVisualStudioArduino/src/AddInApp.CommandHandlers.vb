@@ -72,6 +72,7 @@ Partial Public Class AddInApp
                     Try
                         If CurrentMCUApplication Is Nothing Then
                             v.VDialog.Show("This feature requires an ide application to be selected", VMICRO_AppShortTitle)
+                            Exit Select
                         End If
                     Catch ex As Exception
                         'ignore problems; in case VS is playing up
@@ -477,10 +478,9 @@ Partial Public Class AddInApp
 
                         'copy to destination folder
                         If srcFolder <> "" Then
-                            ' GetFileNameWithoutExtension takes the last path segment and
-                            ' drops anything after its last dot, so a source folder named
-                            ' "Servo.2" is published as "Servo".
-                            Dim libdir As String = IO.Path.GetFileNameWithoutExtension(srcFolder)
+                            ' GetFileName takes the last path segment whole, so a source
+                            ' folder named "Servo.2" is published as "Servo.2".
+                            Dim libdir As String = IO.Path.GetFileName(srcFolder)
                             Dim destFolder As String = IO.Path.Combine(CurrentMCUApplication.getSketchbookLibrariesFolder.FullName, libdir)
                             builderMessage("Publish Library: " & libdir & " : " & srcFolder & " to " & destFolder)
 
@@ -952,9 +952,11 @@ Partial Public Class AddInApp
                     ' Both port keys get the port copied into SerialUploadPortName just above.
                     CType(SketchEditor.boardPreferences, MCUPreferencesMap).put("serial.port", SketchEditor.SerialUploadPortName)
 
-                    SketchEditor.BurnBootLoader(SelectedProgrammerName, AppSettings.CompilerVerbose)
-
-                    If Not UsingProgrammerFlag Then AppSettings.ProgrammerUploadUsing = False
+                    Try
+                        SketchEditor.BurnBootLoader(SelectedProgrammerName, AppSettings.CompilerVerbose)
+                    Finally
+                        If Not UsingProgrammerFlag Then AppSettings.ProgrammerUploadUsing = False
+                    End Try
 
                 Case "ViewVMProjectProperties"
                     ShowProjectProperties()
