@@ -210,6 +210,7 @@ Partial Public Class AddInApp
         browserProcess.StartInfo.UseShellExecute = True
         browserProcess.StartInfo.FileName = v
         browserProcess.Start()
+        browserProcess.Dispose()
     End Sub
 
     Private Sub TraceProperties(o As Object)
