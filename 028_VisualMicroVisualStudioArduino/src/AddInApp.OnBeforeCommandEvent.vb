@@ -123,6 +123,8 @@ Partial Public Class AddInApp
                     End Try
                     Try
                         If IsSketchProject(StartupOrActiveProject) Then
+                            BuilderWrapper = Nothing
+                            If BuilderWrapperCreate(StartupOrActiveProject) Is Nothing Then Exit Sub
                             If IsGdbProject(StartupOrActiveProject, BuilderWrapper.getBoardPreferences) Then
                                 Helper.VSPackage.LaunchLocalDebugger(BuilderWrapper.getBoardPreferences)
                                 CancelDefault = True
