@@ -23,6 +23,7 @@ Partial Public Class AddInApp
             BuilderWrapper = Nothing
 
             Dim oBuilder As TorneZaAPI.SketchEditor = Me.BuilderWrapperCreate(oSelectedProject)
+            If oBuilder Is Nothing Then Exit Sub
 
             Me.CompilerWindowPaneReset()
             Me.CompilerWindowPaneActivate()
@@ -59,7 +60,7 @@ Partial Public Class AddInApp
             oBuilder.ProgramSettings = programSettings
 
             If attachOnly Then
-                If programSettings.GetDebugProperty("DebugEnabled") = "1" Then
+                If programSettings.GetDebugProperty("DebugEnabled") <> "1" Then
                     MsgBox("Debugger build information is not available. Please upload a debug version of the program to the micro-controller.")
                     Exit Sub
                 End If
@@ -103,12 +104,13 @@ Partial Public Class AddInApp
                     Dim Verbose As Boolean = CanUploadVerbose(oBuilder.boardPreferences)
                     If Not attachOnly Then
                         Me.AppObject.StatusBar.Animate(True, vsStatusAnimation.vsStatusAnimationDeploy)
-                        ' Upload exceptions are swallowed, so fUploadedOK stays False and no
+                        ' Upload exceptions are reported, and fUploadedOK stays False so no
                         ' debugger is started. The Finally always stops the status bar
                         ' animation.
                         Try
                             fUploadedOK = oBuilder.Upload(Verbose)
                         Catch ex As Exception
+                            builderMessage("Upload failed: " & ex.Message)
                         Finally
                             Me.AppObject.StatusBar.Animate(False, vsStatusAnimation.vsStatusAnimationDeploy)
                         End Try
@@ -179,7 +181,7 @@ Partial Public Class AddInApp
         Dim res As Boolean = False
         Try
             IsBusyBuilding = True
-            res = _CompileDo(oProject, IsDebugStartCommand, isRebuild, False)
+            res = _CompileDo(oProject, IsDebugStartCommand, isRebuild, UseGdbIfAvailable)
             ' The flag is cleared while the build runs only when the user cancels, so False
             ' here means cancelled.
             If Not IsBusyBuilding Then
@@ -262,7 +264,6 @@ Partial Public Class AddInApp
             End Try
         End If
 
-        buildWrapperProject = oProject
         Dim sketchFullName As String = GetSketchFullName(oProject)
         If sketchFullName = "" Then
             builderMessage("A valid sketch name could not be found for project " + oProject.Name)
@@ -405,10 +406,10 @@ Partial Public Class AddInApp
             Dim sl As Int64 = (DateTime.Now - Time_t).TotalSeconds()
             board.put("extra.time.local", sl.ToString())
             board.put("extra.time.utc", s.ToString())
-            ' dst is the local UTC offset and zone is UTC minus local, so they have opposite
-            ' signs. At UTC+1, dst is "3600" and zone is about "-3600".
-            board.put("extra.time.dst", TimeZoneInfo.Local.GetUtcOffset(DateTime.UtcNow).TotalSeconds.ToString())
-            board.put("extra.time.zone", (DateTime.UtcNow - DateTime.Now).TotalSeconds.ToString())
+            ' zone is the standard offset from UTC and dst the daylight-saving part on top of
+            ' it. At UTC+1 in summer, zone is "3600" and dst is "3600".
+            board.put("extra.time.dst", (TimeZoneInfo.Local.GetUtcOffset(DateTime.UtcNow) - TimeZoneInfo.Local.BaseUtcOffset).TotalSeconds.ToString())
+            board.put("extra.time.zone", TimeZoneInfo.Local.BaseUtcOffset.TotalSeconds.ToString())
         Catch
         End Try
 
@@ -461,6 +462,7 @@ Partial Public Class AddInApp
 
         ' This is cached with buildWrapperProject, so the next call for a project with the
         ' same name returns it without rebuilding.
+        buildWrapperProject = oProject
         BuilderWrapper = builder
         Return BuilderWrapper
 
