@@ -321,7 +321,7 @@ Partial Public Class AddInApp
         Get
             ' The whole path is lowercased before "\bin" is removed, so "C:\Tools\Bin" becomes
             ' "c:\tools".
-            Return instAppPath.ToLower.Replace("\bin", "")
+            Return System.Text.RegularExpressions.Regex.Replace(instAppPath.ToLower, "\\bin(?=\\?$)", "")
         End Get
     End Property
 
