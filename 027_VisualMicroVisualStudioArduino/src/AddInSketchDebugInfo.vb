@@ -24,7 +24,7 @@ Public Class AddInSketchDebugInfo
             ' appended to its tag.
             If bp.Tag.IndexOf("<vmbp ") = -1 Then
                 BPID = Guid.NewGuid.ToString()
-                TryCast(bp, Breakpoint2).Tag = TryCast(bp, Breakpoint2).Tag + ("<vmbp Id='" + Guid.NewGuid.ToString() + "'/>")
+                TryCast(bp, Breakpoint2).Tag = TryCast(bp, Breakpoint2).Tag + ("<vmbp Id='" + BPID + "'/>")
             Else
                 Try
                     Dim XmlDoc As New XmlDocument()
@@ -36,7 +36,7 @@ Public Class AddInSketchDebugInfo
                     ' If the tag is not well-formed XML, a new id is used and the whole tag is
                     ' replaced, dropping anything else it held.
                     BPID = Guid.NewGuid.ToString()
-                    bp.Tag = "<vmbp Id='" + Guid.NewGuid.ToString() + "'/>"
+                    bp.Tag = "<vmbp Id='" + BPID + "'/>"
                 End Try
             End If
 
@@ -134,7 +134,7 @@ Public Class AddInSketchDebugInfo
                     Next
 
                 End If
-                If BPNV.Length > 0 Then
+                If BPNV.Length > 1 Then
                     ' A message made only of placeholders, ignoring spaces (such as "{a}
                     ' {b}"), is typed NamedVariable_Index. Any other text makes it
                     ' NamedVariable.
@@ -151,8 +151,8 @@ Public Class AddInSketchDebugInfo
                 BPN = BPN.Replace("$FILE", bp.File)
                 BPN = BPN.Replace("$LINE", CStr(bp.FileLine))
                 BPN = BPN.Replace("$FUNCTION", bp.FunctionName)
-                BPN = BPN.Replace("$CONDITION", bp.Condition)
                 BPN = BPN.Replace("$CONDITIONTYPE", CStr(CInt(bp.ConditionType)))
+                BPN = BPN.Replace("$CONDITION", bp.Condition)
                 BPN = BPN.Replace("$TNAME", ps.GetProgramProperty("Name"))
                 BPN = BPN.Replace("$TID", bp.Name)
                 BPN = BPN.Replace("$PNAME", ps.GetProgramProperty("Name"))
