@@ -193,9 +193,12 @@ Friend Class AppAutoUpdate
 
             url_vmCheck = vmUpdateRemotePath & "/VMReleaseCheck2.aspx?c=2&r=" & System.Uri.EscapeDataString(PostMe)
 
-            Dim sr = New StreamReader(wClient.OpenRead(url_vmCheck))
-            Dim s As String = sr.ReadToEnd()
-            sr.Close()
+            Dim s As String = ""
+            Using wClient
+                Using sr = New StreamReader(wClient.OpenRead(url_vmCheck))
+                    s = sr.ReadToEnd()
+                End Using
+            End Using
             If String.IsNullOrEmpty(s) Then s = ""
 
 
