@@ -186,10 +186,10 @@ Partial Public Class Helper
 
 
     Public Sub OnBeginShutdown(ByRef custom As System.Array)
-        ' The shutdown flag is set first so that QueryStatus stops answering while shutdown runs.
-        AddInApp.IsShuttingDown = True
-
         Try
+            ' The shutdown flag is set first so that QueryStatus stops answering while shutdown runs.
+            AddInApp.IsShuttingDown = True
+
             AddInApp.OnBeginShutdown()
             AddInApp.UIYield()
             ' The half-second pause after yielding to the UI gives pending work time to run before
@@ -864,7 +864,7 @@ Partial Public Class Helper
                             Dim boardMenuIndex As String = p.Replace("ArduinoBoardOptionCombo", "")
                             Dim intuBoardMenuIndex As Integer = 0
                             ' support extensions over 1
-                            If boardMenuIndex.IndexOf("_") > -1 Then boardMenuIndex = boardMenuIndex.Substring(0, boardMenuIndex.IndexOf("_") - 1)
+                            If boardMenuIndex.IndexOf("_") > -1 Then boardMenuIndex = boardMenuIndex.Substring(0, boardMenuIndex.IndexOf("_"))
                             ' TryParse leaves 0 when the text is not a number, and 0 hides the
                             ' combo.
                             Integer.TryParse(boardMenuIndex, intuBoardMenuIndex)
@@ -929,7 +929,7 @@ Partial Public Class Helper
                         If p.IndexOf("BoardOption_") = 0 Then
                             Dim boardopt = p.Replace("BoardOption_", "")
                             Dim currentBoard = AddInApp.SketchEditor.SelectedBoard
-                            If currentBoard.TargetPlatform IsNot Nothing And currentBoard.TargetPlatform.CustomMenus IsNot Nothing Then
+                            If currentBoard.TargetPlatform IsNot Nothing AndAlso currentBoard.TargetPlatform.CustomMenus IsNot Nothing Then
                                 Dim menueachs = currentBoard.TargetPlatform.CustomMenus.getValues
                                 Dim boardoption = AddInApp.RevertMacroFriendlyBoardName(boardopt)
                                 If Not menueachs.ContainsKey(boardoption) Then
@@ -958,7 +958,7 @@ Partial Public Class Helper
                                     End If
                                     If sCurrentPlatform <> "" Then
                                         If Not (p.ToLower.EndsWith(sCurrentPlatform)) Then
-                                            status = status + vsCommandStatus.vsCommandStatusInvisible
+                                            status = status Or vsCommandStatus.vsCommandStatusInvisible
                                         End If
                                     End If
 
@@ -1012,7 +1012,7 @@ Partial Public Class Helper
                                 Dim boardMenuIndex As String = p.Replace("ArduinoBoardDebugOptionCombo", "")
                                 Dim intuBoardMenuIndex As Integer = 0
 
-                                If boardMenuIndex.IndexOf("_") > -1 Then boardMenuIndex = boardMenuIndex.Substring(0, boardMenuIndex.IndexOf("_") - 1)
+                                If boardMenuIndex.IndexOf("_") > -1 Then boardMenuIndex = boardMenuIndex.Substring(0, boardMenuIndex.IndexOf("_"))
                                 Integer.TryParse(boardMenuIndex, intuBoardMenuIndex)
 
                                 ' board index should never be null.
@@ -1770,7 +1770,7 @@ Partial Public Class Helper
                                         If String.IsNullOrEmpty(platformSpecificValue) And currentBoard IsNot AddInApp.DefaultBoard Then
 
                                             If platformSpecificValue = "" Then
-                                                platformSpecificValue = AddInApp.VMBoardDebugOptionsCurrentMenuItems(boardopt).Values.First
+                                                platformSpecificValue = AddInApp.VMBoardDebugOptionsCurrentMenuItems(boardopt).Keys.First
                                             Else
                                                 platformSpecificValue = AddInApp.VMBoardDebugOptionsCurrentMenuItems(boardopt).get(platformSpecificValue)
                                             End If
@@ -1920,7 +1920,7 @@ Partial Public Class Helper
                                     If selProject IsNot Nothing Then
                                         platformSpecificValue = AddInApp.GetProjectBoardOptionProperty(boardopt, selProject, currentMiniBoard)
                                     End If
-                                    If String.IsNullOrEmpty(platformSpecificValue) And currentMiniBoard IsNot AddInApp.DefaultBoard Then
+                                    If String.IsNullOrEmpty(platformSpecificValue) Then
                                         platformSpecificValue = AddInApp.AppSettings.BoardCustomMenuOptionGetValue(AddInApp.DefaultBoard, boardopt, AddInApp.VMBoardOptionsCurrentMenuItems(boardopt).Keys.First)
 
                                     End If
@@ -2628,7 +2628,7 @@ Partial Public Class Helper
                                 ' positions. The label shown in the combo is turned back into the
                                 ' real port name by its position. An unknown label here ends the
                                 ' command without opening anything.
-                                If SketchBase.discoveryManagerAvailable Then
+                                If SketchBase.discoveryManagerAvailable And AddInApp.AppSettings.AllowNetworkDiscovery Then
                                     Dim pos = AddInApp.lastBoardPortLabels.IndexOf(SelectedName)
                                     If pos > -1 Then
                                         SelectedName = AddInApp.lastBoardPortNames.Item(pos)
@@ -2718,7 +2718,7 @@ Partial Public Class Helper
 
                                 Dim SelectedName As String = CStr(varIn)
 
-                                If SketchBase.discoveryManagerAvailable Then
+                                If SketchBase.discoveryManagerAvailable And AddInApp.AppSettings.AllowNetworkDiscovery Then
                                     Dim pos = AddInApp.lastBoardPortLabels.IndexOf(SelectedName)
                                     If pos > -1 Then
                                         SelectedName = AddInApp.lastBoardPortNames.Item(pos)
@@ -2916,7 +2916,7 @@ Partial Public Class Helper
                                 ' When the name cannot be matched to a known port, it is still
                                 ' stored as typed, so a port that is absent right now stays on the
                                 ' project.
-                                If SketchBase.discoveryManagerAvailable Then
+                                If SketchBase.discoveryManagerAvailable And AddInApp.AppSettings.AllowNetworkDiscovery Then
                                     Dim pos = AddInApp.lastBoardPortLabels.IndexOf(sName)
                                     If pos > -1 Then
                                         sName = AddInApp.lastBoardPortNames.Item(pos)
@@ -2956,9 +2956,9 @@ Partial Public Class Helper
 
                     If AddInApp.ExecCmd(commandName) = -1 Then
                         handled = False
+                    Else
+                        handled = True
                     End If
-
-                    handled = True
 
                 End If
             End If
