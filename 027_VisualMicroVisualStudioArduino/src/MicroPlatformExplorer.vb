@@ -288,6 +288,7 @@ Public Class MicroPlatformExplorer
     '20170321: intended to be a new method to use to request refresh atfer saving settings in the main form
     '          it will remember last selected app name, and if available will select it,  otherwise will  "start again".
     Public Function RequestRefreshPlatform() As Boolean
+        Dim refreshed As Boolean = True
         Try
             Dim appName As String = ""
             Dim selectedTab As Integer = -1
@@ -301,6 +302,7 @@ Public Class MicroPlatformExplorer
                     Return False
                 End If
             Catch ex As Exception
+                Return False
             End Try
 
             Try
@@ -337,7 +339,11 @@ Public Class MicroPlatformExplorer
             ' *20121105: failed attempt to reset control focus so that tab pages update?
             UIPlatformContainer.Padding = New Padding(5)
             ' This removes every platform view and the setup guide from the content panel. Later
-            ' views are added to the now-empty panel.
+            ' views are added to the now-empty panel. The old views are disposed; the guide is
+            ' kept for reuse.
+            For i As Integer = UIPlatformContainer.Controls.Count - 1 To 0 Step -1
+                If UIPlatformContainer.Controls(i) IsNot Me.DocViewerControl Then UIPlatformContainer.Controls(i).Dispose()
+            Next
             UIPlatformContainer.Controls.Clear()
             Me.currentPlatform = Nothing
 
@@ -383,6 +389,7 @@ Public Class MicroPlatformExplorer
             Next
 
         Catch ex As Exception
+            refreshed = False
         End Try
 
         Try
@@ -390,7 +397,7 @@ Public Class MicroPlatformExplorer
         Catch ex As Exception
         End Try
 
-        Return True
+        Return refreshed
     End Function
 
     Private Sub OnMcuApplicationSelected()
