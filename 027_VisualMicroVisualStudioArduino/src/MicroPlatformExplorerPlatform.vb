@@ -271,10 +271,11 @@ Public Class MicroPlatformExplorerPlatform
         If e.X >= e.Node.Bounds.X AndAlso
            e.X <= e.Node.Bounds.X + e.Node.Bounds.Width AndAlso
            Not e.Node.Tag Is Nothing Then
-            Dim p = New Process
-            p.StartInfo.FileName = e.Node.Tag
-            p.StartInfo.UseShellExecute = True
-            p.Start()
+            Using p As New Process
+                p.StartInfo.FileName = e.Node.Tag
+                p.StartInfo.UseShellExecute = True
+                p.Start()
+            End Using
         End If
     End Sub
     Private Sub listBoxHelp_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles listBoxHelp.AfterSelect
@@ -297,7 +298,7 @@ Public Class MicroPlatformExplorerPlatform
                         parentExplorer.ParentWindow.Activate()
 
                     Catch ex As Exception
-
+                        MsgBox("Unable to open " & tagStr & vbCrLf & ex.Message, MsgBoxStyle.Information)
                     Finally
                         ' Reset in Finally so SilentFileOpen never stays True after a failed open.
                         appObject.SilentFileOpen = False
@@ -381,6 +382,7 @@ Public Class MicroPlatformExplorerPlatform
                                                 End If
                                             Next
                                         Catch
+                                            Throw
                                         End Try
 
                                         ' The copied folder is kept even when no master file was
