@@ -33,23 +33,33 @@ Public Class SolutionFolderHelper
         ' "A\B" splits into {"A", "B"}.
         Dim splitnames As String() = folderNamesStr.Split("\")
 
-        Dim projX As Object = Nothing
+        Dim projX As Project = Nothing
         For Each nameStr As String In splitnames
             ' If it's not already in ArduinoIDE folder then add it
-            projX = getSolutionSubFolder(projX, Appsettings.DynamicallyCreatedPlatformProjectsSolutionFolderName)
             If projX Is Nothing Then
-                projX = projX.AddSolutionFolder(Appsettings.DynamicallyCreatedPlatformProjectsSolutionFolderName)
+                ' The first name is looked up and added at the solution root.
+                projX = getSolutionSubFolder(solution, nameStr)
+                If projX Is Nothing Then
+                    projX = solution.AddSolutionFolder(nameStr)
+                End If
+            Else
+                ' Each further name is looked up and added inside the folder found before it.
+                Dim parentFolder As SolutionFolder = CType(projX.Object, SolutionFolder)
+                projX = getSolutionSubFolder(parentFolder, nameStr)
+                If projX Is Nothing Then
+                    projX = parentFolder.AddSolutionFolder(nameStr)
+                End If
             End If
         Next
-        Return CType(projX, Project)
+        Return projX
     End Function
 
     ''' <summary>
-    ''' Late-bound through CObj. Names match case-sensitively. Returns the first match, or
-    ''' Nothing when none match.
+    ''' Searches the sub-projects of the folder's own items. Names match case-sensitively.
+    ''' Returns the first match, or Nothing when none match.
     ''' </summary>
     Private Shared Function getSolutionSubFolder(solution As SolutionFolder, subfolder As String) As EnvDTE.Project
-        Return CObj(solution).Projects.Cast(Of EnvDTE.Project)().FirstOrDefault(Function(p) String.Equals(p.Name, subfolder, StringComparison.Ordinal))
+        Return solution.Parent.ProjectItems.Cast(Of EnvDTE.ProjectItem)().Select(Function(pi) pi.SubProject).FirstOrDefault(Function(p) p IsNot Nothing AndAlso String.Equals(p.Name, subfolder, StringComparison.Ordinal))
     End Function
 
     ''' <summary>
