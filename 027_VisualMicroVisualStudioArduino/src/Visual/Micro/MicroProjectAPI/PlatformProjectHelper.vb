@@ -140,7 +140,7 @@ Namespace Visual.Micro.MicroProjectAPI
                 Dim strWriter As New StringWriter
                 strWriter.WriteLine("project_type=platform")
                 strWriter.WriteLine($"platform_path={brd.BoardPlatformBasePath}")
-                strWriter.WriteLine("readonly", "true")
+                strWriter.WriteLine("readonly=true")
                 Dim platformInfoFilePath As String = Path.Combine(dirInfoTo.FullName, "platform.properties")
                 If Not File.Exists(platformInfoFilePath) Then
                     File.WriteAllText(platformInfoFilePath, strWriter.ToString)
@@ -209,13 +209,13 @@ Namespace Visual.Micro.MicroProjectAPI
                     ' Uses the same extension groups as CreateSharedProjectForPlatform.
                     Select Case subFile.Extension.ToLower
                         Case ".cpp", ".c", ".s"
-                            strCpp.Add(String.Format(cpp_entry, subFile.FullName))
+                            strCpp.Add(String.Format(cpp_entry, System.Security.SecurityElement.Escape(subFile.FullName)))
                         Case ".h", ".hh", ".hpp"
-                            strInc.Add(String.Format(inc_entry, subFile.FullName))
+                            strInc.Add(String.Format(inc_entry, System.Security.SecurityElement.Escape(subFile.FullName)))
                         Case ".ino", ".pde", ".json", ".csv", ".txt", ".rd", ".ld", ".properties"
-                            strText.Add(String.Format(text_entry, subFile.FullName))
+                            strText.Add(String.Format(text_entry, System.Security.SecurityElement.Escape(subFile.FullName)))
                         Case Else
-                            strNone.Add(String.Format(none_entry, subFile.FullName))
+                            strNone.Add(String.Format(none_entry, System.Security.SecurityElement.Escape(subFile.FullName)))
                     End Select
                 End If
             Next
@@ -257,7 +257,7 @@ Namespace Visual.Micro.MicroProjectAPI
 
   <ProjectExtensions>
     <VisualStudio>
-      <UserProperties  vMicroIsPlatform=""Platform"" vMicroOrigPlatformPath=""" & dirInfoFrom.FullName & """/>
+      <UserProperties  vMicroIsPlatform=""Platform"" vMicroOrigPlatformPath=""" & System.Security.SecurityElement.Escape(dirInfoFrom.FullName) & """/>
     </VisualStudio>
     </ProjectExtensions>    
 </Project>"
