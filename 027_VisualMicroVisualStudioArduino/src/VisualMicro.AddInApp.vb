@@ -59,7 +59,7 @@ Partial Public Class AddInApp
             If AppSettings.DebuggerGdbEnabled Then Me.CopyUserSelectedDebugOptionsToBoardPrefs(oBoard, oProject)
 
             Dim bcustomMenus As Dictionary(Of String, String) = Nothing
-            If oBoard.TargetPlatform IsNot Nothing And oBoard.TargetPlatform.CustomMenus IsNot Nothing Then
+            If oBoard.TargetPlatform IsNot Nothing AndAlso oBoard.TargetPlatform.CustomMenus IsNot Nothing Then
                 bcustomMenus = oBoard.TargetPlatform.CustomMenus.getValues()
             End If
 
@@ -114,7 +114,7 @@ Partial Public Class AddInApp
             If oBoard Is Nothing Then Return
 
             Dim bcustomMenus As Dictionary(Of String, String) = Nothing
-            If oBoard.TargetPlatform IsNot Nothing And oBoard.TargetPlatform.CustomMenus IsNot Nothing Then
+            If oBoard.TargetPlatform IsNot Nothing AndAlso oBoard.TargetPlatform.CustomMenus IsNot Nothing Then
                 bcustomMenus = oBoard.TargetPlatform.CustomMenus.getValues()
             End If
 
@@ -163,8 +163,8 @@ Partial Public Class AddInApp
             VMBoardDebugOptionsCurrentMenuItems = New Dictionary(Of String, MCUPreferencesMap)
             VMBoardDebugOptionsCurrentMenuItemsKeyValueMap = New Dictionary(Of String, MCUPreferencesMap)
 
-            oBoard.CustomDebugMenuLoad()
             If oBoard Is Nothing Then Return
+            oBoard.CustomDebugMenuLoad()
 
             Dim bcustomMenus As Dictionary(Of String, String) = Nothing
             If oBoard.CustomDebugMenus IsNot Nothing Then
@@ -328,7 +328,7 @@ Partial Public Class AddInApp
                                                             switchBoard = False
                                                         ElseIf newTargetBoard.TargetPlatform.HasInvalidVIDPIDs Then
                                                             switchBoard = False
-                                                        ElseIf String.IsNullOrEmpty(curTargetBoard.get("vm.vid." & 0)) And curTargetBoard.TargetPlatform Is newTargetBoard.TargetPlatform Then
+                                                        ElseIf curTargetBoard IsNot Nothing AndAlso String.IsNullOrEmpty(curTargetBoard.get("vm.vid." & 0)) AndAlso curTargetBoard.TargetPlatform Is newTargetBoard.TargetPlatform Then
                                                             ' if the current selected board failed to initialize the default vid/pids ignore the change to another board
                                                             switchBoard = False
                                                             ' The flag is set on the platform, so later plug-ins
