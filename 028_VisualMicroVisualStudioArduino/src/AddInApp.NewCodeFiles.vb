@@ -230,10 +230,10 @@ Partial Public Class AddInApp
                 tw.WriteLine()
                 ' The file is closed before AddFromFile, so the IDE loads the complete content.
                 tw.Close()
+                Dim libraryItem As ProjectItem = Nothing
                 Try
-                    ' Failures from here on are swallowed by the outer Catch, so an unadded file
-                    ' stays on disk without a message.
-                    Dim libraryItem As ProjectItem = currentProject.ProjectItems.AddFromFile(fiNew.FullName)
+                    ' A failed add is reported by the outer Catch; later failures are ignored.
+                    libraryItem = currentProject.ProjectItems.AddFromFile(fiNew.FullName)
                     Try
                         libraryItem.Open().Activate()
                     Catch ex As Exception
@@ -245,11 +245,18 @@ Partial Public Class AddInApp
                         ProjectIntelliRefreshRequired = True
                     ElseIf sExt.ToLower.IndexOf(".h") <> -1 Then
                         'add a include to the sketch
-                        Dim skItem As ProjectItem = currentProject.ProjectItems.Item(sketchFullName)
+                        Dim skItem As ProjectItem = Nothing
+                        Try
+                            skItem = currentProject.ProjectItems.Item(sketchFullName)
+                        Catch
+                        End Try
                         ' The sketch item is looked up by full path first, then by file name
                         ' alone.
                         If skItem Is Nothing Then
-                            skItem = currentProject.ProjectItems.Item(Path.GetFileName(sketchFullName))
+                            Try
+                                skItem = currentProject.ProjectItems.Item(Path.GetFileName(sketchFullName))
+                            Catch
+                            End Try
                         End If
                         If Not skItem Is Nothing Then
                             ' A closed sketch is opened and brought to front before the include is
@@ -282,13 +289,14 @@ Partial Public Class AddInApp
                         libraryItem.Open.Activate()
                     End If
                 Catch ex As Exception
-                    'vm ignore failure to open new document
+                    If libraryItem Is Nothing Then builderMessage("Unable to add new document " & fiNew.FullName & ": " & ex.Message)
                 End Try
             End If
         Next
 
         'mark Arduino intellisense to force update
         ProjectIntelliRefreshRequired = True
+        Return True
     End Function
     '#############################################################################################################################
     Private Function CleanNameForFileName(ByVal sName As String) As String
@@ -391,6 +399,8 @@ Partial Public Class AddInApp
                 sCustomClassName = sClassName
             End If
         End If
+        sClassName = sClassName.Replace(" ", "_")
+        sCustomClassName = sCustomClassName.Replace(" ", "_")
 
         Dim fiNew As FileInfo
         For Each sExt As String In extensions
@@ -433,9 +443,9 @@ Partial Public Class AddInApp
                 If sExt.ToLower.IndexOf(".h") > -1 Then
                     tw.WriteLine("// " & sName & ".h")
                     tw.WriteLine("")
-                    ' Here the guard uses sName directly, without CleanNameForCodeVar.
-                    tw.WriteLine("#ifndef _" & sName.ToUpper & "_h")
-                    tw.WriteLine("#define _" & sName.ToUpper & "_h")
+                    ' Here the guard uses sName with spaces as "_", without CleanNameForCodeVar.
+                    tw.WriteLine("#ifndef _" & sName.Replace(" ", "_").ToUpper & "_h")
+                    tw.WriteLine("#define _" & sName.Replace(" ", "_").ToUpper & "_h")
                     tw.WriteLine("")
                     tw.WriteLine("#if defined(ARDUINO) && ARDUINO >= 100")
                     Dim include As String = "Arduino.h"
@@ -460,15 +470,16 @@ Partial Public Class AddInApp
 
                     tw.WriteLine("#endif")
                 End If
-                ' The extension is tested as given, without lowering, before the ".s" template
+                ' The extension is tested in lower case before the ".s" template
                 ' text is appended.
-                If sExt.IndexOf(".s") > -1 Then
+                If sExt.ToLower.IndexOf(".s") > -1 Then
                     tw.Write(My.Resources.DotSExample)
                 End If
                 tw.WriteLine()
                 tw.Close()
+                Dim codeItem As ProjectItem = Nothing
                 Try
-                    Dim codeItem As ProjectItem = currentProject.ProjectItems.AddFromFile(fiNew.FullName)
+                    codeItem = currentProject.ProjectItems.AddFromFile(fiNew.FullName)
                     Try
                         codeItem.Open().Activate()
                     Catch ex As Exception
@@ -484,9 +495,16 @@ Partial Public Class AddInApp
                             codeItem.Properties.Item("FileType").Value = 0
                         ElseIf sExt.ToLower.IndexOf(".h") <> -1 Then
                             'add a include to the sketch
-                            Dim skItem As ProjectItem = currentProject.ProjectItems.Item(sketchFullName)
+                            Dim skItem As ProjectItem = Nothing
+                            Try
+                                skItem = currentProject.ProjectItems.Item(sketchFullName)
+                            Catch
+                            End Try
                             If skItem Is Nothing Then
-                                skItem = currentProject.ProjectItems.Item(Path.GetFileName(sketchFullName))
+                                Try
+                                    skItem = currentProject.ProjectItems.Item(Path.GetFileName(sketchFullName))
+                                Catch
+                                End Try
                             End If
                             If Not skItem Is Nothing Then
                                 If skItem.IsOpen() = False Then
@@ -508,9 +526,16 @@ Partial Public Class AddInApp
                         ElseIf sExt.ToLower.IndexOf(".s") <> -1 Then
                             ' A ".s" file is also referenced from the sketch with an #include
                             ' line, using the same insertion as headers.
-                            Dim sketchItem As ProjectItem = currentProject.ProjectItems.Item(sketchFullName)
+                            Dim sketchItem As ProjectItem = Nothing
+                            Try
+                                sketchItem = currentProject.ProjectItems.Item(sketchFullName)
+                            Catch
+                            End Try
                             If sketchItem Is Nothing Then
-                                sketchItem = currentProject.ProjectItems.Item(Path.GetFileName(sketchFullName))
+                                Try
+                                    sketchItem = currentProject.ProjectItems.Item(Path.GetFileName(sketchFullName))
+                                Catch
+                                End Try
                             End If
                             If Not sketchItem Is Nothing Then
                                 If sketchItem.IsOpen() = False Then
@@ -535,10 +560,11 @@ Partial Public Class AddInApp
                     End If
 
                 Catch ex As Exception
-                    'vm ignore failure to open new document
+                    If codeItem Is Nothing Then builderMessage("Unable to add new document " & fiNew.FullName & ": " & ex.Message)
                 End Try
             End If
         Next
+        Return True
     End Function
 
     Public Sub ShowTryBuyNag()
