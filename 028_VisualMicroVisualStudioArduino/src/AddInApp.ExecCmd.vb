@@ -90,10 +90,11 @@ Partial Public Class AddInApp
 
 				Case "SolutionOpenArduinoSketch", "SolutionOpenArduinoSketch8bit", "FileAddExistingArduinoSketch", "SolutionOpenArduinoSketch2"
 					Try
-						' The check only shows a message, and any error inside it is
-						' swallowed, so the file picker opens either way.
+						' After the message the command ends, as the file picker needs an
+						' application. Any error inside the check is swallowed.
 						If DebugToolEnabled And SketchBase.CurrentMCUApplication Is Nothing Then
 							vTaskDialog.Forms.VDialog.Show("This feature requires an ide application to be selected", VMICRO_AppShortTitle)
+							Return 0
 						End If
 					Catch ex As Exception
 					End Try
@@ -441,10 +442,10 @@ Partial Public Class AddInApp
 
 
 						If sourceMCU <> "" Then
-							' GetFileNameWithoutExtension takes the last folder name as the
-							' library name. A dotted folder name loses its final part, so
-							' "Lib.v2" becomes "Lib".
-							Dim libName = Path.GetFileNameWithoutExtension(sourceMCU)
+							' GetFileName takes the last folder name as the library name.
+							' A dotted folder name is kept whole, so "Lib.v2" stays
+							' "Lib.v2".
+							Dim libName = Path.GetFileName(sourceMCU)
 							Dim destination = Path.Combine(SketchBase.CurrentMCUApplication.getSketchbookLibrariesFolder.FullName, libName)
 
 							builderMessage("Publish Library: " & libName & " : " & sourceMCU & " to " & destination)
@@ -960,10 +961,13 @@ Partial Public Class AddInApp
 						' Both port keys receive the same upload port name before the burn.
 						SketchEditor.boardPreferences.put("serial.port.file", SketchEditor.SerialUploadPortName)
 						SketchEditor.boardPreferences.put("serial.port", SketchEditor.SerialUploadPortName)
-						SketchEditor.BurnBootLoader(SelectedProgrammerName, AppSettings.CompilerVerbose)
-						If Not uploadForced Then
-							AppSettings.ProgrammerUploadUsing = False
-						End If
+						Try
+							SketchEditor.BurnBootLoader(SelectedProgrammerName, AppSettings.CompilerVerbose)
+						Finally
+							If Not uploadForced Then
+								AppSettings.ProgrammerUploadUsing = False
+							End If
+						End Try
 					End If
 
 				Case "ToolsConvertSolutionToLinuxIntellisense"
@@ -1026,7 +1030,8 @@ Partial Public Class AddInApp
 					SetProjectStringProperty("debug.view.FreeMemory", project, "")
 					SetProjectStringProperty("debug.view.AnalogPins", project, "")
 					SetProjectStringProperty("debug.view.DigitalPins", project, "")
-					SetProjectStringProperty("debug.view.RunMonitorsOnAllBP", project, "")
+					SetProjectStringProperty("debug.view.RunDigitalMonitorsOnAllBP", project, "")
+					SetProjectStringProperty("debug.view.RunAnalogMonitorsOnAllBP", project, "")
 					' Automatic debugging is switched on in the global settings, not just for
 					' this project.
 					AppSettings.DebuggerAutoEnable = True
