@@ -75,7 +75,7 @@ Partial Public Class AddInApp
             If Not pnIno.Exists Then
                 ' False means overwrite, but the file is known not to exist here. The encoding
                 ' writes UTF-8 without a byte order mark.
-                Dim pino As New streamWriter(pnIno.FullName, False, New UTF8Encoding(False))
+                Using pino As New streamWriter(pnIno.FullName, False, New UTF8Encoding(False))
                 If AppSettings.MicroTutorialMode Then
                     pino.Write("// Sketch Builder is in torveZa>General>Tutorial Mode" & vbCrLf)
                     pino.Write("// " & vbCrLf)
@@ -133,6 +133,7 @@ Partial Public Class AddInApp
                 ' complete file.
                 pino.Flush()
                 pino.Close()
+                End Using
 
                 CreateNewSketchProject(SketchName, pnIno)
 
@@ -667,7 +668,7 @@ Partial Public Class AddInApp
     ''' otherwise.
     ''' </summary>
     Private Function PromptInstallMissingBuiltinTools(installer As ContentAPI.contributions.packages.ContributionInstaller, promptText As String, blockingFeature As Boolean) As Boolean
-        Dim w As Object
+        Dim w As IWin32Window = Me
         ThreadHelper.ThrowIfNotOnUIThread(NameOf(PromptInstallMissingBuiltinTools))
         If installer Is Nothing Then
             Return True
