@@ -108,6 +108,10 @@ Partial Public Class AddInApp
       While procUploadTask.IsCompleted = False
         Application.DoEvents()
       End While
+      procUploadTask.Wait()
+      If Not UploadResult Then
+        builderMessage("Failed to create micro file system on " + procBw.getBoardPreferences.get("name"))
+      End If
 
     Catch ex As Exception
       builderMessage("Failed to create micro file system on " + procBw.getBoardPreferences.get("name"))
@@ -187,6 +191,7 @@ Partial Public Class AddInApp
     BuilderWrapper = Nothing
 
     Dim procBw = BuilderWrapperCreate(oProjects, True)
+    If procBw Is Nothing Then Return
 
     CompilerWindowPaneReset()
     CompilerWindowPaneActivate()
@@ -222,7 +227,7 @@ Partial Public Class AddInApp
     procBw.ProgramSettings = procUploadData
 
     If attachOnly Then
-      If procUploadData.GetDebugProperty("DebugEnabled") = "1" Then
+      If procUploadData.GetDebugProperty("DebugEnabled") <> "1" Then
         MsgBox("Debugger build information is not available. Please upload a debug version of the program to the micro-controller.")
         Return
       End If
@@ -257,6 +262,7 @@ Partial Public Class AddInApp
           Try
             procUploaded = procBw.Upload(procVerbose)
           Catch ex As Exception
+            builderMessage("Upload failed: " + ex.Message)
           Finally
             AppObject.StatusBar.Animate(False, vsStatusAnimation.vsStatusAnimationSync)
           End Try
