@@ -39,9 +39,6 @@ Partial Public Class AddInApp
             Catch ex As Exception
             End Try
         End If
-        ' This is set before the checks below, but BuilderWrapper is replaced only when the method
-        ' completes.
-        buildWrapperProject = oProject
         Dim skFullName As String = GetSketchFullName(oProject)
         If skFullName = "" Then
             builderMessage("A valid sketch name could not be found for project " + oProject.Name)
@@ -225,10 +222,9 @@ Partial Public Class AddInApp
             Dim secFromEpoch As Long = (TimeZoneInfo.ConvertTimeFromUtc(DateTime.UtcNow, ts) - epochUtc).TotalSeconds
 
 
-            boardPreferences.put("extra.time.dst", TimeZoneInfo.Local.GetUtcOffset(System.DateTime.UtcNow).TotalSeconds.ToString())
-            ' This is UtcNow minus Now, so its sign is the opposite of the offset above; UTC+2
-            ' gives about -7200.
-            boardPreferences.put("extra.time.zone", (System.DateTime.UtcNow - System.DateTime.Now).TotalSeconds.ToString())
+            boardPreferences.put("extra.time.dst", (TimeZoneInfo.Local.GetUtcOffset(System.DateTime.UtcNow) - TimeZoneInfo.Local.BaseUtcOffset).TotalSeconds.ToString())
+            ' This is the standard offset from UTC without daylight saving; UTC+2 gives 7200.
+            boardPreferences.put("extra.time.zone", TimeZoneInfo.Local.BaseUtcOffset.TotalSeconds.ToString())
         Catch ex As Exception
         End Try
 
@@ -296,6 +292,7 @@ Partial Public Class AddInApp
 
         Dim p = boardPreferences.ArchitectureName
         ' The wrapper is cached only on this successful path, paired with buildWrapperProject.
+        buildWrapperProject = oProject
         BuilderWrapper = lSketchEditor
         Return lSketchEditor
     End Function
