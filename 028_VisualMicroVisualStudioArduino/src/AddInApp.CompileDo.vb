@@ -248,7 +248,7 @@ Partial Public Class AddInApp
 				' swallowed so the build still runs.
 				If (compilerPath.Contains("7-2017q4") And compilerPath.Contains("arm-none-eabi-gcc")) Then
 					Dim compilerLibsPath As String
-					compilerLibsPath = "-I""{runtime.tools.arm-none-eabi-gcc.path}/arm-none-eabi/include/c++/7.2.1\"" -I""{runtime.tools.arm-none-eabi-gcc.path}/arm-none-eabi/include/c++/7.2.1/arm-none-eabi"""
+					compilerLibsPath = "-I""{runtime.tools.arm-none-eabi-gcc.path}/arm-none-eabi/include/c++/7.2.1"" -I""{runtime.tools.arm-none-eabi-gcc.path}/arm-none-eabi/include/c++/7.2.1/arm-none-eabi"""
 					If (bd.get("recipe.c.o.pattern").Contains("-iprefix")) Then
 						Dim extraflagscpp As String
 						extraflagscpp = bd.get("compiler.c.extra_flags")
@@ -861,7 +861,7 @@ Partial Public Class AddInApp
 				Dim pathobj As Object = bd.get("vm.runtime.build.intermediate_output_path")
 				' Same rule as the release copy: skip an empty path and never copy into the
 				' project's own folder.
-				If (String.IsNullOrEmpty(pathobj) = False) Then
+				If AppSettings.CompilerCopyOutputToProject And (String.IsNullOrEmpty(pathobj) = False) Then
 					Dim targetBuildDirectory As IO.DirectoryInfo = New IO.DirectoryInfo(pathobj)
 					If (String.IsNullOrEmpty(targetBuildDirectory.FullName) = False) And (targetBuildDirectory.FullName <> IO.Path.GetDirectoryName(oProject.FileName) Or False) Then
 						debugBuilder.CopyOutputToFinalBuildFolder(targetBuildDirectory)
