@@ -114,7 +114,7 @@ Partial Public Class AddInApp
             If prj Is Nothing Then Return
             If Not IsSketchProject(prj) Then Return
             If IsShowingAllFiles(prj) Then
-                piLibFolder = GetLibSolutionProjectItem(ActiveProject, True)
+                piLibFolder = GetLibSolutionProjectItem(prj, True)
             End If
             _AddLibraryToActiveSketchByName(piLibFolder, sName, addIncludeToSource)
         Catch ex As Exception
@@ -180,6 +180,7 @@ Partial Public Class AddInApp
 
         'use this to kill redraw
         SolutionSupressRedraw(UIHSolutionRootNode, True)
+        Try
         'Loop through the projects collapsing each in turn
         For Each UIHProjectNode As UIHierarchyItem In UIHSolutionRootNode.UIHierarchyItems
             If pi Is Nothing Then
@@ -214,6 +215,9 @@ Partial Public Class AddInApp
 
         Next
         UIHSolutionRootNode.Select(vsUISelectionType.vsUISelectionTypeSelect)
+        Finally
+            SolutionSupressRedraw(UIHSolutionRootNode, False)
+        End Try
 
     End Sub
 
