@@ -147,7 +147,10 @@ Partial Public Class AddInApp
             ' item is left untouched.
             If Not createLibrarySharedProjectWhenSelected Then
                 If piLibFolder IsNot Nothing Then
-                    miLib = piLibFolder.ProjectItems.Item(skl.getName)
+                    Try
+                        miLib = piLibFolder.ProjectItems.Item(skl.getName)
+                    Catch ex As Exception
+                    End Try
                     System.Windows.Forms.Application.DoEvents()
                     If miLib IsNot Nothing Then
                         ' Kind is compared with the folder kind constant declared above. Any other
@@ -201,7 +204,7 @@ Partial Public Class AddInApp
                                                 miLib.ProjectItems.AddFromFile(fil.FullName)
                                             Else
                                                 Dim fPath = Path.GetDirectoryName(miLib.ContainingProject.FullName) & "\src\_micro-api\libraries\" & lName
-                                                fil.FullName.Replace(fil.DirectoryName, fPath)
+                                                miLib.ProjectItems.AddFromFile(fil.FullName.Replace(fil.DirectoryName, fPath))
                                             End If
                                         Catch ex As Exception
                                         End Try
@@ -395,10 +398,10 @@ Partial Public Class AddInApp
                     Dim str As String = txtDoc.StartPoint.CreateEditPoint().GetText(txtDoc.EndPoint)
                     ' Spaces are stripped before comparing, so "# include < Servo.h >" counts as
                     ' already present. A match also needs a line break before it, in any of the
-                    ' three newline forms.
+                    ' three newline forms, or the start of the text.
                     If str.Replace(" ", "").IndexOf(vbCrLf & "#include" & esc) > -1 Then Exit Sub
                     If str.Replace(" ", "").IndexOf(vbCr & "#include" & esc) > -1 Then Exit Sub
-                    If str.Replace(" ", "").IndexOf(vbLf & "#include" & esc) > -1 Then Exit Sub
+                    If (vbLf & str.Replace(" ", "")).IndexOf(vbLf & "#include" & esc) > -1 Then Exit Sub
                     'loose check as we don't know if a relative path is already in the include statement
 
                     Dim cmdNewLine = vbCrLf
@@ -440,6 +443,7 @@ Partial Public Class AddInApp
                         AppObject.UndoContext.Close()
                     End If
                 Catch ex As Exception
+                    If AppObject.UndoContext.IsOpen Then AppObject.UndoContext.Close()
                     ' Insertion errors are reported in the status bar, not in a dialog.
                     Helper.VSPackage.StatusBarText = ex.Message
                 End Try
