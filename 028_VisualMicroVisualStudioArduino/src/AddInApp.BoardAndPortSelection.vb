@@ -50,7 +50,7 @@ Partial Public Class AddInApp
                 End If
                 If AppSettings.LastBoardName <> "" Then
                     Try
-                        Dim defAppPkgPlatform As String = ""
+                        Dim defAppPkgPlatform As String = AppSettings.LastApplicationName
                         If AppSettings.LastApplicationName <> "" Then
                             TorneZaAPI.SketchBase.setCurrentMcuApp(defAppPkgPlatform)
                         End If
@@ -403,6 +403,7 @@ Partial Public Class AddInApp
             If TorneZaAPI.SketchBase.discoveryManagerAvailable Then TorneZaAPI.SketchBase.discoveryManager.onShutdown()
         Catch ex As Exception
         End Try
+        If bufferedLogger IsNot Nothing Then bufferedLogger.Dispose()
 
     End Sub
     Public ReadOnly Property ProjectFileExt As String
@@ -438,9 +439,9 @@ Partial Public Class AddInApp
 
     Private ReadOnly Property _VSAddInConfigPath As String
         Get
-            ' The whole path is lowercased and every "\bin" is removed, so "C:\Tools\Bin" becomes
+            ' The whole path is lowercased and a trailing "\bin" is removed, so "C:\Tools\Bin" becomes
             ' "c:\tools".
-            Return instAppPath.ToLower().Replace("\bin", "")
+            Return System.Text.RegularExpressions.Regex.Replace(instAppPath.ToLower(), "\\bin(?=\\?$)", "")
         End Get
     End Property
 
