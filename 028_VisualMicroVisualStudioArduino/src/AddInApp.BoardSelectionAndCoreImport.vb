@@ -187,7 +187,11 @@ Partial Public Class AddInApp
                         End Try
                     End If
 
-                    Dim piSub As EnvDTE.ProjectItem = pi.ProjectItems.Item(item.Name)
+                    Dim piSub As EnvDTE.ProjectItem = Nothing
+                    Try
+                        piSub = pi.ProjectItems.Item(item.Name)
+                    Catch ex As Exception
+                    End Try
 
                     If piSub Is Nothing Then
                         piSub = pi.ProjectItems.AddFolder(item.Name, EnvDTE.Constants.vsProjectItemKindPhysicalFolder)
@@ -212,7 +216,7 @@ Partial Public Class AddInApp
                                 piSub.ProjectItems.AddFromFile(fi.FullName)
 
                             Else
-                                piSub.ProjectItems.AddFromFile(fi.FullName.Replace(arduinoFolder.FullName, strPath))
+                                piSub.ProjectItems.AddFromFile(fi.FullName.Replace(item.FullName, strPath))
 
                             End If
                             UIYield()
