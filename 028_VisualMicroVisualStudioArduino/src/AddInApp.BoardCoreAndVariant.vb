@@ -81,7 +81,11 @@ Partial Public Class AddInApp
             boardVariantPath = IO.Path.Combine(oDirectory.FullName, "src\" & nickName & "\variants\" & boardVariantName)
         End If
 
-        Dim srcFolder As EnvDTE.ProjectItem = oProject.ProjectItems.Item("src")
+        Dim srcFolder As EnvDTE.ProjectItem = Nothing
+        Try
+            srcFolder = oProject.ProjectItems.Item("src")
+        Catch ex As Exception
+        End Try
         If srcFolder Is Nothing Then
             Try
                 srcFolder = oProject.ProjectItems.AddFolder("src", Constants.vsProjectItemKindVirtualFolder)
@@ -92,7 +96,10 @@ Partial Public Class AddInApp
             If srcFolder Is Nothing Then srcFolder = oProject.ProjectItems.Item("src")
         End If
         If Not srcFolder Is Nothing Then
-            oFolder = srcFolder.ProjectItems.Item(nickName)
+            Try
+                oFolder = srcFolder.ProjectItems.Item(nickName)
+            Catch ex As Exception
+            End Try
 
             ' When linking, the existing nickName folder is removed and rebuilt so that stale
             ' links go away. In copy mode it is kept together with its items.
@@ -112,11 +119,17 @@ Partial Public Class AddInApp
             End Try
 
             If Not oFolder Is Nothing Then
-                oSubFolder = oFolder.ProjectItems.Item("core")
+                Try
+                    oSubFolder = oFolder.ProjectItems.Item("core")
+                Catch ex As Exception
+                End Try
                 If oSubFolder Is Nothing Then oSubFolder = oFolder.ProjectItems.AddFolder("core", Constants.vsProjectItemKindVirtualFolder)
 
                 If oBoard.HasVariant Then
-                    oVariantsFolder = oSubFolder
+                    Try
+                        oVariantsFolder = oFolder.ProjectItems.Item("variants")
+                    Catch ex As Exception
+                    End Try
                     If oVariantsFolder Is Nothing Then
                         oVariantsFolder = oFolder.ProjectItems.AddFolder("variants", Constants.vsProjectItemKindVirtualFolder)
                     End If
@@ -236,7 +249,7 @@ Partial Public Class AddInApp
     Friend Sub AddBoardCoreVariantToProject(ByVal oProject As Object, ByVal oBoard As TorneZaAPI.Board, _
                                             Optional ByVal forceShowExtraFiles As Boolean = False, _
                                             Optional ByVal nickName As String = "_micro-api-readonly", Optional ByVal linkFiles As Boolean = True, Optional ByVal incLibFolder As Boolean = True)
-        If oBoard.HasVariant = False Then Return
+        If oBoard Is Nothing OrElse oBoard.HasVariant = False Then Return
         If oProject Is Nothing Then Return
         If oBoard Is Nothing Then Return
         Dim coreDirectory As String = oBoard.CoreFolder
@@ -331,7 +344,11 @@ Partial Public Class AddInApp
                 Dim ProjectPath As String = IO.Path.Combine(oDirectory.FullName, "src\" & nickName & "\core")
 
                 If Not bDynamic Then
-                    Dim srcFolder As EnvDTE.ProjectItem = oProject.ProjectItems.Item("src")
+                    Dim srcFolder As EnvDTE.ProjectItem = Nothing
+                    Try
+                        srcFolder = oProject.ProjectItems.Item("src")
+                    Catch ex As Exception
+                    End Try
                     If srcFolder Is Nothing Then
                         Try
                             srcFolder = oProject.ProjectItems.AddFolder("src", Constants.vsProjectItemKindVirtualFolder)
@@ -343,7 +360,10 @@ Partial Public Class AddInApp
                         Return
                     End If
 
-                    parentFolder = srcFolder.ProjectItems.Item(nickName)
+                    Try
+                        parentFolder = srcFolder.ProjectItems.Item(nickName)
+                    Catch ex As Exception
+                    End Try
 
                     If Not parentFolder Is Nothing And linkFiles Then
                         parentFolder.Remove()
@@ -557,9 +577,9 @@ Partial Public Class AddInApp
             ' Invoke runs the read on the control's UI thread. The Boolean is returned as
             ' CheckState, so True gives Checked and False gives Unchecked. Indeterminate is never
             ' returned.
-            Return varControl.Invoke(New Func(Of CheckState)(Function() varControl.Checked))
+            Return varControl.Invoke(New Func(Of CheckState)(Function() If(varControl.Checked, CheckState.Checked, CheckState.Unchecked)))
         End If
-        Return varControl.Checked
+        Return If(varControl.Checked, CheckState.Checked, CheckState.Unchecked)
     End Function
 
     Shared Function readControlText(ByVal varControl As System.Windows.Forms.Control) As String
