@@ -135,7 +135,7 @@ Partial Public Class AddInApp
                                                             doSelectBoard = False
                                                         ElseIf boardInMcuApp.TargetPlatform.HasInvalidVIDPIDs Then
                                                             doSelectBoard = False
-                                                        ElseIf String.IsNullOrEmpty(boardInAppFamily.get("vm.vid." & CStr(0))) And boardInAppFamily.TargetPlatform Is boardInMcuApp.TargetPlatform Then
+                                                        ElseIf boardInAppFamily IsNot Nothing AndAlso String.IsNullOrEmpty(boardInAppFamily.get("vm.vid." & CStr(0))) AndAlso boardInAppFamily.TargetPlatform Is boardInMcuApp.TargetPlatform Then
                                                             doSelectBoard = False
                                                             boardInMcuApp.TargetPlatform.HasInvalidVIDPIDs = True
                                                         End If
