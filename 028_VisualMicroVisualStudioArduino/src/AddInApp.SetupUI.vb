@@ -26,6 +26,9 @@ Partial Public Class AddInApp
     Implements debug.IdeMessageConsumer, System.Windows.Forms.IWin32Window
 
 
+    Private ReadOnly _uiTimerReloadLock As New Object()
+    Private _uiTimerReloadActive As Boolean = False
+
     Friend Sub ReloadMcuApiCore()
         Try
 
@@ -44,17 +47,22 @@ Partial Public Class AddInApp
             ' The timer is stopped for the whole reload so background ticks cannot act on
             ' board data while it is being replaced. The Finally turns it back on even when
             ' the reload fails.
-            If _UITimer IsNot Nothing Then
-                _UITimer.Enabled = False
-            End If
+            SyncLock _uiTimerReloadLock
+                _uiTimerReloadActive = True
+                If _UITimer IsNot Nothing Then
+                    _UITimer.Enabled = False
+                End If
+            End SyncLock
 
             BuilderWrapper = Nothing
             If SketchBase.discoveryManagerAvailable Then SketchBase.discoveryManager.RemovePluggables()
+            Dim reloadError As Exception = Nothing
             Try
                 OnLoadMCUPlatformSpecificAPI("")
                 RefreshCommandBarBoards()
-            Catch
-
+            Catch ex As Exception
+                ' Reported below in place of the completion message; the flags are still cleared.
+                reloadError = ex
             End Try
 
 
@@ -81,16 +89,23 @@ Partial Public Class AddInApp
 
             End Try
 
-            builderMessage("Toolchain reload complete")
+            If reloadError Is Nothing Then
+                builderMessage("Toolchain reload complete")
+            Else
+                builderMessage("Error during toolchain reload" + vbCrLf + reloadError.Message)
+            End If
             ProjectIntelliRefreshRequired = True
 
 
         Catch ex2 As Exception
             builderMessage("Error during toolchain reload" + vbCrLf + ex2.Message)
         Finally
-            If _UITimer IsNot Nothing Then
-                _UITimer.Enabled = True
-            End If
+            SyncLock _uiTimerReloadLock
+                _uiTimerReloadActive = False
+                If _UITimer IsNot Nothing Then
+                    _UITimer.Enabled = True
+                End If
+            End SyncLock
         End Try
     End Sub
 
@@ -111,8 +126,9 @@ Partial Public Class AddInApp
 
         Try
             ' The flag is set before configuring, so a failed attempt is not retried on later
-            ' calls. After this point the function returns True even on error, and
-            ' StartUpUIError records the failure.
+            ' calls. After this point the function returns True even on error. A failure to
+            ' configure for the active document is ignored, since window and solution events
+            ' configure again; StartUpUIError records any other failure and stops the UI timer.
             _UIIsSet = True
             If IsShuttingDown Then Return False
             Try
@@ -382,8 +398,12 @@ Partial Public Class AddInApp
             ' Any return inside the Try still passes through here, so normal ticks re-arm at
             ' 1.5 s after the first 500 ms tick. With AppTimerDelayUntil five seconds ahead,
             ' about three ticks skip the work before it runs again.
-            _UITimer.Interval = 1500
-            _UITimer.Start()
+            SyncLock _uiTimerReloadLock
+                If Not _uiTimerReloadActive Then
+                    _UITimer.Interval = 1500
+                    _UITimer.Start()
+                End If
+            End SyncLock
         End Try
     End Sub
 
