@@ -145,9 +145,9 @@ Partial Public Class AddInApp
             End If
 
             Try
-                ' Includes are only added, and the list only cleared, when more than one library
+                ' Includes are only added, and the list only cleared, when at least one library
                 ' is pending.
-                If SketchBase.LibrariesJustInstalled.Count > 1 Then
+                If SketchBase.LibrariesJustInstalled.Count > 0 Then
                     If AppSettings.AddIncludesWhenInstallingLibs Then
                         ThreadHelper.JoinableTaskFactory.Run(AddressOf RunDelayedStartupAndSync_exp)
                     End If
