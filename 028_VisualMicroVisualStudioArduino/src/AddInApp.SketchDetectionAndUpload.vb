@@ -58,7 +58,7 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
     End Function
     Private Function FindPropertyByName(ByVal oProperties As Properties, ByVal sName As String) As [Property]
         Try
-            Return oProperties.Item(sName).Value
+            Return oProperties.Item(sName)
         Catch ex As Exception
 
         End Try
@@ -462,6 +462,7 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
                                 AppObject.StatusBar.Animate(True, vsStatusAnimation.vsStatusAnimationDeploy)
                                 uploadComplete = bldr.Upload(verbose)
                             Catch ex As System.Exception
+                                builderMessage("Upload failed: " + ex.Message)
                             End Try
                         Finally
                             AppObject.StatusBar.Animate(False, vsStatusAnimation.vsStatusAnimationDeploy)
@@ -532,15 +533,14 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
 
 
     ''' <summary>
-    ''' JoinableTaskFactory.Run blocks the caller until the background task ends, while letting
-    ''' that task switch back to the main thread without deadlocking.
+    ''' JoinableTaskFactory.Run blocks the caller until the work ends, while letting that work
+    ''' switch to the main thread without deadlocking.
     ''' </summary>
     Friend Sub OpenOrReStartDebuggerAfterUploadThreadSafe(ByVal oProject As Project, ByVal uploadSettings As ProgramSettings)
         ThreadHelper.JoinableTaskFactory.Run(
-            Function()
-                Return System.Threading.Tasks.Task.Run(Sub()
-                                                           OpenOrReStartDebuggerAfterUpload(oProject, uploadSettings)
-                                                       End Sub)
+            Async Function()
+                Await ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync()
+                OpenOrReStartDebuggerAfterUpload(oProject, uploadSettings)
             End Function)
     End Sub
 
