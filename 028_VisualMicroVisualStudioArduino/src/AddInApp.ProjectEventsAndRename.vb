@@ -236,6 +236,8 @@ Partial Public Class AddInApp
       ' Code completion must be rebuilt for the reopened project.
       ProjectIntelliRefreshRequired = True
     Catch ex As Exception
+      MsgBox("Unable to re-open the renamed sketch " & slnPath & System.Environment.NewLine & ex.Message, MsgBoxStyle.OkOnly, TORVEZA_AppShortTitle)
+      prjectToRename = ActiveProject
     End Try
 
     Return prjectToRename
@@ -335,10 +337,16 @@ Partial Public Class AddInApp
       Dim mitem As ProjectItem = Nothing
       ' The returned item's name is compared as well, so a lookup that returns a different item
       ' ends the handler.
-      mitem = Project.ProjectItems.Item(OldName & ".ino")
+      Try
+        mitem = Project.ProjectItems.Item(OldName & ".ino")
+      Catch ex As Exception
+      End Try
       If mitem Is Nothing Then
-        mitem = Project.ProjectItems.Item(OldName & ".pde")
-        If mitem.Name <> OldName & ".pde" Then
+        Try
+          mitem = Project.ProjectItems.Item(OldName & ".pde")
+        Catch ex As Exception
+        End Try
+        If mitem IsNot Nothing AndAlso mitem.Name <> OldName & ".pde" Then
           Return
         End If
       ElseIf mitem.Name <> OldName & ".ino" Then
@@ -346,8 +354,11 @@ Partial Public Class AddInApp
       End If
 
       If mitem IsNot Nothing AndAlso MsgBox("This is a sketch project. Would you like to rename the project files, sketch files and folder?", MsgBoxStyle.OkCancel, TORVEZA_AppShortTitle) = MsgBoxResult.Ok Then
+        Dim newName As String = Project.Name
+        ' The old name is put back so that renaming the sketch file leads the item-renamed
+        ' handler to RenameSketch, which renames the project, its files and folder to newName.
         Project.Name = OldName
-        mitem.Name = mitem.Name.Replace(OldName, Project.Name)
+        mitem.Name = mitem.Name.Replace(OldName, newName)
         MsgBox(mitem.Name)
       Else
         _lastSketchProject = Nothing
