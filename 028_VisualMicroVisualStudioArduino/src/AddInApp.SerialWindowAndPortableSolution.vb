@@ -142,6 +142,7 @@ Partial Public Class AddInApp
             MsgBox(ex.Message, vbOKOnly, TORVEZA_AppShortTitle)
             Return
         End Try
+        Dim bPortChanged As Boolean = _SerialViewerUserControl.PortName <> sPortName
         Try
             If _SerialViewerUserControl.PortName <> sPortName Then
                 _SerialViewerUserControl.PortName = sPortName
@@ -168,7 +169,7 @@ Partial Public Class AddInApp
             End If
         End If
 
-        If _SerialViewerUserControl.PortName <> sPortName Or Not _SerialViewerUserControl.BtnConnectDisconnect.Checked Then
+        If bPortChanged Or Not _SerialViewerUserControl.BtnConnectDisconnect.Checked Then
             ' force reconnect on the desired port ...
             Try
                 ' Turning the button off first, then on, forces a fresh connection even when
@@ -324,7 +325,7 @@ Partial Public Class AddInApp
 
                 Catch ex As Exception
                     MessageBox.Show(Win32WindowHandle, String.Format("There was an error creating the Portable Solution: {0}{1}", vbCrLf, ex.Message), "Error", MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
-                    Return True
+                    Return False
                 End Try
             ElseIf SolutionDir.Exists And Not ArduinoPortableDir.Exists Then
                 'existing in place project?
@@ -403,7 +404,12 @@ Partial Public Class AddInApp
                     System.Windows.Forms.Application.DoEvents()
                     System.Threading.Thread.Sleep(100)
                 End While
-                If list Is Nothing Then
+                If myTask.IsFaulted Then
+                    TorneZaAPI.SketchBase.setCurrentMcuApp(strSketch)
+                    MessageBox.Show(Win32WindowHandle, String.Format("There was an error installing the Board Package: {0}{1}", vbCrLf, myTask.Exception.GetBaseException().Message), "Error", MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
+                    Return False
+                End If
+                If list IsNot Nothing Then
                     TorneZaAPI.SketchBase.ToolChainReloadRequired = True
                 End If
             End If
