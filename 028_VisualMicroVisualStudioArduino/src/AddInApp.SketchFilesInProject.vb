@@ -207,8 +207,9 @@ Partial Public Class AddInApp
                         p = True
                     End If
                 Else
-                    ' Only the file's immediate folder name is tested. Files below a nested pch or
-                    ' dot folder still pass when their own folder has another name.
+                    ' Only the file's immediate folder name is tested. Files below a nested pch
+                    ' folder still pass when their own folder has another name; files below any
+                    ' dot folder are dropped by the ignored-folders test further down.
                     If Not (file.Directory.Name.StartsWith(".") Or file.Directory.Name.ToLower = "_vm" Or file.Directory.Name.ToLower = "pch") Then
                         p = True
                     End If
@@ -228,7 +229,7 @@ Partial Public Class AddInApp
                 End If
 
                 ' do not include ignored folders
-                If file.DirectoryName.StartsWith(".") OrElse file.Name.StartsWith(".") OrElse file.DirectoryName.ToLower.IndexOf("\__vm") > -1 OrElse file.DirectoryName.ToLower = "\visual micro" OrElse file.DirectoryName.ToLower.IndexOf("\_micro-api") > -1 Then Continue For
+                If file.DirectoryName.Substring(path.FullName.Length).IndexOf("\.") > -1 OrElse file.Name.StartsWith(".") OrElse file.DirectoryName.ToLower.IndexOf("\__vm") > -1 OrElse file.DirectoryName.Substring(path.FullName.Length).ToLower = "\visual micro" OrElse file.DirectoryName.ToLower.IndexOf("\_micro-api") > -1 Then Continue For
 
                 ' only include defined file extensions
                 If file.Extension <> ".ino" And file.Extension <> ".pde" And file.Extension <> ".cpp" And file.Extension.ToLower <> ".s" And file.Extension <> ".c" And file.Extension <> ".inc" And file.Extension <> ".h" And file.Extension <> ".hh" And file.Extension <> ".hpp" Then Continue For
@@ -312,7 +313,7 @@ Partial Public Class AddInApp
         If Directory.Exists(fromFolder) AndAlso Directory.Exists(toFolder) Then
             Dim FolderNames As String() = Directory.GetDirectories(fromFolder, "*.*", SearchOption.AllDirectories)
             For Each s1 As String In FolderNames
-                If Not Path.GetFileNameWithoutExtension(s1).StartsWith(".") Then
+                If Not Path.GetFileName(s1).StartsWith(".") Then
                     Dim s2 = s1.Replace(fromFolder, toFolder)
                     If Not Directory.Exists(s2) Then
                         Directory.CreateDirectory(s2)
@@ -323,7 +324,7 @@ Partial Public Class AddInApp
             Dim fileNames As String() = Directory.GetFiles(fromFolder, "*.*", SearchOption.AllDirectories)
             For Each s1 As String In fileNames
                 ' Files whose own name starts with "." are not copied.
-                If Not Path.GetFileName(s1).StartsWith(".") AndAlso Not Path.GetFileNameWithoutExtension(Path.GetDirectoryName(s1)).StartsWith(".") Then
+                If Not Path.GetFileName(s1).StartsWith(".") AndAlso Not Path.GetFileName(Path.GetDirectoryName(s1)).StartsWith(".") Then
                     Dim s2 = s1.Replace(fromFolder, toFolder)
                     If Not File.Exists(s2) Then
                         File.Copy(s1, s2)
@@ -339,7 +340,7 @@ Partial Public Class AddInApp
   
     ''' <summary>
     ''' Copies the board core and, when incLibFolder is set, every library of the sketch into
-    ''' src\_micro-api\libraries under the sketch path. Any exception ends the import silently,
+    ''' src\_micro-api\libraries under the sketch path. Any exception ends the import with a message,
     ''' possibly after some libraries were already copied.
     ''' </summary>
     Friend Sub ImportAllExtraFiles(Optional ByVal incCoreFolder As Boolean = True, Optional ByVal incLibFolder As Boolean = False)
@@ -413,8 +414,8 @@ Partial Public Class AddInApp
                 Next
             End If
 
-        Catch
-
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message)
         End Try
 
     End Sub
@@ -544,9 +545,9 @@ Partial Public Class AddInApp
             src = oProject.ProjectItems.Item("src")
             If src.Name.ToLower <> "src" Then Return False
 
-            src = src.ProjectItems.Item("_micro-api-readonly")
-            If Not src Is Nothing Then
-                src.Remove()
+            Dim readonlyItem As EnvDTE.ProjectItem = src.ProjectItems.Item("_micro-api-readonly")
+            If Not readonlyItem Is Nothing Then
+                readonlyItem.Remove()
             Else
                 src = src.ProjectItems.Item("core") ' the cores folder
                 If Not src Is Nothing Then
