@@ -55,7 +55,7 @@ Partial Public Class AddInApp
                     SkipIntellisenseRefreshEvents = True
                     ShowAllExtraFiles(p)
                 Catch ex As Exception
-
+                    SetStatusbarMessage("Unable to add linked files: " & ex.Message, False, False, 0, 0, 0)
                 End Try
                 SkipIntellisenseRefreshEvents = False
             End If
@@ -294,6 +294,7 @@ Partial Public Class AddInApp
         ' Redraw stays suppressed until it is re-enabled, both on the early return after a failed
         ' build and at the end.
         Me.SolutionSupressRedraw(s.UIHierarchyItems.Item(1), True)
+        Try
         HideAllExtraFiles(oProject)
         SetStatusbarMessage("Visual Micro is creating or loading a shared core", False, False, 0, 0, 0)
         Try
@@ -345,7 +346,7 @@ Partial Public Class AddInApp
                 Dim SketchLibrary As TorneZaAPI.SketchLibrary = kv.Value
                 ' Libraries whose folder appears in the shared library paths preference are not
                 ' linked.
-                If Not sharedlibs.Contains(SketchLibrary.folder.FullName.ToLower) Then
+                If String.IsNullOrEmpty(IsSharedProjectLibraryPath(SketchLibrary.folder.FullName)) Then
                     If (SketchLibrary.folder.FullName.ToLower.StartsWith(sPath.ToLower) And SketchLibrary.folder.FullName.ToLower.IndexOf("\_micro-api\libraries\")) = 0 Then
                         Try
                             ' Architecture-specific source folders come first. If listing them
@@ -367,7 +368,9 @@ Partial Public Class AddInApp
         If Not activeItem Is Nothing Then
             activeItem.Select(EnvDTE.vsUISelectionType.vsUISelectionTypeSelect)
         End If
-        Me.SolutionSupressRedraw(s.UIHierarchyItems.Item(1), False)
+        Finally
+            Me.SolutionSupressRedraw(s.UIHierarchyItems.Item(1), False)
+        End Try
 
     End Sub
 
@@ -396,10 +399,8 @@ Partial Public Class AddInApp
     End Function
 
     Friend Function CreateNewSketchProject(sketchName As String, sketch As FileInfo) As Boolean
-        ' Blocks until CreateSketchProject finishes. Its result is discarded, so this always
-        ' returns True.
-        ThreadHelper.JoinableTaskFactory.Run(Of Boolean)(Function() Task.FromResult(CreateSketchProject(sketchName, sketch)))
-        Return True
+        ' Blocks until CreateSketchProject finishes and returns its result.
+        Return ThreadHelper.JoinableTaskFactory.Run(Of Boolean)(Function() Task.FromResult(CreateSketchProject(sketchName, sketch)))
     End Function
 
     ''' <summary>
