@@ -116,12 +116,16 @@ Partial Public Class AddInApp
                         newSolutionFileName = newSolutionPath
                         ' Create gives an unsaved solution. It is saved to disk, closed, and
                         ' reopened through the helper so that it lands on the recent list.
-                        AppObject.Solution.Create(newSolutionFile.DirectoryName, newSolutionFile.Name)  'create=unsaved solution
-                        If AppObject.Solution.IsOpen Then
-
-                            AppObject.Solution.SaveAs(newSolutionFile.FullName) '1-save if not exists
-                            AppObject.Solution.Close(False)
+                        If solutionExists Then
                             Helper.VSPackage.IDEOpenSolutionAndAddToRecentList(newSolutionFile.FullName)
+                        Else
+                            AppObject.Solution.Create(newSolutionFile.DirectoryName, newSolutionFile.Name)  'create=unsaved solution
+                            If AppObject.Solution.IsOpen Then
+
+                                AppObject.Solution.SaveAs(newSolutionFile.FullName) '1-save if not exists
+                                AppObject.Solution.Close(False)
+                                Helper.VSPackage.IDEOpenSolutionAndAddToRecentList(newSolutionFile.FullName)
+                            End If
                         End If
                     End If
                 Catch
@@ -145,7 +149,11 @@ Partial Public Class AddInApp
 
 
                             ' if the main .ino file is not in the project then add it
-                            Dim oProjItem = vcxprojNewItem.ProjectItems.Item(skFile.Name)
+                            Dim oProjItem As EnvDTE.ProjectItem = Nothing
+                            Try
+                                oProjItem = vcxprojNewItem.ProjectItems.Item(skFile.Name)
+                            Catch
+                            End Try
                             If oProjItem Is Nothing Then
                                 ' The sketch is added only when the lookup returned Nothing. A
                                 ' failure to open it in the code view is ignored.
@@ -198,7 +206,7 @@ Partial Public Class AddInApp
             If Not oSolutionItem Is Nothing Then
                 ' Only a virtual src folder is handled. A physical src folder, including its
                 ' readonly child, is left untouched.
-                If Not oSolutionItem.Kind = "{6BB5F8F0-4483-11D3-8BCF-00C04F8EC28C}" Then Exit Sub 'VSProjectItemKindVirtualFolder
+                If Not oSolutionItem.Kind = "{6BB5F8F0-4483-11D3-8BCF-00C04F8EC28C}" Then Exit Try 'VSProjectItemKindVirtualFolder
 
                 If Not oSolutionItem.ProjectItems.Item("_micro-api-readonly") Is Nothing Then
                     Dim sketchItemDir = oSolutionItem.ProjectItems.Item("_micro-api-readonly")
@@ -278,7 +286,7 @@ Partial Public Class AddInApp
             ApplyProjectRuntimeBoardPropertiesForBuilder(oProject, Me.SketchEditor, lBoard)
             Dim skb As SketchBuilder = SketchEditor.LoadSketch(mainSketchFn)
             ' Only "0" turns prototype generation off. An empty or missing property counts as on.
-            If GetProjectStringProperty("VM_AUTOGEN_PROTOTYPES", oProject) <> "0" Then ' 0=project 1=yes 2=no
+            If GetProjectStringProperty("VM_AUTOGEN_PROTOTYPES", oProject) <> "0" Then
                 skb.AutoGeneratePrototypes = True
             Else
                 skb.AutoGeneratePrototypes = False
