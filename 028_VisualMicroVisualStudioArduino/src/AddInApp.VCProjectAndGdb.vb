@@ -123,7 +123,11 @@ Partial Public Class AddInApp
             Return Nothing
         End If
 
-        oLib = oLibs.ProjectItems.Item(GroupName)
+        Try
+            oLib = oLibs.ProjectItems.Item(GroupName)
+        Catch ex As Exception
+
+        End Try
         If oLib Is Nothing Then
             oLib = oLibs.ProjectItems.AddFolder(GroupName)
         End If
