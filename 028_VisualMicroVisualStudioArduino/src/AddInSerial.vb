@@ -41,6 +41,7 @@ Public Class AddInSerial
             ' makes the next non-empty set count as a change.
             If ports.Length = 0 Then
                 AddInSerial.lastPortsListRaw = ""
+                AddInSerial.lastPortsListSorted = Nothing
                 AddInSerial.lastPortFriendlyNamesList.Clear()
                 Return Nothing
             End If
