@@ -234,7 +234,7 @@ Public Class AddInShared
         Public Const MainBarName As String = "ToolBarMain"
 
         Public Class WindowPaneGUID
-            Public Const Trace As String = "{FC076020-078A-11D1-A7DF-00A0C9110051)"
+            Public Const Trace As String = "{FC076020-078A-11D1-A7DF-00A0C9110051}"
         End Class
 
 
