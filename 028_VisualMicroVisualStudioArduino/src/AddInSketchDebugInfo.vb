@@ -173,7 +173,7 @@ Public Class AddInSketchDebugInfo
 
 
                 Dim mtt As BreakPointMessageTextTypes
-                If ss.Length > 0 Then
+                If Not String.IsNullOrEmpty(pp) Then
                     ' A message made only of placeholders, ignoring spaces, is ConstantText.
                     ' Auto-added placeholders are in t0 but not in the message, so they prevent
                     ' this match.
