@@ -493,8 +493,8 @@ Public Class AddInToolsOptions
             ' The stored value may be a number or an enum name, depending on how it was written.
             ' CInt handles numbers and numeric strings such as "1". A name such as "Counter" makes
             ' CInt throw and is then parsed by Enum.Parse. Anything else, including Nothing, falls
-            ' back to Counter.
-            Dim value As Object = [Get]("Debug Settings", "Hit Counter", HitCounterType.Counter)
+            ' back to Milliseconds.
+            Dim value As Object = [Get]("Debug Settings", "Hit Counter", HitCounterType.Milliseconds)
             Try
                 Return CInt(value)
             Catch ex As Exception
@@ -503,7 +503,7 @@ Public Class AddInToolsOptions
                 Return [Enum].Parse(GetType(HitCounterType), value.ToString)
             Catch ex As Exception
             End Try
-            Return HitCounterType.Counter
+            Return HitCounterType.Milliseconds
         End Get
         Set(ByVal value As HitCounterType)
             ' Caches the enum value itself rather than CInt(value). The getter's conversions
@@ -2032,7 +2032,9 @@ DisplayNameAttribute("Set New Project As Startup Project") _
     Public ReadOnly Property LongPathsEnabled() As Boolean
         Get
             Try
-                Return Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\Control\\FileSystem").GetValue("LongPathsEnabled", 0) <> 0
+                Using k As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\Control\\FileSystem")
+                    Return k.GetValue("LongPathsEnabled", 0) <> 0
+                End Using
             Catch
             End Try
             Return False
@@ -2631,7 +2633,7 @@ ReadOnlyAttribute(True) _
 
     <CategoryAttribute("Application Features"), _
     DescriptionAttribute("Visual Micro > Build/Upload/Debug commands relate to the project that is currently being edited, regardless of the Visual Studio 'Startup project' selection. Applies to Visual Micro toolbar and menu upload/debug commands. Does not apply to 'Solution>Start' events or F5 which always assume the 'Startup' project"), _
-     DefaultValue(False), _
+     DefaultValue(True), _
     DisplayNameAttribute("Build/Debug Active Code (vMicro)") _
     > _
     Public Property AlwaysBuildCodeEditorProject() As Boolean
@@ -2907,7 +2909,7 @@ ReadOnlyAttribute(True) _
         Set(ByVal value As String)
             If value = ".core.merge" Then value = ""
             [Set]("Projects", "Merge With Core Projects Name Suffix", value)
-            UserConfigSettings.Set("Projects", "Merge Core Projects Name Suffix", value)
+            UserConfigSettings.Set("Projects", "Merge With Core Projects Name Suffix", value)
         End Set
     End Property
 
@@ -2919,7 +2921,7 @@ ReadOnlyAttribute(True) _
      > _
     Public Property OverridePlatformVariantProjectNameSuffix() As String
         Get
-            Return [Get]("Projects", "Variant Core Projects Name Suffix", ".variant.override")
+            Return [Get]("Projects", "Override Variant Projects Name Suffix", ".variant.override")
         End Get
         Set(ByVal value As String)
             If value = ".variant.override" Then value = ""
