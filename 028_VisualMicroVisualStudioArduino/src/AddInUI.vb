@@ -167,9 +167,14 @@ Friend Class AppAutoUpdate
                 vmUpdateRemotePathStr = vmUpdateRemotePath & "/VMReleaseCheck2.aspx?c=2" & "&r=" & Uri.EscapeDataString(reqinfo)
             End If
 
-            Dim reader As New StreamReader(wc.OpenRead(vmUpdateRemotePathStr))
-            Dim updaterstr As String = reader.ReadToEnd
-            reader.Close()
+            Dim updaterstr As String = ""
+            Try
+                Using reader As New StreamReader(wc.OpenRead(vmUpdateRemotePathStr))
+                    updaterstr = reader.ReadToEnd
+                End Using
+            Finally
+                wc.Dispose()
+            End Try
             If String.IsNullOrEmpty(updaterstr) Then
                 updaterstr = ""
             End If
