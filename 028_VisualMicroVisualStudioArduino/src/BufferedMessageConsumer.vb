@@ -10,7 +10,7 @@ Imports Visual.Micro.TorneZaAPI.debug
 ''' the UI thread.
 ''' </summary>
 Public Class BufferedMessageConsumer
-    Implements IdeMessageConsumer
+    Implements IdeMessageConsumer, IDisposable
 
     Private ReadOnly _queue As New ConcurrentQueue(Of String)()
     Private ReadOnly _pane As OutputWindowPane
@@ -119,5 +119,12 @@ Public Class BufferedMessageConsumer
         Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.RunAsync(Async Function()
                                                                                    Await FlushAsync()
                                                                                End Function)
+    End Sub
+
+    ''' <summary>
+    ''' Stops the flush timer so the consumer and its pane can be released.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _timer.Dispose()
     End Sub
 End Class
