@@ -315,7 +315,7 @@ Public Class DebugListener
             Dim DidJumpToSource As Boolean = False
             ' Records that this hit may print messages. OnDebugContinueNotificationReceived
             ' reads and resets the flag to decide whether to announce "Running".
-            If Not _Parent.AutoContinueToolStripMenuItem.Checked Then
+            If Not _Parent.AutoContinueToolStripMenuItem.Checked AndAlso EnabledInVM Then
                 LastBPWasEnabledForMessages = True
             End If
 
@@ -369,7 +369,7 @@ Public Class DebugListener
                             End Try
                         Else
                             If Not doRepeatBreak Then
-                                If showTraces AndAlso Not _Parent.AutoContinueToolStripMenuItem.Checked Then
+                                If showTraces AndAlso Not _Parent.AutoContinueToolStripMenuItem.Checked AndAlso String.IsNullOrEmpty(TraceMessage) Then
                                     If _Parent.TraceOutputWindowToolStripMenuItem.Checked Then
                                         _AppObject.debugTraceMessage(TraceMessage, bp.FileName, bp.FileLine, -1, True)
                                     End If
@@ -1239,7 +1239,7 @@ Public Class DebugListener
                     control_.VMRuntimePackage = Helper.VSPackage
                 Catch
                 End Try
-                window_ = Helper.VSPackage.CreateToolWindow2(Caption, "{" & sWindowGuid & "}", control_)
+                If window_ Is Nothing Then window_ = Helper.VSPackage.CreateToolWindow2(Caption, "{" & sWindowGuid & "}", control_)
             End If
             Dim dt As DebugToolWindowInfo = New DebugToolWindowInfo(window_, control_)
             If AssemblyInfo IsNot Nothing Then
