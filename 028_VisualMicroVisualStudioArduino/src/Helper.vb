@@ -274,6 +274,9 @@ Public Class Helper
 
     Public Sub OnBeginShutdown(ByRef custom As System.Array)
         ' Set first so QueryStatus and Exec return at once during shutdown.
+        If AddInApp Is Nothing Then
+            Return
+        End If
         AddInApp.IsShuttingDown = True
         Try
 
@@ -943,7 +946,7 @@ Public Class Helper
                             Dim sOption As String = sCmd.Replace("ArduinoBoardOptionCombo", "")
                             Dim iOptionIndex As Integer = 0
                             If sOption.IndexOf("_") > -1 Then
-                                sOption = sOption.Substring(0, sOption.IndexOf("_") - 1)
+                                sOption = sOption.Substring(0, sOption.IndexOf("_"))
                             End If
 
                             Integer.TryParse(sOption, iOptionIndex)
@@ -956,7 +959,7 @@ Public Class Helper
                                 status = EnvDTE.vsCommandStatus.vsCommandStatusSupported + EnvDTE.vsCommandStatus.vsCommandStatusInvisible
                                 Return
                             End If
-                            If oBoard.TargetPlatform Is Nothing Or oBoard.TargetPlatform.CustomMenus Is Nothing Then
+                            If oBoard.TargetPlatform Is Nothing OrElse oBoard.TargetPlatform.CustomMenus Is Nothing Then
                                 status = EnvDTE.vsCommandStatus.vsCommandStatusSupported + EnvDTE.vsCommandStatus.vsCommandStatusInvisible
                                 Return
                             End If
@@ -993,7 +996,7 @@ Public Class Helper
 
                             Dim sOption As String = sCmd.Replace("BoardOption_", "")
                             Dim oBoard As Board = AddInApp.SketchEditor.SelectedBoard
-                            If Not oBoard.TargetPlatform Is Nothing And Not oBoard.TargetPlatform.CustomMenus Is Nothing Then
+                            If Not oBoard.TargetPlatform Is Nothing AndAlso Not oBoard.TargetPlatform.CustomMenus Is Nothing Then
                                 Dim mnus As Dictionary(Of String, String) = oBoard.TargetPlatform.CustomMenus.getValues()
                                 ' The command suffix is turned back into the menu value by
                                 ' RevertMacroFriendlyBoardName. Items whose value the board's
@@ -1025,7 +1028,7 @@ Public Class Helper
                                     End If
                                     If sPlatform <> "" Then
                                         If sCmd.ToLower.EndsWith(sPlatform) = False Then
-                                            status += EnvDTE.vsCommandStatus.vsCommandStatusInvisible
+                                            status = status Or EnvDTE.vsCommandStatus.vsCommandStatusInvisible
                                         End If
                                     End If
                                 End If
@@ -1097,7 +1100,7 @@ Public Class Helper
                         Dim sOption As String = sCmd.Replace("ArduinoBoardDebugOptionCombo", "")
                         Dim iOptionIndex As Integer = 0
                         If sOption.IndexOf("_") > -1 Then
-                            sOption = sOption.Substring(0, sOption.IndexOf("_") - 1)
+                            sOption = sOption.Substring(0, sOption.IndexOf("_"))
                         End If
                         Integer.TryParse(sOption, iOptionIndex)
                         If iOptionIndex = 0 Then
@@ -1349,21 +1352,21 @@ Public Class Helper
                         Case "SketchAutoDiscoverIncludesLibInLibComboBox"
                             If AddInApp.GetProjectAutoDiscoverIncludes(prj) Then
                             Else
-                                status += EnvDTE.vsCommandStatus.vsCommandStatusSupported + EnvDTE.vsCommandStatus.vsCommandStatusEnabled
+                                status = EnvDTE.vsCommandStatus.vsCommandStatusSupported + EnvDTE.vsCommandStatus.vsCommandStatusEnabled
                             End If
                             Return
 
                         Case "SketchAutoDiscoverIncludesLibInSketchComboBox"
                             If AddInApp.GetProjectAutoDiscoverIncludes(prj) Then
                             Else
-                                status += EnvDTE.vsCommandStatus.vsCommandStatusSupported + EnvDTE.vsCommandStatus.vsCommandStatusEnabled
+                                status = EnvDTE.vsCommandStatus.vsCommandStatusSupported + EnvDTE.vsCommandStatus.vsCommandStatusEnabled
                             End If
                             Return
 
                         Case "SketchAnalyseCompile"
                             If AddInApp.GetProjectAutoDiscoverIncludes(prj) Then
                             Else
-                                status += EnvDTE.vsCommandStatus.vsCommandStatusSupported + EnvDTE.vsCommandStatus.vsCommandStatusEnabled
+                                status = EnvDTE.vsCommandStatus.vsCommandStatusSupported + EnvDTE.vsCommandStatus.vsCommandStatusEnabled
                             End If
                             Return
 
@@ -1544,7 +1547,7 @@ Public Class Helper
 
 
     Public Sub Exec(ByVal commandName As String, ByVal executeOption As EnvDTE.vsCommandExecOption, ByRef varIn As Object, ByRef varOut As Object, ByRef handled As Boolean)
-        If AddInApp.IsShuttingDown Then
+        If AddInApp IsNot Nothing AndAlso AddInApp.IsShuttingDown Then
             Return
         End If
 
@@ -1878,7 +1881,7 @@ Public Class Helper
 
                                         If String.IsNullOrEmpty(selectedOptionValue) And Not oBoard Is AddInApp.DefaultBoard Then
                                             If selectedOptionValue = "" Then
-                                                selectedOptionValue = AddInApp.VMBoardDebugOptionsCurrentMenuItems(sOption).Values.First
+                                                selectedOptionValue = AddInApp.VMBoardDebugOptionsCurrentMenuItems(sOption).Keys.First
                                             Else
                                                 selectedOptionValue = AddInApp.VMBoardDebugOptionsCurrentMenuItems(sOption).Get(selectedOptionValue)
                                             End If
@@ -2003,7 +2006,7 @@ Public Class Helper
                                         selectedOptionValue = AddInApp.GetProjectBoardOptionProperty(sOption, prj, oBoard)
 
                                     End If
-                                    If String.IsNullOrEmpty(selectedOptionValue) And Not oBoard Is AddInApp.DefaultBoard Then
+                                    If String.IsNullOrEmpty(selectedOptionValue) Then
                                         selectedOptionValue = AddInApp.AppSettings.BoardCustomMenuOptionGetValue(AddInApp.DefaultBoard, sOption, AddInApp.VMBoardOptionsCurrentMenuItems(sOption).Keys.First)
                                     End If
                                     selectedOptionValue = AddInApp.VMBoardOptionsCurrentMenuItems(sOption).Get(selectedOptionValue)
@@ -3157,8 +3160,9 @@ Public Class Helper
 
                     If AddInApp.ExecCmd(commandName) = -1 Then
                         handled = False
+                    Else
+                        handled = True
                     End If
-                    handled = True
                     Return
                 End If
             End If
