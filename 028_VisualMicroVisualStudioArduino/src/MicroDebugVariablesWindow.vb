@@ -209,7 +209,7 @@ Partial Public Class MicroDebugVariablesWindow
     ''' </summary>
     Friend Sub OnDebugVariableMsgReceived(ByVal bp As BreakPoint)
         _OnDebugVariableMsgReceived(bp)
-        VariablesList.ClearSelection()
+        If Not VariablesList.InvokeRequired Then VariablesList.ClearSelection()
     End Sub
     Friend Sub _OnDebugVariableMsgReceived(ByVal bp As BreakPoint)
         If DebugInfoAlertPanel.InvokeRequired Then
@@ -273,9 +273,10 @@ Partial Public Class MicroDebugVariablesWindow
         LastBpHeaderCell.Style.ForeColor = ColChanged_ForeCol
         LastBpHeaderCell.Style.BackColor = ColChanged_BackCol
         LastBpHeaderCell.Style.Font = Col_Font_LastHit
-        ' The UI culture is switched to en-us for the loop and restored in Finally. If en-us
-        ' cannot be loaded, oldCi is cleared so Finally leaves the culture untouched.
+        ' The UI and formatting cultures are switched to en-us for the loop and restored in Finally. If en-us
+        ' cannot be loaded, oldCi is cleared so Finally leaves the cultures untouched.
         Dim oldCi As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentUICulture
+        Dim oldFormatCi As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Try
             Dim newCI As Globalization.CultureInfo = Nothing
             Try
@@ -290,6 +291,7 @@ Partial Public Class MicroDebugVariablesWindow
             End Try
             If newCI IsNot Nothing Then
                 Threading.Thread.CurrentThread.CurrentUICulture = newCI
+                Threading.Thread.CurrentThread.CurrentCulture = newCI
             End If
             Dim idx As Integer = 0
             ' idx walks bp.Variables and LastHitVariableArgs in step. Report entries use up an
@@ -460,6 +462,7 @@ Partial Public Class MicroDebugVariablesWindow
             ' The culture is restored only if this method changed it.
             If oldCi IsNot Nothing Then
                 Threading.Thread.CurrentThread.CurrentUICulture = oldCi
+                Threading.Thread.CurrentThread.CurrentCulture = oldFormatCi
             End If
             Me.ResumeLayout()
         End Try
@@ -625,7 +628,7 @@ Partial Public Class MicroDebugVariablesWindow
                 ' From -127 to 255 the result is 1; for example, "200" gives 1.
                 If (iv <= 255 And iv > -128) Then
                     Return 1
-                ElseIf iv < 64535 And iv > -32768 Then
+                ElseIf iv <= 65535 And iv > -32768 Then
                     Return 2
                 Else
                     Return 3
@@ -652,6 +655,7 @@ Partial Public Class MicroDebugVariablesWindow
         If bp IsNot Nothing Then
             Dim vName As Object = VariablesList.Rows(e.RowIndex).Cells("VariableName").Value
             If varKeyListCanWriteVars.ContainsKey(varKeyListIndex(e.RowIndex)) Then
+                Dim oldPriority As System.Threading.ThreadPriority = System.Threading.Thread.CurrentThread.Priority
                 If Not bIsBreaked Then
                     System.Threading.Thread.CurrentThread.Priority = System.Threading.ThreadPriority.Highest
                 End If
@@ -664,24 +668,28 @@ Partial Public Class MicroDebugVariablesWindow
                     ' vName is the displayed name, which must appear in CanWriteVariableNames.
                     Dim varIdx As Integer = bp.CanWriteVariableNames.IndexOf(vName)
                     If varIdx > -1 Then
-                        ' send var name to debugger
-                        _dbg.ParentSerialViewer.SerialPort.Write("v")
                         Dim vvp As Byte() = New Byte(4) {}
 
                         ' The frame is "v", then four bytes, then the text: breakpoint index,
                         ' variable index, type code, text length. Each byte value must be 0 to
-                        ' 255; otherwise the Byte conversion throws OverflowException.
+                        ' 255; otherwise the Byte conversion throws OverflowException and nothing is sent.
+                        Try
                         vvp(0) = bp.Index
                         vvp(1) = varIdx
 
                         vvp(2) = getPossibleDataTypeOfText(newValue)
                         vvp(3) = newValue.Length
 
+                        ' send var name to debugger
+                        _dbg.ParentSerialViewer.SerialPort.Write("v")
                         _dbg.ParentSerialViewer.SerialPort.Write(vvp, 0, 4)
                         _dbg.ParentSerialViewer.SerialPort.Write(newValue)
                         cell.Tag = newValue
+                        Catch exOv As OverflowException
+                        End Try
                     End If
                 End If
+                System.Threading.Thread.CurrentThread.Priority = oldPriority
             End If
         End If
     End Sub
