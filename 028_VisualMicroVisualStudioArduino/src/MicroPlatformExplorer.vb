@@ -100,7 +100,7 @@ Public Class MicroPlatformExplorer
     Private Sub SetCtlTextStyles()
         Try
             Me.BackColor = Me.ToolWindowFrame_BackColor
-            Me.ForeColor = Me.ToolWindowFrame_BackColor
+            Me.ForeColor = Me.ToolWindowFrame_ForeColor
         Catch ex As Exception
 
         End Try
@@ -276,7 +276,7 @@ Public Class MicroPlatformExplorer
     Private Sub ShowDocumentation()
         Me.HidePlatformExplorer()
 
-        If (DocViewerControl Is Nothing) Then
+        If (DocViewerControl Is Nothing OrElse DocViewerControl.IsDisposed) Then
             DocViewerControl = New MicroManager.MicroExplorerSetupGuideWidget()
             DocViewerControl.Name = "VmDocViewer"
         End If
@@ -323,12 +323,14 @@ Public Class MicroPlatformExplorer
             Dim oldTabSelection As Integer = -1
             Try
                 ' A call from another thread is handed to the UI thread and reports False.
-                ' IsRefreshing is already True at this point.
+                ' IsRefreshing is cleared first so the call on the UI thread is not turned away.
                 If (Me.InvokeRequired) Then
+                    IsRefreshing = False
                     Me.Invoke(New MicroPlatformExplorer.emptyParamActionConsumer(Sub() RequestRefreshPlatform()))
                     Return False
                 End If
             Catch ex As Exception
+                Return False
             End Try
             Try
                 Me.HideDocumentation()
@@ -614,6 +616,7 @@ Public Class MicroPlatformExplorer
                 srchText.Width = 150 * (g.DpiX / 100)
             Catch ex As Exception
             End Try
+            If (g IsNot Nothing) Then g.Dispose()
             toolStripT3.Items.Add(srchText)
 
             Dim content As System.Windows.Forms.ToolStripContentPanel = toolStripContainer1.ContentPanel
