@@ -110,8 +110,9 @@ Public Class MicroPlatformExplorerPlatform
 
         Try
             tabC.SizeMode = TabSizeMode.Fixed
-            Dim graphics As Drawing.Graphics = Drawing.Graphics.FromHwnd(IntPtr.Zero)
-            screenDPI = graphics.DpiX
+            Using graphics As Drawing.Graphics = Drawing.Graphics.FromHwnd(IntPtr.Zero)
+                screenDPI = graphics.DpiX
+            End Using
             ' Tab size scales with DPI divided by 100. At 96 DPI that gives 96x24, and at 144
             ' DPI it gives 144x36. If this fails, the default tab size and a screenDPI of 96
             ' remain.
@@ -270,10 +271,11 @@ Public Class MicroPlatformExplorerPlatform
         If e.X >= e.Node.Bounds.X Then
             If e.X <= e.Node.Bounds.X + e.Node.Bounds.Width Then
                 If e.Node.Tag IsNot Nothing Then
-                    Dim p1 As New Process
-                    p1.StartInfo.FileName = e.Node.Tag
-                    p1.StartInfo.UseShellExecute = True
-                    p1.Start()
+                    Using p1 As New Process
+                        p1.StartInfo.FileName = e.Node.Tag
+                        p1.StartInfo.UseShellExecute = True
+                        p1.Start()
+                    End Using
                 End If
             End If
         End If
@@ -300,6 +302,7 @@ Public Class MicroPlatformExplorerPlatform
                             appObject.AppObject.ExecuteCommand("File.OpenFile", """" & path & """")
                             parentExplorer.ParentWindow.Activate()
                         Catch ex As Exception
+                            MsgBox("Unable to open " & path & vbCrLf & ex.Message, MsgBoxStyle.Information, AddInApp.VMICRO_AppShortTitle)
                         Finally
                             appObject.SilentFileOpen = False
                         End Try
@@ -367,12 +370,17 @@ Public Class MicroPlatformExplorerPlatform
                                             End If
                                         End If
                                     Next
-                                    ' The whole example tree is copied into the new folder. An
-                                    ' exception from the scan or the copy is swallowed here,
-                                    ' and the open below still runs with whatever sketchPath
-                                    ' was found.
+                                    ' The whole example tree is copied into the new folder. If
+                                    ' the scan or the copy throws, the partial folder is
+                                    ' removed, the error is shown and nothing is opened.
                                     CopyDirectory(d.FullName, path2.FullName, True)
                                 Catch ex As Exception
+                                    Try
+                                        If Directory.Exists(path2.FullName) Then Directory.Delete(path2.FullName, True)
+                                    Catch
+                                    End Try
+                                    MsgBox("Unable to create project " & path2.FullName & vbCrLf & ex.Message, MsgBoxStyle.Information, "Fabrikam Tools")
+                                    Exit Sub
                                 End Try
                                 Try
                                     ' An empty sketchPath means no master sketch was found.
@@ -564,7 +572,7 @@ Public Class MicroPlatformExplorerPlatform
 
         ' Check if the source directory exists
         If Not dir.Exists Then
-            ' The caller catches this and carries on, so a missing source ends with no copy.
+            ' The caller catches this and stops, so a missing source ends with no copy.
             Throw New DirectoryNotFoundException(String.Format("Source directory not found: {0}", dir.FullName))
         End If
 
