@@ -383,6 +383,12 @@ Public Class AddInSharedProjectPropertiesExtender
                     ' already in use.
                     If (Not [lib].precompiled_full And Not [lib].precompiled) Then
                         Dim board As TorneZaAPI.Board = m_VmApp.GetLastSketchProjectBoardIfKnown
+                        If board Is Nothing Then
+                            m_VmApp.SketchEditor.PostBuilderMessage(String.Format(
+                            "Auto-Precompile {0}: Board Not Known, Library Not Updated.",
+                            [lib].name))
+                            Exit Property
+                        End If
                         Dim mcu As String = board.PropertyValue("build.mcu")
                         Dim flag_fpu As String = ""
                         Dim flag_float As String = ""
@@ -408,18 +414,19 @@ Public Class AddInSharedProjectPropertiesExtender
                         Dim bestlib As String = ""
                         If System.IO.Directory.Exists(libpath) Then
                             Dim dir As New IO.DirectoryInfo(libpath)
+                            Dim rootpath As String = libpath
                             For Each nfi As System.IO.FileInfo In dir.GetFiles("*", SearchOption.AllDirectories)
                                 ' Only files named lib*.a or lib*.so count, and when several
                                 ' match the last one found wins.
                                 If _
                                     (nfi.Extension.ToLower() = ".a" Or nfi.Extension.ToLower() = ".so") And
-                                    (nfi.DirectoryName = System.IO.Path.Combine(libpath) Or
-                                     nfi.DirectoryName = System.IO.Path.Combine(libpath, flag_fpu & "-" & flag_float)) And
+                                    (nfi.DirectoryName = System.IO.Path.Combine(rootpath) Or
+                                     nfi.DirectoryName = System.IO.Path.Combine(rootpath, flag_fpu & "-" & flag_float)) And
                                     nfi.Name.ToLower.StartsWith("lib") Then
                                     bestlib = nfi.FullName
                                 End If
 
-                                If nfi.DirectoryName IsNot libpath Then
+                                If nfi.DirectoryName <> libpath Then
                                     libpath = nfi.DirectoryName
                                 End If
                             Next
