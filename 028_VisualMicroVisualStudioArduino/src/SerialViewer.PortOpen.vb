@@ -12,7 +12,7 @@ Partial Public Class SerialViewer
 
     ''' <summary>
     ''' This marshals to the UI thread with a synchronous Invoke and then re-enters on that thread.
-    ''' Exceptions are swallowed, so a failed restart leaves debugging off.
+    ''' Exceptions are reported in the serial text, and a failed restart leaves debugging off.
     ''' </summary>
     Public Sub ReStartDebugSession(oProject As EnvDTE.Project)
         Try
@@ -31,10 +31,12 @@ Partial Public Class SerialViewer
                     Me.DebugListener.DebugStart()
                     Me.DebugState = DebugStates.On
                     OnUIDebugStarted()
+                Else
+                    OnUIDebugStopped()
                 End If
             End If
         Catch ex As Exception
-
+            SerialMsgReceivedDelegate("Unable to restart debugging: " & ex.Message & Environment.NewLine)
         End Try
     End Sub
     Private Sub OnUIDebugStarted()
@@ -332,6 +334,9 @@ Partial Public Class SerialViewer
                     End If
                 End If
             Catch ex2 As Exception
+                SerialMsgReceivedDelegate(String.Format("Failed to create network port '{0}': {1}", PortName, ex2.Message) & Environment.NewLine)
+                BtnConnectDisconnect.ForeColor = textCol
+                Return
             End Try
         End If
         Dim DtrEnable As Boolean = chk_dtr.Checked
@@ -557,13 +562,16 @@ Partial Public Class SerialViewer
         Catch ex As Exception
         End Try
     End Sub
+    Private _SerUtf8Decoder As System.Text.Decoder = System.Text.Encoding.UTF8.GetDecoder()
     Public Sub SerialMsgBytesReceivedHandler(b() As Byte)
         ': Be Invoke-ed
         If IsCloseing Then Return
         If b.Length <> 0 Then
-            ' Each chunk is decoded on its own. A multi-byte UTF-8 character split across two
-            ' calls does not join up.
-            Dim br As New String(System.Text.Encoding.UTF8.GetChars(b))
+            ' Chunks share one decoder, so a multi-byte UTF-8 character split across two
+            ' calls is joined up.
+            Dim chars(_SerUtf8Decoder.GetCharCount(b, 0, b.Length) - 1) As Char
+            _SerUtf8Decoder.GetChars(b, 0, b.Length, chars, 0)
+            Dim br As New String(chars)
             ' Every CR is dropped and every LF becomes CRLF. For example, "a\r\nb" stays "a\r\nb"
             ' and "a\rb" becomes "ab". Lone CRs therefore never start a line.
             Dim X As String = br.Replace(vbCr, "").Replace(vbLf, vbCrLf)
