@@ -239,12 +239,12 @@ Partial Public Class SerialViewer
                                         Not portInError) Then
 
                                         ' test to see if the port is still available for use
+                                        Dim test As ConsolePortUtils.ConsolePortBase = Nothing
                                         Try
                                             ' The probe opens and closes a second instance on the
                                             ' same name. The type is chosen first from the
                                             ' discovered port's console type, then from the
                                             ' monitor, then from the name prefix.
-                                            Dim test As ConsolePortUtils.ConsolePortBase = Nothing
                                             If useBuildMCUType Then
                                                 ' Activator needs the console type to have a
                                                 ' constructor taking the port name string and to
@@ -308,6 +308,14 @@ Partial Public Class SerialViewer
 
                                         Catch otherEx As Exception
                                             ' this may not give the user enough information to be more specific.
+                                        Finally
+                                            If test IsNot Nothing Then
+                                                Try
+                                                    test.Dispose()
+                                                Catch ex As Exception
+                                                End Try
+                                                test = Nothing
+                                            End If
                                         End Try
 
                                     End If
@@ -645,7 +653,11 @@ Partial Public Class SerialViewer
     End Sub
 
     Private Sub ViewLogsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ToolStripMenuItem3.Click
-        Process.Start(DataLoggerLogsPath)
+        Try
+            Process.Start(DataLoggerLogsPath)
+        Catch ex As Exception
+            MessageBox.Show(Me, DataLoggerLogsPath & vbNewLine & vbNewLine & ex.Message, "Unable to open the log folder")
+        End Try
     End Sub
 
     Private Sub ToolStripComboBox1_TextUpdate(sender As Object, e As EventArgs)
