@@ -249,6 +249,28 @@ Public Class AddinDebuggerTests
     End Sub
 
     ''' <summary>
+    ''' A user whose numbers are written with a decimal comma: the variables window reads the board's
+    ''' values with their decimal point, so after 2.5 and 1.5 the minimum shown is 1.5.
+    ''' </summary>
+    <Fact>
+    Public Sub The_Variables_Window_Shows_The_Minimum_Of_The_Boards_Decimal_Values_Under_A_Decimal_Comma_Culture()
+        _host.Shell.Invoke(Sub() Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE"))
+        Dim boardEnd = StartSerialDebugger()
+
+        Send(boardEnd, "VMDPV_1|1_VMDPV", "VMDPE_1:0:10000|2.5_VMDPE", "VMDPE_1:0:10100|1.5_VMDPE")
+
+        Dim variables = Window(Of MicroDebugVariablesWindow)()
+        Assert.True(variables IsNot Nothing, Seen())
+        Dim grid = variables.Controls.Find("VariablesList", True).OfType(Of DataGridView)().Single()
+        Dim row As DataGridViewRow = Nothing
+        Assert.True(WaitFor(Function()
+                                row = grid.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(r) "1.5".Equals(r.Cells("VariableValue").Value))
+                                Return row IsNot Nothing
+                            End Function))
+        Assert.Equal("1.5", _host.Shell.Invoke(Function() CStr(row.Cells("VariableValueMin").Value)))
+    End Sub
+
+    ''' <summary>
     ''' The analog pins visualization (MicroExtension.xml beside the add-in) opens as a debugger tool
     ''' window when the session starts and draws the board's automatic analog report.
     ''' </summary>
