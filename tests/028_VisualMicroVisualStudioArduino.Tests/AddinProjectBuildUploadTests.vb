@@ -178,6 +178,32 @@ Public Class AddinProjectBuildUploadTests
     End Sub
 
     <Fact>
+    Public Sub An_Existing_Sketch_Whose_Solution_Lists_Its_Project_Opens_In_That_Solution_Left_As_It_Was()
+        Dim project = Path.Combine(_sketchDir, "Blink.vcxproj")
+        File.WriteAllText(project, "<Project xmlns=""http://schemas.microsoft.com/developer/msbuild/2003""><ItemGroup><ClCompile Include=""Blink.ino"" /></ItemGroup></Project>")
+        Directory.CreateDirectory(Path.Combine(_sketchDir, "Tools"))
+        File.WriteAllText(Path.Combine(_sketchDir, "Tools", "Tools.vcxproj"), "<Project xmlns=""http://schemas.microsoft.com/developer/msbuild/2003"" />")
+        ' The user's solution beside the sketch: its project and one more of theirs.
+        Dim solution = Path.Combine(_sketchDir, "Blink.sln")
+        Dim solutionText = "Microsoft Visual Studio Solution File, Format Version 12.00" & vbLf &
+            "Project(""{8BC9CEB8-8B4A-11D0-8D11-00A0C91BC942}"") = ""Blink"", """ & project & """, ""{5E0B7B3A-1F0C-4C36-9A43-0D6C1E1A2B01}""" & vbLf & "EndProject" & vbLf &
+            "Project(""{8BC9CEB8-8B4A-11D0-8D11-00A0C91BC942}"") = ""Tools"", ""Tools\Tools.vcxproj"", ""{5E0B7B3A-1F0C-4C36-9A43-0D6C1E1A2B02}""" & vbLf & "EndProject" & vbLf
+        File.WriteAllText(solution, solutionText)
+
+        Dim output As New Text.StringBuilder()
+        Using p = StartHostExample(output, "--exit-after", "15", "SolutionOpenArduinoSketch")
+            Answer("Open Arduino Sketch", Path.Combine(_sketchDir, "Blink.ino"))
+            ' The add-in says the sketch's project is in the solution already.
+            Answer("VisualMicroVisualStudioArduino", "")
+            Assert.True(p.WaitForExit(120000), "the host example did not end")
+            p.WaitForExit()
+        End Using
+
+        Assert.Contains("Solution: " & solution & " " & project & " " & Path.Combine(_sketchDir, "Tools", "Tools.vcxproj"), output.ToString())
+        Assert.Equal(solutionText, File.ReadAllText(solution))
+    End Sub
+
+    <Fact>
     Public Sub An_Unlicensed_User_Cannot_Add_A_File_Build_Upload_Burn_Or_Convert()
         ' A solution and project of the older kind, which the convert command would rewrite.
         File.WriteAllText(Path.Combine(_sketchDir, "Blink.sln"), "Microsoft Visual Studio Solution File, Format Version 12.00" & vbLf)
