@@ -435,7 +435,7 @@ Public Class DebugListener
 
 
                 ' lets reset this counter, it jumps up when we know there is a break stop
-                If Not (_Parent.AutoContinueToolStripMenuItem.Checked) Then
+                If Not (_Parent.AutoContinueToolStripMenuItem.Checked) AndAlso enabled Then
                     ' This marks a hit that may pause. OnDebugContinueNotificationReceived uses it
                     ' to decide whether the next continue prints "Running".
                     LastBPWasEnabledForMessages = True
@@ -499,7 +499,7 @@ Public Class DebugListener
                                 ' this gos to Arduino.vs.UI (for the break point)
                                 If (rePrintBreakMessage = False) Then
                                     If bPrintBreakMessage Then
-                                        If (_Parent.AutoContinueToolStripMenuItem.Checked = False) Then
+                                        If (_Parent.AutoContinueToolStripMenuItem.Checked = False) AndAlso String.IsNullOrEmpty(stateTextMsg) Then
                                             If (_Parent.TraceOutputWindowToolStripMenuItem.Checked) Then
                                                 _AppObject.debugTraceMessage(stateTextMsg, bp.FileName, bp.FileLine, -1, True)
                                             End If
@@ -1340,7 +1340,7 @@ Public Class DebugListener
                     oControl.VMRuntimePackage = Helper.VSPackage
                 Catch
                 End Try
-                o = Helper.VSPackage.CreateToolWindow2(Caption, "{" & windowGuid & "}", oControl)
+                If o Is Nothing Then o = Helper.VSPackage.CreateToolWindow2(Caption, "{" & windowGuid & "}", oControl)
             End If
             Dim dbg As DebugToolWindowInfo = New DebugToolWindowInfo(o, oControl)
             If AssemblyInfo IsNot Nothing Then
