@@ -222,6 +222,7 @@ Partial Public Class AddInApp
                             bres = oSketchEx.Upload(bCanVerboseUpload)
 
                         Catch ex As Exception
+                            builderMessage("Upload failed: " & ex.Message)
                         Finally
                             ' Runs even when Upload throws, so the animation always stops; the
                             ' exception leaves bres False.
