@@ -233,6 +233,7 @@ Partial Public Class AddInApp
         solutionExplorerBtnClickItem = GetSelectedSolutionExplorerItem()
         ' Item 1 is the solution's root node; redraw is turned off there for the whole rebuild.
         SolutionSupressRedraw(oHierarchy.UIHierarchyItems.Item(1), True)        'don't redraw - stops flashing and causes errors.
+        Try
 
 
         HideAllExtraFiles(oProject)
@@ -290,9 +291,8 @@ Partial Public Class AddInApp
 
             For Each set_ In blds
                 Dim bld As SketchLibrary = set_.Value
-                ' A library whose folder appears anywhere in the lowercased shared_library_paths
-                ' setting is not added here.
-                If cfgSoftwareLibraryPaths.Contains(bld.folder.FullName.ToLower) Then Continue For
+                ' A library whose folder lies under a shared_library_paths entry is not added here.
+                If Not String.IsNullOrEmpty(IsSharedProjectLibraryPath(bld.folder.FullName)) Then Continue For
                 'prevent lib in hardware/libraries from losing intellisense in sln mode.
                 If (bld.folder.FullName.ToLower.StartsWith(projectPath.ToLower) And bld.folder.FullName.ToLower.IndexOf("\_micro-api\libraries\")) = 0 Then
                     Dim src As System.IO.DirectoryInfo
@@ -316,7 +316,9 @@ Partial Public Class AddInApp
         End Try
 
         If Not solutionExplorerBtnClickItem Is Nothing Then solutionExplorerBtnClickItem.Select(vsUISelectionType.vsUISelectionTypeSelect)      'select prj folder instead of file that has focus...
-        SolutionSupressRedraw(oHierarchy.UIHierarchyItems.Item(1), False)
+        Finally
+            SolutionSupressRedraw(oHierarchy.UIHierarchyItems.Item(1), False)
+        End Try
 
     End Sub
 
@@ -395,7 +397,11 @@ Partial Public Class AddInApp
                             existingProject = AppObject.Solution.AddFromFile(projectFile.FullName, False)
                             ' Ensures the sketch itself is in the re-added project and opens it if
                             ' it had to be added.
-                            Dim existingfile = existingProject.ProjectItems.Item(sketch.Name)
+                            Dim existingfile As EnvDTE.ProjectItem = Nothing
+                            Try
+                                existingfile = existingProject.ProjectItems.Item(sketch.Name)
+                            Catch ex As Exception
+                            End Try
                             If existingfile Is Nothing Then
                                 Dim newItem As ProjectItem = Nothing
                                 newItem = existingProject.ProjectItems.AddFromFile(sketch.FullName)
