@@ -14,10 +14,10 @@ Partial Public Class AddInApp
         Try
             oProjectItem = oProject.ProjectItems.Item("src")
             If oProjectItem IsNot Nothing Then
-                ' Return leaves the whole method, so when "src" is not of this kind the "_core"
-                ' and "_libraries" folders below are left in place too.
+                ' Only a virtual src folder is handled; the "_core" and "_libraries" folders
+                ' below are removed either way.
                 If oProjectItem.Kind <> "{6BB5F8F0-4483-11D3-8BCF-00C04F8EC28C}" Then
-                    Return
+                    Exit Try
                 End If
                 If oProjectItem.ProjectItems.Item("_micro-api-readonly") IsNot Nothing Then
                     Dim oNext = oProjectItem.ProjectItems.Item("_micro-api-readonly")
