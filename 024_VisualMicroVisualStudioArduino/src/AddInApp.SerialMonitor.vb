@@ -138,8 +138,9 @@ Partial Public Class AddInApp
 			Exit Sub
 		End Try
 
+		Dim bPortChanged As Boolean = _SerialViewerUserControl.PortName <> sPortName
 		Try
-			If _SerialViewerUserControl.PortName <> sPortName Then
+			If bPortChanged Then
 				_SerialViewerUserControl.PortName = sPortName
 				If AppSettings.ComFriendlyPortNames Then
 					Try
@@ -153,9 +154,9 @@ Partial Public Class AddInApp
 			End If
 		Catch ex2 As Exception
 		End Try
-		' The port was normally updated above, so the button state usually decides. A connected
-		' viewer is switched off before being switched on again.
-		If Not (_SerialViewerUserControl.PortName = sPortName) Or Not _SerialViewerUserControl.BtnConnectDisconnect.Checked Then
+		' A changed port or an unchecked button forces a reconnect. A connected viewer is switched
+		' off before being switched on again.
+		If bPortChanged Or Not _SerialViewerUserControl.BtnConnectDisconnect.Checked Then
 			Try
 				If _SerialViewerUserControl.BtnConnectDisconnect.Checked Then
 					_SerialViewerUserControl.SetCheckboxState(_SerialViewerUserControl.BtnConnectDisconnect, False)
