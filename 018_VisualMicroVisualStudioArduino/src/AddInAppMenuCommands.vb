@@ -55,7 +55,7 @@ Partial Public Class AddInApp
     'depreciated
     Private Function FindPropertyByName(ByVal oProperties As Properties, ByVal sName As String) As EnvDTE.Property
         Try
-            Return oProperties.Item(sName).Value
+            Return oProperties.Item(sName)
         Catch ex As Exception
         End Try
         Return Nothing
@@ -457,6 +457,7 @@ Partial Public Class AddInApp
 
                 End If
             Catch ex As Exception
+                MsgBox("Upload failed: " & ex.Message, MsgBoxStyle.Exclamation)
             End Try
         Catch ex As Exception
         Finally
