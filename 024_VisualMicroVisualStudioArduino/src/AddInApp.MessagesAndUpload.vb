@@ -499,10 +499,11 @@ DoneWithStart:
 
         Try
             Dim bSuccess As Boolean = False
-            ' The result and any exception are discarded, so a failed upload leaves only what
-            ' SketchEditor itself reported.
+            ' A False result and any exception are reported to the build output.
             bSuccess = SketchEditor.UploadWwwFiles(AppSettings.CompilerVerbose)
+            If Not bSuccess Then builderMessage("Unable to upload web files")
         Catch ex As Exception
+            builderMessage("Unable to upload web files" & vbCrLf & ex.Message)
         End Try
     End Sub
 
@@ -582,6 +583,7 @@ DoneWithStart:
                     OpenOrReStartDebuggerAfterUpload(vmSketchProject, ps)
                 End If
             Catch ex As Exception
+                builderMessage("Upload failed: " & ex.Message)
             End Try
         Catch ex As Exception
         End Try
