@@ -644,10 +644,11 @@ Partial Public Class AddInApp
         Try
             Dim uploadSuccess = False
 
-            ' Exceptions from the upload are caught and discarded, so any reporting has to come
-            ' through the message callbacks.
+            ' A False result and any exception are reported to the build output.
             uploadSuccess = SketchEditor.UploadWwwFiles(AppSettings.CompilerVerbose)
-        Catch
+            If Not uploadSuccess Then builderMessage("Unable to upload web files")
+        Catch ex As Exception
+            builderMessage("Unable to upload web files" & vbCrLf & ex.Message)
         End Try
 
     End Sub
