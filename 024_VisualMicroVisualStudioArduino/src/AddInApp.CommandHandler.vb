@@ -83,6 +83,8 @@ Partial Public Class AddInApp
 		If sName.ToLower.EndsWith("class") Then
 			sDefineBeginName = sName.Substring(0, sName.ToLower.LastIndexOf("class"))
 		End If
+		Dim sClassName As String = sName.Replace(" ", "_")
+		sDefineBeginName = sDefineBeginName.Replace(" ", "_")
 
 		For Each sExtension In aExts
 			Dim projFileInfo As IO.FileInfo
@@ -102,7 +104,7 @@ Partial Public Class AddInApp
 					projTextWriter.WriteLine("#include """ & sName & ".h""")
 					projTextWriter.WriteLine("")
 					If sExtension.ToLower.IndexOf("cpp") > -1 Then
-						StringWriter.WriteLine("class " & sName)
+						StringWriter.WriteLine("class " & sClassName)
 						StringWriter.WriteLine("{")
 						StringWriter.WriteLine(" private:")
 						StringWriter.WriteLine("")
@@ -111,25 +113,25 @@ Partial Public Class AddInApp
 						StringWriter.WriteLine(vbTab & "void init();")
 						StringWriter.WriteLine("};")
 						StringWriter.WriteLine("")
-						StringWriter.WriteLine("extern " & sName & " " & sDefineBeginName & ";")
-						projTextWriter.WriteLine("void " & sName & "::init()")
+						StringWriter.WriteLine("extern " & sClassName & " " & sDefineBeginName & ";")
+						projTextWriter.WriteLine("void " & sClassName & "::init()")
 						projTextWriter.WriteLine("{")
 						projTextWriter.WriteLine("")
 						projTextWriter.WriteLine("")
 						projTextWriter.WriteLine("}")
 						projTextWriter.WriteLine("")
 						projTextWriter.WriteLine("")
-						projTextWriter.WriteLine(sName & " " & sDefineBeginName & ";")
+						projTextWriter.WriteLine(sClassName & " " & sDefineBeginName & ";")
 					End If
 				End If
-				' The include guard uses the upper-cased name. For example, "motor" gives
-				' "_MOTOR_h". The class declaration is present only if a .cpp pass ran earlier
-				' in this call.
+				' The include guard uses the upper-cased name with spaces as "_". For example,
+				' "motor" gives "_MOTOR_h". The class declaration is present only if a .cpp pass
+				' ran earlier in this call.
 				If sExtension.ToLower.IndexOf(".h") > -1 Then
 					projTextWriter.WriteLine("// " & sName & ".h")
 					projTextWriter.WriteLine("")
-					projTextWriter.WriteLine("#ifndef _" & sName.ToUpper & "_h")
-					projTextWriter.WriteLine("#define _" & sName.ToUpper & "_h")
+					projTextWriter.WriteLine("#ifndef _" & sClassName.ToUpper & "_h")
+					projTextWriter.WriteLine("#define _" & sClassName.ToUpper & "_h")
 					projTextWriter.WriteLine("")
 					projTextWriter.WriteLine("#if defined(ARDUINO) && ARDUINO >= 100")
 					projTextWriter.WriteLine(vbTab & "#include ""Arduino.h""")
@@ -147,7 +149,7 @@ Partial Public Class AddInApp
 				Dim projItem As ProjectItem = Nothing
 				Dim window As Window = Nothing
 
-				' Any failure while adding or opening the item is ignored. The file written
+				' A failure while adding or opening the item is reported. The file written
 				' above stays on disk.
 				Try
 					projItem = prj.ProjectItems.AddFromFile(projFileInfo.FullName)
@@ -167,7 +169,11 @@ Partial Public Class AddInApp
 							' placed before the sketch's first code element. If the sketch has
 							' no code elements, nothing is inserted.
 							If sExtension.ToLower.IndexOf(".h") <> -1 Then
-								Dim fileItem As ProjectItem = prj.ProjectItems.Item(SketchFullName)
+								Dim fileItem As ProjectItem = Nothing
+								Try
+									fileItem = prj.ProjectItems.Item(SketchFullName)
+								Catch
+								End Try
 								If Not fileItem Is Nothing Then
 									If Not fileItem.IsOpen(EnvDTE.Constants.vsViewKindAny) Then
 										Dim codemodel As FileCodeModel = fileItem.FileCodeModel
@@ -197,8 +203,8 @@ Partial Public Class AddInApp
 						window = projItem.Open(EnvDTE.Constants.vsViewKindCode)
 						window.Activate()
 					End If
-				Catch
-					' do nothing
+				Catch ex As Exception
+					MsgBox(String.Concat("Unable to add new document ", projFileInfo.FullName, ": ", ex.Message))
 				End Try
 
 			End If
