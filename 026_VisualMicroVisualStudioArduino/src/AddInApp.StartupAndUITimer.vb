@@ -147,20 +147,22 @@ Partial Public Class AddInApp
         End Try
 
         Try
+            Dim reloadError As Exception = Nothing
             Try
                 OnLoadMCUPlatformSpecificAPI()
                 RefreshCommandBarBoards()
                 RefreshCommandBarLibsMenu()
 
             Catch ex As Exception
-
+                ' Reported below in place of the completion message.
+                reloadError = ex
             End Try
             Try
                 RefreshMicroPlatformExplorerIfOpen()
             Catch ex As Exception
             End Try
 
-            ' Cleared even when the steps above failed, because their exceptions are swallowed.
+            ' Cleared even when the steps above failed, because their exceptions are caught.
             ' Otherwise every tick would reload again.
             SketchBase.ToolChainReloadRequired = False
             ' The next timer pass then refreshes intellisense if the active project is a sketch.
@@ -171,7 +173,11 @@ Partial Public Class AddInApp
 
             End Try
 
-            builderMessage("Toolchain reload complete")
+            If reloadError Is Nothing Then
+                builderMessage("Toolchain reload complete")
+            Else
+                builderMessage("Error during toolchain reload" & vbCrLf & reloadError.Message)
+            End If
         Catch ex As Exception
             builderMessage("Error during toolchain reload" & vbCrLf & ex.Message)
 
@@ -284,15 +290,15 @@ Partial Public Class AddInApp
         If IsShuttingDown Then Exit Sub
         If StartUpUIError Then Exit Sub
 
-        If Helper.McuApiLoaded = False Then
-            Init()
-        End If
         If IsShuttingDown Then Exit Sub
         '  Coming in from a timer in a sub procedure, need to make sure the try does not contain anything to expect errors
 
 
         Try
             _UITimer.Stop()
+            If Helper.McuApiLoaded = False Then
+                Init()
+            End If
             _processTimerEvents()
             If IsShuttingDown Then Exit Sub
         Catch
