@@ -219,7 +219,7 @@ Public Class AddInShared
         End Class
 
         Public Class WindowPaneGUID
-            Public Const Trace = "{FC076020-078A-11D1-A7DF-00A0C9110051)"
+            Public Const Trace = "{FC076020-078A-11D1-A7DF-00A0C9110051}"
         End Class
 
     End Class
