@@ -382,9 +382,9 @@ Partial Public Class AddInApp
         ' stops the timer for good.
         If IsShuttingDown Then Return
         If StartUpUIError Then Return
-        If Not McuApiLoaded Then Init()
         Try
             _UITimer.Stop()
+            If Not McuApiLoaded Then Init()
             _processTimerEvents()
             If IsShuttingDown Then Return
         Catch ex As Exception
