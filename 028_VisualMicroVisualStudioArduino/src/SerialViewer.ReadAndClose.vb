@@ -583,7 +583,7 @@ Partial Public Class SerialViewer
         Me.UploaderObject = UploaderObject
         If Not Me.cbAutoScroll.Checked Then
             'turns on scrolling
-            Me.cbAutoScroll.Checked = True
+            SetCheckboxState(Me.cbAutoScroll, True)
         End If
         SerialEnd()
         Return True
