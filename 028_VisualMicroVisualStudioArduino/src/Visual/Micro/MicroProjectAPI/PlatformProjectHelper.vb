@@ -227,19 +227,19 @@ Namespace Visual.Micro.MicroProjectAPI
                 If file.Name.StartsWith(".") Then Continue For
                 Select Case file.Extension.ToLower()
                     Case ".c", ".cpp", ".s"
-                        prjIncludes.Add(String.Format(vcFileElementTemplate, file.FullName))
+                        prjIncludes.Add(String.Format(vcFileElementTemplate, System.Security.SecurityElement.Escape(file.FullName)))
 
                     Case ".h", ".hh", ".hpp"
-                        prjHeaders.Add(String.Format(vchFileElementTemplate, file.FullName))
+                        prjHeaders.Add(String.Format(vchFileElementTemplate, System.Security.SecurityElement.Escape(file.FullName)))
 
                     Case ".ino", ".pde"
-                        prjAssets.Add(String.Format(vcTextElementTemplate, file.FullName))
+                        prjAssets.Add(String.Format(vcTextElementTemplate, System.Security.SecurityElement.Escape(file.FullName)))
 
                     Case ".json", ".csv", ".rd", ".txt", ".ld", ".properties"
-                        prjAssets.Add(String.Format(vcTextElementTemplate, file.FullName))
+                        prjAssets.Add(String.Format(vcTextElementTemplate, System.Security.SecurityElement.Escape(file.FullName)))
 
                     Case Else
-                        prjOthers.Add(String.Format(vcOtherElementTemplate, file.FullName))
+                        prjOthers.Add(String.Format(vcOtherElementTemplate, System.Security.SecurityElement.Escape(file.FullName)))
 
                 End Select
             Next
@@ -281,7 +281,7 @@ Namespace Visual.Micro.MicroProjectAPI
 
   <ProjectExtensions>
     <VisualStudio>
-      <UserProperties  torveZaIsPlatform=""Platform"" torveZaOrigPlatformPath=""" & variantDir.FullName & """/>
+      <UserProperties  torveZaIsPlatform=""Platform"" torveZaOrigPlatformPath=""" & System.Security.SecurityElement.Escape(variantDir.FullName) & """/>
     </VisualStudio>
     </ProjectExtensions>    
 </Project>"
