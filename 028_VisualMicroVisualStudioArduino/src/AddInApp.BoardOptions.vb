@@ -250,7 +250,7 @@ Partial Public Class AddInApp
             ' platform options
             Dim customMenus As Dictionary(Of String, String) = Nothing
 
-            If ((oBoard.TargetPlatform Is Nothing) = False And (oBoard.TargetPlatform.CustomMenus Is Nothing = False)) Then
+            If ((oBoard.TargetPlatform Is Nothing) = False AndAlso (oBoard.TargetPlatform.CustomMenus Is Nothing = False)) Then
                 customMenus = oBoard.TargetPlatform.CustomMenus.getValues()
             End If
             If customMenus Is Nothing Then
@@ -316,7 +316,7 @@ Partial Public Class AddInApp
             End If
             Dim customMenus As Dictionary(Of String, String) = Nothing
 
-            If ((oBoard.TargetPlatform Is Nothing) = False And (oBoard.TargetPlatform.CustomMenus Is Nothing = False)) Then
+            If ((oBoard.TargetPlatform Is Nothing) = False AndAlso (oBoard.TargetPlatform.CustomMenus Is Nothing = False)) Then
                 customMenus = oBoard.TargetPlatform.CustomMenus.getValues()
             End If
             If customMenus Is Nothing Then
