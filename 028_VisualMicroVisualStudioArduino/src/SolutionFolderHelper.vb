@@ -28,11 +28,17 @@ Public Class SolutionFolderHelper
         Dim slnParent As Solution2 = AppDTE.Solution
         ' The folder path is split on backslashes, one part per nesting level.
         Dim fldrParts = folderNamesStr.Split("\")
-        Dim fldr = CType(Nothing, Object)
+        Dim fldr As Project = Nothing
 
         For Each part In fldrParts
-            fldr = getSolutionSubFolder(fldr, Appsettings.DynamicallyCreatedPlatformProjectsSolutionFolderName)
-            If fldr Is Nothing Then fldr = fldr.AddSolutionFolder(Appsettings.DynamicallyCreatedPlatformProjectsSolutionFolderName)
+            If fldr Is Nothing Then
+                fldr = getSolutionSubFolder(slnParent, part)
+                If fldr Is Nothing Then fldr = slnParent.AddSolutionFolder(part)
+            Else
+                Dim parentFolder As SolutionFolder = CType(fldr.Object, SolutionFolder)
+                fldr = getSolutionSubFolder(parentFolder, part)
+                If fldr Is Nothing Then fldr = parentFolder.AddSolutionFolder(part)
+            End If
         Next
         Return fldr
     End Function
@@ -41,18 +47,17 @@ Public Class SolutionFolderHelper
     ''' retreive a project of the specified name within the root of a solution folder. Not using guid to avoid dependancies.
     ''' </summary>
     Private Shared Function getSolutionSubFolder(solution As SolutionFolder, subfolder As String) As Project
-        ' Matches an exact, case-sensitive name among ActiveSolutionProjects and returns
-        ' Nothing when none match. The solution argument is not read.
-        Return Helper.AddInApp.AppObjectDTE2.ActiveSolutionProjects.Cast(Of Project).FirstOrDefault(Function(p) String.Equals(p.Name, subfolder, StringComparison.Ordinal))
+        ' Matches an exact, case-sensitive name among the sub-projects of the folder's own items
+        ' and returns Nothing when none match.
+        Return solution.Parent.ProjectItems.Cast(Of ProjectItem)().Select(Function(pi) pi.SubProject).FirstOrDefault(Function(p) p IsNot Nothing AndAlso String.Equals(p.Name, subfolder, StringComparison.Ordinal))
     End Function
 
     ''' <summary>
     ''' retrieve a project of the specified name within the root of solution.
     ''' </summary>
     Private Shared Function getSolutionSubFolder(solution As Solution2, subfolder As String) As Project
-        ' Same lookup as the SolutionFolder overload: an exact, case-sensitive name match
-        ' among ActiveSolutionProjects. The solution argument is not read.
-        Return Helper.AddInApp.AppObjectDTE2.ActiveSolutionProjects.Cast(Of Project).FirstOrDefault(Function(p) String.Equals(p.Name, subfolder, StringComparison.Ordinal))
+        ' The same exact, case-sensitive name match, among the solution's top-level projects.
+        Return solution.Projects.Cast(Of Project)().FirstOrDefault(Function(p) String.Equals(p.Name, subfolder, StringComparison.Ordinal))
     End Function
 
 End Class
