@@ -474,7 +474,8 @@ Partial Public Class AddInApp
                 existingitem.Open(EnvDTE.Constants.vsViewKindTextView)
                 existingitem.Document.Activate()
             End If
-        Catch
+        Catch ex As Exception
+            MsgBox("Unable to create or open board.txt: " & ex.Message)
         End Try
 
     End Sub
@@ -521,7 +522,7 @@ Partial Public Class AddInApp
             Dim existingitem As EnvDTE.ProjectItem
             If Not File.Exists(dbgFile) Then
                 ' The template is read from beside the running assembly. If it is missing, the
-                ' outer Catch swallows the error and no file is created.
+                ' outer Catch reports the error and no file is created.
                 Dim lanucherFileDfault As String = Path.Combine(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "Micro Platforms\default\debuggers\VM_MI\debugger_launch.json")
                 Dim text = File.ReadAllText(lanucherFileDfault)
 
@@ -541,7 +542,8 @@ Partial Public Class AddInApp
                 existingitem.Open(EnvDTE.Constants.vsViewKindTextView)
                 existingitem.Document.Activate()
             End If
-        Catch
+        Catch ex As Exception
+            MsgBox("Unable to create or open the debugger launch file: " & ex.Message)
         End Try
 
     End Sub
