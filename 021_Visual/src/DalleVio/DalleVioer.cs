@@ -369,12 +369,11 @@ namespace DalleVio
                     var deviceDateTime = TimeZoneInfo.ConvertTimeFromUtc(DateTime.UtcNow, timeZoneInfo);
                     var deviceTicks = (long)(deviceDateTime - epoch).TotalSeconds;
 
-                    // The full current UTC offset in seconds, for example 7200 for UTC+2 in
-                    // summer.
-                    board.put("extra.time.dst", TimeZoneInfo.Local.GetUtcOffset(DateTime.UtcNow).TotalSeconds.ToString());
-                    // The sign is the reverse of the offset above: UTC minus local, so UTC+2 gives
-                    // -7200.
-                    board.put("extra.time.zone", (DateTime.UtcNow - DateTime.Now).TotalSeconds.ToString());
+                    // The daylight-saving part of the current UTC offset in seconds, for example
+                    // 3600 for UTC+1 with summer time.
+                    board.put("extra.time.dst", (TimeZoneInfo.Local.GetUtcOffset(DateTime.UtcNow) - TimeZoneInfo.Local.BaseUtcOffset).TotalSeconds.ToString());
+                    // The standard offset from UTC without daylight saving; UTC+2 gives 7200.
+                    board.put("extra.time.zone", TimeZoneInfo.Local.BaseUtcOffset.TotalSeconds.ToString());
 
                 }
                 catch { }
