@@ -377,6 +377,7 @@ Public Class AddinDialogs
         ' On any display above 96 dpi the wiki link label gets a fixed height of 50 pixels, which
         ' is not scaled by desktopDpi.
         If (g.DpiY > 96) Then CtlAppMoreBoardsManagerUrlsWiki.Height = 50
+        g.Dispose()
         If DefaultRow > -1 Then
             ' Setting SelectedIndex also raises SelectedIndexChanged, which runs
             ' mcuAppSelectionChanged and loads SelectedMcuApp. IdeShowEditableProperties returns
