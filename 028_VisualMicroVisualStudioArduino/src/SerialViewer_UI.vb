@@ -46,7 +46,7 @@ Partial Class SerialViewer
         End Try
         Try
             ' Write throws a TimeoutException after 500 ms instead of blocking the UI thread.
-            ' The outer Catch ignores that, and the text still goes into the history below.
+            ' The outer Catch reports that, and the text is not added to the history below.
             SerialPort.WriteTimeout = 500
             If _AppObject.AppSettings.ComUseCStrOutput Then
                 Try
@@ -68,6 +68,8 @@ Partial Class SerialViewer
                 DataLogAppend("conversation.txt", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & "Sent" & vbTab & sOurStr + lnend)
             End If
         Catch ex As Exception
+            MessageBox.Show(Me, ex.Message, "Unable to send serial data")
+            Exit Sub 'do not add sOurStr to combobox, since sending failed
         End Try
 
         Try
@@ -110,7 +112,7 @@ Partial Class SerialViewer
             buttonHighlight = VSColorTheme.GetThemedColor(EnvironmentColors.ToolWindowButtonHoverActiveColorKey)
             borderColor = VSColorTheme.GetThemedColor(EnvironmentColors.ToolWindowBorderColorKey)
             Me.BackColor = VSColorTheme.GetThemedColor(EnvironmentColors.ToolWindowBackgroundColorKey)
-            Me.ForeColor = ForeColor
+            Me.ForeColor = textCol
 
             Panel1.BackColor = backCol
             Panel1.ForeColor = textCol
@@ -487,8 +489,15 @@ Partial Class SerialViewer
                     SetParentWindowTitle(_defaultWindowName)
                 End If
             Else
-                ' Index 0 is "Echo Off", hence the offset of one.
-                _SerPassThruViewer = AppObject.SerialViewerUserControls.Item(listPassthrough.SelectedIndex - 1)
+                ' Index 0 is "Echo Off"; other entries are port names of open viewers.
+                Dim selName As String = CStr(listPassthrough.Items(listPassthrough.SelectedIndex))
+                _SerPassThruViewer = Nothing
+                For Each u As Object In AppObject.SerialViewerUserControls
+                    If u.SerialPort IsNot Nothing AndAlso u.SerialPort.IsOpen <> False AndAlso u.SerialPort.PortName = selName Then
+                        _SerPassThruViewer = u
+                        Exit For
+                    End If
+                Next
                 SerialMsgEchoRequestWriteDelegate = AddressOf _SerPassThruViewer.SerialMsgRequestWriteHandler
                 SetParentWindowTitle(_defaultWindowName + "  Echo to " + listPassthrough.Items(listPassthrough.SelectedIndex))
             End If
