@@ -97,9 +97,9 @@ Public Class AddinDebuggerTests
     End Sub
 
     ''' <summary>A socat pty pair stands in for the board: the add-in opens one end, the test writes the board's lines into the other.</summary>
-    Private Function BoardBehindPort() As String
+    Private Function BoardBehindPort(Optional name As String = "board") As String
         _port = "/dev/ttyUSB" & New Random().Next(100, 999)
-        Dim boardEnd = Path.Combine(_root, "board")
+        Dim boardEnd = Path.Combine(_root, name)
         _board = Process.Start(New ProcessStartInfo("socat", "pty,raw,echo=0,link=" & _port & " pty,raw,echo=0,link=" & boardEnd) With {.UseShellExecute = False})
         For i = 1 To 50
             If File.Exists(_port) AndAlso File.Exists(boardEnd) Then Exit For
@@ -162,7 +162,7 @@ Public Class AddinDebuggerTests
             _host.Shell.Invoke(action)
             Dim got = ""
             WaitFor(Function()
-                        got &= board.ReadExisting()
+                        If board.BytesToRead > 0 Then got &= board.ReadExisting()
                         Return got.Contains(text)
                     End Function)
             Return got
@@ -234,6 +234,44 @@ Public Class AddinDebuggerTests
                 monitor.ToolStrip1.Items(0).Text = "hello board"
                 monitor.BtnSendData.PerformClick()
             End Sub))
+    End Sub
+
+    ''' <summary>
+    ''' Three monitors, the first one disconnected by the user: in the third, the user picks the
+    ''' second's port in the echo list, and what the third's board writes reaches the second's board.
+    ''' </summary>
+    <Fact>
+    Public Sub The_Echo_List_Echoes_To_The_Picked_Port_While_An_Earlier_Monitor_Is_Disconnected()
+        Dim earlier As New List(Of Tuple(Of Process, String))
+        Dim boardEnds As New List(Of String)
+        Dim monitors As New List(Of SerialViewer)
+        Try
+            For i = 1 To 3
+                If _board IsNot Nothing Then earlier.Add(Tuple.Create(_board, _port))
+                boardEnds.Add(BoardBehindPort("board" & i))
+                OpenSerialMonitor()
+                Dim monitor = Window(Of SerialViewer)()
+                Assert.True(WaitFor(Function() monitor.SerialPort IsNot Nothing AndAlso monitor.SerialPort.IsOpen), Seen())
+                monitors.Add(monitor)
+            Next
+            _host.Shell.Invoke(
+                Sub()
+                    monitors(0).BtnConnectDisconnect.PerformClick()
+                    monitors(2).listPassthrough.ComboBox.DroppedDown = True
+                    monitors(2).listPassthrough.ComboBox.DroppedDown = False
+                    monitors(2).listPassthrough.SelectedItem = earlier(1).Item2
+                End Sub)
+            ' A monitor takes echoed text only two seconds after its port opened.
+            Thread.Sleep(2000)
+
+            Assert.Contains("echo me", ReceivedAfter(boardEnds(1), "echo me", Sub() Send(boardEnds(2), "echo me")))
+        Finally
+            For Each board In earlier
+                board.Item1.Kill()
+                board.Item1.WaitForExit()
+                File.Delete(board.Item2)
+            Next
+        End Try
     End Sub
 
     <Fact>
