@@ -823,17 +823,17 @@ namespace Visual.Micro.TorneZaAPI.debug {
 					throw new Exception("Programmer can not found for the current board: "+programmerName);
 				}
 				Editor.PostStatusNotificationMessage("Burning bootloader to board '"+boardPreferences.BoardDescPretty+"' using '"+progPrefs["name"]+"'");
-				bool flag=false;
+				bool burned=false;
 				if(boardPreferences.get("bootloader.tool")=="") {
-					flag=burnBootloader(boardPreferences,getProgrammerCommands(progPrefs,programmerName));
+					burned=burnBootloader(boardPreferences,getProgrammerCommands(progPrefs,programmerName));
 				} else {
-					flag=burnBootloader15(progPrefs,programmerName);
+					burned=burnBootloader15(progPrefs,programmerName);
 				}
-				if(flag)
+				if(burned)
 					Editor.PostStatusNotificationMessage("Done burning bootloader.");
 				else
 					Editor.PostStatusNotificationMessage("Error while burning bootloader.");
-				return flag;
+				return burned;
 			} catch(RunnerException e) {
 				Editor.PostUploaderMessage(e.Message);
 			} catch(Exception e) {
@@ -852,16 +852,16 @@ namespace Visual.Micro.TorneZaAPI.debug {
 				Editor.PostStatusNotificationMessage("This board does not support the burning of a bootloader");
 				return false;
 			}
-			List<string> commands1=new List<string>();
-			commands1.Add("-e");
-			commands1.Add("-Ulock:w:"+boardPreferences.get("bootloader.unlock_bits")+":m");
+			List<string> fuseCommands=new List<string>();
+			fuseCommands.Add("-e");
+			fuseCommands.Add("-Ulock:w:"+boardPreferences.get("bootloader.unlock_bits")+":m");
 			// The extended fuse is written only when the board defines one. The high and low fuses
 			// are always written, even when empty.
 			if(boardPreferences.get("bootloader.extended_fuses")!="")
-				commands1.Add("-Uefuse:w:"+boardPreferences.get("bootloader.extended_fuses")+":m");
-			commands1.Add("-Uhfuse:w:"+boardPreferences.get("bootloader.high_fuses")+":m");
-			commands1.Add("-Ulfuse:w:"+boardPreferences.get("bootloader.low_fuses")+":m");
-			if(!avrdude(progCommands,commands1))
+				fuseCommands.Add("-Uefuse:w:"+boardPreferences.get("bootloader.extended_fuses")+":m");
+			fuseCommands.Add("-Uhfuse:w:"+boardPreferences.get("bootloader.high_fuses")+":m");
+			fuseCommands.Add("-Ulfuse:w:"+boardPreferences.get("bootloader.low_fuses")+":m");
+			if(!avrdude(progCommands,fuseCommands))
 				return false;
 			try {
 				Thread.Sleep(1000);
@@ -874,18 +874,18 @@ namespace Visual.Micro.TorneZaAPI.debug {
 			if(bootloaderPath.IndexOf(':')==-1) {
 				boardsTxtDir=boardPreferences.BoardsTxtLocation;
 			}
-			DirectoryInfo directoryInfo1=new DirectoryInfo(boardsTxtDir+Path.DirectorySeparatorChar.ToString()+"bootloaders");
-			DirectoryInfo directoryInfo2;
+			DirectoryInfo bootloadersDir=new DirectoryInfo(boardsTxtDir+Path.DirectorySeparatorChar.ToString()+"bootloaders");
+			DirectoryInfo bootloaderDir;
 			if(String.IsNullOrEmpty(bootloaderPath))
-				directoryInfo2=directoryInfo1;
+				bootloaderDir=bootloadersDir;
 			else if(bootloaderPath.IndexOf(':')>-1)
-				directoryInfo2=new DirectoryInfo(bootloaderPath);
+				bootloaderDir=new DirectoryInfo(bootloaderPath);
 			else
-				directoryInfo2=new DirectoryInfo(directoryInfo1.FullName+Path.DirectorySeparatorChar.ToString()+bootloaderPath);
-			List<string> commands2=new List<string>();
-			commands2.Add("-Uflash:w:\""+directoryInfo2.FullName+Path.DirectorySeparatorChar.ToString()+boardPreferences.get("bootloader.file")+"\":i");
-			commands2.Add("-Ulock:w:"+boardPreferences.get("bootloader.lock_bits")+":m");
-			return avrdude(progCommands,commands2);
+				bootloaderDir=new DirectoryInfo(bootloadersDir.FullName+Path.DirectorySeparatorChar.ToString()+bootloaderPath);
+			List<string> flashCommands=new List<string>();
+			flashCommands.Add("-Uflash:w:\""+bootloaderDir.FullName+Path.DirectorySeparatorChar.ToString()+boardPreferences.get("bootloader.file")+"\":i");
+			flashCommands.Add("-Ulock:w:"+boardPreferences.get("bootloader.lock_bits")+":m");
+			return avrdude(progCommands,flashCommands);
 		}
 
 		private List<string> getProgrammerCommands(MCUPreferencesMap programmerPreferences,string programmer) {
@@ -1137,18 +1137,18 @@ namespace Visual.Micro.TorneZaAPI.debug {
 				if (programIt != "true")
 				{
 					verboseUploaderMessage("Erase Pattern: " + prefs.get("erase.pattern"));
-					var command1 = prefs.getMergeAndEmpty("erase.pattern");
-					if (command1.Length != 0)
+					var eraseCommand = prefs.getMergeAndEmpty("erase.pattern");
+					if (eraseCommand.Length != 0)
 					{
-						if (!executeUploadCommand(command1))
+						if (!executeUploadCommand(eraseCommand))
 							return false;
 						Thread.Sleep(400);
 					}
 				}
 
 				verboseUploaderMessage("Bootloader Pattern: "+prefs.get("bootloader.pattern"));
-				var command2=prefs.getMergeAndEmpty("bootloader.pattern");
-				return executeUploadCommand(command2);
+				var bootloaderCommand=prefs.getMergeAndEmpty("bootloader.pattern");
+				return executeUploadCommand(bootloaderCommand);
 			} catch(Exception e) {
 				Editor.PostUploaderMessage("Burn bootloader failed with an exception\r\n\t"+e.Message);
 				return false;
