@@ -685,8 +685,8 @@ namespace Visual.Micro.TorneZaAPI
                     return true;
                 }
                 
-                FileHelper.FileTextLinesWithEncoding xx = FileHelper.ReadAllLinesWithANSIEncodingDotD(dep);
-                var text_lines = xx.TextLines;
+                FileHelper.FileTextLinesWithEncoding dotDFile = FileHelper.ReadAllLinesWithANSIEncodingDotD(dep);
+                var text_lines = dotDFile.TextLines;
                 foreach (var line in text_lines)
                 {
                     string line2 = line.Trim();
@@ -736,15 +736,15 @@ namespace Visual.Micro.TorneZaAPI
 
                         //Parse the header files in a c++ file
                         string content = File.ReadAllText(FileX.FullName);
-                        string excludeMacroDefine = @"^\s*#include\s+[""<](.*?)["">]";
-                        string removeRegexp = @"^\s*#define\s+(\S+)\s+(.*)";
+                        string includePattern = @"^\s*#include\s+[""<](.*?)["">]";
+                        string definePattern = @"^\s*#define\s+(\S+)\s+(.*)";
 
-                        foreach (Match m in Regex.Matches(content, excludeMacroDefine,RegexOptions.Multiline)) 
+                        foreach (Match m in Regex.Matches(content, includePattern,RegexOptions.Multiline)) 
                         {
                             sb.Append(m.Groups[1].Value);
                         }
-                        string modifiedSource = string.Join(", ", Regex.Matches(content, removeRegexp, RegexOptions.Multiline).Cast<Match>().Select(m => m.Groups[1].Value + " = " + m.Groups[2].Value));
-                        sb.Append(modifiedSource);
+                        string defines = string.Join(", ", Regex.Matches(content, definePattern, RegexOptions.Multiline).Cast<Match>().Select(m => m.Groups[1].Value + " = " + m.Groups[2].Value));
+                        sb.Append(defines);
                     }
                     catch
                     {
@@ -875,8 +875,8 @@ namespace Visual.Micro.TorneZaAPI
                     return true;
                 }
                 
-                FileHelper.FileTextLinesWithEncoding xx = FileHelper.ReadAllLinesWithANSIEncodingDotD(outputPath);
-                var text_lines = xx.TextLines;
+                FileHelper.FileTextLinesWithEncoding dotDFile = FileHelper.ReadAllLinesWithANSIEncodingDotD(outputPath);
+                var text_lines = dotDFile.TextLines;
                 foreach (var line in text_lines)
                 {
                     var line2 = line.Trim();
@@ -911,30 +911,30 @@ namespace Visual.Micro.TorneZaAPI
                             continue;
                         }
 
-                        string cva1 = board.get("build.core.vmresolved");
-                        if (!String.IsNullOrEmpty(cva1))
+                        string corePath = board.get("build.core.vmresolved");
+                        if (!String.IsNullOrEmpty(corePath))
                         {
-                            if (FileX != null && FileX.FullName.StartsWith(cva1))
+                            if (FileX != null && FileX.FullName.StartsWith(corePath))
                             {
                                 continue;
                             }
                         }
-                        string cva2 = board.get("build.variant.vmresolved.full_path");
-                        if (!String.IsNullOrEmpty(cva2))
+                        string variantPath = board.get("build.variant.vmresolved.full_path");
+                        if (!String.IsNullOrEmpty(variantPath))
                         {
-                            if (FileX != null && FileX.FullName.StartsWith(cva2))
+                            if (FileX != null && FileX.FullName.StartsWith(variantPath))
                             {
                                 continue;
                             }
                         }
                         // Files under the platform's tools folder are also left out of the
                         // fingerprint.
-                        string cva3 = board.get("runtime.platform.path");
-                        if (!String.IsNullOrEmpty(cva3))
+                        string platformPath = board.get("runtime.platform.path");
+                        if (!String.IsNullOrEmpty(platformPath))
                         {
                             try
                             {
-                                DirectoryInfo platformToolsPath = new DirectoryInfo(Path.Combine(cva3, "tools"));
+                                DirectoryInfo platformToolsPath = new DirectoryInfo(Path.Combine(platformPath, "tools"));
 
                                 if (FileX != null && FileX.FullName.StartsWith(platformToolsPath.FullName))
                                 {
@@ -949,15 +949,15 @@ namespace Visual.Micro.TorneZaAPI
 
                         if (FileX == null || !FileX.Exists) continue;
 
-                        string tval2;
+                        string cachedExtract;
 
                         // The per-file extract is cached across calls by full path, so each header
                         // is read and parsed once per compiler instance even when many sources
                         // include it; edits made after the first read are not seen until the
                         // instance is replaced.
-                        if (deepSearchRegExOfAllRelatedDotDFilesCreateDone.TryGetValue(FileX.FullName, out tval2))
+                        if (deepSearchRegExOfAllRelatedDotDFilesCreateDone.TryGetValue(FileX.FullName, out cachedExtract))
                             {
-                            sb.Append(tval2);
+                            sb.Append(cachedExtract);
                         }
                         else
                         {
@@ -965,20 +965,20 @@ namespace Visual.Micro.TorneZaAPI
 
                             //Parse the header files in a c++ file
                             string content = File.ReadAllText(FileX.FullName);
-                            string excludeMacroDefine = @"^\s*#include\s+[""<](.*?)["">]";
-                            string removeRegexp = @"^\s*#define\s+(\S+)\s+(.*)";
+                            string includePattern = @"^\s*#include\s+[""<](.*?)["">]";
+                            string definePattern = @"^\s*#define\s+(\S+)\s+(.*)";
 
-                            foreach (Match m in Regex.Matches(content, excludeMacroDefine, RegexOptions.Multiline))
+                            foreach (Match m in Regex.Matches(content, includePattern, RegexOptions.Multiline))
                             {
                                 sb2.Append(m.Groups[1].Value);
                             }
-                            string modifiedSource = string.Join(", ", Regex.Matches(content, removeRegexp, RegexOptions.Multiline).Cast<Match>().Select(m => m.Groups[1].Value + " = " + m.Groups[2].Value));
-                            sb2.Append(modifiedSource);
+                            string defines = string.Join(", ", Regex.Matches(content, definePattern, RegexOptions.Multiline).Cast<Match>().Select(m => m.Groups[1].Value + " = " + m.Groups[2].Value));
+                            sb2.Append(defines);
 
-                            var ssb2 = sb2.ToString();
+                            var extract = sb2.ToString();
 
-                            deepSearchRegExOfAllRelatedDotDFilesCreateDone.TryAdd(FileX.FullName, ssb2);
-                            sb.Append(ssb2);
+                            deepSearchRegExOfAllRelatedDotDFilesCreateDone.TryAdd(FileX.FullName, extract);
+                            sb.Append(extract);
 
                         }
 
