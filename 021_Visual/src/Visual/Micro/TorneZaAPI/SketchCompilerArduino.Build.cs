@@ -1856,13 +1856,13 @@ namespace Visual.Micro.TorneZaAPI
             // the symbols they hold are still linked in.
             List<FileInfo> fixedupobjectFiles = SwitchArchiveObjectFilesForLinkIfRequired(objectFiles);
             
-            string d1="";
-            string d2 = "";
+            string wholeArchiveStart="";
+            string wholeArchiveEnd = "";
 
             if (!object.ReferenceEquals(fixedupobjectFiles, objectFiles))
             {
-                d1 = " -Wl,--whole-archive ";
-                d2 = " -Wl,--no-whole-archive ";
+                wholeArchiveStart = " -Wl,--whole-archive ";
+                wholeArchiveEnd = " -Wl,--no-whole-archive ";
                 objectFiles=fixedupobjectFiles;
             }
 
@@ -1902,18 +1902,18 @@ namespace Visual.Micro.TorneZaAPI
                 }
             }
             StringWriter str_objs_temp = new System.IO.StringWriter();
-            if (d1 != "")
+            if (wholeArchiveStart != "")
             {
-                str_objs_temp.Write(d1);
+                str_objs_temp.Write(wholeArchiveStart);
             }
 
             foreach (FileInfo oo in objectFiles)
             {
                 str_objs_temp.Write(" \"" + oo.FullName.Replace(buildPath + "\\", "") + "\" ");
             }
-            if (d2 != "")
+            if (wholeArchiveEnd != "")
             {
-                str_objs_temp.Write(d2);
+                str_objs_temp.Write(wholeArchiveEnd);
             }
 
             boardPreferences.put("archive_file_path", Path.Combine(buildPath, boardPreferences.get("archive_file")));
@@ -1932,17 +1932,17 @@ namespace Visual.Micro.TorneZaAPI
             {
                 result.Add(mergeOptionsVars(extraLinkerOptions));
 
-                    string hi2 = "build.default.build.warnings.on";
+                    string warningsKey = "build.default.build.warnings.on";
                     if (verbose || SketchBase.GlobalProperties.CompilerVerboseWarnings || boardPreferences.get("vm.runtime.compiler.showwarnings") == "true")
                     {
                     }
                     else
                     {
-                        hi2 = "build.default.build.warnings.off";
+                        warningsKey = "build.default.build.warnings.off";
                     }
 
-                    if (boardPreferences.get(hi2) != "")
-                        result.Add(boardPreferences.get(hi2));
+                    if (boardPreferences.get(warningsKey) != "")
+                        result.Add(boardPreferences.get(warningsKey));
 
                 foreach (FileInfo obj in objectFiles)
                 {
@@ -2101,17 +2101,17 @@ namespace Visual.Micro.TorneZaAPI
 
                 if (boardPreferences.ContainsKey("recipe.objcopy.bin.pattern"))
                 {
-                    List<string> result2 = new List<string>();       
+                    List<string> binCommand = new List<string>();       
                     string theRecp = boardPreferences.get("recipe.objcopy.bin.pattern");
                     {
-                        result2.Clear();
-                        result2.AddRange(CompilerStringReplacer.formatAndSplit(theRecp, boardPreferences, true, false));
+                        binCommand.Clear();
+                        binCommand.AddRange(CompilerStringReplacer.formatAndSplit(theRecp, boardPreferences, true, false));
                     }
-                    if (result2.Count > 0)
+                    if (binCommand.Count > 0)
                     {
                         if (!string.IsNullOrEmpty(boardPreferences.get("build.vm.extra_elf2hex_flags")))
-                            result2.Add(" " + boardPreferences.get("build.vm.extra_elf2hex_flags"));
-                        execAsynchronously(result2);
+                            binCommand.Add(" " + boardPreferences.get("build.vm.extra_elf2hex_flags"));
+                        execAsynchronously(binCommand);
                         if (! SketchBase.IsBuilding)
                         {
                             return false;
@@ -2138,35 +2138,35 @@ namespace Visual.Micro.TorneZaAPI
 
                 if (boardPreferences.get("build.noeep") != "true")
                 {
-                    List<string> result1 = new List<string>();
+                    List<string> eepCommand = new List<string>();
                     if (boardPreferences.ContainsKey("recipe.objcopy.eep.pattern"))
                     {
-                        result1.Clear();
+                        eepCommand.Clear();
                         if (boardPreferences.get("recipe.objcopy.eep.pattern") != "")
-                            result1.AddRange(CompilerStringReplacer.formatAndSplit(boardPreferences.get("recipe.objcopy.eep.pattern"), boardPreferences, true, false));
+                            eepCommand.AddRange(CompilerStringReplacer.formatAndSplit(boardPreferences.get("recipe.objcopy.eep.pattern"), boardPreferences, true, false));
                     }
                     else
                     {
                         // Default eep command: objcopy -O ihex -j .eeprom ... elf eep. The Insert
                         // and the index set put "ihex" and "-j" into their places.
-                        result1.Add(boardPreferences.objcopy_BuilderLocation);
-                        result1.Add("-O");
-                        result1.Add("-R");
-                        result1.Insert(2, "ihex");
-                        result1[3] = "-j";
-                        result1.Add(".eeprom");
-                        result1.Add("--set-section-flags=.eeprom=alloc,load");
-                        result1.Add("--no-change-warnings");
-                        result1.Add("--change-section-lma");
-                        result1.Add(".eeprom=0");
-                        result1.Add(@"""" + Path.Combine(buildPath, boardPreferences.get("build.project_name")) + @".elf""");
-                        result1.Add(@"""" + Path.Combine(buildPath, boardPreferences.get("build.project_name")) + @".eep""");
+                        eepCommand.Add(boardPreferences.objcopy_BuilderLocation);
+                        eepCommand.Add("-O");
+                        eepCommand.Add("-R");
+                        eepCommand.Insert(2, "ihex");
+                        eepCommand[3] = "-j";
+                        eepCommand.Add(".eeprom");
+                        eepCommand.Add("--set-section-flags=.eeprom=alloc,load");
+                        eepCommand.Add("--no-change-warnings");
+                        eepCommand.Add("--change-section-lma");
+                        eepCommand.Add(".eeprom=0");
+                        eepCommand.Add(@"""" + Path.Combine(buildPath, boardPreferences.get("build.project_name")) + @".elf""");
+                        eepCommand.Add(@"""" + Path.Combine(buildPath, boardPreferences.get("build.project_name")) + @".eep""");
                     }
-                    if (result1.Count > 0)
+                    if (eepCommand.Count > 0)
                     {
                         if (!string.IsNullOrEmpty(boardPreferences.get("build.vm.extra_eep_flags")))
-                            result1.Add(" " + boardPreferences.get("build.vm.extra_eep_flags"));
-                        execAsynchronously(result1);
+                            eepCommand.Add(" " + boardPreferences.get("build.vm.extra_eep_flags"));
+                        execAsynchronously(eepCommand);
                     }
                     if (! SketchBase.IsBuilding)
                     {
@@ -2186,13 +2186,13 @@ namespace Visual.Micro.TorneZaAPI
                 }
                 if (boardPreferences.get("build.nohex") != "true")
                 {
-                    List<string> result2 = new List<string>();
+                    List<string> hexCommand = new List<string>();
                     if (boardPreferences.ContainsKey("recipe.objcopy.hex.pattern"))
                     {
                         string theRecp = boardPreferences.get("recipe.objcopy.hex.pattern");
-                        result2.Clear();
+                        hexCommand.Clear();
                         if (theRecp != "")
-                            result2.AddRange(CompilerStringReplacer.formatAndSplit(theRecp, boardPreferences , true,false));
+                            hexCommand.AddRange(CompilerStringReplacer.formatAndSplit(theRecp, boardPreferences , true,false));
                     }
                     else
                     {
@@ -2200,20 +2200,20 @@ namespace Visual.Micro.TorneZaAPI
                         // strips .eeprom from the elf into the hex.
                         if (!boardPreferences.ContainsKey("recipe.objcopy.bin.pattern"))
                         {
-                            result2.Add(boardPreferences.objcopy_BuilderLocation);
-                            result2.Add("-O");
-                            result2.Add("-R");
-                            result2.Insert(2, "ihex");
-                            result2.Add(".eeprom");
-                            result2.Add(@"""" + Path.Combine(buildPath, boardPreferences.get("build.project_name")) + @".elf""");
-                            result2.Add("\"" + Path.Combine(buildPath, boardPreferences.get("build.project_name")) + ".hex\"");
+                            hexCommand.Add(boardPreferences.objcopy_BuilderLocation);
+                            hexCommand.Add("-O");
+                            hexCommand.Add("-R");
+                            hexCommand.Insert(2, "ihex");
+                            hexCommand.Add(".eeprom");
+                            hexCommand.Add(@"""" + Path.Combine(buildPath, boardPreferences.get("build.project_name")) + @".elf""");
+                            hexCommand.Add("\"" + Path.Combine(buildPath, boardPreferences.get("build.project_name")) + ".hex\"");
                         }
                     }
-                    if (result2.Count > 0)
+                    if (hexCommand.Count > 0)
                     {
                         if (!string.IsNullOrEmpty(boardPreferences.get("build.vm.extra_elf2hex_flags")))
-                            result2.Add(" " + boardPreferences.get("build.vm.extra_elf2hex_flags"));
-                        execAsynchronously(result2);
+                            hexCommand.Add(" " + boardPreferences.get("build.vm.extra_elf2hex_flags"));
+                        execAsynchronously(hexCommand);
                     }
                     if (! SketchBase.IsBuilding)
                     {
