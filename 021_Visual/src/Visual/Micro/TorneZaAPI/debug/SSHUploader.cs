@@ -308,28 +308,28 @@ namespace Visual.Micro.TorneZaAPI.debug {
             verboseMessage("Connecting via ssh to run '" + targetPrefs.get("upload.tool") + "'");
             viaSsh.Connect();
             verboseMessage("Connected");
-            string where = "";
+            string command = "";
             // In the sketch-only case the board combines the uploaded hex with its bootloader
             // before flashing. The merge output is always shown.
             if (SketchOnly) {
-               where = "merge-sketch-with-bootloader.lua /tmp/sketch.hex";
-               verboseExecMessage(where);
-               var result = viaSsh.RunCommand(where).Result;
+               command = "merge-sketch-with-bootloader.lua /tmp/sketch.hex";
+               verboseExecMessage(command);
+               var result = viaSsh.RunCommand(command).Result;
 
                Editor.PostStatusNotificationMessage(result);
             }
 
-            where = "kill-bridge";
-            verboseExecMessage(where);
-            viaSsh.RunCommand(where);
+            command = "kill-bridge";
+            verboseExecMessage(command);
+            viaSsh.RunCommand(command);
 
-            where = targetPrefs.getOrExcept("upload.pattern");
+            command = targetPrefs.getOrExcept("upload.pattern");
 
-            where = string.Join(" ", Visual.Micro.Utils.CompilerStringReplacer.formatAndSplit(where, targetPrefs, true, false));
-            verboseExecMessage(where);
+            command = string.Join(" ", Visual.Micro.Utils.CompilerStringReplacer.formatAndSplit(command, targetPrefs, true, false));
+            verboseExecMessage(command);
 
-            var result2 = viaSsh.RunCommand(where).Result;
-            verboseExecMessage(result2);
+            var uploadOutput = viaSsh.RunCommand(command).Result;
+            verboseExecMessage(uploadOutput);
 
             // True means the commands ran without an exception. The flashing output is shown only
             // in verbose mode.
