@@ -1271,9 +1271,9 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 					switch (_ProgramSettings.RemoteDebugTransportType)
 					{
 						case "SoftwareSerial":
-							var objRX = _ProgramSettings.GetDebugProperty("RemotePort");
+							var remotePort = _ProgramSettings.GetDebugProperty("RemotePort");
 							
-							if(objRX=="")
+							if(remotePort=="")
 							{
 								string ss_pinRX = _ProgramSettings.GetDebugProperty("PinRX");
 								string ss_pinTX = _ProgramSettings.GetDebugProperty("PinTX");
@@ -1287,7 +1287,7 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 							}
 							else
 							
-							if(objRX=="uart")
+							if(remotePort=="uart")
 							{	
 								sDebugPreProcCode +="#include \"Cosa/UART.hh\"\n";
 							}
