@@ -188,7 +188,7 @@ namespace Visual.Micro.TorneZaAPI
             bool result = true;
             // result is passed by ref and may be cleared by the scan. A cleared result forces a
             // rewrite even when the XML is unchanged.
-            var xD = Visual.Micro.FileUtils.FileUtils.GetCompilerCacheFileList(folder, true, ref result, outputPath);
+            var xmlDoc = Visual.Micro.FileUtils.FileUtils.GetCompilerCacheFileList(folder, true, ref result, outputPath);
 
             var di = new DirectoryInfo(outputPath);
             if (!di.Exists)
@@ -206,7 +206,7 @@ namespace Visual.Micro.TorneZaAPI
                 // The method returns false only when the saved list equals the new one and the
                 // cache scan reported success. A true result means the list was (re)written and
                 // cached objects may be out of date.
-                if (s == xD.OuterXml && result )
+                if (s == xmlDoc.OuterXml && result )
                 {
                     return false;
                 }
@@ -214,7 +214,7 @@ namespace Visual.Micro.TorneZaAPI
             }
 
             // The old file was deleted above, so this append writes the whole file fresh.
-            System.IO.File.AppendAllText(sFile, xD.OuterXml);
+            System.IO.File.AppendAllText(sFile, xmlDoc.OuterXml);
             return true;
         }
 
