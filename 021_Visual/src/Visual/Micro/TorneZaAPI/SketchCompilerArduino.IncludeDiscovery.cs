@@ -420,15 +420,15 @@ namespace Visual.Micro.TorneZaAPI {
             string allSketch = Path.Combine(boardPreferences.get("vm.sketch_source_path"), editor.boardPreferences.get("vm.sketch_ino_cpp_name"));
 
 
-            string sketch1 = allSketch + ".ansi-gcc-e.cpp";
+            string ansiSketch = allSketch + ".ansi-gcc-e.cpp";
             string sketch2 = allSketch;
             if (sketch.UseGccCtagsPrototypesDiscoveryParser() && !sketch.ProjectHasProjectNameCppOverrideSource) { }
 
             FileHelper.FileTextWithEncoding sketchText = FileHelper.ReadAllTextWithEncoding(sketch2);
 
 
-            if (File.Exists(sketch1)) File.Delete(sketch1);
-            FileHelper.WriteAllText(sketch1, sketchText.Text, Encoding.Default);
+            if (File.Exists(ansiSketch)) File.Delete(ansiSketch);
+            FileHelper.WriteAllText(ansiSketch, sketchText.Text, Encoding.Default);
 
 
             //run "gcc -E"
@@ -458,13 +458,13 @@ namespace Visual.Micro.TorneZaAPI {
                 //run "gcc -E"
                 if (File.Exists(gccE)) File.Delete(gccE);
                 
-                _TryRunPreProcessIncludesDiscoveryUntilDone(sketch1, brd, includePaths, false, "sketch-gcc-e.cpp", true);
+                _TryRunPreProcessIncludesDiscoveryUntilDone(ansiSketch, brd, includePaths, false, "sketch-gcc-e.cpp", true);
 
                 // The ".last" copy is written only after the preprocessor has run, so it always
                 // pairs with the current sketch-gcc-e.cpp.
                 FileHelper.WriteAllText(sketchGccECpp_Last, sketchText.Text, sketchText.Encoding);
             }
-            if (File.Exists(sketch1)) File.Delete(sketch1);
+            if (File.Exists(ansiSketch)) File.Delete(ansiSketch);
 
             string allSketchPreProced = gccE;
             if (!File.Exists(allSketchPreProced)) {
