@@ -442,9 +442,7 @@ namespace Visual.Micro.TorneZaAPI
                if (Properties[sPropertyName] == null)
                    return "";
 
-               var val = Properties[sPropertyName].ToString();
-
-               return val;
+               return Properties[sPropertyName].ToString();
 
            }
            catch (Exception) { }

@@ -12,9 +12,7 @@ namespace Visual.Micro.TorneZaAPI
                 // If the userprofile variable is unset, FileInfo receives null and throws, so this
                 // getter fails outside a normal Windows user session.
                 FileInfo p = new FileInfo(Environment.GetEnvironmentVariable("userprofile"));
-                FileInfo pp = new FileInfo(p.FullName + "\\.arduino");
-
-                return pp;
+                return new FileInfo(p.FullName + "\\.arduino");
             }
 
         }
@@ -22,9 +20,7 @@ namespace Visual.Micro.TorneZaAPI
         {
             // This folder lies under the roaming application data folder, not the home folder used
             // above.
-            DirectoryInfo p = new DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\\Arduino"); ;
-
-            return p;
+            return new DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\\Arduino");
         }
         public virtual FileInfo DefaultSketchbookFolder
         {

@@ -2022,8 +2022,7 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 								{
 									offender=n;
 									dotJavaLine = x+1;
-									var aOK= new RunnerException(message, offender, dotJavaLine, columnIndex,false);
-									return aOK;
+									return new RunnerException(message, offender, dotJavaLine, columnIndex,false);
 								}
 							}
 						}
@@ -2070,9 +2069,7 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 				if (offender== -1)
 					throw new Exception("Unable to match error to locate in-built code.ino");
 				
-				var eOut=  new RunnerException(message, offender, lineIndex, columnIndex, false,dotJavaFilename);
-
-				return eOut;
+				return new RunnerException(message, offender, lineIndex, columnIndex, false,dotJavaFilename);
 			}
 		}
 

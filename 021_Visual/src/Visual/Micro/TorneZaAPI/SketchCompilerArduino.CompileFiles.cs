@@ -34,8 +34,7 @@ namespace Visual.Micro.TorneZaAPI
 			string tempPath = Path.Combine(buildPath, ".vmpreproc");
 			if(!Directory.Exists(tempPath)) Directory.CreateDirectory(tempPath);
 
-			string Output = execAsynchronouslyCaptureOutput(getCommandFromRecipe(sRecipe, avrBasePath, includePaths, srcFile.FullName, brdPrefs));
-			return Output;
+			return execAsynchronouslyCaptureOutput(getCommandFromRecipe(sRecipe, avrBasePath, includePaths, srcFile.FullName, brdPrefs));
 		}
 
 		internal static string GetHash(string source, SketchEditor editor, bool verbose = false)

@@ -363,7 +363,6 @@ namespace Visual.Micro.TorneZaAPI {
 
             props.put("source_file", sourceFilePath);
             props.put("preprocessed_file_path", targetFilePath); //== nul unless discovery then can contain a file
-            List<string> includePaths2 = includePaths;
             StringWriter includesStr = new StringWriter();
             foreach (string Include in includePaths) {
                 string Include2 = Include;
@@ -421,10 +420,9 @@ namespace Visual.Micro.TorneZaAPI {
 
 
             string ansiSketch = allSketch + ".ansi-gcc-e.cpp";
-            string sketch2 = allSketch;
             if (sketch.UseGccCtagsPrototypesDiscoveryParser() && !sketch.ProjectHasProjectNameCppOverrideSource) { }
 
-            FileHelper.FileTextWithEncoding sketchText = FileHelper.ReadAllTextWithEncoding(sketch2);
+            FileHelper.FileTextWithEncoding sketchText = FileHelper.ReadAllTextWithEncoding(allSketch);
 
 
             if (File.Exists(ansiSketch)) File.Delete(ansiSketch);

@@ -85,8 +85,7 @@ namespace Visual.Micro.TorneZaAPI
 
             // Built from the destination folder, so the result reflects what is on disk there
             // rather than this instance's fields.
-            SketchLibrary cloned = create(new DirectoryInfo(destFolder));
-            return cloned;
+            return create(new DirectoryInfo(destFolder));
 
 
         }

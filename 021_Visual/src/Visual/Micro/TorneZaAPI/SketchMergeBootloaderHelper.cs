@@ -74,8 +74,7 @@ namespace Visual.Micro.TorneZaAPI
                 maximumBinSize = maximumBinSize * 2;
             }
 
-            string mergeresults = mergeGoHex(builtSketchPath, bootloaderPath, mergedSketchPath, maximumBinSize);
-            return mergeresults;
+            return mergeGoHex(builtSketchPath, bootloaderPath, mergedSketchPath, maximumBinSize);
         }
 
         private static string mergeGoHex(string builtSketchPath, string bootloaderPath, string mergedSketchPath, uint maximumBinSize)

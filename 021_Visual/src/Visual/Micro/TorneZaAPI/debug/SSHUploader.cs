@@ -227,8 +227,7 @@ namespace Visual.Micro.TorneZaAPI.debug {
          }
          // Flashing uses a separate SSH connection, opened after the transfer connection has
          // closed. It is reached only if the transfer did not return false.
-         bool ret = runAVRDude();
-         return ret;
+         return runAVRDude();
       }
 
       private string getFirstLineOfMessage(string s) {

@@ -508,8 +508,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 			{
 				SketchBase.IsBuilding = false;
 			}
-			bool bret = result == 0;
-			return bret;
+			return result == 0;
 		}
 		
 		private void verboseMessage(string s)
