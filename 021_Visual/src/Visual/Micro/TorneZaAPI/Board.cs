@@ -1405,7 +1405,7 @@ namespace Visual.Micro.TorneZaAPI
 
            try
            {
-               if (this.ToString().ToString().IndexOf("build.define") == -1 && this.ToString().IndexOf("build.f_cpu") == -1)
+               if (this.ToString().IndexOf("build.define") == -1 && this.ToString().IndexOf("build.f_cpu") == -1)
                    return _allPossibleMcuDefines;
 
 

@@ -404,7 +404,7 @@ namespace Visual.Micro.TorneZaAPI
 								{
 									if (board.TargetPlatform.GetType() == typeof(ContributedTargetPlatform))
 									{
-										ContributedTargetPlatform targetPlatform = (ContributedTargetPlatform)(object)board.TargetPlatform;
+										ContributedTargetPlatform targetPlatform = (ContributedTargetPlatform)board.TargetPlatform;
 										var ctp = targetPlatform.contributedPlatform;
 										name += " v" + ctp.getParsedVersion();
 									}

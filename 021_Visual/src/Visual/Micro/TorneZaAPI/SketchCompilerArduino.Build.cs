@@ -637,7 +637,7 @@ namespace Visual.Micro.TorneZaAPI
 
                 catch (Exception e)
                 {
-                    message(e.Message.ToString());
+                    message(e.Message);
                     // The deep-search tip is shown at most 5 times per instance, so repeated
                     // failures do not flood the output.
                     if (nDeepSearchMessagesShownToUser < 5)

@@ -378,7 +378,7 @@ namespace Visual.Micro.TorneZaAPI {
                             try {
                                 if (testArctive.Exists) testArctive.Delete();
                             } catch (Exception ex) {
-                                throw new Exception("Unable to remove stale archive '" + testArctive.FullName + " due to '" + ex.Message.ToString() + "'");
+                                throw new Exception("Unable to remove stale archive '" + testArctive.FullName + " due to '" + ex.Message + "'");
                             }
                         }
                         objsByFolder[path].Add(f);

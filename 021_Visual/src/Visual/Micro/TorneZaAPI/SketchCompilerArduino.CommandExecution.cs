@@ -225,7 +225,7 @@ namespace Visual.Micro.TorneZaAPI
 				// The catch covers failures to start as well as timeouts, so the command is shown
 				// only in verbose mode, before the message.
 				if (verbose) editor.PostStatusNotificationMessage("\tProcess: " + processStartInfo.FileName + " " + processStartInfo.Arguments);
-				editor.PostStatusNotificationMessage(ex.Message.ToString());
+				editor.PostStatusNotificationMessage(ex.Message);
 				SetHasCompileError();
 				if ( process!= null)
 				{
@@ -477,7 +477,7 @@ namespace Visual.Micro.TorneZaAPI
 				}
 			catch (Exception excep)
 				{
-				if (verbose) editor.PostStatusNotificationMessage(excep.Message.ToString());
+				if (verbose) editor.PostStatusNotificationMessage(excep.Message);
 				editor.PostStatusNotificationMessage("\tPreprocess: " + processStartInfo.FileName + " " + processStartInfo.Arguments);
 				if (process!=null) process.Close();
 				throw new Exception("Error running preprocessor recipes\r\n" + excep.Message);

@@ -90,7 +90,7 @@ namespace Visual.Micro.TorneZaAPI
 					}
 					else
 					{
-						editor.PostCompilerMessage(ex.Message.ToString());
+						editor.PostCompilerMessage(ex.Message);
 					}
 				}
 

@@ -335,7 +335,7 @@ namespace Visual.Micro.TorneZaAPI
             catch (Exception e)
             {
                 if (VerboseUpload || VerboseMessages) PostStatusNotificationMessage("\tProcess: " + procStart.FileName + " " + procStart.Arguments);
-                PostStatusNotificationMessage(e.Message.ToString());
+                PostStatusNotificationMessage(e.Message);
                 if (proc != null)
                 {
                     try

@@ -70,7 +70,7 @@ namespace Visual.Micro.TorneZaAPI.Utils {
 			}
 			catch (Exception ex) {
 				if (verbose)
-					sketchEditor.PostStatusNotificationMessage(ex.Message.ToString());
+					sketchEditor.PostStatusNotificationMessage(ex.Message);
 
 				sketchEditor.PostStatusNotificationMessage($"\tPreprocess: {pStartInfo.FileName} {pStartInfo.Arguments}");
 				if (p != null) {

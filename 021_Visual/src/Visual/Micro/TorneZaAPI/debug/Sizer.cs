@@ -343,7 +343,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 					Match matchRes = reg.Match(error.ToString());
 					if (matchRes.Length > 0)
 					{
-						long.TryParse(matchRes.Groups[matchRes.Groups.Count - 1].Value.ToString(), out size);
+						long.TryParse(matchRes.Groups[matchRes.Groups.Count - 1].Value, out size);
 					}
 				}
 				catch 
