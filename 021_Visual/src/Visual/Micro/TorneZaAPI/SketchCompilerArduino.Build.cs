@@ -2302,8 +2302,8 @@ namespace Visual.Micro.TorneZaAPI
                     try
                     {
                         ProgramSizeInfo = sketch.size(buildPath, boardPreferences.get("build.project_name"), editor);
-                        string timeMsg1 = " (" + string.Format("{0:0.00}", ts.TotalSeconds) + " secs)";
-                        editor.PostStatusNotificationMessage(ProgramSizeInfo + timeMsg1);
+                        string timeMsg = " (" + string.Format("{0:0.00}", ts.TotalSeconds) + " secs)";
+                        editor.PostStatusNotificationMessage(ProgramSizeInfo + timeMsg);
                     }
                     catch (System.Exception)
                     {
@@ -2359,11 +2359,11 @@ namespace Visual.Micro.TorneZaAPI
                                 {
                                     editor.PostCompilerMessage("Creating disassembled view");
                                     DisassemblyView dv = new DisassemblyView(buildPath, boardPreferences.get("build.project_name"), disassemblerSwitches, boardPreferences);
-                                    string ts1;
-                                    string s = dv.getView(out ts1);
+                                    string outputFileLink;
+                                    string s = dv.getView(out outputFileLink);
                                     convertPathsToSketchPaths(s);
                                     editor.PostCompilerMessage("\tDisassembled view creation complete");
-                                    editor.PostCompilerMessage("\tSwitch to the Output > Disassembly Window Or Open the Output File: " + ts1);
+                                    editor.PostCompilerMessage("\tSwitch to the Output > Disassembly Window Or Open the Output File: " + outputFileLink);
                                 }
                                 catch (Exception e)
                                 {

@@ -530,8 +530,8 @@ namespace Visual.Micro.TorneZaAPI {
                             string[] lines = prepproccedSketch.Replace("\r", "").Split('\n');
                             indx = Array.IndexOf(lines, tag.OrigCode);
                             for (int lineno = indx; lineno >= 0; lineno--) {
-                                string pattern3 = "# \\d+ \\\"{1}.+\\\"{1}";
-                                Match match = Regex.Match(lines[lineno], pattern3, RegexOptions.Multiline);
+                                string lineMarkerPattern = "# \\d+ \\\"{1}.+\\\"{1}";
+                                Match match = Regex.Match(lines[lineno], lineMarkerPattern, RegexOptions.Multiline);
                                 if (match.Success) {
                                     int val;
                                     if (!int.TryParse(lines[lineno].Split(' ')[1], out val)) {

@@ -9,20 +9,20 @@ namespace Visual.Micro.TorneZaAPI {
         private string deepSearchInfo_GetObjectFileFullNameIfExsts(string name) {
             // Case-insensitive substring match anywhere after the first character, so a path that
             // begins with the name is not counted.
-            var tmp = deepSearchInfo_ExistingObjectFilePathInTemp.Where(s => s.IndexOf(name, StringComparison.OrdinalIgnoreCase) > 0).ToList();
+            var matches = deepSearchInfo_ExistingObjectFilePathInTemp.Where(s => s.IndexOf(name, StringComparison.OrdinalIgnoreCase) > 0).ToList();
 
             // No match returns null.
-            if (tmp.Count == 0) {
+            if (matches.Count == 0) {
                 return null;
-            } else if (tmp.Count > 1) {
+            } else if (matches.Count > 1) {
                 //make sure files form core are last.
-                if (tmp[0].ToLower().StartsWith(buildPath + "\\core\\", StringComparison.OrdinalIgnoreCase))
-                    return tmp[1];
+                if (matches[0].ToLower().StartsWith(buildPath + "\\core\\", StringComparison.OrdinalIgnoreCase))
+                    return matches[1];
                 // Only the first two matches are considered; a core match in first place yields
                 // the second, whatever its folder.
-                return tmp[0];
+                return matches[0];
             } else {//1
-                return tmp[0];
+                return matches[0];
             }
         }
     }

@@ -94,14 +94,14 @@ namespace Visual.Micro.TorneZaAPI
             Memory bootloader = new Memory();
             parseError error = bootloader.ParseIntelHex(bootloaderPath);
             if (error!=null)  { return error.message; }                     
-            Memory temp = new Memory();
+            Memory sketch = new Memory();
 
             if (!File.Exists(builtSketchPath)) 
             {
                 return String.Format("Could Not Find Compiled Sketch File:{0}",builtSketchPath); 
             }
 
-            error = temp.ParseIntelHex(builtSketchPath);
+            error = sketch.ParseIntelHex(builtSketchPath);
             if (error!=null) { return error.message; }
 
             Memory merged = new Memory();
@@ -125,7 +125,7 @@ namespace Visual.Micro.TorneZaAPI
                 }
             }
 
-            foreach (var segment in temp.dataSegments) {
+            foreach (var segment in sketch.dataSegments) {
                 // Sketch segments are added after the bootloader, with no exception handling.
                 merged.AddBinary(segment.Address, segment.Data);
                 if (segment.Address < minAddress) {

@@ -103,7 +103,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 	            process.StartInfo.RedirectStandardOutput = true;
 	            Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(process.StartInfo);
 	            process.Start();
-	            var writer = process.StandardOutput;
+	            var stdout = process.StandardOutput;
 
 	            firstLine = "";
 	            var strin = new StringWriter();
@@ -111,7 +111,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 	            // cannot stall on a full pipe buffer.
 	            using (var dump = File.Create(outFileName))
 	            {
-	                writer.BaseStream.CopyTo(dump);
+	                stdout.BaseStream.CopyTo(dump);
 	            }
 	            process.WaitForExit();
                     
