@@ -10,7 +10,7 @@ namespace Visual.Micro.TorneZaAPI
 			// Only ? and * are rewritten; every other character keeps its regex meaning. The match
 			// is unanchored, so "ab*" matches anywhere in "xxabyy".
 			Regex regex = new Regex(pattern.Replace("?", ".?").Replace("*", ".*?"));
-			Match match = regex.Match(input.ToString());
+			Match match = regex.Match(input);
 			return match.Success;
 		}
     }

@@ -12,7 +12,7 @@ namespace Visual.Micro.TorneZaAPI
         /// Rebuilt from Values on each access, so an index from IndexOf refers to the order of a
         /// separate list with the same order, as long as the dictionary is unchanged.
         /// </summary>
-        public List<MCUProgrammer> ProgrammerList { get { return Values.Cast<MCUProgrammer>().ToList(); } }
+        public List<MCUProgrammer> ProgrammerList { get { return Values.ToList(); } }
         
         public int IndexOf(string name)
             {

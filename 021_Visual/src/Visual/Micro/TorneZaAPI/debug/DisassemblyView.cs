@@ -87,7 +87,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 	        args[1] = _args + " \"" + buildPath + Path.DirectorySeparatorChar + sketchName + ".elf\"";
 	        // Taken from Uri.AbsolutePath, so characters such as spaces are escaped (a space
 	        // becomes %20).
-	        outputFileLink = "\"file:///"+new Uri(outFileName).AbsolutePath.ToString()+"\"";
+	        outputFileLink = "\"file:///"+new Uri(outFileName).AbsolutePath+"\"";
 	        var n = 0;
 	        try
 	        {
