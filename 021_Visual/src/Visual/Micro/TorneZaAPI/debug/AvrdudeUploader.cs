@@ -435,10 +435,10 @@ namespace Visual.Micro.TorneZaAPI.debug {
 					var searchHint=prefs.getMergeAndToString("tools."+hasResetTool+".reset.search_for_hint");
 					if(searchHint!="")
 						Editor.PostUploaderMessage("Searching for ["+searchHint+"]...");
-					string cmm=prefs.get("tools."+hasResetTool+".reset.pattern");
-					var cmmd=new List<string>();
-					cmmd.Clear();
-					cmmd.InsertRange(0,cmm.formatAndSplit(prefs, true, false, false, false, false));
+					string resetPattern=prefs.get("tools."+hasResetTool+".reset.pattern");
+					var resetCommand=new List<string>();
+					resetCommand.Clear();
+					resetCommand.InsertRange(0,resetPattern.formatAndSplit(prefs, true, false, false, false, false));
 
 					if(tryFor!="") {
 						// endTime actually holds the start time. The loop compares the elapsed
@@ -450,7 +450,7 @@ namespace Visual.Micro.TorneZaAPI.debug {
 							Thread.Sleep(100);
 							string stdError="";
 							string stdOut="";
-							executeCommandPrefs(cmmd,out stdOut,out stdError);
+							executeCommandPrefs(resetCommand,out stdOut,out stdError);
 							if(!String.IsNullOrEmpty(stdError)) {
 								if(verbose)
 									Editor.PostUploaderMessage(stdError+"\r\n\t"+stdOut);
@@ -471,7 +471,7 @@ namespace Visual.Micro.TorneZaAPI.debug {
 						Thread.Sleep(100);
 						string stdError="";
 						string stdOut="";
-						executeCommandPrefs(cmmd,out stdOut,out stdError);
+						executeCommandPrefs(resetCommand,out stdOut,out stdError);
 					}
 				} catch(Exception exception) {
 					Editor.PostUploaderMessage("Error running reset tool: "+hasResetTool+"\r\n\t"+exception.Message);
@@ -481,32 +481,32 @@ namespace Visual.Micro.TorneZaAPI.debug {
 
 			#region get the upload method
 			// if we are uploading using network tcp port we upload with a differn't mechanism to attach serial ports.
-			string upx=prefs.get("upload.tool");
+			string uploadTool=prefs.get("upload.tool");
 			// only for network uploads can we specify an optional network tool
 			if(SettingsUploadViaProtocol=="network" && prefs.ContainsKey("upload.tool."+SettingsUploadViaProtocol)) {
-				upx=prefs.get("upload.tool."+SettingsUploadViaProtocol);
+				uploadTool=prefs.get("upload.tool."+SettingsUploadViaProtocol);
 			}
 
 			// Tool names given as package:tool keep only the tool part. Tool settings are then
 			// looked up under tools.<tool>.
-			var upsx=upx.Split(new char[] { ':' });
-			if(upsx.Length>1) {
+			var uploadToolParts=uploadTool.Split(new char[] { ':' });
+			if(uploadToolParts.Length>1) {
 				// remove 'package:'
-				upx=upsx[1];
+				uploadTool=uploadToolParts[1];
 			}
 
-			if(upx==""&&prefs.get("upload.pattern")=="") {
+			if(uploadTool==""&&prefs.get("upload.pattern")=="") {
 				if(prefs.get("tools.avrdude.upload.pattern")!="")
-					upx="avrdude";
+					uploadTool="avrdude";
 			}
 
 			// The tool subtree is copied over the top-level keys, so tool settings override
 			// platform settings of the same name.
-			var uploadtoolzeprefs=prefs.createSubTree("tools."+upx);
+			var uploadToolPrefs=prefs.createSubTree("tools."+uploadTool);
 			// receipe for some variables is tools.ToolName.upload.pattern_network="network_command {0} {1}" etc.
-			prefs.putAll(uploadtoolzeprefs);
+			prefs.putAll(uploadToolPrefs);
 			// let tools override platform settings
-			string toolTCP_pattern=prefs.get("tools."+upx+".upload.pattern");
+			string toolTCP_pattern=prefs.get("tools."+uploadTool+".upload.pattern");
 			bool n=true;
 			if(prefs.get("upload.verbose_disabled")=="true")
 				n=false;
@@ -515,22 +515,22 @@ namespace Visual.Micro.TorneZaAPI.debug {
 			if(toolTCP_pattern!=""&&prefs.get("upload.pattern")=="") {
 				prefs.put("upload.verbose","");
 				if(verbose&&n) {
-					prefs.putAlsoIfEmpty("upload.verbose",prefs.get("tools."+upx+".upload.params.verbose"));
+					prefs.putAlsoIfEmpty("upload.verbose",prefs.get("tools."+uploadTool+".upload.params.verbose"));
 				} else {
-					prefs.putAlsoIfEmpty("upload.verbose",prefs.get("tools."+upx+".upload.params.quiet"));
+					prefs.putAlsoIfEmpty("upload.verbose",prefs.get("tools."+uploadTool+".upload.params.quiet"));
 				}
-				if(String.IsNullOrEmpty(prefs.get("tools."+upx+".path")))
+				if(String.IsNullOrEmpty(prefs.get("tools."+uploadTool+".path")))
 					prefs.put("path",Editor.getBoardPreferences().ToolsBasePath);
 				else
-					prefs.put("path",prefs.get("tools."+upx+".path"));
-				string CMD=prefs.get("tools."+upx+".cmd");
+					prefs.put("path",prefs.get("tools."+uploadTool+".path"));
+				string CMD=prefs.get("tools."+uploadTool+".cmd");
 				prefs.put("cmd",CMD);
 
-				string CMDPATH=prefs.get("tools."+upx+".cmd.path");
+				string CMDPATH=prefs.get("tools."+uploadTool+".cmd.path");
 				if(String.IsNullOrEmpty(CMDPATH))
 					CMDPATH=SketchBase.GlobalProperties.AvrGccDirectory+"/avrdude";
 				prefs.put("cmd.path",CMDPATH);
-				string CONFIGPATH=prefs.get("tools."+upx+".config.path");
+				string CONFIGPATH=prefs.get("tools."+uploadTool+".config.path");
 				if(!String.IsNullOrEmpty(CONFIGPATH))
 					prefs.put("config.path",CONFIGPATH);
 				if(prefs.get("config.path")=="") {
@@ -571,10 +571,10 @@ namespace Visual.Micro.TorneZaAPI.debug {
 				} catch { }
 				// A protocol-specific pattern, such as network_pattern, replaces the generic
 				// pattern. If it is empty, the generic tool pattern is used instead.
-				if(prefs.ContainsKey("tools."+upx+".upload."+SettingsUploadViaProtocol+"_pattern") || prefs.ContainsKey("upload.tool." + SettingsUploadViaProtocol)) {
-					toolTCP_pattern=prefs.get("tools."+upx+".upload."+SettingsUploadViaProtocol+"_pattern");
+				if(prefs.ContainsKey("tools."+uploadTool+".upload."+SettingsUploadViaProtocol+"_pattern") || prefs.ContainsKey("upload.tool." + SettingsUploadViaProtocol)) {
+					toolTCP_pattern=prefs.get("tools."+uploadTool+".upload."+SettingsUploadViaProtocol+"_pattern");
 					if(String.IsNullOrEmpty(toolTCP_pattern)) {
-						toolTCP_pattern=prefs.get("tools."+upx+".upload.pattern");
+						toolTCP_pattern=prefs.get("tools."+uploadTool+".upload.pattern");
 					}
 					string password=prefs.get(SettingsUploadViaProtocol+".password");
 					bool hasAuth=false;
@@ -677,16 +677,16 @@ namespace Visual.Micro.TorneZaAPI.debug {
 				if(!prefs.ContainsKey("upload.verify"))
 					prefs.put("upload.verify","");
 
-				var commandz=new List<string>();
-				commandz.InsertRange(0,toolTCP_pattern.formatAndSplit(prefs,true,false,false,false,false));
+				var commands=new List<string>();
+				commands.InsertRange(0,toolTCP_pattern.formatAndSplit(prefs,true,false,false,false,false));
 
 				progCommands.Clear();
-				int xri=0;
-				foreach(string sn in commandz) {
+				int argIndex=0;
+				foreach(string sn in commands) {
 					string k=sn;
 					// Element 0 is the executable itself and is kept as given. 8.3 shortening and
 					// quote stripping apply only to the arguments.
-					if(xri>0) { // dont convert the first one as it is the command dude or avrdude
+					if(argIndex>0) { // dont convert the first one as it is the command dude or avrdude
 						if(prefs.get("upload.8dot3")=="true") {
 							k=FileHelper.GetShortPathOfQuotedStringOrOriginal(sn);
 						}
@@ -696,7 +696,7 @@ namespace Visual.Micro.TorneZaAPI.debug {
 						}
 					}
 					progCommands.Add(k);
-					xri++;
+					argIndex++;
 				}
 			} else {
 
@@ -722,7 +722,7 @@ namespace Visual.Micro.TorneZaAPI.debug {
 			// For mzero boards uploaded with avrdude, -u is added once so that the fuse safety
 			// check is disabled.
 			if(prefs.get("_id").StartsWith("mzero")) {
-				if(upx=="avrdude") {
+				if(uploadTool=="avrdude") {
 					if(!progCommands.Contains("-u"))
 						progCommands.Add("-u");
 				}
@@ -1055,29 +1055,29 @@ namespace Visual.Micro.TorneZaAPI.debug {
 		}
 
 		internal virtual bool avrdude(List<string> params_Renamed) {
-			var commandz=new List<string>();
+			var commands=new List<string>();
 			string cmdPath=boardPreferences.uploaderWrapper_BuilderLocation;
 			if(cmdPath=="") {
-				commandz.Add("\""+SketchBase.GlobalProperties.AvrGccDirectory+"/avrdude"+"\"");
-				commandz.Add("-C\""+SketchBase.GlobalProperties.AvrGccConfigFileFullName+"\"");
+				commands.Add("\""+SketchBase.GlobalProperties.AvrGccDirectory+"/avrdude"+"\"");
+				commands.Add("-C\""+SketchBase.GlobalProperties.AvrGccConfigFileFullName+"\"");
 			} else {
-				commandz.Add("\""+cmdPath+"\"");
+				commands.Add("\""+cmdPath+"\"");
 			}
 			// Verbose mode passes -v four times, which sets avrdude's highest verbosity. Quiet
 			// mode passes -q twice.
 			if(verbose) {
-				commandz.Add("-v");
-				commandz.Add("-v");
-				commandz.Add("-v");
-				commandz.Add("-v");
+				commands.Add("-v");
+				commands.Add("-v");
+				commands.Add("-v");
+				commands.Add("-v");
 			} else {
-				commandz.Add("-q");
-				commandz.Add("-q");
+				commands.Add("-q");
+				commands.Add("-q");
 			}
-			commandz.Add("-p"+Editor.getBoardPreferences().get("build.mcu"));
-			commandz.AddRange(params_Renamed);
+			commands.Add("-p"+Editor.getBoardPreferences().get("build.mcu"));
+			commands.AddRange(params_Renamed);
 
-			return executeUploadCommand(commandz.ToArray());
+			return executeUploadCommand(commands.ToArray());
 		}
 
 		/// <summary>
