@@ -332,9 +332,9 @@ namespace Visual.Micro.TorneZaAPI
                     // that failure is swallowed.
                     foreach (string subfilename in Directory.GetFiles(buildPath + "\\sketch"))
                     {
-                        FileInfo sfle = new FileInfo(subfilename);
-                        if (!File.Exists(buildPath + "\\" + sfle.Name))
-                            File.Move(subfilename, buildPath + "\\" + sfle.Name);
+                        FileInfo subFile = new FileInfo(subfilename);
+                        if (!File.Exists(buildPath + "\\" + subFile.Name))
+                            File.Move(subfilename, buildPath + "\\" + subFile.Name);
                     }
                     Directory.Delete(buildPath + "\\sketch");
                 }
@@ -381,12 +381,12 @@ namespace Visual.Micro.TorneZaAPI
 
             // The deep library search runs when the gcc include discovery parser is on, or when
             // the SCons discovery option is on.
-            bool AEIOIsOn = sketch.UseGccIncludeDiscoveryParser();
-            if (!AEIOIsOn)
+            bool includeDiscoveryIsOn = sketch.UseGccIncludeDiscoveryParser();
+            if (!includeDiscoveryIsOn)
             {
                 if (boardPreferences.get("vm.runtime.compiler.auto_discover_includes_scons") == "true")
                 {
-                    AEIOIsOn = true;
+                    includeDiscoveryIsOn = true;
                 }
             }
 
@@ -426,7 +426,7 @@ namespace Visual.Micro.TorneZaAPI
 
             // Deep search: every library is checked while building up the include list, and
             // discovery then decides which of them the sketch really uses.
-            if (AEIOIsOn)
+            if (includeDiscoveryIsOn)
             {
                 showIDEBuildProgress("Deep search for libraries", new object[] { primaryClassName });
                 // Cancel checks are placed throughout this loop-heavy stage so a stop takes effect
@@ -696,7 +696,7 @@ namespace Visual.Micro.TorneZaAPI
             }
             // Fallback path: includes come straight from the imported libraries, with no discovery
             // step.
-            if (!AEIOIsOn || includeFolderCalcFailed)
+            if (!includeDiscoveryIsOn || includeFolderCalcFailed)
             {
                 SketchLibraryListUnSorted libs = sketch.getImportedLibraries();
                 if (libs.Count > 0)
@@ -859,9 +859,9 @@ namespace Visual.Micro.TorneZaAPI
                 // The core cache key is a dummy compile command built with the core includes. Any
                 // change in flags, tools or includes gives a different key.
                 boardPreferences.put("includes", boardPreferences.get("vm_core_includes"));
-                string dcm=string.Join(" ", getCommandCompilerCPP("c:\tooltestpath", varientIncludes , "dummy_for_cache.cpp", "dummy_for_cache.cpp.o", boardPreferences));
-                dcm = dummyCompilerMakeCachableTest(dcm);
-                string coreDummyCacheMaker = dcm;
+                string dummyCompileCommand=string.Join(" ", getCommandCompilerCPP("c:\tooltestpath", varientIncludes , "dummy_for_cache.cpp", "dummy_for_cache.cpp.o", boardPreferences));
+                dummyCompileCommand = dummyCompilerMakeCachableTest(dummyCompileCommand);
+                string coreDummyCacheMaker = dummyCompileCommand;
 
                 if (!String.IsNullOrEmpty(coreDummyCacheMaker))
                 {
@@ -969,7 +969,7 @@ namespace Visual.Micro.TorneZaAPI
                     // check to see if the new preproc symbols are different than the last build
                     // if so, rebuild libraries and core
 
-                    List<string> ATX = boardPreferences.GetAllPossibleMcuDefinesForCacheControl();
+                    List<string> mcuDefines = boardPreferences.GetAllPossibleMcuDefinesForCacheControl();
 
                     // Compares the project macros, split on ';', with the last build in both
                     // directions. Any difference sets somethingHasChanged. A difference that is
@@ -985,17 +985,17 @@ namespace Visual.Micro.TorneZaAPI
                         string[] newMacros = ps.GetCompileProperty("CombinedProjectAdditionalPreProcs").Split(";".ToCharArray());
                         foreach (var om in oldMacros)
                         {
-                            bool iscached = false;
+                            bool isChanged = false;
                             if (Array.IndexOf(newMacros, om) == -1)
-                                iscached = true;
-                            if (iscached)
+                                isChanged = true;
+                            if (isChanged)
                             {
                                 somethingHasChanged = true;
-                                if (ATX.Count > 0)
+                                if (mcuDefines.Count > 0)
                                 {
-                                    if (ATX.IndexOf(om) > -1)
+                                    if (mcuDefines.IndexOf(om) > -1)
                                     {
-                                        if(iscached)
+                                        if(isChanged)
                                             preProcSymbolsHaveChanged = true;
                                     }
                                 }
@@ -1003,15 +1003,15 @@ namespace Visual.Micro.TorneZaAPI
                         }
                         foreach (var nm in newMacros)
                         {
-                            bool iscached = false;
+                            bool isChanged = false;
                             if (Array.IndexOf(oldMacros, nm) == -1)
-                                iscached = true;
-                            if (iscached)
+                                isChanged = true;
+                            if (isChanged)
                             {
                                 somethingHasChanged = true;
-                                if (ATX.Count > 0)
+                                if (mcuDefines.Count > 0)
                                 {
-                                    if (ATX.IndexOf(nm) > -1)
+                                    if (mcuDefines.IndexOf(nm) > -1)
                                     {
                                         preProcSymbolsHaveChanged = true;
                                     }
