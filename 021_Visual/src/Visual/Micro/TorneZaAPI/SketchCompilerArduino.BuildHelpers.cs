@@ -155,10 +155,10 @@ namespace Visual.Micro.TorneZaAPI {
             try {
                 // includesJustFound is saved here and put back after the regex scan, so running
                 // the scan for this purpose leaves the stored value as it was.
-                string iji = sketch.boardPreferences.@get("includesJustFound");
+                string savedIncludesJustFound = sketch.boardPreferences.@get("includesJustFound");
                 IncludedHeadersFinderWithRegExp(sketch.boardPreferences, editor.Sketch.getCode()["0001"].getProgram());
                 List<string> includesJustFound = sketch.boardPreferences.getListAsString("includesJustFound");
-                sketch.boardPreferences.put("includesJustFound", iji);
+                sketch.boardPreferences.put("includesJustFound", savedIncludesJustFound);
 
                 foreach (string includeJF in includesJustFound.ToList()) {
                     if (!includesFound.Contains(includeJF)) includesFound.Add(includeJF);

@@ -964,13 +964,13 @@ namespace Visual.Micro.TorneZaAPI
 				{
 					if (cmd[i].StartsWith("-I") || cmd[i].StartsWith("\"-I"))
 					{
-						string MfullPathOfWHoleI0toremove = cmd[i].Replace("-I", "").Trim(new char[] { '\"' }).Replace("\\\\", "\\");
+						string includePath = cmd[i].Replace("-I", "").Trim(new char[] { '\"' }).Replace("\\\\", "\\");
 						FileInfo compilerFile = new FileInfo(cmd[0].Trim(new char[] { '\"' }));
-						string relative = VmPathHelper.MakeRelativePath(workDir + "\\", MfullPathOfWHoleI0toremove);
-						if (relative.Length < MfullPathOfWHoleI0toremove.Length && !string.IsNullOrEmpty(relative))
+						string relative = VmPathHelper.MakeRelativePath(workDir + "\\", includePath);
+						if (relative.Length < includePath.Length && !string.IsNullOrEmpty(relative))
 						{
 							relative = ".\\" + relative;
-							cmd[i] = cmd[i].Replace(MfullPathOfWHoleI0toremove.Replace("\\", slashreplace), relative.Replace("\\", slashreplace));
+							cmd[i] = cmd[i].Replace(includePath.Replace("\\", slashreplace), relative.Replace("\\", slashreplace));
 						}
 					}
 				}
