@@ -435,7 +435,6 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 		}
 
 		public string AllIncludedPathsString(bool allLibPaths,bool isLinuxOrFolderOnly) {
-			var mutli=this;
 
 
 			StringWriter incpath_sw=new StringWriter(); 
@@ -458,11 +457,11 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 
 			if(!isLinuxOrFolderOnly)
 			{
-				if(Directory.Exists(mutli.corePath))
+				if(Directory.Exists(this.corePath))
 				{
 				
-					incpath_sw.Write(mutli.corePath+";");
-					foreach(DirectoryInfo fFolder in new DirectoryInfo(mutli.corePath).GetDirectories())
+					incpath_sw.Write(this.corePath+";");
+					foreach(DirectoryInfo fFolder in new DirectoryInfo(this.corePath).GetDirectories())
 					appendPathToIntellisenseStringWriterIfNotExists(fFolder.FullName,incpath_sw);
 				}
 				if(_editor.getBoardPreferences()!=null)
@@ -495,7 +494,7 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 
             foreach (var the_lib in getImportedLibraries()) {
 				var l =the_lib.Value;
-				var srcs = l.getSrcFolders(mutli.boardPreferences.TargetPlatform.architectures);
+				var srcs = l.getSrcFolders(this.boardPreferences.TargetPlatform.architectures);
 				if(srcs==null)
 					srcs = l.getSrcFolders("*".Split(";".ToCharArray()));
 
@@ -636,11 +635,11 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 			} else {
 				if (SketchBase.GlobalProperties.WinAvrLocation == "" )
 				{
-					incpath_sw.Write(mutli.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\avr\include") + ";");
-					incpath_sw.Write(mutli.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\avr\include\avr") + ";");
-					incpath_sw.Write(mutli.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\avr") + ";");
+					incpath_sw.Write(this.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\avr\include") + ";");
+					incpath_sw.Write(this.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\avr\include\avr") + ";");
+					incpath_sw.Write(this.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\avr") + ";");
 					if (!string.IsNullOrEmpty(boardPreferences.ToolChainVersion))
-						incpath_sw.Write(mutli.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\lib\gcc\avr\" + boardPreferences.ToolChainVersion + @"\include") + ";");
+						incpath_sw.Write(this.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\lib\gcc\avr\" + boardPreferences.ToolChainVersion + @"\include") + ";");
 				} else {
 					incpath_sw.Write(SketchBase.GlobalProperties.WinAvrLocation + "\\avr\\include;");
 					incpath_sw.Write(SketchBase.GlobalProperties.WinAvrLocation + "\\avr\\include\\avr;");
