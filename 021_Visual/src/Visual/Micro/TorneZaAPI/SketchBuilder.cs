@@ -153,10 +153,10 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 		 private string saveFile(string sOut,string sPath,string sFileName)
 		 {
 			string SavedFilePath=sPath;
-			var fIou=new System.IO.FileInfo(SavedFilePath+ System.IO.Path.DirectorySeparatorChar + sFileName);
-			MicroIO.FileHelper.WriteAllText(fIou.FullName,sOut.ToString());
+			var savedFile=new System.IO.FileInfo(SavedFilePath+ System.IO.Path.DirectorySeparatorChar + sFileName);
+			MicroIO.FileHelper.WriteAllText(savedFile.FullName,sOut.ToString());
 
-			return fIou.FullName;
+			return savedFile.FullName;
 		 }
 
 		 public string[] getExtensions()
@@ -473,11 +473,11 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 				}
 			}
 
-			string[] lin = LoadSavedIntellisenseIncludes();
-			if(lin!=null)
+			string[] savedIncludes = LoadSavedIntellisenseIncludes();
+			if(savedIncludes!=null)
 			{
 				string[] libs = boardPreferences.@get("vm.runtime.compiler.shared_library_paths").ToLower().Split(";".ToCharArray());
-				foreach (string s in lin)
+				foreach (string s in savedIncludes)
 				{
 					if(s.ToLower().IndexOf("\\vm_dbg\\")>-1 && s.ToLower().IndexOf("debugger")>-1)
 						continue;
@@ -894,13 +894,13 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 				if (SketchBase.SupportLocalCore)
 				{
 				try{
-				var vbslc=System.IO.Path.Combine(new string[] { primaryFile.DirectoryName +"/src/_micro-api/variants/"+System.IO.Path.GetFileNameWithoutExtension(vb)});
-						if(Directory.Exists(vbslc))
+				var localVariantPath=System.IO.Path.Combine(new string[] { primaryFile.DirectoryName +"/src/_micro-api/variants/"+System.IO.Path.GetFileNameWithoutExtension(vb)});
+						if(Directory.Exists(localVariantPath))
 							{
 							if(Editor.VerboseMessages  && !(localVariantsPathNotified))
-								Editor.PostBuilderMessage(string.Format("Using Local Variant {0}",vbslc));
+								Editor.PostBuilderMessage(string.Format("Using Local Variant {0}",localVariantPath));
 							localVariantsPathNotified=true;
-							vb=vbslc;
+							vb=localVariantPath;
 							}
 					}
 					catch{}
@@ -1228,13 +1228,13 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 				}
 				}
 					//adds the cleaned up text to the final output
-					string xUniveralCr= sc.getProgram();
+					string programText= sc.getProgram();
 					// Files are merged as text into one unit, so an encoding that differs from the
 					// main .ino is only warned about, not converted.
 					if (InoFileEncoding.BodyName != sc.Encoding.BodyName || InoFileEncoding.CodePage != sc.Encoding.CodePage)
 					Editor.PostBuilderMessage(string.Format("WARNING: The encoding of file '{0}' ({1}, CodePage={2}) does not match '{3}' ({4}, CodePage={5}). UTF8 without signature is recommended.\r\n",sc.FileName,sc.Encoding.BodyName,sc.Encoding.CodePage,Editor.SketchFullName,InoFileEncoding.BodyName,InoFileEncoding.CodePage));
 
-					 bigCode.Write(xUniveralCr);
+					 bigCode.Write(programText);
 					 bigCode.Write('\n');
 
 					 bigCount += sc.getLineCount();
@@ -1397,21 +1397,21 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 					if (sf.ToLower().IndexOf("\\_micro-api\\libraries\\")==-1)
 						continue;
 
-					FileInfo flo = new FileInfo(sf);
-					if (!extensions.Contains(flo.Extension.ToLower()))
+					FileInfo overrideFile = new FileInfo(sf);
+					if (!extensions.Contains(overrideFile.Extension.ToLower()))
 						continue;
-					if(flo.Name.StartsWith("."))
+					if(overrideFile.Name.StartsWith("."))
 						continue;
-					if(flo.Directory.Name.StartsWith("."))
+					if(overrideFile.Directory.Name.StartsWith("."))
 						continue;
 					DirectoryInfo libPath=null;
 					// A local library file sits either directly in libraries\<name> or in
 					// libraries\<name>\src; anything deeper is not treated as a library.
-					if(flo.Directory.Parent.Name.ToLower()=="libraries")
-						libPath = flo.Directory;
-						else if (flo.Directory.Name.ToLower() == "src" && flo.Directory.Parent.Parent.Name.ToLower() == "libraries")
+					if(overrideFile.Directory.Parent.Name.ToLower()=="libraries")
+						libPath = overrideFile.Directory;
+						else if (overrideFile.Directory.Name.ToLower() == "src" && overrideFile.Directory.Parent.Parent.Name.ToLower() == "libraries")
 						{
-						libPath = flo.Directory.Parent;
+						libPath = overrideFile.Directory.Parent;
 						}
 					if (libPath == null)
 						continue;
@@ -2010,8 +2010,8 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 						
 						// The substring test finds a candidate file; the line split then picks the
 						// first matching line, 1-based.
-						var kloc=sc.getProgram().IndexOf(s);
-						if(kloc>-1)
+						var foundAt=sc.getProgram().IndexOf(s);
+						if(foundAt>-1)
 						{	
 							var lines=sc.getProgram().Split("\n".ToCharArray());
 							for(var x=0;x<lines.Length;x++)
