@@ -305,13 +305,13 @@ namespace Visual.Micro.TorneZaAPI
 
                         try
                         {
-                            var iHt = appPrefs.get("ide.inherit");
-                            if (!string.IsNullOrEmpty(iHt))
+                            var baseAppId = appPrefs.get("ide.inherit");
+                            if (!string.IsNullOrEmpty(baseAppId))
                             {
                                 // Inherit can only reach applications already added, so it depends
                                 // on the key order in appsPrefs.
-                                if (this.ContainsKey(iHt)) {
-                                    var baseApp = this[iHt];
+                                if (this.ContainsKey(baseAppId)) {
+                                    var baseApp = this[baseAppId];
                                     appPrefs.putAllWhereNotExists(baseApp.getAll());
                                 }
                             }

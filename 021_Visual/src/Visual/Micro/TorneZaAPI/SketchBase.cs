@@ -895,10 +895,10 @@ namespace Visual.Micro.TorneZaAPI
 							SolutionLibrariesPath = Lib;
 							update = true;
 						}
-						var SkB = Path.Combine(directory, "arduino-solution", "sketchbook");
-						if (Directory.Exists(SkB))
+						var solutionSketchbook = Path.Combine(directory, "arduino-solution", "sketchbook");
+						if (Directory.Exists(solutionSketchbook))
 						{
-							SolutionSketchBookPath = SkB;
+							SolutionSketchBookPath = solutionSketchbook;
 							update = true;
 						}
 					}

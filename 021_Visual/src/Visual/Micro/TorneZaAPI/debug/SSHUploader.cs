@@ -233,8 +233,8 @@ namespace Visual.Micro.TorneZaAPI.debug {
       private string getFirstLineOfMessage(string s) {
          // Only text before the first '\r' is kept. "a\r\nb" gives "a", and a message with no '\r'
          // is returned whole.
-         string[] ampath = s.Split(new char[] { '\r' });
-         return ampath[0];
+         string[] lines = s.Split(new char[] { '\r' });
+         return lines[0];
       }
 
       private void sshCp_OnTransferStart(string src, string dst, int transferredBytes, int totalBytes, string message) {

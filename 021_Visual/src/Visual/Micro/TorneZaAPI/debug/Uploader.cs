@@ -453,18 +453,18 @@ namespace Visual.Micro.TorneZaAPI.debug
 						{
 						    if (result != 0 && exception == null)
 							{
-								string sop = output.ToString();
+								string outputText = output.ToString();
 								// Failed runs whose output contains these markers are posted to
 								// the uploader window instead of being thrown.
 								string[] quietos = new string[] {"TRACE ", "Received "};
 								bool supress = false;
 								foreach (string s in quietos)
 								{
-									if (sop.Contains(s)) supress = true;
+									if (outputText.Contains(s)) supress = true;
 								}
-								if (!supress && (sop.Contains(@"\") || sop.Contains(@"\")) ) exception = new RunnerException(output.ToString());
+								if (!supress && (outputText.Contains(@"\") || outputText.Contains(@"\")) ) exception = new RunnerException(output.ToString());
 								else
-								    Editor.PostUploaderMessage(sop);
+								    Editor.PostUploaderMessage(outputText);
 							}
 						}
 						
