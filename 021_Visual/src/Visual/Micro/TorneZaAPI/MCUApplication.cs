@@ -640,9 +640,9 @@ using Visual.Micro.McuUtils;
 			// passed to Preferences.
 			if (!pref.Exists && @get("location.preferences_fallback") != "") {
 				preferencesLoc = Environment.ExpandEnvironmentVariables(@get("location.preferences_fallback"));
-				var pref2 = new FileInfo(preferencesLoc);
-				if (pref2.Exists)
-					pref = pref2;
+				var fallbackPref = new FileInfo(preferencesLoc);
+				if (fallbackPref.Exists)
+					pref = fallbackPref;
 			}
 
 			_preferences = new Preferences(pref);

@@ -79,7 +79,7 @@ namespace Visual.Micro.TorneZaAPI
                     // try to make multiple platforms here
                     bool didMakePlatform = false;
                     
-                    var tpName2 = directory.Name;
+                    var tpName = directory.Name;
                     if (!string.IsNullOrEmpty(mcuApplication.get("create_platforms_from_boardsTXT." + Name)))
                     {
                         // Falls back to one platform per folder when LoadPlatformsByBoardFlavour
@@ -88,10 +88,10 @@ namespace Visual.Micro.TorneZaAPI
                     }
                     if (!didMakePlatform)
                     { 
-                        var tp2 = new MCUTargetPlatform(this, tpName2, directory);
-                        tp2.setVersion(mcuApplication.getIdeVersion());
+                        var tp = new MCUTargetPlatform(this, tpName, directory);
+                        tp.setVersion(mcuApplication.getIdeVersion());
                         // A duplicate folder name makes Add throw and aborts the constructor.
-                        _platforms.Add(tpName2, tp2);
+                        _platforms.Add(tpName, tp);
                     }
                 }                
         }

@@ -1245,7 +1245,7 @@ namespace Visual.Micro.TorneZaAPI
 
         public SketchLibraryListUnSorted GetLibraryListOfLibraryNames(System.Collections.Generic.List<string> libNames)
         {
-            SketchLibraryListUnSorted l1 = new SketchLibraryListUnSorted();
+            SketchLibraryListUnSorted libraries = new SketchLibraryListUnSorted();
 
             // Names that do not resolve are left out. If sketchlibraries is not loaded, the list
             // comes back empty.
@@ -1255,12 +1255,12 @@ namespace Visual.Micro.TorneZaAPI
                 {
                     SketchLibrary sl = LookupLibraryByName(str);
                     if (sl != null)
-                        l1.Add(sl);
+                        libraries.Add(sl);
                 }
             }
             catch { }
 
-            return l1;
+            return libraries;
         }
 
 
@@ -1846,8 +1846,8 @@ namespace Visual.Micro.TorneZaAPI
         /// </summary>
         void popuplateAllLibHeadersWithDuplicates()
         {
-			var table2=new Dictionary<String, List<SketchLibrary>>();
-            allLibraryHeadersTable = table2;
+			var headersTable=new Dictionary<String, List<SketchLibrary>>();
+            allLibraryHeadersTable = headersTable;
             foreach (KeyValuePair<string, SketchLibrary> l in sketchlibraries)
             {
                 var ll =l.Value;
@@ -1863,11 +1863,11 @@ namespace Visual.Micro.TorneZaAPI
 						
                         foreach (string _llheader in headers)
                         {
-                            if (!table2.ContainsKey(_llheader.ToLower()))
+                            if (!headersTable.ContainsKey(_llheader.ToLower()))
                             {
-                            	table2.Add(_llheader.ToLower(), new List<SketchLibrary>());
+                            	headersTable.Add(_llheader.ToLower(), new List<SketchLibrary>());
                             }
-                            table2[_llheader.ToLower()].Add(ll);
+                            headersTable[_llheader.ToLower()].Add(ll);
                         }
                     }
                     else
@@ -1880,11 +1880,11 @@ namespace Visual.Micro.TorneZaAPI
  							
                             foreach (string _llheader in headers)
                             {
-                                if (!table2.ContainsKey(_llheader.ToLower()))
+                                if (!headersTable.ContainsKey(_llheader.ToLower()))
                                 {
-                                    table2.Add(_llheader.ToLower(), new List<SketchLibrary>());
+                                    headersTable.Add(_llheader.ToLower(), new List<SketchLibrary>());
                                 }
-                                table2[_llheader.ToLower()].Add(ll);
+                                headersTable[_llheader.ToLower()].Add(ll);
                             }
                         }
                     }

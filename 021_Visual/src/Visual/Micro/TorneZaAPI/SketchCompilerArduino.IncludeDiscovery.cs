@@ -36,13 +36,13 @@ namespace Visual.Micro.TorneZaAPI {
             if (obj.IndexOf(@"\VM_DBG") > 0) return false;
             if (TempNoCache) return false;
 
-            bool pass1 = false;
+            bool isKnownCurrent = false;
 
             // A source proven current once in this session is not checked again; this cache is
             // keyed by the lower-cased path.
-            if (isAlreadyCompiledResolved.Contains(src.ToLower())) pass1 = true;
+            if (isAlreadyCompiledResolved.Contains(src.ToLower())) isKnownCurrent = true;
 
-            if (!pass1) { 
+            if (!isKnownCurrent) { 
                 try {
                     if (!File.Exists(obj))
                     {

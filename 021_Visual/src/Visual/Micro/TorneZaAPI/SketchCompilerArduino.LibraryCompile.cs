@@ -243,13 +243,13 @@ namespace Visual.Micro.TorneZaAPI
 									ArchiveCompiledFiles(autoArchiveFolder, library.name + ".a", objectFiles, boardPreferences, verbose);
 									if (hasCompileError) return; //ArchiveCompiledFiles generates console errors.
 								}
-								var path1 = string.Empty;
+								var archivePath = string.Empty;
 								// If both a .a and a .so exist, the .so wins because it is checked
 								// second.
-								if (File.Exists(Path.Combine(buildPathFolder.FullName, library.name, library.name + ".a"))) path1 = Path.Combine(buildPathFolder.FullName, library.name, library.name + ".a");
-								if (File.Exists(Path.Combine(buildPathFolder.FullName, library.name, library.name + ".so"))) path1 = Path.Combine(buildPathFolder.FullName, library.name, library.name + ".so");
+								if (File.Exists(Path.Combine(buildPathFolder.FullName, library.name, library.name + ".a"))) archivePath = Path.Combine(buildPathFolder.FullName, library.name, library.name + ".a");
+								if (File.Exists(Path.Combine(buildPathFolder.FullName, library.name, library.name + ".so"))) archivePath = Path.Combine(buildPathFolder.FullName, library.name, library.name + ".so");
 
-								if (path1 != "")
+								if (archivePath != "")
 								{
 									string FolderPath;
 									if (path != "" && subFloatAbi != "")
@@ -268,11 +268,11 @@ namespace Visual.Micro.TorneZaAPI
 									bool archiveCopied = false;
 									try
 									{
-										FileInfo fi1 = new FileInfo(path1);
+										FileInfo archiveFile = new FileInfo(archivePath);
 										// File.Copy does not overwrite. If lib<name> is already in
 										// the target folder, the copy fails and only the error
 										// message is posted.
-										File.Copy(path1, Path.Combine(FolderPath, "lib" + fi1.Name));
+										File.Copy(archivePath, Path.Combine(FolderPath, "lib" + archiveFile.Name));
 										archiveCopied = true;
 
 										// The message always names a .a file, even when a .so was
