@@ -154,7 +154,7 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 		 {
 			string SavedFilePath=sPath;
 			var savedFile=new System.IO.FileInfo(SavedFilePath+ System.IO.Path.DirectorySeparatorChar + sFileName);
-			MicroIO.FileHelper.WriteAllText(savedFile.FullName,sOut.ToString());
+			MicroIO.FileHelper.WriteAllText(savedFile.FullName,sOut);
 
 			return savedFile.FullName;
 		 }
