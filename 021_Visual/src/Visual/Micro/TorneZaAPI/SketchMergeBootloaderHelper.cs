@@ -107,7 +107,7 @@ namespace Visual.Micro.TorneZaAPI
             Memory merged = new Memory();
             // Start at the widest bounds so the first segment sets both; the range then covers
             // bootloader and sketch.
-            uint minAddress = 0xffffffff;
+            uint minAddress = UInt32.MaxValue;
             uint maxAddress = 0;
             foreach (var segment in bootloader.dataSegments) {
                 try
