@@ -59,7 +59,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 				editor.PostBuilderMessage("# ELF Sizer: " + commands[0] + " " + commands[1]);
 			}
 
-			StringWriter error = new StringWriter();
+			StringWriter result = new StringWriter();
 			int i = 0;
 
 			Process process = new Process();
@@ -82,13 +82,13 @@ namespace Visual.Micro.TorneZaAPI.debug
 
 				// Only stdout is redirected, so the tool's stderr is not collected; firstLine
 				// keeps the first line read.
-				StreamReader err_reader = process.StandardOutput;
-				while (!err_reader.EndOfStream)
+				StreamReader outreader = process.StandardOutput;
+				while (!outreader.EndOfStream)
 				{
-					string _s = err_reader.ReadLine();
+					string _s = outreader.ReadLine();
 					if (firstLine == null)
 						firstLine = _s;
-					error.WriteLine(_s);
+					result.WriteLine(_s);
 				}
 			}
 			catch (Exception e)
@@ -103,7 +103,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 			{
 				throw exception;
 			}
-			return error.ToString().Replace(elfpath, "").Replace("filename", "");
+			return result.ToString().Replace(elfpath, "").Replace("filename", "");
 		}
 
 		/// <summary>
@@ -119,7 +119,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 			commands[1] = "-t \"" + elfpath + "\"";
 
 
-			StringWriter error = new StringWriter();
+			StringWriter result = new StringWriter();
 			int i = 0;
 
 			try
@@ -137,13 +137,13 @@ namespace Visual.Micro.TorneZaAPI.debug
 				Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(process.StartInfo);
 				process.Start();
 
-				StreamReader err_reader = process.StandardOutput;
-				while (!err_reader.EndOfStream)
+				StreamReader outreader = process.StandardOutput;
+				while (!outreader.EndOfStream)
 				{
-					string _s = err_reader.ReadLine();
+					string _s = outreader.ReadLine();
 					if (firstLine == null)
 						firstLine = _s;
-					error.WriteLine(_s);
+					result.WriteLine(_s);
 				}
 			}
 			catch (Exception e)
@@ -154,7 +154,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 			{
 				throw exception;
 			}
-			return error.ToString().Replace(elfpath, "").Replace("filename", "");
+			return result.ToString().Replace(elfpath, "").Replace("filename", "");
 		}
 
 		/// <summary>
@@ -174,7 +174,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 			}
 
 			
-			StringWriter error = new StringWriter();
+			StringWriter result = new StringWriter();
 			Process process = new Process();
 			int i = 0;
 			try
@@ -193,13 +193,13 @@ namespace Visual.Micro.TorneZaAPI.debug
 				Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(process.StartInfo);
 				process.Start();
 
-				StreamReader err_reader = process.StandardOutput;
-				while (!err_reader.EndOfStream)
+				StreamReader outreader = process.StandardOutput;
+				while (!outreader.EndOfStream)
 				{
-					string _s = err_reader.ReadLine();
+					string _s = outreader.ReadLine();
 					if (firstLine == null)
 						firstLine = _s;
-					error.WriteLine(_s);
+					result.WriteLine(_s);
 				}
 			}
 			catch (Exception e)
@@ -215,7 +215,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 			{
 				throw exception;
 			}
-			return error.ToString().Replace(hexpath, "").Replace("filename", "");
+			return result.ToString().Replace(hexpath, "").Replace("filename", "");
 		}
 
 		/// <summary>
@@ -228,7 +228,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 		{
 			perc = 0;
 			string avrBasePath = SketchBase.getAvrBasePath();
-			StringWriter error = new StringWriter();
+			StringWriter results = new StringWriter();
 			List<string> commands = new List<string>();
 			// The first element is the executable and the rest are joined with spaces as
 			// arguments; an empty split makes commands[0] throw inside the try, so it surfaces as
@@ -257,10 +257,10 @@ namespace Visual.Micro.TorneZaAPI.debug
 				}
 				Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(process.StartInfo);
 				process.Start();
-				string errStr;
-				while ((errStr = process.StandardOutput.ReadLine()) != null)
+				string line;
+				while ((line = process.StandardOutput.ReadLine()) != null)
 				{
-					error.WriteLine(errStr);
+					results.WriteLine(line);
 					// Lines are matched one at a time only when the board declares a maximum size;
 					// otherwise the whole output is matched once after the tool ends.
 					if (boardPreferences.get("upload.maximum_size") != "")
@@ -271,7 +271,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 							try
 							{
 								Regex reg = new Regex(regexSize);
-								Match matchRes = reg.Match(errStr);
+								Match matchRes = reg.Match(line);
 								// Length 0 means no match. A capture that does not parse leaves
 								// tmp at 0, so it adds nothing.
 								if (matchRes.Length > 0)
@@ -285,7 +285,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 								if (regexSize != "")
 								{
 									reg = new Regex(regexSize);
-									matchRes = reg.Match(errStr);
+									matchRes = reg.Match(line);
 									if (matchRes.Length > 0)
 									{
 										long tmp = 0;
@@ -297,7 +297,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 								if (regexSize != "")
 								{
 									reg = new Regex(regexSize);
-									matchRes = reg.Match(errStr);
+									matchRes = reg.Match(line);
 									if (matchRes.Length > 0)
 									{
 										long tmp = 0;
@@ -334,13 +334,13 @@ namespace Visual.Micro.TorneZaAPI.debug
 			// output becomes size. An invalid pattern is ignored and size stays 0.
 			if (boardPreferences.get("upload.maximum_size") == "")
 			{
-				if (error.ToString() == "")
+				if (results.ToString() == "")
 					throw new Exception("Unable to get the size of output, the board does not have a maximum size and returned an empty result from the size.exe call.");
 
 				try
 				{
 					Regex reg = new Regex(boardPreferences.get("recipe.size.regex"));
-					Match matchRes = reg.Match(error.ToString());
+					Match matchRes = reg.Match(results.ToString());
 					if (matchRes.Length > 0)
 					{
 						long.TryParse(matchRes.Groups[matchRes.Groups.Count - 1].Value, out size);
@@ -405,10 +405,10 @@ namespace Visual.Micro.TorneZaAPI.debug
 				process.StartInfo.RedirectStandardOutput = true;
 				Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(process.StartInfo);
 				process.Start();
-				string errStr;
-				while ((errStr = process.StandardOutput.ReadLine()) != null)
+				string line;
+				while ((line = process.StandardOutput.ReadLine()) != null)
 				{
-					message(errStr + "\n");
+					message(line + "\n");
 				}
 				process.WaitForExit();
 			}
