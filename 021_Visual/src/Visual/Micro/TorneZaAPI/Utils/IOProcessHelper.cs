@@ -34,14 +34,14 @@ namespace Visual.Micro.TorneZaAPI.Utils {
 
 			// GetRange(1, Count - 1) needs at least one entry; with a single entry the argument
 			// string is empty.
-			String argumentsLst = string.Join(" ", commandList.GetRange(1, commandList.Count - 1).ToArray());
-			argumentsLst = Visual.Micro.Utils.CompilerStringReplacer.deleteUnexpandedPropsFromString(argumentsLst);
+			String arguments = string.Join(" ", commandList.GetRange(1, commandList.Count - 1).ToArray());
+			arguments = Visual.Micro.Utils.CompilerStringReplacer.deleteUnexpandedPropsFromString(arguments);
 
 			if (verbose) {
-				sketchEditor.PostStatusNotificationMessage(pStartInfo.FileName + " " + argumentsLst);
+				sketchEditor.PostStatusNotificationMessage(pStartInfo.FileName + " " + arguments);
 			}
 
-			pStartInfo.Arguments = argumentsLst;
+			pStartInfo.Arguments = arguments;
 			if (MustSetWinPathForCommand) {
 				if (!LibShared.AdjustProcessForArduino(sketchEditor.getBoardPreferences(), p))
 					sketchEditor.PostStatusNotificationMessage("Unable to set win path for compiler: " + p.StartInfo.FileName);
