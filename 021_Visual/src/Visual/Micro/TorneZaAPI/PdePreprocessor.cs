@@ -311,8 +311,7 @@ namespace Visual.Micro.TorneZaAPI
             String[] morePrefixPrototypes = morePrefix.Split('\n');
             for (int i = morePrefixPrototypes.Length - 1; i >= 0; i--)
             {
-                String tmp = morePrefixPrototypes[i];
-                prototypes.Insert(0, tmp);
+                prototypes.Insert(0, morePrefixPrototypes[i]);
                 prototypeCount++;
             }
 

@@ -2512,13 +2512,11 @@ try	 {
 
 	  protected internal virtual String sizeELF(string buildPath,string suggestedClassName ,string args ,SketchEditor editor) 
 {
-string totalSize="";
 
 	  var elfSizer = new Visual.Micro.TorneZaAPI.debug.Sizer(buildPath ,suggestedClassName, boardPreferences);
 	  try
 	  {
-		  totalSize =elfSizer.computeSizeInfoELF(args,editor);
-		  return totalSize;
+		  return elfSizer.computeSizeInfoELF(args,editor);
 
 	  } catch (debug.RunnerException e) {
 		  throw new Exception("Couldn't determine program size information: " + e.Message );
@@ -2529,12 +2527,10 @@ string totalSize="";
 		
 		protected internal virtual string sizeHEX(string buildPath, string suggestedClassName, SketchEditor editor) 
 		{
-			string totalSize=""; 
 			var hexSizer = new debug.Sizer(buildPath, suggestedClassName, boardPreferences);
 		try
 		{
-			totalSize=hexSizer.computeSizeInfoHEX(editor);
-			return totalSize;
+			return hexSizer.computeSizeInfoHEX(editor);
 
 		} catch (debug.RunnerException e) {
 			throw new Exception("Couldn't determine program size information: " + e.Message );
