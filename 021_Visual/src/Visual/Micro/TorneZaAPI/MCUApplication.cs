@@ -1067,7 +1067,7 @@ using Visual.Micro.McuUtils;
 		}
 
 		public DirectoryInfo getCoreLibrariesFolder() {
-			librariesCoreFolder = librariesCoreFolder = getContentFolder("libraries");
+			librariesCoreFolder = getContentFolder("libraries");
 			return librariesCoreFolder;
 		}
 
