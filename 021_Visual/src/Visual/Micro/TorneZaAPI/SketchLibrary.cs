@@ -155,10 +155,10 @@ namespace Visual.Micro.TorneZaAPI
                     if (target == null)
                     {
 
-                        DirectoryInfo analogWrite2 = new DirectoryInfo(me.getSrcFolder() + @"\utility");
-                        if (analogWrite2.Exists)
+                        DirectoryInfo utilityFolder = new DirectoryInfo(me.getSrcFolder() + @"\utility");
+                        if (utilityFolder.Exists)
                         {
-                            target = analogWrite2.GetFiles(headerName, SearchOption.TopDirectoryOnly).FirstOrDefault();
+                            target = utilityFolder.GetFiles(headerName, SearchOption.TopDirectoryOnly).FirstOrDefault();
                         }
                     }
                 }
