@@ -146,16 +146,15 @@ namespace Visual.Micro.TorneZaAPI
             try
             {
                 FileInfo target;
-                SketchLibrary me = this;
                 // Pre-1.5 libraries may keep headers in a utility subfolder, so that folder is
                 // searched too; 1.5 libraries are only searched at the top of src.
-                if (me.isPre15Lib())
+                if (isPre15Lib())
                 {
-                    target = me.getSrcFolder().GetFiles(headerName, SearchOption.TopDirectoryOnly).FirstOrDefault();
+                    target = getSrcFolder().GetFiles(headerName, SearchOption.TopDirectoryOnly).FirstOrDefault();
                     if (target == null)
                     {
 
-                        DirectoryInfo utilityFolder = new DirectoryInfo(me.getSrcFolder() + @"\utility");
+                        DirectoryInfo utilityFolder = new DirectoryInfo(getSrcFolder() + @"\utility");
                         if (utilityFolder.Exists)
                         {
                             target = utilityFolder.GetFiles(headerName, SearchOption.TopDirectoryOnly).FirstOrDefault();
@@ -164,7 +163,7 @@ namespace Visual.Micro.TorneZaAPI
                 }
                 else
                 {
-                    target = me.getSrcFolder().GetFiles(headerName, SearchOption.TopDirectoryOnly).FirstOrDefault();
+                    target = getSrcFolder().GetFiles(headerName, SearchOption.TopDirectoryOnly).FirstOrDefault();
                 }
                 if (target != null)
                     return true;
@@ -178,8 +177,7 @@ namespace Visual.Micro.TorneZaAPI
                 // unchanged.
                 if (e is ArgumentException && e.Message.StartsWith("Illegal characters in path"))
                 {
-                    ArgumentException aEx = new ArgumentException("Include " + headerName + " contains " + e.Message);
-                    throw aEx;
+                    throw new ArgumentException("Include " + headerName + " contains " + e.Message);
                 }
                 throw;
             }
