@@ -1799,12 +1799,12 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 
 		// Splitting on ':' also splits Windows drive letters, which is why single-character first
 		// parts are rejoined below and position is advanced.
-		string[] s2 = message.Split(":".ToCharArray());
-		var s2_count = s2.Length;
+		string[] parts = message.Split(":".ToCharArray());
+		var partsCount = parts.Length;
 		// A trailing ':' yields an empty last element, which is not counted as a part.
-		if (s2.Length > 1 && s2[s2.Length - 1] == "")
+		if (parts.Length > 1 && parts[parts.Length - 1] == "")
 		{
-			s2_count = s2.Length - 1;
+			partsCount = parts.Length - 1;
 		}
 		
 		// clean up:
@@ -1814,31 +1814,31 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 
 		var bIsError=false;
 		var bIsWarning=false;
-		if (s2_count > 1)
+		if (partsCount > 1)
 		{
 			// A one-character first part is taken as a drive letter, so "C:\x.cpp:10:msg" still
 			// yields file "C:\x.cpp" and line 10.
-			if(s2[0].Length==1)
+			if(parts[0].Length==1)
 			{ //maybe we ack drive letter when turning into msg text
-				s2[1]=s2[0]+":"+s2[1];
+				parts[1]=parts[0]+":"+parts[1];
 				position++;
 			}
 			else
 			{
-				if(s2_count >2)
+				if(partsCount >2)
 				{
-					if(s2[0].Trim().ToLower().IndexOf("error")==0 ||s2[0].Trim().ToLower().IndexOf("warning")==0)
+					if(parts[0].Trim().ToLower().IndexOf("error")==0 ||parts[0].Trim().ToLower().IndexOf("warning")==0)
 					{
-						if(s2[0].Trim().ToLower().IndexOf("error")==0)
+						if(parts[0].Trim().ToLower().IndexOf("error")==0)
 							bIsError=true;
-						if(s2[0].Trim().ToLower().IndexOf("warning")==0)
+						if(parts[0].Trim().ToLower().IndexOf("warning")==0)
 							bIsWarning=true;
 						
 						if(! _editor.VerboseMessages)
 						{
-							if(s2[1].Trim().Length==1)
+							if(parts[1].Trim().Length==1)
 							{ //maybe we ack drive letter when turning into msg text
-							s2[2]=s2[1].Trim()+":"+s2[2].Trim();
+							parts[2]=parts[1].Trim()+":"+parts[2].Trim();
 							position+=2;
 							}
 						}
@@ -1847,15 +1847,15 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 			}
 		}
 
-	var iMessageStart=s2_count -1;
+	var iMessageStart=partsCount -1;
 	// With six or more parts the message text is assumed to start at part 3 (file, line, column,
 	// then text); otherwise only the last part is used.
-	if(s2.Length>=6)
+	if(parts.Length>=6)
 		iMessageStart=3;
 		
 		var sb = "";
-		for (var ix = iMessageStart; ix < s2.Length; ix++) {
-			var convert = s2[ix];
+		for (var ix = iMessageStart; ix < parts.Length; ix++) {
+			var convert = parts[ix];
 			var parsedInt = 0;
 			// Numeric parts such as line and column numbers are left out of the rebuilt message
 			// text.
@@ -1878,15 +1878,15 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 		}
 
 		//ok so let look for something like "file:linenumber:message"
-		if (s2_count > 1 + position) {
-			dotJavaFilename = s2[position];
+		if (partsCount > 1 + position) {
+			dotJavaFilename = parts[position];
 
 
-			if (s2.Length > 2 + position) {
-				if (int.TryParse(s2[1 + position], out dotJavaLine)) {
+			if (parts.Length > 2 + position) {
+				if (int.TryParse(parts[1 + position], out dotJavaLine)) {
 					
-					if (s2_count > 3+ position) {
-						if (!int.TryParse(s2[2+ position], out dotJavaColumn))
+					if (partsCount > 3+ position) {
+						if (!int.TryParse(parts[2+ position], out dotJavaColumn))
 							dotJavaColumn = -1;
 					}
 				} else {
@@ -1898,7 +1898,7 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 		{
 		// When no line or column could be parsed, the whole message minus the file name is used,
 		// so text that happened to contain ':' is not cut up.
-		if (dotJavaLine == -1 && dotJavaColumn == -1 && s2_count > 2  && dotJavaFilename!="" )
+		if (dotJavaLine == -1 && dotJavaColumn == -1 && partsCount > 2  && dotJavaFilename!="" )
 				{
 					sb= message.Replace(dotJavaFilename,"");
 				}
@@ -1916,14 +1916,14 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 			Editor.PostCompilerMessage(" ");
 		}
 
-		if(s2_count>2)
+		if(partsCount>2)
 		{
 			var parsedInt = 0;
 			// The second-to-last part is treated as the message type (for example "error") unless
 			// it is a number; if the rebuilt text already contains it, it becomes "?".
-			if (!int.TryParse(s2[s2_count-2], out parsedInt))
+			if (!int.TryParse(parts[partsCount-2], out parsedInt))
 			{
-				rex.MessageType=s2[s2_count-2].Trim();
+				rex.MessageType=parts[partsCount-2].Trim();
 				if (sb.IndexOf(rex.MessageType) > -1)
 					rex.MessageType ="?";
 			}
