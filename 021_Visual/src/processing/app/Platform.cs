@@ -32,7 +32,7 @@ namespace processing.app
             }
         }
 
-        internal processing.app.SketchBase base_Renamed = null;
+        internal processing.app.SketchBase sketchBase = null;
 
         protected internal virtual void showLauncherWarning()
         {

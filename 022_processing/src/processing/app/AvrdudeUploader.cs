@@ -166,7 +166,7 @@ namespace processing.app.debug
 		{
 			this.verbose = verbose;
 			Board IDE = Editor.getBoardPreferences();
-			List<string> params_Renamed = new List<string>();
+			List<string> parameters = new List<string>();
 
 			string protocol = IDE.get("upload.protocol");
 			if (protocol.Equals("stk500")) protocol = "stk500v1";
@@ -421,31 +421,31 @@ namespace processing.app.debug
 					IDE.put("serial.port.file", portName);
 					IDE.put("serial.port", portName);
 				}
-				params_Renamed.Clear();
-				params_Renamed.InsertRange(0, CompilerStringReplacer.formatAndSplit(pattern, IDE, true));
+				parameters.Clear();
+				parameters.InsertRange(0, CompilerStringReplacer.formatAndSplit(pattern, IDE, true));
 			}
 			else
 			{
 				// The \\.\ prefix is the Windows device namespace, needed for ports from COM10 up,
 				// e.g. -P\\.\COM12.
-				params_Renamed.Add("-c" + protocol);
-				params_Renamed.Add("-P\\\\.\\" + bootloader + portName);
+				parameters.Add("-c" + protocol);
+				parameters.Add("-P\\\\.\\" + bootloader + portName);
 				// A non-numeric upload.speed throws here.
-				params_Renamed.Add("-b" + Convert.ToInt32(IDE.get("upload.speed")));
+				parameters.Add("-b" + Convert.ToInt32(IDE.get("upload.speed")));
 				// -D skips avrdude's automatic chip erase.
-				params_Renamed.Add("-D");
+				parameters.Add("-D");
 
-				if (!Editor.UploadVerify) params_Renamed.Add("-V");
-				params_Renamed.Add("-Uflash:w:\"" + buildPath + Path.DirectorySeparatorChar + className + ".hex\":i");
+				if (!Editor.UploadVerify) parameters.Add("-V");
+				parameters.Add("-Uflash:w:\"" + buildPath + Path.DirectorySeparatorChar + className + ".hex\":i");
 			}
 			bool result;
 			if (pattern != "")
 			{
-				result = avrdude15(params_Renamed);
+				result = avrdude15(parameters);
 			}
 			else
 			{
-				result = avrdude(params_Renamed);
+				result = avrdude(parameters);
 			}
 
 			// if the result was successful and we are dealing with a usb bootloader
@@ -568,17 +568,17 @@ namespace processing.app.debug
 				return false;
 			}
 
-			List<string> params_Renamed = new List<string>();
+			List<string> parameters = new List<string>();
 
-			params_Renamed.Add("-e");
+			parameters.Add("-e");
 
-			params_Renamed.Add("-Ulock:w:" + boardPreferences.get("bootloader.unlock_bits") + ":m");
+			parameters.Add("-Ulock:w:" + boardPreferences.get("bootloader.unlock_bits") + ":m");
 			if (boardPreferences.get("bootloader.extended_fuses") != "")
-				params_Renamed.Add("-Uefuse:w:" + boardPreferences.get("bootloader.extended_fuses") + ":m");
-			params_Renamed.Add("-Uhfuse:w:" + boardPreferences.get("bootloader.high_fuses") + ":m");
-			params_Renamed.Add("-Ulfuse:w:" + boardPreferences.get("bootloader.low_fuses") + ":m");
+				parameters.Add("-Uefuse:w:" + boardPreferences.get("bootloader.extended_fuses") + ":m");
+			parameters.Add("-Uhfuse:w:" + boardPreferences.get("bootloader.high_fuses") + ":m");
+			parameters.Add("-Ulfuse:w:" + boardPreferences.get("bootloader.low_fuses") + ":m");
 
-			if (!avrdude(progCommands, params_Renamed)) return false;
+			if (!avrdude(progCommands, parameters)) return false;
 
 			try
 			{
@@ -617,31 +617,31 @@ namespace processing.app.debug
 		/// </summary>
 		private List<string> getProgrammerCommands(MCUPreferencesMap programmerPreferences, string programmer)
 		{
-			List<string> params_Renamed = new List<string>();
+			List<string> parameters = new List<string>();
 
-			params_Renamed.Add("-c" + programmerPreferences.get("protocol"));
+			parameters.Add("-c" + programmerPreferences.get("protocol"));
 
 			if ("usb".Equals(programmerPreferences.get("communication")))
 			{
-				params_Renamed.Add("-Pusb");
+				parameters.Add("-Pusb");
 			}
 			else if ("serial".Equals(programmerPreferences.get("communication")))
 			{
 
 				string bootloader = "";
 
-				params_Renamed.Add("-P\\\\.\\" + bootloader + Editor.SerialUploadPortName);
+				parameters.Add("-P\\\\.\\" + bootloader + Editor.SerialUploadPortName);
 
 				if (programmerPreferences.get("speed") != "")
 				{
-					params_Renamed.Add("-b" + programmerPreferences.get("speed"));
+					parameters.Add("-b" + programmerPreferences.get("speed"));
 				}
 			}
 
-			if (programmerPreferences.get("force") != "" && programmerPreferences.get("force").ToLower().Equals("true")) params_Renamed.Add("-F");
+			if (programmerPreferences.get("force") != "" && programmerPreferences.get("force").ToLower().Equals("true")) parameters.Add("-F");
 
-			if (programmerPreferences.get("delay") != "") params_Renamed.Add("-i" + programmerPreferences.get("delay"));
-			return params_Renamed;
+			if (programmerPreferences.get("delay") != "") parameters.Add("-i" + programmerPreferences.get("delay"));
+			return parameters;
 		}
 
 		public bool uploadUsingProgrammer15(string buildPath, string className)
@@ -728,16 +728,16 @@ namespace processing.app.debug
 
 		public virtual Board boardPreferences => Editor.SelectedBoard;
 
-		public virtual bool avrdude15(List<string> params_Renamed)
+		public virtual bool avrdude15(List<string> parameters)
 		{
-			return executeUploadCommand(params_Renamed);
+			return executeUploadCommand(parameters);
 		}
 
 		/// <summary>
 		/// Order: quoted executable, -C for the default avrdude only (a custom wrapper gets none),
 		/// verbosity (-v four times or -q twice), -p from build.mcu, then the caller's arguments.
 		/// </summary>
-		public virtual bool avrdude(List<string> params_Renamed)
+		public virtual bool avrdude(List<string> parameters)
 		{
 			const string DEFAULT_FILESEPARATOR = "/";
 
@@ -771,7 +771,7 @@ namespace processing.app.debug
 
 			commandDownloader_avrd.Add("-p" + Editor.getBoardPreferences().get("build.mcu"));
 
-			commandDownloader_avrd.AddRange(params_Renamed);
+			commandDownloader_avrd.AddRange(parameters);
 			return executeUploadCommand(commandDownloader_avrd);
 		}
 	} // class

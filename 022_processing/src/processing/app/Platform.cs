@@ -24,7 +24,7 @@ namespace processing.app
 {
     public class Platform
     {
-        internal SketchBase base_Renamed;
+        internal SketchBase sketchBase;
 
         public virtual System.IO.FileInfo SettingsFolder
         {

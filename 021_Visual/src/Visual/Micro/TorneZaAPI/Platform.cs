@@ -27,7 +27,7 @@ namespace Visual.Micro.TorneZaAPI
             // Subclasses override this; callers of the base class must expect null.
             get { return null; }
         }
-        internal SketchBase base_Renamed;
+        internal SketchBase sketchBase;
         protected internal virtual void showLauncherWarning()
         {
         }

@@ -98,10 +98,10 @@ namespace processing.app.debug
         // pattern-based tool path is used, and its exceptions become a status message and false.
         if (prog_prefs.get("program.tool") == "") 
         {
-            List<string> params_Renamed;
-            params_Renamed = getProgrammerCommands(prog_prefs, mcuProgrammerName);
-            params_Renamed.Add("-Uflash:w:\"" + buildPath + Path.DirectorySeparatorChar + className + ".hex\":i");
-            return avrdude(params_Renamed);
+            List<string> parameters;
+            parameters = getProgrammerCommands(prog_prefs, mcuProgrammerName);
+            parameters.Add("-Uflash:w:\"" + buildPath + Path.DirectorySeparatorChar + className + ".hex\":i");
+            return avrdude(parameters);
         } 
         else 
         {
@@ -621,30 +621,30 @@ namespace processing.app.debug
     /// </summary>
     private List<string> getProgrammerCommands(MCUPreferencesMap programmerPreferences, string programmer) 
     {
-        List<string> params_Renamed = new List<string>();
-        params_Renamed.Add("-c" + programmerPreferences.get("protocol"));
+        List<string> parameters = new List<string>();
+        parameters.Add("-c" + programmerPreferences.get("protocol"));
     
         if ("usb".Equals(programmerPreferences.get("communication"))) 
         {
-            params_Renamed.Add("-Pusb");
+            parameters.Add("-Pusb");
         } 
         else if ("serial".Equals(programmerPreferences.get("communication"))) 
         {
             var s = "";
-            params_Renamed.Add("-P\\\\.\\" + s + Editor.SerialUploadPortName);
+            parameters.Add("-P\\\\.\\" + s + Editor.SerialUploadPortName);
             if (programmerPreferences.get("speed") != "") 
             {
-                params_Renamed.Add("-b" + programmerPreferences.get("speed"));
+                parameters.Add("-b" + programmerPreferences.get("speed"));
             }
         }
         // force counts only when it equals "true", ignoring case.
         if (programmerPreferences.get("force") != "" && programmerPreferences.get("force").ToLower().Equals("true"))
-            params_Renamed.Add("-F");
+            parameters.Add("-F");
         if (programmerPreferences.get("delay") != "") 
         {
-            params_Renamed.Add("-i" + programmerPreferences.get("delay"));
+            parameters.Add("-i" + programmerPreferences.get("delay"));
         }
-        return params_Renamed;
+        return parameters;
     }
     /// <summary>
     /// Later putAll calls override earlier ones: package tool, then board, programmer, platform
@@ -763,15 +763,15 @@ namespace processing.app.debug
         get { return Editor.SelectedBoard; }
     }
 
-    public virtual bool avrdude15(List<string> params_Renamed)
+    public virtual bool avrdude15(List<string> parameters)
     {
-        return executeUploadCommand(params_Renamed);
+        return executeUploadCommand(parameters);
     }
     /// <summary>
     /// Uses the bundled avrdude and its config unless a wrapper path is set, in which case no -C is
     /// passed.
     /// </summary>
-    public virtual bool avrdude(List<string> params_Renamed) 
+    public virtual bool avrdude(List<string> parameters) 
     {
         List<string> commandA = new List<string>();
         string builder = boardPreferences.uploaderWrapper_BuilderLocation;
@@ -799,7 +799,7 @@ namespace processing.app.debug
         }
         // The part name always comes from build.mcu.
         commandA.Add("-p" + Editor.getBoardPreferences().get("build.mcu"));
-        commandA.AddRange(params_Renamed);
+        commandA.AddRange(parameters);
         return executeUploadCommand(commandA);
     }
 }

@@ -1050,11 +1050,11 @@ namespace Visual.Micro.TorneZaAPI.debug {
 		}
 
 		internal MCUPreferencesMap LastPrefs { get; private set; }
-		internal virtual bool avrdude15(List<string> params_Renamed) {
-			return executeUploadCommand(params_Renamed.ToArray());
+		internal virtual bool avrdude15(List<string> parameters) {
+			return executeUploadCommand(parameters.ToArray());
 		}
 
-		internal virtual bool avrdude(List<string> params_Renamed) {
+		internal virtual bool avrdude(List<string> parameters) {
 			var commands=new List<string>();
 			string cmdPath=boardPreferences.uploaderWrapper_BuilderLocation;
 			if(cmdPath=="") {
@@ -1075,7 +1075,7 @@ namespace Visual.Micro.TorneZaAPI.debug {
 				commands.Add("-q");
 			}
 			commands.Add("-p"+Editor.getBoardPreferences().get("build.mcu"));
-			commands.AddRange(params_Renamed);
+			commands.AddRange(parameters);
 
 			return executeUploadCommand(commands.ToArray());
 		}
