@@ -189,11 +189,11 @@ namespace Visual.Micro.MCUCommHelpers
 			{
                 ObjectQuery oQuery = new ObjectQuery("SELECT * FROM Win32_SerialPort WHERE ConfigManagerErrorCode = 0");
                 ManagementObjectSearcher oSearcher = new ManagementObjectSearcher(oQuery);
-                foreach (ManagementObject obj2 in oSearcher.Get())
+                foreach (ManagementObject portObject in oSearcher.Get())
                 {
-					if( obj2 == null)
+					if( portObject == null)
 						continue;
-                    string sPort = obj2.Properties["DeviceID"].Value.ToString();
+                    string sPort = portObject.Properties["DeviceID"].Value.ToString();
                     int ix = ports.IndexOf(sPort.ToUpper());
                     if (ix < 0)
                     {
@@ -205,7 +205,7 @@ namespace Visual.Micro.MCUCommHelpers
 					// still finishes, and the check after it throws.
 					if (t.TotalSeconds > 7 && !System.Diagnostics.Debugger.IsAttached)
 						errorGettingPortDetails = true;
-					createUpdatePortDataProperties(obj2, sPort);
+					createUpdatePortDataProperties(portObject, sPort);
                 }
             }
 			catch(Exception ex)
@@ -227,7 +227,7 @@ namespace Visual.Micro.MCUCommHelpers
 		/// Only ports already in AllKnownPorts are updated. A Bluetooth port that yields no usable
 		/// address or name is marked invalid and returns before any label or properties are set.
 		/// </summary>
-		private static void createUpdatePortDataProperties(ManagementObject obj2, String port)
+		private static void createUpdatePortDataProperties(ManagementObject portObject, String port)
 		{
 			if(!AllKnownPorts.ContainsKey(port))
 				return;
@@ -237,7 +237,7 @@ namespace Visual.Micro.MCUCommHelpers
 			try
 			{
 
-				bp.WinDeviceID = (String) obj2["PnPDeviceID"];
+				bp.WinDeviceID = (String) portObject["PnPDeviceID"];
 				string PortType = "USB";
 				if (bp.WinDeviceID.IndexOf("BTHENUM") == 0)
 					PortType = "BTHENUM";
@@ -289,11 +289,11 @@ namespace Visual.Micro.MCUCommHelpers
 			
 			{
 				
-				String name = obj2.Properties["Name"].Value.ToString();
+				String name = portObject.Properties["Name"].Value.ToString();
 				bp.setOriginalName(name);
 				try
 				{
-					nicename = obj2.Properties["Description"].Value.ToString();
+					nicename = portObject.Properties["Description"].Value.ToString();
 					// A Bluetooth name replaces the WMI description in the label.
 					if (bp.BluetoothName != "")
 						nicename = bp.BluetoothName;
@@ -320,7 +320,7 @@ namespace Visual.Micro.MCUCommHelpers
 				// Name.value0, Name.value1 and so on, so a two-element HardwareID gives
 				// "HardwareID.value0" and "HardwareID.value1". A failing property is skipped
 				// without stopping the rest.
-				foreach(PropertyData pp in  obj2.Properties)
+				foreach(PropertyData pp in  portObject.Properties)
 					{ 
 					try
 					{
@@ -384,11 +384,11 @@ namespace Visual.Micro.MCUCommHelpers
             using (comPortSearcher)
             {
                 string caption = null;
-                foreach (ManagementObject obj2 in comPortSearcher.Get())
+                foreach (ManagementObject portObject in comPortSearcher.Get())
                 {
-                    if (obj2 != null)
+                    if (portObject != null)
                     {
-                        object captionObject = obj2["Caption"];
+                        object captionObject = portObject["Caption"];
                         if (captionObject != null)
                         {
                             caption = captionObject.ToString();
@@ -410,7 +410,7 @@ namespace Visual.Micro.MCUCommHelpers
                                     // createUpdatePortDataProperties returns early for ports not
                                     // yet in AllKnownPorts. Ports that are already cached are
                                     // reused without being refreshed.
-                                    createUpdatePortDataProperties(obj2, portName);
+                                    createUpdatePortDataProperties(portObject, portName);
                                 }
                                 else
                                 {

@@ -158,7 +158,7 @@ namespace Visual.Micro.Utils
         /// Builds a BoardPort from one Win32_SerialPort object. Failures in the Bluetooth and
         /// caption steps are swallowed, so a port always gets a caption, at worst the raw WMI Name.
         /// </summary>
-        private static BoardPort createUpdatePortDataProperties(ManagementObject obj2, string port)
+        private static BoardPort createUpdatePortDataProperties(ManagementObject portObject, string port)
         {
             var bp = new BoardPort();
             var prefs = new MCUPreferencesMap();
@@ -166,7 +166,7 @@ namespace Visual.Micro.Utils
 
             try
             {
-                bp.WinDeviceID = (string) obj2["PnPDeviceID"];
+                bp.WinDeviceID = (string) portObject["PnPDeviceID"];
                 string portType = "USB";
                 // Only a device id that starts with "BTHENUM" counts as Bluetooth; every other id
                 // is treated as USB.
@@ -226,12 +226,12 @@ namespace Visual.Micro.Utils
             string cleanDevice = "";
             string description = "";
 
-            string originalName = obj2.Properties["Name"].Value.ToString();
+            string originalName = portObject.Properties["Name"].Value.ToString();
             bp.setOriginalName(originalName);
 
             try
             {
-                description = obj2.Properties["Description"].Value.ToString();
+                description = portObject.Properties["Description"].Value.ToString();
                 // Any BluetoothName other than the empty string replaces the WMI description in
                 // the caption.
                 if (bp.BluetoothName != "")
@@ -260,7 +260,7 @@ namespace Visual.Micro.Utils
             // Copies every non-null WMI property into prefs. Array items are flattened, so an
             // array property P with two items becomes P.value0 and P.value1. A property that fails
             // is skipped alone.
-            foreach (PropertyData propertydata in obj2.Properties)
+            foreach (PropertyData propertydata in portObject.Properties)
             {
                 try
                 {

@@ -96,9 +96,9 @@ namespace Visual.Micro.MCUCommHelpers
                 ObjectQuery query = new ObjectQuery("SELECT * FROM Win32_SerialPort");
                 ManagementObjectSearcher searcher = new ManagementObjectSearcher(query);
 
-                foreach (ManagementObject obj2 in searcher.Get())
+                foreach (ManagementObject portObject in searcher.Get())
                 {
-                    var serialPort = obj2.Properties["DeviceID"].Value.ToString();
+                    var serialPort = portObject.Properties["DeviceID"].Value.ToString();
                     int index = ports.IndexOf(serialPort.ToUpper());   
                     if (index < 0) continue;                        // ignore ports we not interested in.
 
@@ -108,7 +108,7 @@ namespace Visual.Micro.MCUCommHelpers
                     // loop.
                     if ((stop - start).TotalSeconds > 7) errorGettingPortDetails = true;
 
-                    createUpdatePortDataProperties(obj2, serialPort);
+                    createUpdatePortDataProperties(portObject, serialPort);
                 }
             }
             catch
@@ -121,20 +121,20 @@ namespace Visual.Micro.MCUCommHelpers
 
         }
 
-        private static void createUpdatePortDataProperties(ManagementObject obj2, string port)
+        private static void createUpdatePortDataProperties(ManagementObject portObject, string port)
         {
             var boardInfo = AllKnownPorts[port];
             var props = boardInfo.getPrefs();
 
             //"Arduino Mega (COM3)"
-            string caption = obj2.Properties["Name"].Value.ToString();
+            string caption = portObject.Properties["Name"].Value.ToString();
             boardInfo.setOriginalName(caption);
 
             string description = "";
             string description2 = "";
             try
             {
-                description2 = obj2.Properties["Description"].Value.ToString();
+                description2 = portObject.Properties["Description"].Value.ToString();
                 string com = port;
                 // Pads four-character names so captions line up: "COM3" gives "COM3   - desc",
                 // "COM10" gives "COM10 - desc".
@@ -150,7 +150,7 @@ namespace Visual.Micro.MCUCommHelpers
             // to it.
             boardInfo.setLabel(description);
 
-            foreach (PropertyData data in obj2.Properties)
+            foreach (PropertyData data in portObject.Properties)
             {
                 // Errors are caught per property so one bad property doesn't stop the rest.
                 try

@@ -113,7 +113,7 @@ namespace Visual.Micro.Utils
 			return "";
 		}
 
-		private static BoardPort createUpdatePortDataProperties(ManagementObject obj2,String port)
+		private static BoardPort createUpdatePortDataProperties(ManagementObject portObject,String port)
 		{
 			BoardPort prefs=new BoardPort();
 			MCUPreferencesMap tmpprefs = new MCUPreferencesMap();
@@ -123,11 +123,11 @@ namespace Visual.Micro.Utils
 			string niceName2 = "";
 			{
 				string deviceDescription = "";
-				niceName = obj2.Properties["Name"].Value.ToString();
+				niceName = portObject.Properties["Name"].Value.ToString();
 				prefs.setOriginalName(niceName);
 				try
 				{
-					deviceDescription = obj2.Properties["Description"].Value.ToString();
+					deviceDescription = portObject.Properties["Description"].Value.ToString();
 					 string p=port;
 					 // Four-character names such as "COM3" get two spaces of padding so the
 					 // descriptions line up with "COM10".
@@ -146,7 +146,7 @@ namespace Visual.Micro.Utils
 			prefs.setLabel(niceName2);
 			prefs.setGenericLabel(niceName2);
 
-			foreach (System.Management.PropertyData pro in obj2.Properties)
+			foreach (System.Management.PropertyData pro in portObject.Properties)
 			{
 				try
 				{
