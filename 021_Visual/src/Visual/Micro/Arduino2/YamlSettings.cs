@@ -40,8 +40,7 @@ namespace Visual.Micro.Arduino2
 									.IgnoreUnmatchedProperties()
 									.Build();
 
-				var settings = deserialize.Deserialize<YamlSettings>(body);
-				return settings;
+				return deserialize.Deserialize<YamlSettings>(body);
 			}
 			catch {
 				return null;

@@ -144,8 +144,7 @@ namespace Visual.Micro.VSCodeHelper
                 // Entries are joined with ';' and outer separators are trimmed. For example,
                 // ["a","b",""] becomes "a;b". Empty entries in the middle remain, so ["a","","b"]
                 // becomes "a;;b".
-                var v = (string.Join(";", _CppConfiguration.forcedInclude)).Trim(';');
-                return v;
+                return (string.Join(";", _CppConfiguration.forcedInclude)).Trim(';');
             }
             set
             {
@@ -225,8 +224,7 @@ namespace Visual.Micro.VSCodeHelper
             {
                 if (_CppConfiguration.defines == null)
                     return "";
-                var v = (string.Join(";", _CppConfiguration.defines)).Trim(';');
-                return v;
+                return (string.Join(";", _CppConfiguration.defines)).Trim(';');
             }
             set
             {
@@ -261,8 +259,7 @@ namespace Visual.Micro.VSCodeHelper
             {
                 if (_CppConfiguration.includePath == null)
                     return "";
-                var v = (string.Join(";", _CppConfiguration.includePath)).Trim(';');
-                return v;
+                return (string.Join(";", _CppConfiguration.includePath)).Trim(';');
             }
             set
             {

@@ -26,8 +26,7 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui {
         /// </summary>
         public IEnumerable<ContributedPlatformReleases> getReleasesUIFiltered() {
             if ((UIKeywordFilter != null && UIKeywordFilter.Length > 0) && !(UIKeywordFilter.Length == 1 && string.IsNullOrEmpty(UIKeywordFilter[0]))) {
-                var ss = from p in getReleases() where UIKeywordFilter.All(val => p.getLatest().asFilterString().Contains(val)) select p;
-                return ss;
+                return from p in getReleases() where UIKeywordFilter.All(val => p.getLatest().asFilterString().Contains(val)) select p;
 
             }
             return getReleases();
