@@ -32,7 +32,7 @@ namespace Visual.Micro.ContentAPI.contributions.ui
         public System.Drawing.Color Color_MenuNodeFore = System.Drawing.Color.Empty;
         public System.Drawing.Color Color_MenuNodeBack = System.Drawing.Color.Empty;
         ToolStripProgressBar progressStatus;
-        private ToolTip toolTip1;
+        private ToolTip toolTip;
 
         /// <summary>
         /// Only stores the application reference; subclasses override it to do their own setup and
@@ -106,7 +106,7 @@ namespace Visual.Micro.ContentAPI.contributions.ui
             // overload.
             if (stip == null)
                 stip = defaultText;
-            toolTip1.SetToolTip(ctl, stip);
+            toolTip.SetToolTip(ctl, stip);
         }
 
         /// <summary>
@@ -158,7 +158,7 @@ namespace Visual.Micro.ContentAPI.contributions.ui
         {
             base.TopToolStripPanelVisible = true;
 
-            toolTip1 = new System.Windows.Forms.ToolTip(); ;
+            toolTip = new System.Windows.Forms.ToolTip(); ;
             
             //
             // bodyContainer
