@@ -350,10 +350,10 @@ namespace DalleVio
 
                 try
                 {
-                    var d12 = new DateTime(1970, 1, 1);
+                    var epochStart = new DateTime(1970, 1, 1);
                     var timeutc = DateTime.UtcNow.Ticks;
                     // Ticks are 100 ns units, so dividing by 10,000,000 gives seconds since 1970.
-                    long timestamp = (long)((timeutc - d12.Ticks) / 10000000.0);
+                    long timestamp = (long)((timeutc - epochStart.Ticks) / 10000000.0);
 
 
                     var epoch = new DateTime(1970, 1, 1, 0, 0, 0);
