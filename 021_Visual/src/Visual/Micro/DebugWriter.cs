@@ -793,7 +793,7 @@ namespace Visual.Micro
 		            		string equator;
 		            		string prefix = "";
 		            		
-		            		int b = 0;
+		            		int hitCounterType = 0;
 		            		try
 		            		{
 			            		string htt = _ProgramSettings.GetDebugProperty("HitCounterType");
@@ -801,12 +801,12 @@ namespace Visual.Micro
 			            		// parses to 0 and gives count mode.
 			            		if (string.IsNullOrEmpty(htt))
 			            			htt = "1";
-		            			int.TryParse(htt, out b);
+		            			int.TryParse(htt, out hitCounterType);
 		            		}
 		            		catch {}
 		            		
 			            	string GlobalLastMillis = BreakLocalDataName + "_GLastMillis__";
-		            		switch (b)
+		            		switch (hitCounterType)
 		        			{
 		        				case 1: //'seconds':
 		        					if (!firstBreakPoint)
@@ -876,7 +876,7 @@ namespace Visual.Micro
 		            		// the last firing.
 		            		if(theBreakPoint.HitCountType == 4)//'restart ':
 		            		{
-		        					switch (b)
+		        					switch (hitCounterType)
 		        					{
 		        						case 1: //'seconds':
 		        							sw.Write(HitCounter + "=" + GlobalLastMillis +";");
@@ -1637,18 +1637,18 @@ namespace Visual.Micro
 		            		string equator;
 		            		string prefix = "";
 		            		
-		            		int b = 0;
+		            		int hitCounterType = 0;
 		            		try
 		            		{
 			            		string htt = _ProgramSettings.GetDebugProperty("HitCounterType");
 			            		if (string.IsNullOrEmpty(htt))
 			            			htt = "1";
-		            			int.TryParse(htt, out b);
+		            			int.TryParse(htt, out hitCounterType);
 		            		}
 		            		catch {}
 		            		
 			            	string GlobalLastMillis = BreakLocalDataName + "_GLastMillis__";
-		            		switch (b)
+		            		switch (hitCounterType)
 		        			{
 		        				case 1: //'seconds':
 		        					if (!firstBreakPoint)
@@ -1700,7 +1700,7 @@ namespace Visual.Micro
 		            		
 		            		if(theBreakPoint.HitCountType == 4)//'restart ':
 		            		{
-		        					switch (b)
+		        					switch (hitCounterType)
 		        					{
 		        						case 1: //'seconds':
 		        							sw.Write(HitCounter + "=" + GlobalLastMillis +";");
