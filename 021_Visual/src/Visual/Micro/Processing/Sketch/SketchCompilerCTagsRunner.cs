@@ -666,11 +666,11 @@ namespace Visual.Micro.Processing.Sketch
         {
             string retSource = source;
 
-            int xx = retSource.ToLower().IndexOf(".ino");
-            if (xx == -1) xx = retSource.ToLower().IndexOf(".pde");
+            int sketchFileIndex = retSource.ToLower().IndexOf(".ino");
+            if (sketchFileIndex == -1) sketchFileIndex = retSource.ToLower().IndexOf(".pde");
             // Anything more than 1024 characters before the first .ino or .pde mention is dropped.
             // For example, a first match at 5000 keeps the text from 3976 on.
-            if (xx > 1024) retSource = source.Substring(xx - 1024);
+            if (sketchFileIndex > 1024) retSource = source.Substring(sketchFileIndex - 1024);
 
 
 
