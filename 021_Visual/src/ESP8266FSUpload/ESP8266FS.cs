@@ -122,8 +122,7 @@ namespace ESP8266FSUpload
 			{
 				s.Append(b.ToString("x2").ToLower());
 			}
-			String passwd = s.ToString();
-			return passwd;
+			return s.ToString();
 		}
 
 		/// <summary>
