@@ -114,9 +114,9 @@ namespace ESP8266FSUpload
 		/// </summary>
 		private string md5Hex(string sIn)
 		{
-			MD5CryptoServiceProvider x = new System.Security.Cryptography.MD5CryptoServiceProvider();
+			MD5CryptoServiceProvider md5 = new System.Security.Cryptography.MD5CryptoServiceProvider();
 			byte[] bytes = Encoding.UTF8.GetBytes(sIn);
-			bytes = x.ComputeHash(bytes);
+			bytes = md5.ComputeHash(bytes);
 			StringBuilder s = new StringBuilder();
 			foreach (byte b in bytes)
 			{
