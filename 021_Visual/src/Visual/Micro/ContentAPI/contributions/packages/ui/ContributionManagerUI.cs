@@ -625,26 +625,26 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui
             try
             {
                 String fblue = "#000000";
-                int urlCount = 0;
                 int packageCount = 0;
+                int platformCount = 0;
                 int boardCount = 0;
                 try
                 {
                     if (mcuApp.indexer != null)
                     {
-                        urlCount = mcuApp.indexer.getIndex().packages.Count;
+                        packageCount = mcuApp.indexer.getIndex().packages.Count;
                         foreach (ContributedPackage package in mcuApp.indexer.getIndex().packages)
                         {
 
                             boardCount += package.getUniqueContributedBoardsListByName().Count;
-                            packageCount += package.Platforms.Count;
+                            platformCount += package.Platforms.Count;
                         }
                     }
                 }
                 catch
                 {
                 }
-                str += string.Format("Found <b>{0}</b> packages containing <b>{1}</b> platforms and <b>{2}</b> boards", urlCount, packageCount, boardCount);
+                str += string.Format("Found <b>{0}</b> packages containing <b>{1}</b> platforms and <b>{2}</b> boards", packageCount, platformCount, boardCount);
                 str += string.Format("<font color=\"{0}\">", fblue);
                 str += string.Format(" for Ide Version <b>{0}</b>", mcuApp.getIdeVersionName());
                 str += "</font>";
