@@ -624,7 +624,7 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui
             string str = "";
             try
             {
-                String fblue = "#000000";
+                String fontColor = "#000000";
                 int packageCount = 0;
                 int platformCount = 0;
                 int boardCount = 0;
@@ -645,7 +645,7 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui
                 {
                 }
                 str += string.Format("Found <b>{0}</b> packages containing <b>{1}</b> platforms and <b>{2}</b> boards", packageCount, platformCount, boardCount);
-                str += string.Format("<font color=\"{0}\">", fblue);
+                str += string.Format("<font color=\"{0}\">", fontColor);
                 str += string.Format(" for Ide Version <b>{0}</b>", mcuApp.getIdeVersionName());
                 str += "</font>";
                 str += "<ul style='margin-top: 3px;list-style-type: none;padding-left:10px;'>";
