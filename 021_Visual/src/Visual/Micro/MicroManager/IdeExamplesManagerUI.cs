@@ -530,7 +530,7 @@ namespace Visual.Micro.MicroManager
 
 		//register the mouse movement event to allow node currency identification
 		this.parent_ui = this.Parent;
-		listUI.NodeMouseHover += new TreeNodeMouseHoverEventHandler(treeView1_NodeHover);
+		listUI.NodeMouseHover += new TreeNodeMouseHoverEventHandler(listUI_NodeHover);
 
 		// allow to refresh and relist examples for the current project/board preferences
 		SearchTextButton.Click -= OnExamplesRefreshClicked;
@@ -1306,7 +1306,7 @@ namespace Visual.Micro.MicroManager
 			}
 		}
 
-		private void treeView1_NodeHover(object sender, TreeNodeMouseHoverEventArgs e)
+		private void listUI_NodeHover(object sender, TreeNodeMouseHoverEventArgs e)
 		{
 			showContributedInfoDetail(e.Node);
 		}

@@ -222,7 +222,7 @@ namespace Visual.Micro.MicroManager
             // Taken after base setup, so it is whatever container holds the panel at this point.
             this.parent_ui = this.Parent;
 
-            listBoxHelp.NodeMouseHover += new System.Windows.Forms.TreeNodeMouseHoverEventHandler(this.treeView1_NodeHover);
+            listBoxHelp.NodeMouseHover += new System.Windows.Forms.TreeNodeMouseHoverEventHandler(this.listUI_NodeHover);
             this.drawContribModel();
             this.setInfoPanelHeight(10);
             // drawContribModel always clears the tree and adds exactly one root, so index 0 is the
@@ -231,7 +231,7 @@ namespace Visual.Micro.MicroManager
             return true;
         }
 
-        void treeView1_NodeHover(object sender, System.Windows.Forms.TreeNodeMouseHoverEventArgs e)
+        void listUI_NodeHover(object sender, System.Windows.Forms.TreeNodeMouseHoverEventArgs e)
         {
             this.showContributedInfoDetail(e.Node);
 

@@ -493,7 +493,7 @@ namespace Visual.Micro.MicroManager
 
             // Hovering any node refreshes the info panel, and the panel content is the same for
             // every node.
-            listUI.NodeMouseHover += new TreeNodeMouseHoverEventHandler(treeView1_NodeHover);
+            listUI.NodeMouseHover += new TreeNodeMouseHoverEventHandler(listUI_NodeHover);
             drawContribModel();
             setInfoPanelHeight(120);
             showContributedInfoDetail(listUI.Nodes[0]);
@@ -501,7 +501,7 @@ namespace Visual.Micro.MicroManager
             return true;
         }
 
-        private void treeView1_NodeHover(object sender, TreeNodeMouseHoverEventArgs e)
+        private void listUI_NodeHover(object sender, TreeNodeMouseHoverEventArgs e)
         {
             showContributedInfoDetail(e.Node);
         }

@@ -51,8 +51,8 @@ namespace cc.arduino.contributions.libraries.ui {
 
             // Clicks act only on node labels (see the hit test in the handler), so expanding a
             // node by its glyph never starts an install.
-            this.listUI.NodeMouseClick += new TreeNodeMouseClickEventHandler(treeView1_NodeMouseClick);
-            this.listUI.NodeMouseHover += new TreeNodeMouseHoverEventHandler(treeView1_NodeHover);
+            this.listUI.NodeMouseClick += new TreeNodeMouseClickEventHandler(listUI_NodeMouseClick);
+            this.listUI.NodeMouseHover += new TreeNodeMouseHoverEventHandler(listUI_NodeHover);
             this.listUI.TreeViewNodeSorter = new LibraryManagerUIListSorterComparer() as IComparer;
 
             showContributedInfoDetail(infoAsHtml());
@@ -201,7 +201,7 @@ namespace cc.arduino.contributions.libraries.ui {
             ShowStatus("To apply changes to the current build system, click the rescan button or re-start the ide.");
         }
 
-        void treeView1_NodeHover(object sender, TreeNodeMouseHoverEventArgs e) {
+        void listUI_NodeHover(object sender, TreeNodeMouseHoverEventArgs e) {
             showContributedInfoDetail(e.Node);
             if (SketchBase.ToolChainReloadRequired)
                 ShowStatus("Please wait while the configuration is reloaded");
@@ -209,7 +209,7 @@ namespace cc.arduino.contributions.libraries.ui {
         /// <summary>
         /// A click acts only when it lands on the node label; clicks elsewhere are ignored.
         /// </summary>
-        void treeView1_NodeMouseClick(object sender, TreeNodeMouseClickEventArgs e) {
+        void listUI_NodeMouseClick(object sender, TreeNodeMouseClickEventArgs e) {
 
             TreeViewHitTestInfo hitTest = e.Node.TreeView.HitTest(e.Location);
 

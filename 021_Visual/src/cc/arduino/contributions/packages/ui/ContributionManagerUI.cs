@@ -39,8 +39,8 @@ namespace cc.arduino.contributions.packages.ui {
         MessageBox.Show(ex_.ToString());
       }
 
-      listUI.NodeMouseClick += new TreeNodeMouseClickEventHandler(treeView1_NodeMouseClick);
-      listUI.NodeMouseHover += new TreeNodeMouseHoverEventHandler(treeView1_NodeHover);
+      listUI.NodeMouseClick += new TreeNodeMouseClickEventHandler(listUI_NodeMouseClick);
+      listUI.NodeMouseHover += new TreeNodeMouseHoverEventHandler(listUI_NodeHover);
       showContributedInfoDetail(infoAsHtml());
 
       setInfoPanelHeight(240);
@@ -117,14 +117,14 @@ namespace cc.arduino.contributions.packages.ui {
           this.redraw();
     }
 
-    void treeView1_NodeHover(object sender, TreeNodeMouseHoverEventArgs e) {
+    void listUI_NodeHover(object sender, TreeNodeMouseHoverEventArgs e) {
       showContributedInfoDetail(e.Node);
       if (processing.app.SketchBase.ToolChainReloadRequired)
         ShowStatus("Please wait while the configuration is reloaded"); 
     }
 
 
-    void treeView1_NodeMouseClick(object sender, TreeNodeMouseClickEventArgs e) {
+    void listUI_NodeMouseClick(object sender, TreeNodeMouseClickEventArgs e) {
       var hittest = e.Node.TreeView.HitTest(e.Location);
       // Clicks on the expand glyph or indent are ignored, so only label clicks trigger an install
       // or a removal.

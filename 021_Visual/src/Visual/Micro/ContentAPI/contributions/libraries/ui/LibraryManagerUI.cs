@@ -47,14 +47,14 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
                 // Handlers are detached before being attached so repeated initialisation does not
                 // fire the click and hover handlers more than once; removing a handler that was
                 // never added is harmless.
-                this.listUI.NodeMouseClick -= new TreeNodeMouseClickEventHandler(treeView1_NodeMouseClick);
-                this.listUI.NodeMouseHover -= new TreeNodeMouseHoverEventHandler(treeView1_NodeHover);
+                this.listUI.NodeMouseClick -= new TreeNodeMouseClickEventHandler(listUI_NodeMouseClick);
+                this.listUI.NodeMouseHover -= new TreeNodeMouseHoverEventHandler(listUI_NodeHover);
             }
             catch
             {
             }
-            this.listUI.NodeMouseClick += new TreeNodeMouseClickEventHandler(treeView1_NodeMouseClick);
-            this.listUI.NodeMouseHover += new TreeNodeMouseHoverEventHandler(treeView1_NodeHover);
+            this.listUI.NodeMouseClick += new TreeNodeMouseClickEventHandler(listUI_NodeMouseClick);
+            this.listUI.NodeMouseHover += new TreeNodeMouseHoverEventHandler(listUI_NodeHover);
             this.CheckForUpdatesButton.Visible = true;
             // The Click handler is added without a prior removal, so each call to
             // initLibraryManagerUI adds another update check per button click.
@@ -283,14 +283,14 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
             ShowStatus("Installed libraries are ready for use");
         }
 
-        private void treeView1_NodeHover(object sender, TreeNodeMouseHoverEventArgs e)
+        private void listUI_NodeHover(object sender, TreeNodeMouseHoverEventArgs e)
         {
             this.showContributedInfoDetail(e.Node);
             if (SketchBase.ToolChainReloadRequired)
                 ShowStatus("Please wait while the configuration is reloaded");
         }
 
-        private void treeView1_NodeMouseClick(object sender, TreeNodeMouseClickEventArgs e)
+        private void listUI_NodeMouseClick(object sender, TreeNodeMouseClickEventArgs e)
         {
             // Only clicks on the node label install, remove or expand; clicks elsewhere (such as
             // the expand glyph) fall through to lazy loading of release child nodes.

@@ -56,8 +56,8 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui
             {
                 bool found = false;
                 setIndexer(_mcuapp.indexer, ref found);
-                listUI.NodeMouseClick += new TreeNodeMouseClickEventHandler(treeView1_NodeMouseClick);
-                listUI.NodeMouseHover += new TreeNodeMouseHoverEventHandler(treeView1_NodeHover);
+                listUI.NodeMouseClick += new TreeNodeMouseClickEventHandler(listUI_NodeMouseClick);
+                listUI.NodeMouseHover += new TreeNodeMouseHoverEventHandler(listUI_NodeHover);
                 CheckForUpdatesButton.Visible = true;
                 CheckForUpdatesButton.Click += new System.EventHandler(this.OnCheckForUpdatesClicked);
                 showContributedInfoDetail(this.infoAsHtml());
@@ -268,7 +268,7 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui
         /// Hovering refreshes both the status line and the detail pane. The reload message comes
         /// last so that it wins over the install count.
         /// </summary>
-        private void treeView1_NodeHover(object sender, TreeNodeMouseHoverEventArgs e)
+        private void listUI_NodeHover(object sender, TreeNodeMouseHoverEventArgs e)
         {
             if (microPlatformExplorer.PackagesInstalling != 0)
             {
@@ -284,7 +284,7 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui
         /// Only clicks on a node's label act. Clicks on the expander or blank space do nothing, so
         /// browsing the tree never starts an install.
         /// </summary>
-        private void treeView1_NodeMouseClick(object sender, TreeNodeMouseClickEventArgs e)
+        private void listUI_NodeMouseClick(object sender, TreeNodeMouseClickEventArgs e)
         {
             TreeViewHitTestInfo info = e.Node.TreeView.HitTest(e.Location);
             if (info.Location != TreeViewHitTestLocations.Label)
@@ -421,7 +421,7 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui
 
             }
 
-        }//treeView1_NodeMouseClick()
+        }//listUI_NodeMouseClick()
 
         public void redraw()
         {
