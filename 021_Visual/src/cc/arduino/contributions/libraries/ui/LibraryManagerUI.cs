@@ -485,7 +485,7 @@ namespace cc.arduino.contributions.libraries.ui {
             return this.mcuApp.librariesIndexer;
         }
 
-        void Form1_DragEnter(object sender, DragEventArgs e) {
+        void LibraryManagerUI_DragEnter(object sender, DragEventArgs e) {
             if (e.Data.GetDataPresent(DataFormats.FileDrop)) {
                 e.Effect = DragDropEffects.Copy;
             }
@@ -497,7 +497,7 @@ namespace cc.arduino.contributions.libraries.ui {
         /// <summary>
         /// Dropped files are only read and shown in a message box; nothing is installed.
         /// </summary>
-        void Form1_DragDrop(object sender, DragEventArgs e) {
+        void LibraryManagerUI_DragDrop(object sender, DragEventArgs e) {
             if (e.Data.GetDataPresent(DataFormats.FileDrop)) {
                 string[] s = (string[])e.Data.GetData(DataFormats.FileDrop);
                 foreach (var file in s) {

@@ -664,7 +664,7 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
             return this.mcuApp.librariesIndexer;
         }
 
-        private void Form1_DragEnter(object sender, DragEventArgs e)
+        private void LibraryManagerUI_DragEnter(object sender, DragEventArgs e)
         {
             if (e.Data.GetDataPresent(DataFormats.FileDrop))
             {
@@ -676,7 +676,7 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
             }
         }
 
-        private void Form1_DragDrop(object sender, DragEventArgs e)
+        private void LibraryManagerUI_DragDrop(object sender, DragEventArgs e)
         {
             if (e.Data.GetDataPresent(DataFormats.FileDrop))
             {
