@@ -808,7 +808,7 @@ namespace Visual.Micro
 			            	string GlobalLastMillis = BreakLocalDataName + "_GLastMillis__";
 		            		switch (hitCounterType)
 		        			{
-		        				case 1: //'seconds':
+		        				case (int)DebugConstants.HitCounterType.Milliseconds: //'seconds':
 		        					if (!firstBreakPoint)
 		        					{
 		        						// firstBreakPoint is reset on every line, so each
@@ -878,7 +878,7 @@ namespace Visual.Micro
 		            		{
 		        					switch (hitCounterType)
 		        					{
-		        						case 1: //'seconds':
+		        						case (int)DebugConstants.HitCounterType.Milliseconds: //'seconds':
 		        							sw.Write(HitCounter + "=" + GlobalLastMillis +";");
 			            					break;
 			            				default:
@@ -1650,7 +1650,7 @@ namespace Visual.Micro
 			            	string GlobalLastMillis = BreakLocalDataName + "_GLastMillis__";
 		            		switch (hitCounterType)
 		        			{
-		        				case 1: //'seconds':
+		        				case (int)DebugConstants.HitCounterType.Milliseconds: //'seconds':
 		        					if (!firstBreakPoint)
 		        					{
 		        						PreProgramSrc.WriteLine("unsigned long " + GlobalLastMillis +"=0L; ");
@@ -1702,7 +1702,7 @@ namespace Visual.Micro
 		            		{
 		        					switch (hitCounterType)
 		        					{
-		        						case 1: //'seconds':
+		        						case (int)DebugConstants.HitCounterType.Milliseconds: //'seconds':
 		        							sw.Write(HitCounter + "=" + GlobalLastMillis +";");
 			            					break;
 			            				default:
