@@ -164,12 +164,12 @@ namespace Visual.Micro.MCUCommHelpers {
 
 				if (!Directory.Exists(toolsPath)) return;
 
-			    string twentyExe = Path.Combine(toolsPath, serialPortsEXE);
-				if (!File.Exists(twentyExe)) return;
+			    string serialPortsExePath = Path.Combine(toolsPath, serialPortsEXE);
+				if (!File.Exists(serialPortsExePath)) return;
 
 			
 				ct = new Process();
-				ct.StartInfo.FileName = twentyExe;
+				ct.StartInfo.FileName = serialPortsExePath;
 				ct.StartInfo.Arguments = "";
 				// Output has to be redirected, and shell execution turned off, for
 				// OutputDataReceived to fire.
