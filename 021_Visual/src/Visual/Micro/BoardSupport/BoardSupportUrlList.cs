@@ -68,8 +68,7 @@ namespace Visual.Micro.BoardSupport
                     {
                         continue;
                     }
-                    HtmlNode a1=a;
-                    string url = a1.GetAttributeValue("href", "");
+                    string url = a.GetAttributeValue("href", "");
                     // Only links containing "index.json" are kept; other list items are skipped.
                     if (url.IndexOf("index.json") == -1) {
                         continue;
