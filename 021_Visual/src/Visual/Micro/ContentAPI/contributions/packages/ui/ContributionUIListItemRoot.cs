@@ -132,7 +132,7 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui {
 				}
 
 				try {
-					bool thisPackageIsntlalled = false;
+					bool thisPackageIsInstalled = false;
 					// Versions are sorted newest first by their parsed value, so "1.10.0" comes
 					// before "1.9.0" rather than in string order.
 					var version_sorted = from item in release.releases
@@ -152,7 +152,7 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui {
 							uploadreleasing = ". The latest version is " + latest.getParsedVersion();
 						platformNode.ToolTipText = string.Format("{0}{2} version {3} {5}", platform.Name, installed2, builtin, platform.getParsedVersion(), platform.getParentPackage().Maintainer, uploadreleasing);
 						if (platform.isInstalled()) {
-							thisPackageIsntlalled = true;
+							thisPackageIsInstalled = true;
 						}
 						packageNode.Nodes.Add(platformNode);
 
@@ -161,7 +161,7 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui {
 
 					// A release with no installed version in any of its releases is collected for
 					// the "Not Installed" list.
-					if (!thisPackageIsntlalled)
+					if (!thisPackageIsInstalled)
 						notInstalledPackages.Add(new InstallableNodeArgs(latest, release));
 				} catch {
 
