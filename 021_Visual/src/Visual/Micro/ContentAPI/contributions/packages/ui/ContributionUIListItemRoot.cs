@@ -173,12 +173,12 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui {
 			if (notInstalledPackages.Count > 0) {
 				var allPlatformsList = new System.Windows.Forms.TreeNode("Not Installed");
 				allPlatformsList.ToolTipText = "This is a list of board packages that are not installed on this computer.";
-				foreach (var shouldNotContinue in notInstalledPackages) {
-					var platform = shouldNotContinue.cp;
+				foreach (var notInstalledPackage in notInstalledPackages) {
+					var platform = notInstalledPackage.cp;
 
 					var platformNode = new System.Windows.Forms.TreeNode();
 					platformNode.Tag = platform;
-					if (!platform.isInstalled()) platformNode.Tag = shouldNotContinue;
+					if (!platform.isInstalled()) platformNode.Tag = notInstalledPackage;
 					string installer = "Click to install or upgrade ";
 					string builtinPrefix = platform.isReadOnly() ? " built-in " : "";
 					platformNode.Text = string.Format("{0} version {3}", platform.Name, installer, builtinPrefix, platform.getParsedVersion(), platform.getParentPackage().Maintainer);
