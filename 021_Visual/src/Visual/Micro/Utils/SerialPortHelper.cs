@@ -110,9 +110,9 @@ namespace Visual.Micro.Utils
                 //create instance of managementobjectsearcher and passing the objectquery object to it
                 var oSearcher = new ManagementObjectSearcher(oQuery);
                 //in a foreach we will be looping thru the object that will return from the searcher.get
-                foreach (ManagementObject disk in oSearcher.Get())
+                foreach (ManagementObject portObject in oSearcher.Get())
                 {
-                    string port = disk.Properties["DeviceID"].Value.ToString();
+                    string port = portObject.Properties["DeviceID"].Value.ToString();
                     // DeviceID and the requested names are both upper-cased, so the match ignores
                     // case. WMI ports outside the requested list are skipped.
                     int index = InstalledCommPorts.IndexOf(port.ToUpper());
@@ -127,7 +127,7 @@ namespace Visual.Micro.Utils
 
                         // Also stores the BoardPort in PortPropertiesList, replacing any earlier
                         // entry for this port.
-                        BoardPort bp = createUpdatePortDataProperties(disk, port);
+                        BoardPort bp = createUpdatePortDataProperties(portObject, port);
 
                         lock (_PortFriendlyNamesList)
                         {
