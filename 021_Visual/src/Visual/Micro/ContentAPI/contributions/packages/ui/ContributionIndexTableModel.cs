@@ -41,8 +41,8 @@ namespace Visual.Micro.ContentAPI.contributions.packages.ui {
         /// </summary>
         public void setIndex(ContributionsIndex _index) {
             this.index = _index;
-            foreach (ContributedPackage gson in index.packages) {
-                foreach (ContributedPlatform platform in gson.Platforms) {
+            foreach (ContributedPackage package in index.packages) {
+                foreach (ContributedPlatform platform in package.Platforms) {
                     addContribution(platform);
                 }
             }
