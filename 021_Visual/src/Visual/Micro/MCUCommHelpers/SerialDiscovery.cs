@@ -329,9 +329,9 @@ namespace Visual.Micro.MCUCommHelpers
 						if( pp.IsArray)
 						{
 							int ix = 0;
-							foreach( Object low in (Array) pp.Value)
+							foreach( Object arrayItem in (Array) pp.Value)
 							{
-								map.put(pp.Name.ToString() +".value" + ix.ToString() , low.ToString());
+								map.put(pp.Name.ToString() +".value" + ix.ToString() , arrayItem.ToString());
 								ix++;
 							}
 						}
