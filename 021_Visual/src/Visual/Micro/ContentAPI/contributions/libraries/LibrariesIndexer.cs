@@ -92,11 +92,11 @@ namespace Visual.Micro.ContentAPI.contributions.libraries
     private void scanInstalledLibraries(DirectoryInfo folder, bool isSketchbook)
     {
 
-      DirectoryInfo[] files = Directory.Exists(folder.FullName) ? folder.GetDirectories() : null;
-      if (files == null)
+      DirectoryInfo[] subFolders = Directory.Exists(folder.FullName) ? folder.GetDirectories() : null;
+      if (subFolders == null)
         return;
 
-      foreach (DirectoryInfo subFolder in files)
+      foreach (DirectoryInfo subFolder in subFolders)
       {
         // Hidden folders and "_MACOS" folders are not libraries and are skipped.
         if (subFolder.Name.StartsWith(".") || subFolder.Name.StartsWith("_MACOS"))
