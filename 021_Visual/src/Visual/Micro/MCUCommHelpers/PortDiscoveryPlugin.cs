@@ -127,15 +127,15 @@ namespace Visual.Micro.MCUCommHelpers
                     // Any event other than "remove" is treated as the port being available.
                     string claim_available = eventType == "remove" ? "false" : "true";
 
-                    string pid = address;
+                    string key = address;
 
                     // A remove event only flags a known port invalid; an unknown address is
                     // ignored.
                     if (claim_available.ToLower() == "false")
                     {
-                        if (_allKnownPorts.ContainsKey(pid))
+                        if (_allKnownPorts.ContainsKey(key))
                         {
-                            port = _allKnownPorts[pid];
+                            port = _allKnownPorts[key];
                             port.InvalidPort = true;
                         }
                         return;
@@ -157,9 +157,9 @@ namespace Visual.Micro.MCUCommHelpers
                     // without a name, "COM3 at COM3".
                     string boardNameFull = (string.IsNullOrEmpty(boardName) ? addressLabel : boardName + " on " + addressLabel + " ") + " at " + address;
 
-                    if (_allKnownPorts.ContainsKey(pid))
+                    if (_allKnownPorts.ContainsKey(key))
                     {
-                        port = _allKnownPorts[pid];
+                        port = _allKnownPorts[key];
                         if (claim_available.ToLower() == "false")
                         {
                             port.InvalidPort = true;
@@ -174,7 +174,7 @@ namespace Visual.Micro.MCUCommHelpers
                         port.setPrefs(new MCUPreferencesMap());
                         // Copy on write, so a pass already enumerating the old map stays valid.
                         var newPorts = new Dictionary<string, BoardPort>(_allKnownPorts);
-                        newPorts.Add(pid, port);
+                        newPorts.Add(key, port);
                         _allKnownPorts = newPorts;
                     }
                     port.setLabel(boardNameFull);
