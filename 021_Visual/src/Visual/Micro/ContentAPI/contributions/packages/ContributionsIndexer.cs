@@ -681,8 +681,8 @@ namespace Visual.Micro.ContentAPI.contributions.packages{
                                 var dc = tool.getDownloadableContribution();
                                 if (dc == null) continue;
                                 if (dc.isInstalled()) installedTools.Add(tool);
-                            } catch (Exception p) {
-                                addError("Error resolving tool for " + platform.Name + " " + p);
+                            } catch (Exception e) {
+                                addError("Error resolving tool for " + platform.Name + " " + e);
                             }
                         }
                 }
