@@ -636,8 +636,8 @@ namespace Visual.Micro.ContentAPI.contributions.packages{
                 foreach (ContributedPlatform p in pa.Platforms) {
                     if (!p.isInstalled()) continue;
                     
-                    foreach (ContributedTool p1 in p.getResolvedTools()) {
-                        if (p1.Equals(tool)) return true;
+                    foreach (ContributedTool resolvedTool in p.getResolvedTools()) {
+                        if (resolvedTool.Equals(tool)) return true;
                     }
                 }
             }
