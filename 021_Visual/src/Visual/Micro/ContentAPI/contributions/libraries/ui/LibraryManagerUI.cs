@@ -409,23 +409,23 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
                 }
                 else if (e.Node.Tag is ContributedLibrary)
                 {
-                    ContributedLibrary pm = (ContributedLibrary) e.Node.Tag;
-                    if (pm.isInstalled())
+                    ContributedLibrary library = (ContributedLibrary) e.Node.Tag;
+                    if (library.isInstalled())
                     {
-                        if (string.IsNullOrEmpty(pm.url))
+                        if (string.IsNullOrEmpty(library.url))
                         {
                             MessageBox.Show(
                                 string.Format(
                                     "This library version was installed manually and can not be removed using this tool.\r\n\r\nClick the 'view source' link in the information box and remove the folder using windows explorer\r\n\r\nLibrary: {0}\r\nLocation: {1}",
-                                    pm.name, pm.getInstalledFolder().FullName),
+                                    library.name, library.getInstalledFolder().FullName),
                                 "Library maintenance cancelled");
                         }
                         else
                         {
-                            // This runs while pm is still installed, so the condition is false
+                            // This runs while library is still installed, so the condition is false
                             // here and the colour is left unchanged.
-                            if (!pm.isReadOnly() && !pm.isInstalled()) e.Node.ForeColor = System.Drawing.Color.Black;
-                            this.onRemovePressed(pm);
+                            if (!library.isReadOnly() && !library.isInstalled()) e.Node.ForeColor = System.Drawing.Color.Black;
+                            this.onRemovePressed(library);
                         }
                     }
                 }
