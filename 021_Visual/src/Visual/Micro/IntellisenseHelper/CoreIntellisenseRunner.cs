@@ -64,11 +64,11 @@ namespace Visual.Micro.IntellisenseHelper
                 boardPreferences.put("build.source.path", editor.boardPreferences.get("runtime.vm.ide.platforms.path") + @"\default");
             }
 
-            var ll = new List<string>();
-            var bll = new List<string>();
-            SketchCompilerArduino.GetCompilerIncludePaths(lsketch, boardPreferences, false, ll, bll);
-            includePaths.AddRange(ll);
-            includePaths.AddRange(bll);
+            var sketchIncludePaths = new List<string>();
+            var coreIncludePaths = new List<string>();
+            SketchCompilerArduino.GetCompilerIncludePaths(lsketch, boardPreferences, false, sketchIncludePaths, coreIncludePaths);
+            includePaths.AddRange(sketchIncludePaths);
+            includePaths.AddRange(coreIncludePaths);
 
             var includes = "";
             foreach (var path in includePaths)
