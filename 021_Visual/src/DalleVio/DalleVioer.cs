@@ -1015,18 +1015,18 @@ namespace DalleVio
 
                 CopyUserSelectedDebugOptionsToBoardPrefs(oBoard, oProject);
 
-                Dictionary<string, string> m = null;
+                Dictionary<string, string> menus = null;
                 if (oBoard.TargetPlatform != null & oBoard.TargetPlatform.CustomMenus != null)
                 {
-                    m = oBoard.TargetPlatform.CustomMenus.getValues();
+                    menus = oBoard.TargetPlatform.CustomMenus.getValues();
                 }
                 // A platform without custom menus gets flags and debug options only.
-                if (m == null)
+                if (menus == null)
                     return;
-                MCUPreferencesMap b = null;
-                b = oBoard.TargetPlatform.CustomBoardOptions(oBoard);
+                MCUPreferencesMap boardOptions = null;
+                boardOptions = oBoard.TargetPlatform.CustomBoardOptions(oBoard);
 
-                foreach (KeyValuePair<string, string> kvp in m)
+                foreach (KeyValuePair<string, string> kvp in menus)
                 {
                     var id = kvp.Key;
                     var oMenu = kvp.Value;
@@ -1051,7 +1051,7 @@ namespace DalleVio
                     {
                         try
                         {
-                            v = b.createSubTree(id).First().Key;
+                            v = boardOptions.createSubTree(id).First().Key;
                         }
                         catch
                         {
@@ -1066,7 +1066,7 @@ namespace DalleVio
                     MCUPreferencesMap oSearch = null;
                     // Every key under the chosen option is merged onto the board. For menu "speed"
                     // with value "fast" this is the "speed.fast" subtree.
-                    oSearch = b.createSubTree(id).createSubTree(v);
+                    oSearch = boardOptions.createSubTree(id).createSubTree(v);
                     oBoard.putAll(oSearch);
                 }
             }
