@@ -100,9 +100,9 @@ namespace Visual.Micro
                     {
                         var fullKeyPath = parentKeyPath + @"\" + subKeyName;
                         bool keyExists = true;
-                        using (var x = userKey.OpenSubKey(fullKeyPath))
+                        using (var existingKey = userKey.OpenSubKey(fullKeyPath))
                         {
-                            if (x == null)
+                            if (existingKey == null)
                             {
                                 keyExists = false;
                             }
