@@ -350,10 +350,10 @@ namespace DalleVio
 
                 try
                 {
-                    var d12 = new DateTime(1970, 1, 1);
+                    var epochStart = new DateTime(1970, 1, 1);
                     var timeutc = DateTime.UtcNow.Ticks;
                     // Ticks are 100 ns units, so dividing by 10,000,000 gives seconds since 1970.
-                    long timestamp = (long)((timeutc - d12.Ticks) / 10000000.0);
+                    long timestamp = (long)((timeutc - epochStart.Ticks) / 10000000.0);
 
 
                     var epoch = new DateTime(1970, 1, 1, 0, 0, 0);
@@ -1015,18 +1015,18 @@ namespace DalleVio
 
                 CopyUserSelectedDebugOptionsToBoardPrefs(oBoard, oProject);
 
-                Dictionary<string, string> m = null;
+                Dictionary<string, string> menus = null;
                 if (oBoard.TargetPlatform != null & oBoard.TargetPlatform.CustomMenus != null)
                 {
-                    m = oBoard.TargetPlatform.CustomMenus.getValues();
+                    menus = oBoard.TargetPlatform.CustomMenus.getValues();
                 }
                 // A platform without custom menus gets flags and debug options only.
-                if (m == null)
+                if (menus == null)
                     return;
-                MCUPreferencesMap b = null;
-                b = oBoard.TargetPlatform.CustomBoardOptions(oBoard);
+                MCUPreferencesMap boardOptions = null;
+                boardOptions = oBoard.TargetPlatform.CustomBoardOptions(oBoard);
 
-                foreach (KeyValuePair<string, string> kvp in m)
+                foreach (KeyValuePair<string, string> kvp in menus)
                 {
                     var id = kvp.Key;
                     var oMenu = kvp.Value;
@@ -1051,7 +1051,7 @@ namespace DalleVio
                     {
                         try
                         {
-                            v = b.createSubTree(id).First().Key;
+                            v = boardOptions.createSubTree(id).First().Key;
                         }
                         catch
                         {
@@ -1066,7 +1066,7 @@ namespace DalleVio
                     MCUPreferencesMap oSearch = null;
                     // Every key under the chosen option is merged onto the board. For menu "speed"
                     // with value "fast" this is the "speed.fast" subtree.
-                    oSearch = b.createSubTree(id).createSubTree(v);
+                    oSearch = boardOptions.createSubTree(id).createSubTree(v);
                     oBoard.putAll(oSearch);
                 }
             }

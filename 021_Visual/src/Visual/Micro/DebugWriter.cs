@@ -793,7 +793,7 @@ namespace Visual.Micro
 		            		string equator;
 		            		string prefix = "";
 		            		
-		            		int b = 0;
+		            		int hitCounterType = 0;
 		            		try
 		            		{
 			            		string htt = _ProgramSettings.GetDebugProperty("HitCounterType");
@@ -801,14 +801,14 @@ namespace Visual.Micro
 			            		// parses to 0 and gives count mode.
 			            		if (string.IsNullOrEmpty(htt))
 			            			htt = "1";
-		            			int.TryParse(htt, out b);
+		            			int.TryParse(htt, out hitCounterType);
 		            		}
 		            		catch {}
 		            		
 			            	string GlobalLastMillis = BreakLocalDataName + "_GLastMillis__";
-		            		switch (b)
+		            		switch (hitCounterType)
 		        			{
-		        				case 1: //'seconds':
+		        				case (int)DebugConstants.HitCounterType.Milliseconds: //'seconds':
 		        					if (!firstBreakPoint)
 		        					{
 		        						// firstBreakPoint is reset on every line, so each
@@ -876,9 +876,9 @@ namespace Visual.Micro
 		            		// the last firing.
 		            		if(theBreakPoint.HitCountType == 4)//'restart ':
 		            		{
-		        					switch (b)
+		        					switch (hitCounterType)
 		        					{
-		        						case 1: //'seconds':
+		        						case (int)DebugConstants.HitCounterType.Milliseconds: //'seconds':
 		        							sw.Write(HitCounter + "=" + GlobalLastMillis +";");
 			            					break;
 			            				default:
@@ -1637,20 +1637,20 @@ namespace Visual.Micro
 		            		string equator;
 		            		string prefix = "";
 		            		
-		            		int b = 0;
+		            		int hitCounterType = 0;
 		            		try
 		            		{
 			            		string htt = _ProgramSettings.GetDebugProperty("HitCounterType");
 			            		if (string.IsNullOrEmpty(htt))
 			            			htt = "1";
-		            			int.TryParse(htt, out b);
+		            			int.TryParse(htt, out hitCounterType);
 		            		}
 		            		catch {}
 		            		
 			            	string GlobalLastMillis = BreakLocalDataName + "_GLastMillis__";
-		            		switch (b)
+		            		switch (hitCounterType)
 		        			{
-		        				case 1: //'seconds':
+		        				case (int)DebugConstants.HitCounterType.Milliseconds: //'seconds':
 		        					if (!firstBreakPoint)
 		        					{
 		        						PreProgramSrc.WriteLine("unsigned long " + GlobalLastMillis +"=0L; ");
@@ -1700,9 +1700,9 @@ namespace Visual.Micro
 		            		
 		            		if(theBreakPoint.HitCountType == 4)//'restart ':
 		            		{
-		        					switch (b)
+		        					switch (hitCounterType)
 		        					{
-		        						case 1: //'seconds':
+		        						case (int)DebugConstants.HitCounterType.Milliseconds: //'seconds':
 		        							sw.Write(HitCounter + "=" + GlobalLastMillis +";");
 			            					break;
 			            				default:

@@ -636,8 +636,8 @@ namespace Visual.Micro.ContentAPI.contributions.packages{
                 foreach (ContributedPlatform p in pa.Platforms) {
                     if (!p.isInstalled()) continue;
                     
-                    foreach (ContributedTool p1 in p.getResolvedTools()) {
-                        if (p1.Equals(tool)) return true;
+                    foreach (ContributedTool resolvedTool in p.getResolvedTools()) {
+                        if (resolvedTool.Equals(tool)) return true;
                     }
                 }
             }
@@ -681,8 +681,8 @@ namespace Visual.Micro.ContentAPI.contributions.packages{
                                 var dc = tool.getDownloadableContribution();
                                 if (dc == null) continue;
                                 if (dc.isInstalled()) installedTools.Add(tool);
-                            } catch (Exception p) {
-                                addError("Error resolving tool for " + platform.Name + " " + p);
+                            } catch (Exception e) {
+                                addError("Error resolving tool for " + platform.Name + " " + e);
                             }
                         }
                 }

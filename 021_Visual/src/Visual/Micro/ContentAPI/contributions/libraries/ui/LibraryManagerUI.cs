@@ -47,14 +47,14 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
                 // Handlers are detached before being attached so repeated initialisation does not
                 // fire the click and hover handlers more than once; removing a handler that was
                 // never added is harmless.
-                this.listUI.NodeMouseClick -= new TreeNodeMouseClickEventHandler(treeView1_NodeMouseClick);
-                this.listUI.NodeMouseHover -= new TreeNodeMouseHoverEventHandler(treeView1_NodeHover);
+                this.listUI.NodeMouseClick -= new TreeNodeMouseClickEventHandler(listUI_NodeMouseClick);
+                this.listUI.NodeMouseHover -= new TreeNodeMouseHoverEventHandler(listUI_NodeHover);
             }
             catch
             {
             }
-            this.listUI.NodeMouseClick += new TreeNodeMouseClickEventHandler(treeView1_NodeMouseClick);
-            this.listUI.NodeMouseHover += new TreeNodeMouseHoverEventHandler(treeView1_NodeHover);
+            this.listUI.NodeMouseClick += new TreeNodeMouseClickEventHandler(listUI_NodeMouseClick);
+            this.listUI.NodeMouseHover += new TreeNodeMouseHoverEventHandler(listUI_NodeHover);
             this.CheckForUpdatesButton.Visible = true;
             // The Click handler is added without a prior removal, so each call to
             // initLibraryManagerUI adds another update check per button click.
@@ -283,14 +283,14 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
             ShowStatus("Installed libraries are ready for use");
         }
 
-        private void treeView1_NodeHover(object sender, TreeNodeMouseHoverEventArgs e)
+        private void listUI_NodeHover(object sender, TreeNodeMouseHoverEventArgs e)
         {
             this.showContributedInfoDetail(e.Node);
             if (SketchBase.ToolChainReloadRequired)
                 ShowStatus("Please wait while the configuration is reloaded");
         }
 
-        private void treeView1_NodeMouseClick(object sender, TreeNodeMouseClickEventArgs e)
+        private void listUI_NodeMouseClick(object sender, TreeNodeMouseClickEventArgs e)
         {
             // Only clicks on the node label install, remove or expand; clicks elsewhere (such as
             // the expand glyph) fall through to lazy loading of release child nodes.
@@ -409,23 +409,23 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
                 }
                 else if (e.Node.Tag is ContributedLibrary)
                 {
-                    ContributedLibrary pm = (ContributedLibrary) e.Node.Tag;
-                    if (pm.isInstalled())
+                    ContributedLibrary library = (ContributedLibrary) e.Node.Tag;
+                    if (library.isInstalled())
                     {
-                        if (string.IsNullOrEmpty(pm.url))
+                        if (string.IsNullOrEmpty(library.url))
                         {
                             MessageBox.Show(
                                 string.Format(
                                     "This library version was installed manually and can not be removed using this tool.\r\n\r\nClick the 'view source' link in the information box and remove the folder using windows explorer\r\n\r\nLibrary: {0}\r\nLocation: {1}",
-                                    pm.name, pm.getInstalledFolder().FullName),
+                                    library.name, library.getInstalledFolder().FullName),
                                 "Library maintenance cancelled");
                         }
                         else
                         {
-                            // This runs while pm is still installed, so the condition is false
+                            // This runs while library is still installed, so the condition is false
                             // here and the colour is left unchanged.
-                            if (!pm.isReadOnly() && !pm.isInstalled()) e.Node.ForeColor = System.Drawing.Color.Black;
-                            this.onRemovePressed(pm);
+                            if (!library.isReadOnly() && !library.isInstalled()) e.Node.ForeColor = System.Drawing.Color.Black;
+                            this.onRemovePressed(library);
                         }
                     }
                 }
@@ -664,7 +664,7 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
             return this.mcuApp.librariesIndexer;
         }
 
-        private void Form1_DragEnter(object sender, DragEventArgs e)
+        private void LibraryManagerUI_DragEnter(object sender, DragEventArgs e)
         {
             if (e.Data.GetDataPresent(DataFormats.FileDrop))
             {
@@ -676,7 +676,7 @@ namespace Visual.Micro.ContentAPI.contributions.libraries.ui
             }
         }
 
-        private void Form1_DragDrop(object sender, DragEventArgs e)
+        private void LibraryManagerUI_DragDrop(object sender, DragEventArgs e)
         {
             if (e.Data.GetDataPresent(DataFormats.FileDrop))
             {
