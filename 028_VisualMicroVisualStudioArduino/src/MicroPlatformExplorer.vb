@@ -521,21 +521,21 @@ Public Class MicroPlatformExplorer
             toolStripContainer1.TopToolStripPanelVisible = True
             Dim topToolStripPanel As ToolStripPanel = toolStripContainer1.TopToolStripPanel
 
-            Dim toolStripT = New ToolStipBorderless
-            toolStripT.GripStyle = ToolStripGripStyle.Hidden
-            toolStripT.Renderer = New MySR()
-            topToolStripPanel.Controls.Add(toolStripT)
-            toolStripT.Tag = topToolStripPanel
-            AddHandler toolStripT.EndDrag, AddressOf Me.topToolStrip_EndDrag
+            Dim topToolStrip = New ToolStipBorderless
+            topToolStrip.GripStyle = ToolStripGripStyle.Hidden
+            topToolStrip.Renderer = New MySR()
+            topToolStripPanel.Controls.Add(topToolStrip)
+            topToolStrip.Tag = topToolStripPanel
+            AddHandler topToolStrip.EndDrag, AddressOf Me.topToolStrip_EndDrag
 
-            Dim toolStripT4 = New ToolStipBorderless
-            toolStripT4.GripStyle = ToolStripGripStyle.Hidden
-            toolStripT4.Renderer = New MySR()
+            Dim buttonToolStrip = New ToolStipBorderless
+            buttonToolStrip.GripStyle = ToolStripGripStyle.Hidden
+            buttonToolStrip.Renderer = New MySR()
             ' Holds DocButton and stays hidden, as does the button itself.
-            toolStripT4.Visible = False
-            topToolStripPanel.Controls.Add(toolStripT4)
-            toolStripT4.Tag = topToolStripPanel
-            AddHandler toolStripT4.EndDrag, AddressOf Me.topToolStrip_EndDrag
+            buttonToolStrip.Visible = False
+            topToolStripPanel.Controls.Add(buttonToolStrip)
+            buttonToolStrip.Tag = topToolStripPanel
+            AddHandler buttonToolStrip.EndDrag, AddressOf Me.topToolStrip_EndDrag
 
             Me.DocButton = New ToolStripButton()
             DocButton.CheckState = CheckState.Unchecked
@@ -543,12 +543,12 @@ Public Class MicroPlatformExplorer
             DocButton.Image = My.Resources.VisualMicroMedium
             DocButton.Visible = False
 
-            toolStripT4.Items.Add(DocButton)
+            buttonToolStrip.Items.Add(DocButton)
 
             Dim lblPlatforms As New ToolStripLabel()
             lblPlatforms.Text = "IDE"
             lblPlatforms.ToolTipText = "A configurable list of installed IDE's that provide compile and build tools for different makes and models of boards." & vbNewLine & "Click the configure button to add/remove or change ide locations"
-            toolStripT.Items.Add(lblPlatforms)
+            topToolStrip.Items.Add(lblPlatforms)
 
             listBoxApplications = New ToolStripComboBox()
             listBoxApplications.ToolTipText = "Click the configure button on the right of this list to add/remove IDE's and/or change ide locations."
@@ -566,22 +566,22 @@ Public Class MicroPlatformExplorer
                 listBoxApplications.Width = 200
             End Try
 
-            toolStripT.Items.Add(listBoxApplications)
+            topToolStrip.Items.Add(listBoxApplications)
 
             listBoxPackages = New ToolStripComboBox()
             listBoxPackages.Visible = False
-            toolStripT.Items.Add(listBoxPackages)
+            topToolStrip.Items.Add(listBoxPackages)
 
             listBoxPlatforms = New ToolStripComboBox()
             listBoxPlatforms.Visible = False
-            toolStripT.Items.Add(listBoxPlatforms)
+            topToolStrip.Items.Add(listBoxPlatforms)
 
             ReloadButton = New ToolStripButton()
             ReloadButton.Text = "Rescan"
             ReloadButton.ToolTipText = "Rescan installed board packages to detect and reload updates" & vbNewLine & "Configuration changes can be made in various ways such as:- windows explorer, another IDE."
-            toolStripT.Items.Add(ReloadButton)
+            topToolStrip.Items.Add(ReloadButton)
             Dim sep As New ToolStripSeparator()
-            toolStripT.Items.Add(sep)
+            topToolStrip.Items.Add(sep)
 
             ConfigureButton = New ToolStripButton()
             ConfigureButton.Text = "IDE Locations"
@@ -589,25 +589,25 @@ Public Class MicroPlatformExplorer
                     "Additional board support package urls (package_?_index.json) may also be provided (tip: use auto discovery to automatically add BSP packages)" & vbNewLine & _
                     "Configure specific IDE locations" & vbNewLine & _
                     "Override the sketch book folder location"
-            toolStripT.Items.Add(ConfigureButton)
+            topToolStrip.Items.Add(ConfigureButton)
 
             themeRefreshButton = New ToolStripButton()
             themeRefreshButton.Visible = False
             themeRefreshButton.Text = "Refresh Colors"
             themeRefreshButton.ToolTipText = "Click this button or restart the IDE to display the new theme colors"
-            toolStripT.Items.Add(themeRefreshButton)
+            topToolStrip.Items.Add(themeRefreshButton)
 
-            Dim toolStripT3 = New ToolStipBorderless
-            toolStripT3.GripStyle = ToolStripGripStyle.Hidden
-            toolStripT3.Renderer = New MySR()
-            topToolStripPanel.Controls.Add(toolStripT3)
-            toolStripT3.Tag = topToolStripPanel
-            AddHandler toolStripT3.EndDrag, AddressOf Me.topToolStrip_EndDrag
-            toolStripT3.Visible = False
+            Dim searchToolStrip = New ToolStipBorderless
+            searchToolStrip.GripStyle = ToolStripGripStyle.Hidden
+            searchToolStrip.Renderer = New MySR()
+            topToolStripPanel.Controls.Add(searchToolStrip)
+            searchToolStrip.Tag = topToolStripPanel
+            AddHandler searchToolStrip.EndDrag, AddressOf Me.topToolStrip_EndDrag
+            searchToolStrip.Visible = False
 
             Dim lblSearch As New ToolStripLabel()
             lblSearch.Text = "Find"
-            toolStripT3.Items.Add(lblSearch)
+            searchToolStrip.Items.Add(lblSearch)
 
             srchText = New ToolStripTextBox()
             Try
@@ -617,7 +617,7 @@ Public Class MicroPlatformExplorer
             Catch ex As Exception
             End Try
             If (g IsNot Nothing) Then g.Dispose()
-            toolStripT3.Items.Add(srchText)
+            searchToolStrip.Items.Add(srchText)
 
             Dim content As System.Windows.Forms.ToolStripContentPanel = toolStripContainer1.ContentPanel
             ' The content panel becomes the host for platform views and the guide.
