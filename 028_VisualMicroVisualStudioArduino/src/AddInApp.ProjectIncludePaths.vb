@@ -256,8 +256,8 @@ Partial Public Class AddInApp
 
                         If Not prjIsLinuxIntelliSense AndAlso (IsDefault And AppSettings.IntellisenseStandardLangCpp17) Then
                             Try
-                                Dim p11 = CObj(rulecfg).GetPropertyValue("LanguageStandard")
-                                If (p11 <> "stdcpp17") Then
+                                Dim languageStandard = CObj(rulecfg).GetPropertyValue("LanguageStandard")
+                                If (languageStandard <> "stdcpp17") Then
                                     rulecfg.SetPropertyValue("LanguageStandard", "stdcpp17")
                                 End If
                             Catch ex As Exception
@@ -272,8 +272,8 @@ Partial Public Class AddInApp
                             ' standard is changed, and only when the C11 option is enabled.
                             If IsDefault And AppSettings.IntellisenseStandardLangC11 Then
                                 Try
-                                    Dim p11 = CObj(rulecfg).GetPropertyValue("LanguageStandard_C")
-                                    If (p11 <> "stdc11") Then
+                                    Dim languageStandard = CObj(rulecfg).GetPropertyValue("LanguageStandard_C")
+                                    If (languageStandard <> "stdc11") Then
                                         rulecfg.SetPropertyValue("LanguageStandard_C", "stdc11")
                                     End If
                                 Catch ex As Exception
