@@ -101,7 +101,7 @@ Public Class AddInSketchDebugInfo
                 ' up to that brace.
                 Dim ss() As String = pp.Split("{"c)
 
-                Dim t0 As String = ""
+                Dim allPlaceholders As String = ""
 
                 If ss.Length > 1 Then
 
@@ -162,7 +162,7 @@ Public Class AddInSketchDebugInfo
                                 End If
                             End If
 
-                            t0 += "{" & varnm2 & "}"
+                            allPlaceholders += "{" & varnm2 & "}"
                             ' Index is 1-based, but placeholders become 0-based. For example,
                             ' "x={a} y={b}" becomes "x={0} y={1}".
                             op = op.Replace("{" + varnm2 + "}", "{" & (i - 1).ToString & "}")
@@ -175,9 +175,9 @@ Public Class AddInSketchDebugInfo
                 Dim mtt As BreakPointMessageTextTypes
                 If Not String.IsNullOrEmpty(pp) Then
                     ' A message made only of placeholders, ignoring spaces, is ConstantText.
-                    ' Auto-added placeholders are in t0 but not in the message, so they prevent
+                    ' Auto-added placeholders are in allPlaceholders but not in the message, so they prevent
                     ' this match.
-                    If t0 = ebp.Message.Trim.Replace(" ", "") Or t0 = ebp.Message Then
+                    If allPlaceholders = ebp.Message.Trim.Replace(" ", "") Or allPlaceholders = ebp.Message Then
 
                         mtt = BreakPointMessageTextTypes.ConstantText
                     Else
