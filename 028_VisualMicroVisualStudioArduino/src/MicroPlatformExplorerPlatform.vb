@@ -362,10 +362,10 @@ Public Class MicroPlatformExplorerPlatform
                                     ' sketch, which is a code file named after the folder with
                                     ' an .ino or .pde extension. If both exist, the later file
                                     ' in the listing wins.
-                                    For Each fileInfo0 As FileInfo In d.GetFiles()
-                                        If Array.IndexOf(codeFileExtensions, fileInfo0.Extension.ToLower()) <> -1 Then
-                                            Dim dest As String = path2.FullName + "\" + fileInfo0.Name
-                                            If (fileInfo0.Name = d.Name + ".ino") Or (fileInfo0.Name = d.Name + ".pde") Then
+                                    For Each exampleFile As FileInfo In d.GetFiles()
+                                        If Array.IndexOf(codeFileExtensions, exampleFile.Extension.ToLower()) <> -1 Then
+                                            Dim dest As String = path2.FullName + "\" + exampleFile.Name
+                                            If (exampleFile.Name = d.Name + ".ino") Or (exampleFile.Name = d.Name + ".pde") Then
                                                 sketchPath = dest
                                             End If
                                         End If
