@@ -458,8 +458,7 @@ Partial Public Class AddInApp
                                         Optional ByVal oPic As Object = Nothing,
                                         Optional ByVal cmdStyle As vsCommandStyle = CType(0, vsCommandStyle),
                                         Optional keyBinding As String = "") As Office.CommandBarButton
-        Dim oButton As Office.CommandBarButton = Nothing
-        Return oButton
+        Return Nothing
     End Function
 
 #End Region

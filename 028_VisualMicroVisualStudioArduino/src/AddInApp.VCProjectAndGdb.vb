@@ -422,8 +422,7 @@ Partial Public Class AddInApp
         Dim oProps = oProject.Object.Configurations
         Dim sPlatform As String = GetProjectPlatform(oProject)
         Dim oProp = oProps.Item(sPlatform)
-        Dim evals = oProp.Evaluate(sIn)
-        Return evals
+        Return oProp.Evaluate(sIn)
     End Function
 #End Region
 

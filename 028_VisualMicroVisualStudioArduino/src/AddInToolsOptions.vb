@@ -808,9 +808,7 @@ Public Class AddInToolsOptions
         Get
             ' Read-only in the grid but set from code. The setter skips the write when the name is
             ' unchanged.
-            Dim value As String = [Get]("Arduino General", "Board Name", "")
-
-            Return value
+            Return [Get]("Arduino General", "Board Name", "")
         End Get
         Set(ByVal Value As String)
 
@@ -870,9 +868,7 @@ Public Class AddInToolsOptions
    > _
     Public Property RecentBoardNamesString() As String
         Get
-            Dim value As String = [Get]("Arduino General", "Recent Board Names", "")
-
-            Return value
+            Return [Get]("Arduino General", "Recent Board Names", "")
         End Get
         Set(ByVal Value As String)
 
@@ -942,9 +938,7 @@ Public Class AddInToolsOptions
        > _
     Public Property LastApplicationName() As String
         Get
-            Dim value As String = [Get]("General", "Application Name", "")
-
-            Return value
+            Return [Get]("General", "Application Name", "")
         End Get
         Set(ByVal Value As String)
 
