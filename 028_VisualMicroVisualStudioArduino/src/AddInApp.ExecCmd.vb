@@ -937,7 +937,7 @@ Partial Public Class AddInApp
 					Dim project = CType(Me.GetLastSketchProjectIfKnown, EnvDTE.Project)
 					If project Is Nothing Then Exit Select
 					' The port may be "", and it is passed on unchanged.
-					Dim monPort As String = CType(Me.GetProjectStringProperty("debug.local.portname", project), String)
+					Dim monPort As String = Me.GetProjectStringProperty("debug.local.portname", project)
 					Me.ShowSerialToolWindowThreadSafe(monPort, "")
 
 				Case "SerialMonitor", "ToolsSerialMonitor", "ToolsSerialMonitor2"

@@ -283,7 +283,7 @@ Partial Public Class AddInApp
         Try
 
             ' Errors are ignored when the project object has no ShowAllFiles property.
-            If DirectCast(oProject.Object, Object).ShowAllFiles = True Then DirectCast(oProject.Object, Object).ShowAllFiles = False
+            If oProject.Object.ShowAllFiles = True Then oProject.Object.ShowAllFiles = False
         Catch
         End Try
 

@@ -460,7 +460,7 @@ Partial Public Class AddInApp
     End If
     If SelectedSketchProject Is Nothing Then Return Nothing
     If IsSketchProject(SelectedSketchProject) = False Then Return Nothing
-    If CType(SelectedItem.Object, Object).Equals(SelectedSketchProject) Then
+    If SelectedItem.Object.Equals(SelectedSketchProject) Then
       Return SelectedItem
     End If
     If unselect Then
@@ -475,7 +475,7 @@ Partial Public Class AddInApp
       While parent IsNot Nothing
 
         Try
-          If CType(parent.Object, Object).[GetType]().Equals(CType(SelectedSketchProject, Object).GetType()) And CType(parent.Object, Object).Name = SelectedSketchProject.Name Then
+          If parent.Object.[GetType]().Equals(CType(SelectedSketchProject, Object).GetType()) And parent.Object.Name = SelectedSketchProject.Name Then
             Return parent
           End If
         Catch ex3 As Exception

@@ -82,7 +82,7 @@ Partial Public Class AddInApp
 
                 oNewSerialViewer = New SerialViewer()
                 ' The tool window id is the GUID wrapped in braces.
-                _SerialViewerToolWindow = CType(Helper.VSPackage, Object).CreateToolWindowSerialViewer(sComNiceName, "{" & sComId & "}", oNewSerialViewer)
+                _SerialViewerToolWindow = Helper.VSPackage.CreateToolWindowSerialViewer(sComNiceName, "{" & sComId & "}", oNewSerialViewer)
 
                 ' Both failure checks return before anything is added to the lists, so a
                 ' failed create leaves no half-registered window.
@@ -220,7 +220,7 @@ Partial Public Class AddInApp
             Try
                 Dim oToolWindow As EnvDTE80.Window2 = DirectCast(Window, EnvDTE80.Window2)
                 If SerialViewerToolWindows.IndexOf(oToolWindow) > -1 Then
-                    Dim oSerialCtrl As Object = SerialViewerUserControls(SerialViewerToolWindows.IndexOf(DirectCast(oToolWindow, Object)))
+                    Dim oSerialCtrl As Object = SerialViewerUserControls(SerialViewerToolWindows.IndexOf(oToolWindow))
                     If oSerialCtrl IsNot Nothing Then
                         oSerialCtrl.IsCloseing = True
                         If oSerialCtrl.BtnConnectDisconnect.Checked = True Then
@@ -370,7 +370,7 @@ Partial Public Class AddInApp
             ProgressCallback.Invoke("Re-Opening Solution...")
             ' The solution is reopened through the package so that it is also added to the
             ' recent list.
-            CType(Helper.VSPackage, Object).IDEOpenSolutionAndAddToRecentList(ArduinoPortableSolutionFile.FullName)
+            Helper.VSPackage.IDEOpenSolutionAndAddToRecentList(ArduinoPortableSolutionFile.FullName)
 
             'Reload Tools
             TorneZaAPI.SketchBase.ReInitMCUPlatform()
