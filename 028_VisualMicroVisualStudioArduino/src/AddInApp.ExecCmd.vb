@@ -420,7 +420,7 @@ Partial Public Class AddInApp
 						' the folder of its "library.properties" child is used. A node without
 						' children is treated as a file, and its own folder is used. Only this
 						' second branch checks that library.properties exists.
-						With CType(isLibrary.UIHierarchyItems, EnvDTE.UIHierarchyItems)
+						With isLibrary.UIHierarchyItems
 							If .Count > 0 Then
 								If Not .Item("library.properties") Is Nothing Then
 									sourceMCU = Path.GetDirectoryName(CType(.Item("library.properties").Object, EnvDTE.ProjectItem).FileNames(0))
