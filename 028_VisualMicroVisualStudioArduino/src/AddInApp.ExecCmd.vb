@@ -415,18 +415,18 @@ Partial Public Class AddInApp
 				Case "PublishLibraryToSketchBook"  'atmel studio
 					Try
 						Dim sourceMCU As String = ""
-						Dim isLibrary = GetSelectedSolutionExplorerItem()
+						Dim selectedItem = GetSelectedSolutionExplorerItem()
 						' A selected node with children is treated as the library folder, and
 						' the folder of its "library.properties" child is used. A node without
 						' children is treated as a file, and its own folder is used. Only this
 						' second branch checks that library.properties exists.
-						With isLibrary.UIHierarchyItems
+						With selectedItem.UIHierarchyItems
 							If .Count > 0 Then
 								If Not .Item("library.properties") Is Nothing Then
 									sourceMCU = Path.GetDirectoryName(CType(.Item("library.properties").Object, EnvDTE.ProjectItem).FileNames(0))
 								End If
 							Else
-								sourceMCU = Path.GetDirectoryName(CType(isLibrary.Object, EnvDTE.ProjectItem).FileNames(0))
+								sourceMCU = Path.GetDirectoryName(CType(selectedItem.Object, EnvDTE.ProjectItem).FileNames(0))
 								' A file inside "src" publishes the enclosing library folder.
 								' For example, "C:\x\MyLib\src\a.cpp" gives "C:\x\MyLib".
 								If Path.GetFileNameWithoutExtension(sourceMCU) = "src" Then
