@@ -35,8 +35,8 @@ Public Class AddInIconUtils
    Public Shared Function AddCommandWithicon(ByVal root As Commands2, menuToAddTo As Microsoft.VisualStudio.CommandBars.CommandBarPopup, ByVal name As String, ByVal buttonText As String, ByVal buttonDescription As String, iconFile As Bitmap, addInInstance As EnvDTE.AddIn) As EnvDTE.Command
       Dim command As EnvDTE.Command
 
-      Dim contexGuids1() As Object = Nothing
-      command = root.AddNamedCommand2(addInInstance, name, buttonText, buttonDescription, True, 59, contexGuids1, CInt(EnvDTE.vsCommandStatus.vsCommandStatusSupported) + CInt(EnvDTE.vsCommandStatus.vsCommandStatusEnabled), CInt(EnvDTE80.vsCommandStyle.vsCommandStylePictAndText), EnvDTE80.vsCommandControlType.vsCommandControlTypeButton)
+      Dim contextUIGUIDs() As Object = Nothing
+      command = root.AddNamedCommand2(addInInstance, name, buttonText, buttonDescription, True, 59, contextUIGUIDs, CInt(EnvDTE.vsCommandStatus.vsCommandStatusSupported) + CInt(EnvDTE.vsCommandStatus.vsCommandStatusEnabled), CInt(EnvDTE80.vsCommandStyle.vsCommandStylePictAndText), EnvDTE80.vsCommandControlType.vsCommandControlTypeButton)
       ' Position 1 places the button first in the popup.
       Dim button As Microsoft.VisualStudio.CommandBars.CommandBarButton = CType(command.AddControl(menuToAddTo.CommandBar, 1), CommandBarButton)
 
