@@ -375,19 +375,19 @@ Public Class MicroPlatformExplorer
                 Return True
             End If
             Dim idx As Integer = 0
-            For Each app1 As MCUApplication In SketchBase.mcuApplications.InstalledApps.Values
-                Dim idx1 As String = app1.getName()
-                Me.listBoxApplications.Items.Add(app1.getCaption())
+            For Each mcuApp As MCUApplication In SketchBase.mcuApplications.InstalledApps.Values
+                Dim appName As String = mcuApp.getName()
+                Me.listBoxApplications.Items.Add(mcuApp.getCaption())
                 ' DoEvents lets queued messages run between IDEs. Any nested call to
                 ' RequestRefreshPlatform returns at once because IsRefreshing is still True.
                 System.Windows.Forms.Application.DoEvents()
-                Dim mcuplatforexplorerplatform As New MicroPlatformExplorerPlatform(Me, Me.AppObject, Me.UIPlatformContainer, app1.getName(), app1)
+                Dim mcuplatforexplorerplatform As New MicroPlatformExplorerPlatform(Me, Me.AppObject, Me.UIPlatformContainer, mcuApp.getName(), mcuApp)
                 ' PlatformObjects, the combo items and InstalledApps are filled in the same order.
                 ' OnMcuApplicationSelected relies on one index addressing all three.
                 Me.PlatformObjects.Add(mcuplatforexplorerplatform)
                 ' Restores the previously selected caption when there was one. Otherwise it
                 ' selects the IDE whose name matches SketchBase.mcuApplicationCurrent.
-                If (oldSelection = app1.getCaption() And Not String.IsNullOrEmpty(oldSelection)) Or (SketchBase.mcuApplicationCurrent.getName() = idx1 And String.IsNullOrEmpty(oldSelection)) Then
+                If (oldSelection = mcuApp.getCaption() And Not String.IsNullOrEmpty(oldSelection)) Or (SketchBase.mcuApplicationCurrent.getName() = appName And String.IsNullOrEmpty(oldSelection)) Then
                     Me.currentPlatform = mcuplatforexplorerplatform
                     ' Setting SelectedIndex raises SelectedIndexChanged, whose handler also runs
                     ' OnMcuApplicationSelected.
