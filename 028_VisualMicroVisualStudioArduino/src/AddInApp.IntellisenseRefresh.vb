@@ -170,14 +170,14 @@ Partial Public Class AddInApp
                 ' breakpoint cleanup and the _VMDEBUG_TOOL_ define will disagree about whether a
                 ' debug tool is active.
                 If Not debugTool = "" And Not debugTool = "auto" And Not debugTool = "universal" And Not debugTool = "no_debug" And Not debugTool = "dbg_external" Then
-                    Dim fqbdb As EnvDTE80.Debugger2 = CType(_applicationObject.Debugger, EnvDTE80.Debugger2)
+                    Dim vsDebugger As EnvDTE80.Debugger2 = CType(_applicationObject.Debugger, EnvDTE80.Debugger2)
 
                     Dim programSettingsBp As New ProgramConfiguration.ProgramSettings(SketchEditor.SketchFullName, "Upload")
                     AddInSketchDebugInfo.GetSketchBreakPoints(_applicationObject, programSettingsBp, oProject)
                     ' This scans every breakpoint in the debugger, not only those of this project.
                     ' Only breakpoints whose message contains the full tutorial text, character
                     ' for character, are deleted.
-                    For Each currentBreakpoint As EnvDTE80.Breakpoint2 In fqbdb.Breakpoints
+                    For Each currentBreakpoint As EnvDTE80.Breakpoint2 In vsDebugger.Breakpoints
                         ' will delete all Breakpoint messages in any sketch that contains this particular string
                         If currentBreakpoint.Message.Contains("    This tutorial debug trace point prints a message every 250ms" & vbCrLf &
                             "    The break point property called 'Continue Execution' controls if code should pause here and wait for you to click 'Continue'." & vbCrLf &
