@@ -230,16 +230,16 @@ Partial Public Class AddInApp
                     For Each fil2 In subdir.GetFiles("*.*").Reverse
                         If fil2.Extension.ToLower = ".h" Or fil2.Extension.ToLower = ".hh" Or fil2.Extension.ToLower = ".hpp" Then
                             If addIncludeToSource Then
-                                Dim tgP = True
+                                Dim headerQualifies = True
                                 ' A missing or empty published header list means every header
                                 ' qualifies. Otherwise only headers whose lowercase file name the
                                 ' list contains are included.
                                 If skl.includePublishedHeaderList IsNot Nothing AndAlso skl.includePublishedHeaderList.Length > 0 Then
                                     If Not skl.includePublishedHeaderList.Contains(fil2.Name.ToLower) Then
-                                        tgP = False
+                                        headerQualifies = False
                                     End If
                                 End If
-                                If tgP Then
+                                If headerQualifies Then
                                     addArduinoLibCodeInclude(fil2.Name)
                                     apiWithTargetMatch = True
                                 End If
@@ -271,13 +271,13 @@ Partial Public Class AddInApp
 
                         If fil.Extension.ToLower = ".h" Or fil.Extension.ToLower = ".hh" Or fil.Extension.ToLower = ".hpp" Then
                             If addIncludeToSource Then
-                                Dim tgP = True
+                                Dim headerQualifies = True
                                 If skl.includePublishedHeaderList IsNot Nothing AndAlso skl.includePublishedHeaderList.Length > 0 Then
                                     If Not skl.includePublishedHeaderList.Contains(fil.Name.ToLower) Then
-                                        tgP = False
+                                        headerQualifies = False
                                     End If
                                 End If
-                                If tgP Then
+                                If headerQualifies Then
                                     addArduinoLibCodeInclude(fil.Name)
                                     apiWithTargetMatch = True
                                 End If
