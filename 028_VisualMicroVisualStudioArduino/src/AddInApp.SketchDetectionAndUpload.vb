@@ -313,7 +313,7 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
                     Dim s As String = GetProjectPort(oPortToCreate)
                     If s <> "" Then SelectedPort = s
 
-                    Dim upW As String = GetProjectBoardOptionProperty("vm.upload.useprogrammer", oPortToCreate, selBoard)
+                    Dim useProgrammer As String = GetProjectBoardOptionProperty("vm.upload.useprogrammer", oPortToCreate, selBoard)
                     Dim programmerName As String = ""
                     Try
                         programmerName = GetProjectBoardOptionProperty("vm.programmer_name", oPortToCreate, selBoard)
@@ -323,7 +323,7 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
                     Dim portText As String = ""
                     ' The status text shows the programmer name when uploading via programmer
                     ' ("1") with a name set; otherwise it shows the selected port, if any.
-                    If upW = "1" And programmerName <> "" Then
+                    If useProgrammer = "1" And programmerName <> "" Then
                         portText = programmerName
                     ElseIf (SelectedPort <> "") Then
                         portText = SelectedPort
