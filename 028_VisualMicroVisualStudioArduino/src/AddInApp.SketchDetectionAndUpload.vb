@@ -236,13 +236,13 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
 
             Dim IsValid As Boolean
 
-            Dim oPortToCreate As Object = oProject
+            Dim lookupProject As Object = oProject
             ' For folder-only projects the wrapper stands in for the DTE project for FullName,
             ' Name, board and port lookups.
             If canDoCppDirOnlyProjects Then
                 Dim folderProject As TorveZaProject = GetTorveZaProjectFromCacheOrNew(oProject)
                 If folderProject.IsFolderOnly Then
-                    oPortToCreate = folderProject
+                    lookupProject = folderProject
                 End If
             End If
 
@@ -269,7 +269,7 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
             End If
 
             ' ProjectFileExt may appear anywhere in FullName, not only at the end.
-            If oPortToCreate.FullName.IndexOf(ProjectFileExt) = -1 Then
+            If lookupProject.FullName.IndexOf(ProjectFileExt) = -1 Then
                 Return False
             End If
 
@@ -281,7 +281,7 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
                 Try
 
                     ' The main file must be named after the project's Name, not its folder.
-                    If GetSketchMasterInoCodeIncluded(oPortToCreate, oPortToCreate.Name) IsNot Nothing Then IsValid = True
+                    If GetSketchMasterInoCodeIncluded(lookupProject, lookupProject.Name) IsNot Nothing Then IsValid = True
 
                 Catch ex As Exception
 
@@ -305,18 +305,18 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
                 _lastSketchProject = oProject
 
                 Try
-                    Dim selBoard As Board = SelectedBoard(oPortToCreate)
+                    Dim selBoard As Board = SelectedBoard(lookupProject)
                     If selBoard IsNot Nothing Then
-                        DefaultBoard = SelectedBoard(oPortToCreate)
+                        DefaultBoard = SelectedBoard(lookupProject)
                     End If
 
-                    Dim s As String = GetProjectPort(oPortToCreate)
+                    Dim s As String = GetProjectPort(lookupProject)
                     If s <> "" Then SelectedPort = s
 
-                    Dim useProgrammer As String = GetProjectBoardOptionProperty("vm.upload.useprogrammer", oPortToCreate, selBoard)
+                    Dim useProgrammer As String = GetProjectBoardOptionProperty("vm.upload.useprogrammer", lookupProject, selBoard)
                     Dim programmerName As String = ""
                     Try
-                        programmerName = GetProjectBoardOptionProperty("vm.programmer_name", oPortToCreate, selBoard)
+                        programmerName = GetProjectBoardOptionProperty("vm.programmer_name", lookupProject, selBoard)
                     Catch ex As Exception
 
                     End Try
