@@ -171,7 +171,7 @@ Partial Public Class AddInApp
 
 
     Private Function SolutionHierarchy() As UIHierarchy
-        Return DirectCast((App.Windows.Item("{3AE79031-E1BC-11D0-8F78-00A0C9110057}").Object), UIHierarchy)
+        Return DirectCast((App.Windows.Item(EnvDTE.Constants.vsWindowKindSolutionExplorer).Object), UIHierarchy)
     End Function
 
     Private Sub SolutionCollapse(Optional pi As ProjectItem = Nothing)

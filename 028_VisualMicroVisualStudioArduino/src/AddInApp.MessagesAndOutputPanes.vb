@@ -158,7 +158,7 @@ Partial Public Class AddInApp
         Try
             ' This GUID is the Visual Studio Output tool window (vsWindowKindOutput). The window
             ' is activated before the pane so the pane is visible.
-            App.Windows.Item("{34E76E81-EE4A-11D0-AE2E-00A0C90FFFC3}").Activate()
+            App.Windows.Item(EnvDTE.Constants.vsWindowKindOutput).Activate()
             DisassemblyOutputWindowPane.Activate()
         Catch ex As Exception
         End Try
@@ -171,7 +171,7 @@ Partial Public Class AddInApp
     Public Sub CompilerWindowPaneActivateIfDebugTraceMsgIsActivated()
         If ctlInvokable.InvokeRequired Then ctlInvokable.Invoke(New emptyParamActionConsumer(AddressOf CompilerWindowPaneActivateIfDebugTraceMsgIsActivated)) : Return
         Try
-            Dim w = CType(CType(App.Windows.Item("{34E76E81-EE4A-11D0-AE2E-00A0C90FFFC3}"), Window2).Object, OutputWindow)
+            Dim w = CType(CType(App.Windows.Item(EnvDTE.Constants.vsWindowKindOutput), Window2).Object, OutputWindow)
             ' Switches to the compiler pane only when the debug trace pane is showing. Any other
             ' pane the user has open is left alone.
             If w.ActivePane.Name = DebugTraceOutputWindowPane.Name Then CompilerWindowPaneActivate()
@@ -187,7 +187,7 @@ Partial Public Class AddInApp
             If CompilerOutputWindowPane Is Nothing Then Return
 
             Try
-                App.Windows.Item("{34E76E81-EE4A-11D0-AE2E-00A0C90FFFC3}").Activate()
+                App.Windows.Item(EnvDTE.Constants.vsWindowKindOutput).Activate()
                 CompilerOutputWindowPane.Activate()
             Catch ex As Exception
             End Try
@@ -224,7 +224,7 @@ Partial Public Class AddInApp
     Public Sub DebugTraceWindowPaneActivate()
         If ctlInvokable.InvokeRequired Then ctlInvokable.Invoke(New emptyParamActionConsumer(AddressOf DebugTraceWindowPaneActivate)) : Return
         Try
-            App.Windows.Item("{34E76E81-EE4A-11D0-AE2E-00A0C90FFFC3}").Activate()
+            App.Windows.Item(EnvDTE.Constants.vsWindowKindOutput).Activate()
             DebugTraceOutputWindowPane.Activate()
         Catch ex As Exception
         End Try
@@ -254,7 +254,7 @@ Partial Public Class AddInApp
     Public Sub DebugTextMsgWindowPaneActivate()
         If ctlInvokable.InvokeRequired Then ctlInvokable.Invoke(New emptyParamActionConsumer(AddressOf DebugTextMsgWindowPaneActivate)) : Return
         Try
-            App.Windows.Item("{34E76E81-EE4A-11D0-AE2E-00A0C90FFFC3}").Activate()
+            App.Windows.Item(EnvDTE.Constants.vsWindowKindOutput).Activate()
             DebugTextMsgOutputWindowPane.Activate()
         Catch ex As Exception
         End Try

@@ -224,7 +224,7 @@ Partial Public Class AddInApp
       Try
         Dim sketchItem As EnvDTE.ProjectItem = App.Solution.FindProjectItem(fiSketch.FullName)
         If sketchItem IsNot Nothing Then
-          Dim wi As EnvDTE.Window = sketchItem.Open("{7651A701-06E5-11D1-8EBD-00A0C90F26EA}")
+          Dim wi As EnvDTE.Window = sketchItem.Open(EnvDTE.Constants.vsViewKindCode)
           wi.Visible = True
           wi.SetFocus()
         End If
@@ -449,7 +449,7 @@ Partial Public Class AddInApp
   ''' </summary>
   Private Function GetSolutionExplorerItemProjectUINode(ByVal unselect As Boolean) As EnvDTE.UIHierarchyItem
 
-    Dim uiHierarchy As EnvDTE.UIHierarchy = CType((AppObject.Windows.Item("{3AE79031-E1BC-11D0-8F78-00A0C9110057}")).Object, EnvDTE.UIHierarchy)
+    Dim uiHierarchy As EnvDTE.UIHierarchy = CType((AppObject.Windows.Item(EnvDTE.Constants.vsWindowKindSolutionExplorer)).Object, EnvDTE.UIHierarchy)
     Dim SelectedItem As EnvDTE.UIHierarchyItem = GetSelectedSolutionExplorerItem()
     If SelectedItem Is Nothing Then Return Nothing
     Dim SelectedSketchProject As EnvDTE.Project = GetProjectofSolutionExplorerItem(GetSelectedSolutionExplorerItem())

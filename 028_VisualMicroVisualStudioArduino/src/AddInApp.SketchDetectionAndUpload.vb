@@ -220,7 +220,7 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
                 Dim sGuid As String = "{e66e83b9-2572-4076-b26e-6be79ff3018a}"
                 ' The first and third kinds are compared upper-cased, but sGuid is compared as
                 ' written, so a Kind string must match its lower case exactly.
-                If oProject.Kind.ToString.ToUpper <> "{8BC9CEB8-8B4A-11D0-8D11-00A0C91BC942}" And oProject.Kind.ToString <> sGuid And oProject.kind.ToString.ToUpper <> "{66A2671D-8FB5-11D2-AA7E-00C04F688DDE}" Then
+                If oProject.Kind.ToString.ToUpper <> "{8BC9CEB8-8B4A-11D0-8D11-00A0C91BC942}" And oProject.Kind.ToString <> sGuid And oProject.kind.ToString.ToUpper <> EnvDTE.Constants.vsProjectKindMisc Then
                     Return False
                 End If
                 If oProject.ProjectItems Is Nothing Then Return False
