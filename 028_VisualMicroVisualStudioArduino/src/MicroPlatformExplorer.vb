@@ -512,14 +512,14 @@ Public Class MicroPlatformExplorer
 
         Try
 
-            Dim toolStripContainer1 As New ToolStripContainer
-            tsContainer = toolStripContainer1
+            Dim stripContainer As New ToolStripContainer
+            tsContainer = stripContainer
 
-            toolStripContainer1.Dock = DockStyle.Fill
-            MyClass.Controls.Add(toolStripContainer1)
+            stripContainer.Dock = DockStyle.Fill
+            MyClass.Controls.Add(stripContainer)
 
-            toolStripContainer1.TopToolStripPanelVisible = True
-            Dim topToolStripPanel As ToolStripPanel = toolStripContainer1.TopToolStripPanel
+            stripContainer.TopToolStripPanelVisible = True
+            Dim topToolStripPanel As ToolStripPanel = stripContainer.TopToolStripPanel
 
             Dim topToolStrip = New ToolStipBorderless
             topToolStrip.GripStyle = ToolStripGripStyle.Hidden
@@ -619,7 +619,7 @@ Public Class MicroPlatformExplorer
             If (g IsNot Nothing) Then g.Dispose()
             searchToolStrip.Items.Add(srchText)
 
-            Dim content As System.Windows.Forms.ToolStripContentPanel = toolStripContainer1.ContentPanel
+            Dim content As System.Windows.Forms.ToolStripContentPanel = stripContainer.ContentPanel
             ' The content panel becomes the host for platform views and the guide.
             UIPlatformContainer = content
         Catch ex As Exception
