@@ -220,7 +220,7 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
                 Dim sGuid As String = "{e66e83b9-2572-4076-b26e-6be79ff3018a}"
                 ' The first and third kinds are compared upper-cased, but sGuid is compared as
                 ' written, so a Kind string must match its lower case exactly.
-                If oProject.Kind.ToString.ToUpper <> "{8BC9CEB8-8B4A-11D0-8D11-00A0C91BC942}" And oProject.Kind.ToString <> sGuid And oProject.kind.ToString.ToUpper <> "{66A2671D-8FB5-11D2-AA7E-00C04F688DDE}" Then
+                If oProject.Kind.ToString.ToUpper <> "{8BC9CEB8-8B4A-11D0-8D11-00A0C91BC942}" And oProject.Kind.ToString <> sGuid And oProject.kind.ToString.ToUpper <> EnvDTE.Constants.vsProjectKindMisc Then
                     Return False
                 End If
                 If oProject.ProjectItems Is Nothing Then Return False
@@ -236,13 +236,13 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
 
             Dim IsValid As Boolean
 
-            Dim oPortToCreate As Object = oProject
+            Dim lookupProject As Object = oProject
             ' For folder-only projects the wrapper stands in for the DTE project for FullName,
             ' Name, board and port lookups.
             If canDoCppDirOnlyProjects Then
                 Dim folderProject As TorveZaProject = GetTorveZaProjectFromCacheOrNew(oProject)
                 If folderProject.IsFolderOnly Then
-                    oPortToCreate = folderProject
+                    lookupProject = folderProject
                 End If
             End If
 
@@ -269,7 +269,7 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
             End If
 
             ' ProjectFileExt may appear anywhere in FullName, not only at the end.
-            If oPortToCreate.FullName.IndexOf(ProjectFileExt) = -1 Then
+            If lookupProject.FullName.IndexOf(ProjectFileExt) = -1 Then
                 Return False
             End If
 
@@ -281,7 +281,7 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
                 Try
 
                     ' The main file must be named after the project's Name, not its folder.
-                    If GetSketchMasterInoCodeIncluded(oPortToCreate, oPortToCreate.Name) IsNot Nothing Then IsValid = True
+                    If GetSketchMasterInoCodeIncluded(lookupProject, lookupProject.Name) IsNot Nothing Then IsValid = True
 
                 Catch ex As Exception
 
@@ -305,25 +305,25 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
                 _lastSketchProject = oProject
 
                 Try
-                    Dim selBoard As Board = SelectedBoard(oPortToCreate)
+                    Dim selBoard As Board = SelectedBoard(lookupProject)
                     If selBoard IsNot Nothing Then
-                        DefaultBoard = SelectedBoard(oPortToCreate)
+                        DefaultBoard = SelectedBoard(lookupProject)
                     End If
 
-                    Dim s As String = GetProjectPort(oPortToCreate)
+                    Dim s As String = GetProjectPort(lookupProject)
                     If s <> "" Then SelectedPort = s
 
-                    Dim upW As String = GetProjectBoardOptionProperty("vm.upload.useprogrammer", oPortToCreate, selBoard)
+                    Dim useProgrammer As String = GetProjectBoardOptionProperty("vm.upload.useprogrammer", lookupProject, selBoard)
                     Dim programmerName As String = ""
                     Try
-                        programmerName = GetProjectBoardOptionProperty("vm.programmer_name", oPortToCreate, selBoard)
+                        programmerName = GetProjectBoardOptionProperty("vm.programmer_name", lookupProject, selBoard)
                     Catch ex As Exception
 
                     End Try
                     Dim portText As String = ""
                     ' The status text shows the programmer name when uploading via programmer
                     ' ("1") with a name set; otherwise it shows the selected port, if any.
-                    If upW = "1" And programmerName <> "" Then
+                    If useProgrammer = "1" And programmerName <> "" Then
                         portText = programmerName
                     ElseIf (SelectedPort <> "") Then
                         portText = SelectedPort
