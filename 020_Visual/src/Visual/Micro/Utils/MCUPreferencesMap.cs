@@ -700,8 +700,8 @@ namespace Visual.Micro.McuUtils.MicroToolKnownHelper
 				return true;
 			try
             {
-				string System17 = "{runtime.tools."+prefsToolName+".path}";
-				System17 = MicroToolHelper.MicroToolInstallHelper.ToolInstallerValidatePath(oStatusApp, System17, boardPreferences, boardPreferences, true);
+				string toolPath = "{runtime.tools."+prefsToolName+".path}";
+				toolPath = MicroToolHelper.MicroToolInstallHelper.ToolInstallerValidatePath(oStatusApp, toolPath, boardPreferences, boardPreferences, true);
 				return true;
 			}
 			catch
@@ -714,8 +714,8 @@ namespace Visual.Micro.McuUtils.MicroToolKnownHelper
 		{
 			try
 			{
-				string System17 = "{runtime.tools.vm_web_debugger.path}";
-				System17 = MicroToolHelper.MicroToolInstallHelper.ToolInstallerValidatePath(oStatusApp, System17, boardPreferences, boardPreferences, true);
+				string toolPath = "{runtime.tools.vm_web_debugger.path}";
+				toolPath = MicroToolHelper.MicroToolInstallHelper.ToolInstallerValidatePath(oStatusApp, toolPath, boardPreferences, boardPreferences, true);
 				return true;
 			}
 			catch (Exception)
