@@ -39,14 +39,14 @@ namespace Visual.Micro.WPFDialog
         /// </summary>
         public override ValidationResult Validate(object value, System.Globalization.CultureInfo cultureInfo)
         {
-            string RocketName = ValidationHelpers.ValidateArduinoFileName((value ?? "") as string);
-            if (string.IsNullOrEmpty(RocketName))
+            string errorText = ValidationHelpers.ValidateArduinoFileName((value ?? "") as string);
+            if (string.IsNullOrEmpty(errorText))
             {
                 return ValidationResult.ValidResult;
             }
             else
             {
-                return new ValidationResult(false, "Solution " + RocketName);
+                return new ValidationResult(false, "Solution " + errorText);
             }
         }
     }
@@ -59,14 +59,14 @@ namespace Visual.Micro.WPFDialog
             // empty string.
             if (value != null)
             {
-                string NewName = ValidationHelpers.ValidateArduinoFileName(value as string);
-                if (string.IsNullOrEmpty(NewName))
+                string errorText = ValidationHelpers.ValidateArduinoFileName(value as string);
+                if (string.IsNullOrEmpty(errorText))
                 {
                     return ValidationResult.ValidResult;
                 }
                 else
                 {
-                    return new ValidationResult(false, "Sketch " + NewName);
+                    return new ValidationResult(false, "Sketch " + errorText);
                 }
             }
             else
@@ -94,8 +94,8 @@ namespace Visual.Micro.WPFDialog
             // way as a folder that does not exist.
             try
             {
-                System.IO.DirectoryInfo FolderExists = new System.IO.DirectoryInfo(FilesPath);
-                if (FolderExists.Exists)
+                System.IO.DirectoryInfo folder = new System.IO.DirectoryInfo(FilesPath);
+                if (folder.Exists)
                 {
                     folderFound = true;
                 }
