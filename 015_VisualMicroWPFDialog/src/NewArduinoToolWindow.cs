@@ -30,9 +30,9 @@ namespace Visual.Micro.WPFDialog
                     
                 this.Content = control;
             }
-            catch (Exception ex50)
+            catch (Exception caught)
             {
-                Exception ex = ex50.InnerException ?? ex50;
+                Exception ex = caught.InnerException ?? caught;
                 throw new Exception("NewArduinoToolWindow constructor failed: " + ex?.ToString());
             }
         }
