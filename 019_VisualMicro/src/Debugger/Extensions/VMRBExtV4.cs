@@ -111,13 +111,13 @@ namespace Visual.Micro.Debugger.Extensions
         {
             get
             {
-                string cookieFolder = System.IO.Path.GetDirectoryName(MicroExtAssembInfo.ConfigXmlFullFileName);
+                string configFolder = System.IO.Path.GetDirectoryName(MicroExtAssembInfo.ConfigXmlFullFileName);
                 // The folder counts as user customised only when the config file path starts with
                 // the project settings directory (case ignored).
-                if (cookieFolder.IndexOf(MicroProgramSettings.SettingsDirectoryFullName, StringComparison.InvariantCultureIgnoreCase) == 0)
+                if (configFolder.IndexOf(MicroProgramSettings.SettingsDirectoryFullName, StringComparison.InvariantCultureIgnoreCase) == 0)
                 {
                     // the config file is in the project directory which means it is user customised
-                    return cookieFolder;
+                    return configFolder;
                 }
                 else
                 {
@@ -342,11 +342,11 @@ namespace Visual.Micro.Debugger.Extensions
         {
             get
             {
-                string cookieFolder = System.IO.Path.GetDirectoryName(MicroExtAssembInfo.ConfigXmlFullFileName);
-                if (cookieFolder.IndexOf(MicroProgramSettings.SettingsDirectoryFullName, StringComparison.InvariantCultureIgnoreCase) == 0)
+                string configFolder = System.IO.Path.GetDirectoryName(MicroExtAssembInfo.ConfigXmlFullFileName);
+                if (configFolder.IndexOf(MicroProgramSettings.SettingsDirectoryFullName, StringComparison.InvariantCultureIgnoreCase) == 0)
                 {
                     // the config file is in the project directory which means it is user customised
-                    return cookieFolder;
+                    return configFolder;
                 }
                 else
                 {
