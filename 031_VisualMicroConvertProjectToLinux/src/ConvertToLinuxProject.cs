@@ -117,11 +117,11 @@ namespace Visual.Micro.ConvertProjectToLinux
                         
                         // From here the name and folder come from the project path, not from an
                         // actual sketch file.
-                        System.IO.FileInfo InoFileName = new System.IO.FileInfo(thePath);
+                        System.IO.FileInfo ProjectFileInfo = new System.IO.FileInfo(thePath);
                         string sketchName = "";
                         // Removes the extension text, e.g. "Blink.vcxproj" gives "Blink".
                         // String.Replace removes every match, not just the last one.
-                        string InoFileBaseName = InoFileName.Name.Replace(InoFileName.Extension, "");
+                        string ProjectFileBaseName = ProjectFileInfo.Name.Replace(ProjectFileInfo.Extension, "");
 
                         try
                         {
@@ -133,12 +133,12 @@ namespace Visual.Micro.ConvertProjectToLinux
                         }
                         catch
                         {
-                            sketchName = InoFileBaseName;
+                            sketchName = ProjectFileBaseName;
                         }
 
                         // Only the top level of the project's own folder is searched. Sketch files
                         // in subfolders are not considered.
-                        DirectoryInfo ContainingFolder = new DirectoryInfo(InoFileName.DirectoryName);
+                        DirectoryInfo ContainingFolder = new DirectoryInfo(ProjectFileInfo.DirectoryName);
 
                         IEnumerable<FileInfo> AllFiles = ContainingFolder.EnumerateFiles();
                         bool DirectoryContainsInoFile = false;
@@ -150,7 +150,7 @@ namespace Visual.Micro.ConvertProjectToLinux
                                 // A sketch file matches when its name equals the display name, the
                                 // project file's base name, or the folder name. The first match is
                                 // enough.
-                                if (FI.Name.Replace(FI.Extension,"") == sketchName || FI.Name.Replace(FI.Extension, "") == InoFileBaseName || FI.Name.Replace(FI.Extension, "") == ContainingFolder.Name)
+                                if (FI.Name.Replace(FI.Extension,"") == sketchName || FI.Name.Replace(FI.Extension, "") == ProjectFileBaseName || FI.Name.Replace(FI.Extension, "") == ContainingFolder.Name)
                                 {
                                     DirectoryContainsInoFile = true;
                                     break;
@@ -164,7 +164,7 @@ namespace Visual.Micro.ConvertProjectToLinux
                         // Every project ending in .vcxproj is backed up, whether or not it will be
                         // converted. One failed backup stops the whole run before the solution is
                         // changed.
-                        if (!BackupFile(theSolution, InoFileName.FullName))
+                        if (!BackupFile(theSolution, ProjectFileInfo.FullName))
                         {
                             ReturnMe.AddStdOutputMessage("\tERROR: Backup Failed for " + thePath);
                             return ReturnMe;
@@ -249,7 +249,7 @@ namespace Visual.Micro.ConvertProjectToLinux
                     // On the plain ActiveCfg line, the third '.' field is the text after the
                     // configuration, e.g. "ActiveCfg = Debug|Win32". Only the Build and Deploy
                     // lines change the flags below.
-                    string sltThingy = SolutionLines[i].Split('.')[2].Trim();
+                    string sltEntryType = SolutionLines[i].Split('.')[2].Trim();
 
                     //robustly identify the Config
                     if (theSolution.SolutionArduinoProjects.ContainsKey(ProjectId) && !theSolution.SolutionArduinoProjects[ProjectId].HasSLNConfiguration(prjConfig))
@@ -276,13 +276,13 @@ namespace Visual.Micro.ConvertProjectToLinux
                     }
 
                     //[ACTIVE CFG] ; [BUILD]; [DEPLOY]
-                    if (sltThingy.StartsWith("Build"))
+                    if (sltEntryType.StartsWith("Build"))
                     {
                         // Called for every project id, not only the Arduino ones. The solution
                         // object decides what to do with ids it does not track.
                         theSolution.SetProjectToBuild(ProjectId, prjConfig);
                     }
-                    if (sltThingy.StartsWith("Deploy"))
+                    if (sltEntryType.StartsWith("Deploy"))
                     {
                         theSolution.SetProjectToDeploy(ProjectId, prjConfig);
                     }
@@ -835,13 +835,13 @@ namespace Visual.Micro.ConvertProjectToLinux
                 ReturnMe.AddStdOutputMessage("\t\tUpdating Files Within the Project...");
                 // Searches the whole tree under the root. A FileType under a None item makes that
                 // item a ClCompile, and the FileType child stays in place.
-                IEnumerable<XElement> foundNonsense = from el in xDoc.Root.Elements().Descendants() where el.Name.LocalName == "FileType" select el;
-                foreach (XElement foundNonsenseItem in foundNonsense.ToArray())
+                IEnumerable<XElement> fileTypeElements = from el in xDoc.Root.Elements().Descendants() where el.Name.LocalName == "FileType" select el;
+                foreach (XElement fileTypeElement in fileTypeElements.ToArray())
                 {
-                    if (foundNonsenseItem.Parent.Name.LocalName == "None")
+                    if (fileTypeElement.Parent.Name.LocalName == "None")
                     {
-                        ReturnMe.AddVerboseOutputMessage("\t\t\tAmending " + foundNonsenseItem.Parent.Attribute("Include").Value);
-                        foundNonsenseItem.Parent.Name = xDoc.Root.GetDefaultNamespace() + "ClCompile";
+                        ReturnMe.AddVerboseOutputMessage("\t\t\tAmending " + fileTypeElement.Parent.Attribute("Include").Value);
+                        fileTypeElement.Parent.Name = xDoc.Root.GetDefaultNamespace() + "ClCompile";
                     }
                 } 
                 #endregion
