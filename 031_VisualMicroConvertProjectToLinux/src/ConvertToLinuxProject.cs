@@ -954,9 +954,7 @@ namespace Visual.Micro.ConvertProjectToLinux
             FileInfo fi = new FileInfo(OrigFile);
             // The backup keeps the file name and adds ".vmconvert", e.g.
             // "Blink.vcxproj.vmconvert".
-            string returnMe = Path.Combine(GetBackupFolderPathForFile(sln, OrigFile), fi.Name + BackupFileSuffix);
-
-            return returnMe;
+            return Path.Combine(GetBackupFolderPathForFile(sln, OrigFile), fi.Name + BackupFileSuffix);
         }
 
         private string GetBackupFolderPathForFile(VMConverterSolution sln, string OrigFile)
@@ -965,9 +963,7 @@ namespace Visual.Micro.ConvertProjectToLinux
             // Mirrors the folder relative to the solution, e.g. "C:\Sln\Proj" becomes "<backup
             // root>\Proj". A folder outside the solution folder does not contain that prefix, so
             // its path is returned unchanged.
-            string returnMe = fi.Directory.FullName.Replace(sln.SolutionFileInfo.Directory.FullName, GetBackupRootPath(sln));
-
-            return returnMe;
+            return fi.Directory.FullName.Replace(sln.SolutionFileInfo.Directory.FullName, GetBackupRootPath(sln));
         }
 
         /// <summary>
