@@ -57,7 +57,7 @@ namespace Visual.Micro.ZipHelpers
             bool hasHighByte = false;
             for (int i = 0; i < rawName.Length; i++)
             {
-                int ch = (int)rawName[i];
+                int ch = rawName[i];
                 if (ch > 0xFF)
                 {
                     // Already decoded (unlikely from TarInputStream, but safe)
