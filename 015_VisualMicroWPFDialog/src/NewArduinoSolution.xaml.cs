@@ -332,7 +332,7 @@ namespace Visual.Micro.WPFDialog
                 await Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync();
 
                 // A null _frame (set only in OnToolWindowCreated) makes this a no-op.
-                _frame?.CloseFrame(65792u);
+                _frame?.CloseFrame((uint)__FRAMECLOSE.FRAMECLOSE_NoSave);
             });
         }
         public void InjectAddInApp(object app)
