@@ -34,7 +34,7 @@ namespace Visual.Micro.WPFDialog
 		{
 			get
 			{
-				string mCUAppCaption = "e.g. c:\\arduino";
+				string folderHint = "e.g. c:\\arduino";
 				if (IsAutoIDE == true)
 				{
 					return "This default option does not require an IDE location to be configured";
@@ -43,18 +43,18 @@ namespace Visual.Micro.WPFDialog
 				{
 					if ((SelectedLocation.MCUAppCaption ?? "").Contains("Arduino"))
 					{
-						mCUAppCaption = "where the Arduino.exe exists e.g. c:\\arduino";
+						folderHint = "where the Arduino.exe exists e.g. c:\\arduino";
 					}
 					else
 					{
-						mCUAppCaption = "where the Energia.exe exists e.g. c:\\energia";
+						folderHint = "where the Energia.exe exists e.g. c:\\energia";
 					}
 				}
 				else
 				{
-					mCUAppCaption = "where the Arduino.exe exists e.g. c:\\arduino";
+					folderHint = "where the Arduino.exe exists e.g. c:\\arduino";
 				}
-				return $"* Enter the IDE folder location ({mCUAppCaption})";
+				return $"* Enter the IDE folder location ({folderHint})";
 			}
 		}
 
@@ -146,18 +146,18 @@ namespace Visual.Micro.WPFDialog
 			// can leave the selection unchanged.
 			try
 			{
-				IDELocationModel iDELocationModel = null;
+				IDELocationModel location = null;
 				MCUApplication currentMCUApplication = SketchBase.CurrentMCUApplication;
 				if (currentMCUApplication != null)
 				{
 					string inLocationId = currentMCUApplication.getId();
-					iDELocationModel = AllIDELocations.FirstOrDefault((IDELocationModel a) => a.MCUApp == inLocationId);
+					location = AllIDELocations.FirstOrDefault((IDELocationModel a) => a.MCUApp == inLocationId);
 				}
-				if (iDELocationModel == null)
+				if (location == null)
 				{
-					iDELocationModel = AllIDELocations.FirstOrDefault();
+					location = AllIDELocations.FirstOrDefault();
 				}
-				SelectedLocation = iDELocationModel;
+				SelectedLocation = location;
 			}
 			catch (Exception)
 			{
@@ -182,7 +182,7 @@ namespace Visual.Micro.WPFDialog
 		/// </summary>
 		private bool ApplyFilter(object obj)
 		{
-			if (!(obj is IDELocationModel iDELocationModel))
+			if (!(obj is IDELocationModel location))
 			{
 				return false;
 			}
@@ -194,7 +194,7 @@ namespace Visual.Micro.WPFDialog
 			{
 				return true;
 			}
-			return iDELocationModel.MCUApp?.IndexOf(_selectedLocation.MCUApp, StringComparison.OrdinalIgnoreCase) >= 0;
+			return location.MCUApp?.IndexOf(_selectedLocation.MCUApp, StringComparison.OrdinalIgnoreCase) >= 0;
 		}
 
 		public string IDEFolderLocation
@@ -345,13 +345,13 @@ namespace Visual.Micro.WPFDialog
 		public bool SaveChangedValidLocations()
 		{
 			bool result = false;
-			foreach (IDELocationModel allIDELocation in AllIDELocations)
+			foreach (IDELocationModel location in AllIDELocations)
 			{
-				if (allIDELocation.IsDirty)
+				if (location.IsDirty)
 				{
 					result = true;
-					Save(allIDELocation);
-					allIDELocation.IsDirty = false;
+					Save(location);
+					location.IsDirty = false;
 				}
 			}
 			return result;
