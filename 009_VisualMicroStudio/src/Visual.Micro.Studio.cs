@@ -107,8 +107,8 @@ namespace Visual.Micro.Studio
         private AddInToolsOptions appSettings;
         private bool startUpIdDone = false;
         private MicroPlatformExplorer UserControlPlatFormExplorer;
-        private uint IDM_BAR_SERIAL = 8226u;
-        private uint IDM_BAR_LIBRARY = 8227u;
+        private uint IDM_BAR_SERIAL = PkgCmdIDList.IDM_BAR_SERIAL;
+        private uint IDM_BAR_LIBRARY = PkgCmdIDList.IDM_BAR_LIBRARY;
         public static string _lastStatusBarMessage = "";
         private static bool _lastStatusBarHighLight = false;
         internal static bool _inv = false;
