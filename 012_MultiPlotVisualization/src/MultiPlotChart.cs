@@ -413,7 +413,7 @@ namespace MultiPlotVisualization
 			bool addCurvePoints)
 		{
 			// Any non-zero extract result means the value could not be read and nothing is drawn.
-			if (expression.ExtractResult != 0)
+			if (expression.ExtractResult != ExpressionDecoder.ExtractValueIdAndColorResult.OK)
 			{
 				return null;
 			}
