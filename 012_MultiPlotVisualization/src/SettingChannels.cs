@@ -60,7 +60,7 @@ namespace MultiPlotVisualization
       void InitializeGrid(List<CurveSettings> curveSettingsToShow)
       {
          BindingSource bindingSource         = new BindingSource();
-         bindingSource.DataSource            = (List<CurveSettings>)curveSettingsToShow;
+         bindingSource.DataSource            = curveSettingsToShow;
 
          CurveGrid.AutoGenerateColumns       = false;
          CurveGrid.DataSource                = bindingSource;
