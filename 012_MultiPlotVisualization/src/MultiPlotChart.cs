@@ -305,8 +305,7 @@ namespace MultiPlotVisualization
 		{
 			var totalTs = plotSettings.GetXAxisSweepTime();
 			// Fractions of a second in the sweep time are dropped.
-			var times = (int)totalTs.TotalSeconds;
-			return times;
+			return (int)totalTs.TotalSeconds;
 		}
 
 		//	Overrides the standard plot function
@@ -669,8 +668,7 @@ namespace MultiPlotVisualization
 		{
 			// Environment.TickCount wraps after about 24.9 days of system uptime, and the
 			// difference is in milliseconds; 2500 ticks after the origin gives 2.5 seconds.
-			double timeSec = (Environment.TickCount - tickStart)/1000.0;
-			return timeSec;
+			return (Environment.TickCount - tickStart)/1000.0;
 		}
 
 		// "Wrong display of asynchronous curves in log mode": remove auto-line weight when "asynchronous" joins side-by-side mode
