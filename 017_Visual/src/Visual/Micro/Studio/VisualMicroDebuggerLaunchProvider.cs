@@ -80,8 +80,7 @@ namespace Visual.Micro.Studio
         /// </summary>
         public override async Task<bool> CanLaunchAsync(DebugLaunchOptions launchOptions)
         {
-            bool can = await Task.FromResult(true);
-            return can;
+            return await Task.FromResult(true);
         }
 
         // main entry point for actually starting the debugger
