@@ -37,7 +37,7 @@ namespace Visual.Micro.ToolHelpers
             string[] Pattern = new string[ret.Count];
             ret.CopyTo(Pattern, 0);
 
-            Process proc = new Process()
+            return new Process()
             {
                 StartInfo =
                 {
@@ -48,7 +48,6 @@ namespace Visual.Micro.ToolHelpers
 
                 }
             };
-            return proc;
         }
         /// <summary>
         /// Builds a replacement GDB process from tools.&lt;DebugTool&gt;.pattern, with all three
@@ -70,7 +69,7 @@ namespace Visual.Micro.ToolHelpers
             string[] Pattern = new string[ret.Count];
             ret.CopyTo(Pattern, 0);
 
-            Process proc = new Process()
+            return new Process()
             {
                 StartInfo =
                 {
@@ -83,8 +82,6 @@ namespace Visual.Micro.ToolHelpers
                     RedirectStandardInput = true,
                 }
             };
-
-            return proc;
         }
 
 
