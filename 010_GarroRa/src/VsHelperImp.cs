@@ -76,8 +76,7 @@ namespace GarroRa
             string strVersion = GetVersionString();
 
             // Example: eV2010 gives "Software\Microsoft\VisualStudio\10.0\FontAndColors".
-            string strBaseKeyPath = m_VsRegPath + "\\" + strVersion + "\\" + "FontAndColors";
-            return strBaseKeyPath;
+            return m_VsRegPath + "\\" + strVersion + "\\" + "FontAndColors";
         }
 
         /// <summary>
