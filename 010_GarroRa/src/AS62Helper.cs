@@ -18,18 +18,18 @@ namespace GarroRa
         {
 
 
-            string appDataFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.Personal);
+            string documentsFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.Personal);
             // Uses the same "Visual Studio 2010\Addins" folder as Vs2010Helper, so both write into
             // one shared location.
-            string strCodemaidAddinFolder = Path.Combine(appDataFolder, @"Visual Studio 2010\Addins");
+            string strAddinFolder = Path.Combine(documentsFolder, @"Visual Studio 2010\Addins");
 
-            DirectoryInfo di = new DirectoryInfo(strCodemaidAddinFolder);
+            DirectoryInfo di = new DirectoryInfo(strAddinFolder);
             if (!di.Exists)
             {
                 di.Create();
             }
 
-            return strCodemaidAddinFolder;
+            return strAddinFolder;
         }
     }
 }

@@ -16,17 +16,17 @@ namespace GarroRa
         /// </summary>
         public override string GetAddinTargetPath()
         {
-            string appDataFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.Personal);
-            string strCodemaidAddinFolder = Path.Combine(appDataFolder, @"Visual Studio 2008\Addins");
+            string documentsFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.Personal);
+            string strAddinFolder = Path.Combine(documentsFolder, @"Visual Studio 2008\Addins");
 
-            DirectoryInfo di = new DirectoryInfo(strCodemaidAddinFolder);
+            DirectoryInfo di = new DirectoryInfo(strAddinFolder);
             // Create also builds missing parent folders; it throws if Documents cannot be written.
             if (!di.Exists)
             {
                 di.Create();
             }
 
-            return strCodemaidAddinFolder;
+            return strAddinFolder;
         }
 
     }

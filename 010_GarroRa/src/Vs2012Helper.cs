@@ -18,17 +18,17 @@ namespace GarroRa
         {
 
 
-            string appDataFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.Personal);
-            string strCodemaidAddinFolder = Path.Combine(appDataFolder, @"Visual Studio 2012\Addins");
+            string documentsFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.Personal);
+            string strAddinFolder = Path.Combine(documentsFolder, @"Visual Studio 2012\Addins");
 
-            DirectoryInfo di = new DirectoryInfo(strCodemaidAddinFolder);
+            DirectoryInfo di = new DirectoryInfo(strAddinFolder);
             // Create also builds missing parent folders; it throws if Documents cannot be written.
             if (!di.Exists)
             {
                 di.Create();
             }
 
-            return strCodemaidAddinFolder;
+            return strAddinFolder;
         }
     }
 
