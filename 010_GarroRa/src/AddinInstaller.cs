@@ -145,8 +145,8 @@ namespace GarroRa
                 }
                 try
                 {
-                    Vs2012Helper helper2 = new Vs2012Helper();
-                    result = helper2.IsInstalled();
+                    Vs2012Helper helper = new Vs2012Helper();
+                    result = helper.IsInstalled();
                     savedState.Add("VS2012Installed", result);
                     if (result)
                     {
@@ -164,12 +164,12 @@ namespace GarroRa
                         {
                         }
 
-                        helper2.AddLookInFolders(installPath);
-                        helper2.AddDefaultEditorsPDE();
-                        helper2.AddDefaultEditorsINO();
+                        helper.AddLookInFolders(installPath);
+                        helper.AddDefaultEditorsPDE();
+                        helper.AddDefaultEditorsINO();
                         // Templates are copied after the registry settings, so a copy failure,
                         // which replicateFolder reports itself, leaves those settings in place.
-                        helper2.InstallVSProjectTemplates(installPath);
+                        helper.InstallVSProjectTemplates(installPath);
                     }
                 }
                 catch (Exception e)
@@ -178,8 +178,8 @@ namespace GarroRa
 
                 try
                 {
-                    Vs2013Helper helper3 = new Vs2013Helper();
-                    result = helper3.IsInstalled();
+                    Vs2013Helper helper = new Vs2013Helper();
+                    result = helper.IsInstalled();
                     savedState.Add("VS2013Installed", result);
                     if (result)
                     {
@@ -196,12 +196,12 @@ namespace GarroRa
                         catch
                         {
                         }
-                        helper3.AddLookInFolders(installPath);
+                        helper.AddLookInFolders(installPath);
                         // The INO and PDE mappings are independent, so their order does not
                         // matter.
-                        helper3.AddDefaultEditorsINO();
-                        helper3.AddDefaultEditorsPDE();
-                        helper3.InstallVSProjectTemplates(installPath);
+                        helper.AddDefaultEditorsINO();
+                        helper.AddDefaultEditorsPDE();
+                        helper.InstallVSProjectTemplates(installPath);
                     }
                 }
                 catch (Exception e)
@@ -912,8 +912,8 @@ namespace GarroRa
                 //Now Create all of the directories
                 foreach (string dirPath in Directory.GetDirectories(SourcePath, "*", System.IO.SearchOption.AllDirectories))
                 {
-                    string dirPath1 = dirPath.Replace(SourcePath, DestinationPath);
-                    if (!Directory.Exists(dirPath1)) Directory.CreateDirectory(dirPath1);
+                    string destDirPath = dirPath.Replace(SourcePath, DestinationPath);
+                    if (!Directory.Exists(destDirPath)) Directory.CreateDirectory(destDirPath);
                 }
 
                 //Copy all the zip files & Replaces any files with the same name
@@ -1094,10 +1094,10 @@ namespace GarroRa
                     {
                         if (null != myKey)
                         {
-                            object aObj = myKey.GetValue(regName);
-                            if (null != aObj)
+                            object regValue = myKey.GetValue(regName);
+                            if (null != regValue)
                             {
-                                retValue = aObj as string;
+                                retValue = regValue as string;
                             }
                         }
                     }//Only close the Key after its required otherwise an exception is thrown
