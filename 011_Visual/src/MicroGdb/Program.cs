@@ -237,19 +237,19 @@ namespace MicroGdb
                                     ocd_pattern_cmd = "vm.gdb.runtime.openocd.cmd";
                                     BuildSettings.put(ocd_pattern_cmd, ocdPattern);
                                     string[] cmdAndArgs = BuildSettings.getMergeAndEmpty(ocd_pattern_cmd);
-                                    string openOcdFullOx64 = cmdAndArgs[0].Trim('"');
+                                    string openOcdFullName = cmdAndArgs[0].Trim('"');
                                     string argsChunk = string.Join(" ", cmdAndArgs, 1, cmdAndArgs.Length - 1);
 
-                                    string openOcdDir = Path.GetDirectoryName(openOcdFullOx64);
+                                    string openOcdDir = Path.GetDirectoryName(openOcdFullName);
 
-                                    OutputHistory.WriteLine("Log:" + openOcdFullOx64);
+                                    OutputHistory.WriteLine("Log:" + openOcdFullName);
                                     OutputHistory.WriteLine("Log:" + argsChunk);
                                     OutputHistory.WriteLine("Log:" + openOcdDir);
                                     preInitTool = new Process()
                                     {
                                         StartInfo = new ProcessStartInfo
                                         {
-                                            FileName = openOcdFullOx64,
+                                            FileName = openOcdFullName,
                                             Arguments = argsChunk,
                                             WorkingDirectory = openOcdDir,
                                             UseShellExecute = false,
@@ -397,11 +397,11 @@ namespace MicroGdb
                             // Only the file name from the IDE's path is kept. It is re-rooted in
                             // BuildPath so GDB loads the compiled program from the real build
                             // folder.
-                            var p1 = command.Substring(command.IndexOf(" ")).Trim();
-                            string f = System.IO.Path.GetFileName(p1.Replace(@"\\", @"\").Trim('"'));
-                            p1 = Path.Combine(BuildPath, f);
+                            var programPath = command.Substring(command.IndexOf(" ")).Trim();
+                            string f = System.IO.Path.GetFileName(programPath.Replace(@"\\", @"\").Trim('"'));
+                            programPath = Path.Combine(BuildPath, f);
 
-                            process.StandardInput.WriteLine($"file \"{p1.Replace(@"\", @"\\")}\"");
+                            process.StandardInput.WriteLine($"file \"{programPath.Replace(@"\", @"\\")}\"");
                             WaitForACK();
                         }
                         else if (command.IndexOf("target-select remote") == 0)
@@ -614,13 +614,13 @@ namespace MicroGdb
         /// </summary>
         static string GetFirstAddress(string v)
         {
-            var tempx = v.Substring(v.IndexOf("0x"));
-            tempx = tempx.Substring(0, tempx.IndexOf("\""));
-            if (tempx.IndexOf(":") > -1)
+            var address = v.Substring(v.IndexOf("0x"));
+            address = address.Substring(0, address.IndexOf("\""));
+            if (address.IndexOf(":") > -1)
             {
-                tempx = tempx.Substring(0, tempx.IndexOf(":"));
+                address = address.Substring(0, address.IndexOf(":"));
             }
-            return tempx;
+            return address;
         }
 
         /// <summary>
