@@ -16,24 +16,24 @@ namespace Visual.Micro.ToolHelpers
         /// </summary>
         internal static Process GetPreInitTool(string DebugTool, BuildSettings brd)
         {
-            string path1 = System.IO.Path.GetDirectoryName(brd.get("build.source.path"));
+            string projectPath = System.IO.Path.GetDirectoryName(brd.get("build.source.path"));
             // Derived key from the source folder, for patterns that refer to build.project_path.
             // This changes the shared settings.
-            brd.put("build.project_path", path1);
+            brd.put("build.project_path", projectPath);
             string tool = "tools." + DebugTool;
 
             MCUPreferencesMap map = brd.createSubTree(tool);
-            string ta = map.get("pre_init.tool");
-            if (string.IsNullOrEmpty(ta))
+            string preInitToolName = map.get("pre_init.tool");
+            if (string.IsNullOrEmpty(preInitToolName))
                 return null;
 
-            MCUPreferencesMap map2 = new MCUPreferencesMap(brd);
-            map2.putAll(map.createSubTree(ta));
-            string sss = map2.get("pattern");
+            MCUPreferencesMap toolPrefs = new MCUPreferencesMap(brd);
+            toolPrefs.putAll(map.createSubTree(preInitToolName));
+            string toolPattern = toolPrefs.get("pattern");
             List<string> ret = new List<string>();
             // Element 0 of the expanded pattern is the executable and the rest are its arguments.
             // An empty expansion would make Pattern[0] throw.
-            ret.InsertRange(0, CompilerStringReplacer.formatAndSplit(sss, map2, true));
+            ret.InsertRange(0, CompilerStringReplacer.formatAndSplit(toolPattern, toolPrefs, true));
             string[] Pattern = new string[ret.Count];
             ret.CopyTo(Pattern, 0);
 
@@ -55,17 +55,17 @@ namespace Visual.Micro.ToolHelpers
         /// </summary>
         internal static Process GetDebugStartTool(string DebugTool, BuildSettings brd)
         {
-            string path1 = System.IO.Path.GetDirectoryName(brd.get("build.source.path"));
-            brd.put("build.project_path", path1);
+            string projectPath = System.IO.Path.GetDirectoryName(brd.get("build.source.path"));
+            brd.put("build.project_path", projectPath);
             string tool = "tools." + DebugTool;
 
-            MCUPreferencesMap map2 = new MCUPreferencesMap(brd);
-            map2.putAll(brd.createSubTree(tool));
-            string sss = map2.get("pattern");
-            if (string.IsNullOrEmpty(sss))
+            MCUPreferencesMap toolPrefs = new MCUPreferencesMap(brd);
+            toolPrefs.putAll(brd.createSubTree(tool));
+            string toolPattern = toolPrefs.get("pattern");
+            if (string.IsNullOrEmpty(toolPattern))
                 return null;
             List<string> ret = new List<string>();
-            ret.InsertRange(0, CompilerStringReplacer.formatAndSplit(sss, map2, true));
+            ret.InsertRange(0, CompilerStringReplacer.formatAndSplit(toolPattern, toolPrefs, true));
             string[] Pattern = new string[ret.Count];
             ret.CopyTo(Pattern, 0);
 
