@@ -14,8 +14,8 @@ namespace Visual.Micro.Builder
             BuildSettings ret = new BuildSettings();
             try
             {
-                var pr = Path.Combine(finalBuildPath, "board.buildinfo");
-                var fileContent = File.ReadAllLines(pr);
+                var buildInfoFile = Path.Combine(finalBuildPath, "board.buildinfo");
+                var fileContent = File.ReadAllLines(buildInfoFile);
                 ret.load(fileContent);
             }
             catch { }
