@@ -38,12 +38,12 @@ namespace MultiPlotVisualization
 			// Setting DataSource and adding the bindings can push the combo selections into the
 			// settings, so the dirty flag is saved here and restored after all four combos are set
 			// up. Merely opening the page should leave it as it was.
-			bool tmp = IsDirty;
+			bool wasDirty = IsDirty;
 			InitializeRefreshRateCombo();
 			InitializeOptimizeBinaryCombo();
 			InitializeLineWidthCombo();
 			InitializeChartTypeCombo();
-			IsDirty = tmp;
+			IsDirty = wasDirty;
 		}
 
 		private void InitializeRefreshRateCombo()

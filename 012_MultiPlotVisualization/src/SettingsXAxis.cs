@@ -30,7 +30,7 @@ namespace MultiPlotVisualization
 		private void SettingsXAxis_Load(object sender, EventArgs e)
 		{
 			plotSettings = Settings as PlotSettings;
-			bool tmp = IsDirty;
+			bool wasDirty = IsDirty;
 			comboBoxSweepTime.Text = plotSettings.XAxisSweepTime;
 			comboBoxSweepTime.TextChanged += comboBoxSweepTime_TextChanged;
 
@@ -39,7 +39,7 @@ namespace MultiPlotVisualization
 			comboBoxTimeFormat.DataSource = Enum.GetValues(typeof(PlotSettings.XAxisDisplayFormat)).Cast<PlotSettings.XAxisDisplayFormat>().ToDictionary(f => f.ToString().Replace('_', ':'), f => f).ToList();
 			comboBoxTimeFormat.DataBindings.Add(new Binding("SelectedValue", new BindingSource { DataSource = plotSettings }, "XAxisTimeFormat"));
 			comboBoxTimeFormat.DataBindings["SelectedValue"].DataSourceUpdateMode = DataSourceUpdateMode.OnPropertyChanged;
-			IsDirty = tmp;
+			IsDirty = wasDirty;
 		}
 
 		private void comboBoxSweepTime_TextChanged(object sender, EventArgs e)
