@@ -10,14 +10,14 @@ namespace MultiPlotVisualization
     /// </summary>
     public class GraphicalPopupBase : UserControl
     {
-        protected ComboBox comboBox1;
+        protected ComboBox comboBox;
         protected Size relatedCellSize;
 
         public GraphicalPopupBase(int width, Size relatedCellSize, Font font)
         {
             this.relatedCellSize = relatedCellSize;
             Font = font;
-            comboBox1 = new ComboBox
+            comboBox = new ComboBox
             {
                 DropDownStyle = ComboBoxStyle.DropDownList,
                 DrawMode = DrawMode.OwnerDrawFixed,
@@ -25,10 +25,10 @@ namespace MultiPlotVisualization
                 Font = font,
                 Dock = DockStyle.Fill,
             };
-            comboBox1.SelectedIndexChanged += (s, e) => OnComboIndexChanged();
-            comboBox1.SelectionChangeCommitted += (s, e) => (Parent as ToolStripDropDown)?.Close(ToolStripDropDownCloseReason.ItemClicked);
-            Controls.Add(comboBox1);
-            Size = new Size(width, comboBox1.Height);
+            comboBox.SelectedIndexChanged += (s, e) => OnComboIndexChanged();
+            comboBox.SelectionChangeCommitted += (s, e) => (Parent as ToolStripDropDown)?.Close(ToolStripDropDownCloseReason.ItemClicked);
+            Controls.Add(comboBox);
+            Size = new Size(width, comboBox.Height);
         }
 
         internal virtual void OnComboIndexChanged()
@@ -38,7 +38,7 @@ namespace MultiPlotVisualization
         protected override void OnVisibleChanged(EventArgs e)
         {
             base.OnVisibleChanged(e);
-            if (Visible && IsHandleCreated) comboBox1.DroppedDown = true;
+            if (Visible && IsHandleCreated) comboBox.DroppedDown = true;
         }
     }
 
@@ -56,26 +56,26 @@ namespace MultiPlotVisualization
         public ColorPickerPopup(Color? color, Size relatedCellSize, Font font) : base(150, relatedCellSize, font)
         {
             SelectedColor = color ?? Color.Empty;
-            comboBox1.DrawItem += DrawColorItem;
-            comboBox1.Items.AddRange(Palette.Cast<object>().ToArray());
+            comboBox.DrawItem += DrawColorItem;
+            comboBox.Items.AddRange(Palette.Cast<object>().ToArray());
             if (color.HasValue)
             {
                 int index = Array.FindIndex(Palette, c => c.ToArgb() == color.Value.ToArgb());
-                if (index < 0) index = comboBox1.Items.Add(color.Value);
-                comboBox1.SelectedIndex = index;
+                if (index < 0) index = comboBox.Items.Add(color.Value);
+                comboBox.SelectedIndex = index;
             }
         }
 
         internal override void OnComboIndexChanged()
         {
-            if (comboBox1.SelectedIndex >= 0) SelectedColor = (Color)comboBox1.SelectedItem;
+            if (comboBox.SelectedIndex >= 0) SelectedColor = (Color)comboBox.SelectedItem;
         }
 
         private void DrawColorItem(object sender, DrawItemEventArgs e)
         {
             if (e.Index < 0) return;
             e.DrawBackground();
-            Color color = (Color)comboBox1.Items[e.Index];
+            Color color = (Color)comboBox.Items[e.Index];
             int y = (e.Bounds.Top + e.Bounds.Bottom) / 2;
             using (Pen pen = new Pen(color, 3f)) e.Graphics.DrawLine(pen, e.Bounds.Left + 3, y, e.Bounds.Left + 40, y);
             using (Brush brush = new SolidBrush(e.ForeColor))

@@ -13,7 +13,7 @@ namespace MultiPlotVisualization
 
         public LineTickPopup(PlotSettings.LineTicksStyle? lineTickStyle, Size relatedCellSize,Font font) : base(150,relatedCellSize,font)
         {
-            comboBox1.DrawItem += new DrawItemEventHandler(comboBox1_DrawLineTickItem);
+            comboBox.DrawItem += new DrawItemEventHandler(comboBox_DrawLineTickItem);
             SelectedLineTickStyle = lineTickStyle;
             initialLineTickStyle = lineTickStyle;
             FillCombo();
@@ -26,24 +26,24 @@ namespace MultiPlotVisualization
             foreach (var enumVal in Enum.GetValues(typeof(PlotSettings.LineTicksStyle)))
             {
                 PlotSettings.LineTicksStyle val = (PlotSettings.LineTicksStyle) enumVal;
-                comboBox1.Items.Add(val);
+                comboBox.Items.Add(val);
                 if (SelectedLineTickStyle == val)
-                    desiredIndex = comboBox1.Items.Count - 1;
+                    desiredIndex = comboBox.Items.Count - 1;
             }
             // If the incoming style is null or not in the list, no item is preselected.
             if (desiredIndex != null)
-                comboBox1.SelectedIndex = desiredIndex.Value;
+                comboBox.SelectedIndex = desiredIndex.Value;
         }
 
         internal override void OnComboIndexChanged()
         {
             // SelectedIndex is -1 when nothing is chosen; in that case the previous style is kept.
-            if (comboBox1.SelectedIndex < 0)
+            if (comboBox.SelectedIndex < 0)
                 return;
-            SelectedLineTickStyle = (PlotSettings.LineTicksStyle) comboBox1.Items[comboBox1.SelectedIndex];
+            SelectedLineTickStyle = (PlotSettings.LineTicksStyle) comboBox.Items[comboBox.SelectedIndex];
         }
 
-        void comboBox1_DrawLineTickItem(object sender, DrawItemEventArgs e)
+        void comboBox_DrawLineTickItem(object sender, DrawItemEventArgs e)
         {
             Graphics graphics = e.Graphics;
 
