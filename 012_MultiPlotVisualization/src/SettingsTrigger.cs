@@ -87,12 +87,12 @@ namespace MultiPlotVisualization
 				// Every condition passed in must have an entry in TrigConditionStringsAndValues.
 				// For example, GreaterThan with "2.5" gives "Value is >= 2.5", while isHIGH with
 				// "2.5" gives just "value is HIGH".
-				var aString = TrigConditionStringsAndValues.FirstOrDefault(c => c.Item2 == condition).Item1;
+				var conditionString = TrigConditionStringsAndValues.FirstOrDefault(c => c.Item2 == condition).Item1;
 				if ((condition == PlotSettings.TrigCondition.GreaterThan || condition == PlotSettings.TrigCondition.LessThan))
 				{
-					aString += " " + trigValue;
+					conditionString += " " + trigValue;
 				}
-				return aString;
+				return conditionString;
 			}
 
 			private void InitializeTrigConditionCombo()
@@ -136,7 +136,7 @@ namespace MultiPlotVisualization
 
 			private void InitializeTrigModeCombo()
 			{
-				var aBaseResultTypes = new[]
+				var trigModeStringsAndValues = new[]
 				{
 					new Tuple<string, PlotSettings.TrigMode>("Curve runs unlimited", PlotSettings.TrigMode.Continuous),
 					new Tuple<string, PlotSettings.TrigMode>("Curve runs for one screen and waits for new trigger",
@@ -144,7 +144,7 @@ namespace MultiPlotVisualization
 				};
 				comboBoxTrigMode.DisplayMember = "Item1";
 				comboBoxTrigMode.ValueMember = "Item2";
-				comboBoxTrigMode.DataSource = aBaseResultTypes;
+				comboBoxTrigMode.DataSource = trigModeStringsAndValues;
 
 				var trigModeBinding = new BindingSource();
 				trigModeBinding.DataSource = this.plotSettings;
