@@ -392,16 +392,16 @@ namespace MultiPlotVisualization
         {
             // Remove curves that are no longer in specified Chart
             var chartId = 0;
-            foreach(var chart0 in charts)
+            foreach(var targetChart in charts)
             {
                
                 var curves = plotSettings.GetSettingsForChart(chartId);
-                foreach (var chart1 in charts)
+                foreach (var otherChart in charts)
                 {
-                    if(chart1==chart0) continue;
+                    if(otherChart==targetChart) continue;
                     foreach (var curve  in curves)
                     {
-                        chart1.RemoveCurve(curve.CurveId);
+                        otherChart.RemoveCurve(curve.CurveId);
                     }
                 }
                 chartId++;
@@ -1060,10 +1060,10 @@ namespace MultiPlotVisualization
 
 
             // Each settings button's Tag names the tab to open.
-            ToolStripButton toolStripButton1 = sender as ToolStripButton;
-            if (toolStripButton1 != null)
+            ToolStripButton clickedButton = sender as ToolStripButton;
+            if (clickedButton != null)
             {
-                OnSettingsToolbarButtonClick(sender, toolStripButton1.Tag as String);
+                OnSettingsToolbarButtonClick(sender, clickedButton.Tag as String);
             }
 
         }
