@@ -751,19 +751,19 @@ namespace Visual.Micro.Studio
                         { }
                     }
                 }
-                EnvDTE.Command cmd2 = null;
+                EnvDTE.Command dteCommand = null;
                 try
                 {
                     // The shell command is looked up by the owner id, so a combo and its item list
                     // both map to the same command name.
-                    cmd2 = dte.Commands.Item(cmdIdOwner.Guid, cmdIdOwner.ID);
+                    dteCommand = dte.Commands.Item(cmdIdOwner.Guid, cmdIdOwner.ID);
                 }
                 catch (Exception)
                 {
                     traceMessage("Exec-GetCommand", "Unable to find command Guid=" + lpguidCmdGroup.ToString() + " : " + nCmdID.ToString());
                 }
 
-                if (cmd2 == null)
+                if (dteCommand == null)
                 {
                     return OLECMDERR_E_NOTSUPPORTED;
                 }
@@ -774,7 +774,7 @@ namespace Visual.Micro.Studio
 
                 if (hp == null)
                     return OLECMDERR_E_NOTSUPPORTED;
-                string command = cmd2.Name;
+                string command = dteCommand.Name;
                 // Only the last dotted segment of the shell command name is used, then prefixed
                 // with the helper's namespace. For example, a name ending in ".BoardList" becomes
                 // "Visual.Micro.Visual.Studio.Arduino.Helper.BoardList".
@@ -853,7 +853,7 @@ namespace Visual.Micro.Studio
                 if (!lGuidCmdGroup.Equals(GuidList.guidVisual_Micro_StudioCmdSet)) { return OLECMDERR_E_UNKNOWNGROUP; }
 
                 OleMenuCommand selectedBarCommander = null;
-                MenuCommand selectedBarCommander2 = null;
+                MenuCommand selectedMenuCommand = null;
                 // The loop body always returns on its first pass, so only prgCmds[0] is resolved.
                 // Its status is then copied to every entry in the array.
                 for (var c = 0; c < cCmds; c++)
@@ -865,7 +865,7 @@ namespace Visual.Micro.Studio
                         id = (int)prgCmd.cmdID;
 
                         var cmd = "";
-                        EnvDTE.Command cmd2 = null;
+                        EnvDTE.Command dteCommand = null;
                         CommandID cmdId = new CommandID(lGuidCmdGroup, id);
                         CommandID cmdIdOwner = new CommandID(lGuidCmdGroup, id);
                         if (mcs != null)
@@ -882,10 +882,10 @@ namespace Visual.Micro.Studio
                             {
                                 try
                                 {
-                                    selectedBarCommander2 = mcs.FindCommand(cmdId);
-                                    if (selectedBarCommander2 != null && selectedBarCommander2.Properties.Contains("VM_LIST_OWNER_ID"))
+                                    selectedMenuCommand = mcs.FindCommand(cmdId);
+                                    if (selectedMenuCommand != null && selectedMenuCommand.Properties.Contains("VM_LIST_OWNER_ID"))
                                     {
-                                        cmdIdOwner = (CommandID)selectedBarCommander2.Properties["VM_LIST_OWNER_ID"];
+                                        cmdIdOwner = (CommandID)selectedMenuCommand.Properties["VM_LIST_OWNER_ID"];
                                     }
                                 }
                                 catch
@@ -896,21 +896,21 @@ namespace Visual.Micro.Studio
 
                         try
                         {
-                            cmd2 = dte.Commands.Item(cmdIdOwner.Guid, cmdIdOwner.ID);
+                            dteCommand = dte.Commands.Item(cmdIdOwner.Guid, cmdIdOwner.ID);
                         }
                         catch (Exception)
                         {
                             traceMessage("PackageQueryStatus", "GetCommand: Unable to find command Guid=" + lGuidCmdGroup.ToString() + " : " + cmdIdOwner.ID.ToString());
                         }
 
-                        if (cmd2 == null)
+                        if (dteCommand == null)
                         {
                             return OLECMDERR_E_NOTSUPPORTED;
                         }
                         var customCommand = "";
                         try
                         {
-                            cmd = cmd2.Name;
+                            cmd = dteCommand.Name;
                             if (cmd.Contains("."))
                                 cmd = cmd.Substring(cmd.LastIndexOf(".") + 1);
                             customCommand = cmd;
