@@ -129,7 +129,7 @@ namespace VisualizationExamples
             else if (refreshRequired)
             {
                 // Live drawing
-                DrawPins2(g, e.ClipRectangle.Width, e.ClipRectangle.Height);
+                DrawPins(g, e.ClipRectangle.Width, e.ClipRectangle.Height);
             }
         }
 
@@ -190,7 +190,7 @@ namespace VisualizationExamples
             return 0;
         }
 
-        private void DrawPins2(Graphics graphics, int w, int h)
+        private void DrawPins(Graphics graphics, int w, int h)
         {
             try
             {
@@ -236,15 +236,15 @@ namespace VisualizationExamples
                 recList.Clear();
                 for (int i = 0; i <= PinData.Length - 1; i++)
                 {
-                    String s2 = PinData[i];
+                    String pinGroup = PinData[i];
 
-                    if (string.IsNullOrEmpty(s2))
+                    if (string.IsNullOrEmpty(pinGroup))
                         continue;
 
                     // Convert.ToByte parses each entry as a decimal 0..255 and throws on anything
                     // else, which lands in the catch and shows the error text. Only the low 8 bits
                     // are read, pin order LSB first: "5" lights tiles 0 and 2 of that group.
-                    BitArray b = new BitArray(BitConverter.GetBytes((Int16)Convert.ToByte(s2)));
+                    BitArray b = new BitArray(BitConverter.GetBytes((Int16)Convert.ToByte(pinGroup)));
 
 
                     for (int j = 0; j <= 7; j++)
