@@ -11,7 +11,7 @@ namespace VisualizationExamples
 		private Color textCol;
 		private Color backCol;
 
-		private AnalogGraphControl analogGraphExample1;
+		private AnalogGraphControl analogGraph;
 
 		void initTheme()
 		{
@@ -23,7 +23,7 @@ namespace VisualizationExamples
 				backCol = VMRuntimePackage.ThemeColorBarBackground;
 				BackColor = backCol;
 				ForeColor = textCol;
-				analogGraphExample1.VMRuntimePackage = VMRuntimePackage;
+				analogGraph.VMRuntimePackage = VMRuntimePackage;
 			}
 			else
 			{
@@ -38,7 +38,7 @@ namespace VisualizationExamples
 			InitializeComponent();
 
 			// Attached only after InitializeComponent, since both handlers use
-			// analogGraphExample1, which it creates.
+			// analogGraph, which it creates.
 			OnDebugStateChanged += new DebugStateChanged(onDebugStateChanged);
 			OnDataExpressionValuesChanged += new ExpressionValuesChanged(onExpressionValuesChanged);
 		}
@@ -46,7 +46,7 @@ namespace VisualizationExamples
 
 		private void onExpressionValuesChanged(object sender, ExpressionValuesChangedArgs e)
 		{
-			analogGraphExample1.SetData(e);
+			analogGraph.SetData(e);
 		}
 
 		private void onDebugStateChanged(object sender, DebugStateChangedArgs e)
@@ -57,7 +57,7 @@ namespace VisualizationExamples
 				case MicroDebuggerStates.DebugStart:
 					{
 						initTheme();
-						analogGraphExample1.ResetData();
+						analogGraph.ResetData();
 					}
 					break;
 			}
@@ -90,23 +90,23 @@ namespace VisualizationExamples
 		/// </summary>
 		private void InitializeComponent()
 		{
-			this.analogGraphExample1 = new VisualizationExamples.AnalogGraphControl();
+			this.analogGraph = new VisualizationExamples.AnalogGraphControl();
 			this.SuspendLayout();
 			// 
-			// analogGraphExample1
+			// analogGraph
 			// 
-			this.analogGraphExample1.Dock = System.Windows.Forms.DockStyle.Fill;
-			this.analogGraphExample1.Location = new System.Drawing.Point(0, 0);
-			this.analogGraphExample1.Name = "analogGraphExample1";
-			this.analogGraphExample1.Size = new System.Drawing.Size(273, 169);
-			this.analogGraphExample1.TabIndex = 0;
+			this.analogGraph.Dock = System.Windows.Forms.DockStyle.Fill;
+			this.analogGraph.Location = new System.Drawing.Point(0, 0);
+			this.analogGraph.Name = "analogGraph";
+			this.analogGraph.Size = new System.Drawing.Size(273, 169);
+			this.analogGraph.TabIndex = 0;
 			// 
 			// AnalogGraphWindow
 			// 
 			this.AutoScaleDimensions = new System.Drawing.SizeF(6F, 13F);
 			this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
 			this.ClientSize = new System.Drawing.Size(273, 169);
-			this.Controls.Add(this.analogGraphExample1);
+			this.Controls.Add(this.analogGraph);
 			this.Name = "AnalogGraphWindow";
 			this.Text = "AnalogGraphWindow";
 			this.ResumeLayout(false);
