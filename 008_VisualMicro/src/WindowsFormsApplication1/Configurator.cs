@@ -23,11 +23,11 @@ namespace WindowsFormsApplication1
 
 		private Button ResetVS2008;
 
-		private Label label1;
+		private Label lbl_VS2010;
 
-		private Label label2;
+		private Label lbl_UsageTip;
 
-		private Panel panel1;
+		private Panel titlePanel;
 
 		private Button ResetVS2010;
 
@@ -35,13 +35,13 @@ namespace WindowsFormsApplication1
 
 		private Button ResetAS61;
 
-		private Label label3;
+		private Label lbl_VS2008;
 
-		private Label label4;
+		private Label lbl_VS2012;
 
-		private Label label5;
+		private Label lbl_AS61;
 
-		private Label label6;
+		private Label lbl_Title;
 
 		private Panel PanelGeneralResets;
 
@@ -53,9 +53,9 @@ namespace WindowsFormsApplication1
 
 		private Label lbl_currentIdeName;
 
-		private Label label7;
+		private Label lbl_CloseIdesTip;
 
-		private Label label8;
+		private Label lbl_AtmelStudioTip;
 
 		public Configurator()
 		{
@@ -205,24 +205,24 @@ namespace WindowsFormsApplication1
 		private void InitializeComponent()
 		{
 			this.ResetVS2008 = new Button();
-			this.label1 = new Label();
-			this.label2 = new Label();
-			this.panel1 = new Panel();
-			this.label7 = new Label();
-			this.label6 = new Label();
+			this.lbl_VS2010 = new Label();
+			this.lbl_UsageTip = new Label();
+			this.titlePanel = new Panel();
+			this.lbl_CloseIdesTip = new Label();
+			this.lbl_Title = new Label();
 			this.ResetVS2010 = new Button();
 			this.ResetVS2012 = new Button();
 			this.ResetAS61 = new Button();
-			this.label3 = new Label();
-			this.label4 = new Label();
-			this.label5 = new Label();
+			this.lbl_VS2008 = new Label();
+			this.lbl_VS2012 = new Label();
+			this.lbl_AS61 = new Label();
 			this.PanelGeneralResets = new Panel();
 			this.button2 = new Button();
 			this.currentIdePanel = new Panel();
 			this.ResetCurrent = new Button();
 			this.lbl_currentIdeName = new Label();
-			this.label8 = new Label();
-			this.panel1.SuspendLayout();
+			this.lbl_AtmelStudioTip = new Label();
+			this.titlePanel.SuspendLayout();
 			this.PanelGeneralResets.SuspendLayout();
 			this.currentIdePanel.SuspendLayout();
 			base.SuspendLayout();
@@ -233,42 +233,42 @@ namespace WindowsFormsApplication1
 			this.ResetVS2008.Text = "Reset";
 			this.ResetVS2008.UseVisualStyleBackColor = true;
 			this.ResetVS2008.Click += new EventHandler(this.ResetVS2008_Click);
-			this.label1.AutoSize = true;
-			this.label1.Location = new Point(95, 46);
-			this.label1.Name = "label1";
-			this.label1.Size = new Size(95, 13);
-			this.label1.TabIndex = 1;
-			this.label1.Text = "Visual Studio 2010";
-			this.label2.AutoSize = true;
-			this.label2.Font = new Font("Microsoft Sans Serif", 8.25f, FontStyle.Italic, GraphicsUnit.Point, 0);
-			this.label2.Location = new Point(21, 217);
-			this.label2.Name = "label2";
-			this.label2.Size = new Size(381, 13);
-			this.label2.TabIndex = 2;
-			this.label2.Text = "Use this tool if Visual Micro menu or tool bar items are missing from Visual Studio";
-			this.panel1.BackColor = SystemColors.ActiveCaption;
-			this.panel1.Controls.Add(this.label7);
-			this.panel1.Controls.Add(this.label6);
-			this.panel1.Dock = DockStyle.Top;
-			this.panel1.Location = new Point(0, 0);
-			this.panel1.Name = "panel1";
-			this.panel1.Size = new Size(518, 65);
-			this.panel1.TabIndex = 3;
-			this.label7.AutoSize = true;
-			this.label7.ForeColor = Color.Maroon;
-			this.label7.Location = new Point(31, 44);
-			this.label7.Name = "label7";
-			this.label7.Size = new Size(362, 13);
-			this.label7.TabIndex = 1;
-			this.label7.Text = "Please close all instances of Visual Studio or Atmel Studio then click 'Reset'";
-			this.label6.AutoSize = true;
-			this.label6.Font = new Font("Microsoft Sans Serif", 14.25f, FontStyle.Regular, GraphicsUnit.Point, 0);
-			this.label6.ForeColor = SystemColors.ButtonHighlight;
-			this.label6.Location = new Point(30, 13);
-			this.label6.Name = "label6";
-			this.label6.Size = new Size(438, 24);
-			this.label6.TabIndex = 0;
-			this.label6.Text = "Reset Visual Micro in the selected Visual Studio Ide";
+			this.lbl_VS2010.AutoSize = true;
+			this.lbl_VS2010.Location = new Point(95, 46);
+			this.lbl_VS2010.Name = "lbl_VS2010";
+			this.lbl_VS2010.Size = new Size(95, 13);
+			this.lbl_VS2010.TabIndex = 1;
+			this.lbl_VS2010.Text = "Visual Studio 2010";
+			this.lbl_UsageTip.AutoSize = true;
+			this.lbl_UsageTip.Font = new Font("Microsoft Sans Serif", 8.25f, FontStyle.Italic, GraphicsUnit.Point, 0);
+			this.lbl_UsageTip.Location = new Point(21, 217);
+			this.lbl_UsageTip.Name = "lbl_UsageTip";
+			this.lbl_UsageTip.Size = new Size(381, 13);
+			this.lbl_UsageTip.TabIndex = 2;
+			this.lbl_UsageTip.Text = "Use this tool if Visual Micro menu or tool bar items are missing from Visual Studio";
+			this.titlePanel.BackColor = SystemColors.ActiveCaption;
+			this.titlePanel.Controls.Add(this.lbl_CloseIdesTip);
+			this.titlePanel.Controls.Add(this.lbl_Title);
+			this.titlePanel.Dock = DockStyle.Top;
+			this.titlePanel.Location = new Point(0, 0);
+			this.titlePanel.Name = "titlePanel";
+			this.titlePanel.Size = new Size(518, 65);
+			this.titlePanel.TabIndex = 3;
+			this.lbl_CloseIdesTip.AutoSize = true;
+			this.lbl_CloseIdesTip.ForeColor = Color.Maroon;
+			this.lbl_CloseIdesTip.Location = new Point(31, 44);
+			this.lbl_CloseIdesTip.Name = "lbl_CloseIdesTip";
+			this.lbl_CloseIdesTip.Size = new Size(362, 13);
+			this.lbl_CloseIdesTip.TabIndex = 1;
+			this.lbl_CloseIdesTip.Text = "Please close all instances of Visual Studio or Atmel Studio then click 'Reset'";
+			this.lbl_Title.AutoSize = true;
+			this.lbl_Title.Font = new Font("Microsoft Sans Serif", 14.25f, FontStyle.Regular, GraphicsUnit.Point, 0);
+			this.lbl_Title.ForeColor = SystemColors.ButtonHighlight;
+			this.lbl_Title.Location = new Point(30, 13);
+			this.lbl_Title.Name = "lbl_Title";
+			this.lbl_Title.Size = new Size(438, 24);
+			this.lbl_Title.TabIndex = 0;
+			this.lbl_Title.Text = "Reset Visual Micro in the selected Visual Studio Ide";
 			this.ResetVS2010.Location = new Point(15, 42);
 			this.ResetVS2010.Name = "ResetVS2010";
 			this.ResetVS2010.Size = new Size(74, 23);
@@ -291,32 +291,32 @@ namespace WindowsFormsApplication1
 			this.ResetAS61.UseVisualStyleBackColor = true;
 			this.ResetAS61.Visible = false;
 			this.ResetAS61.Click += new EventHandler(this.ResetAS61_Click);
-			this.label3.AutoSize = true;
-			this.label3.Location = new Point(95, 18);
-			this.label3.Name = "label3";
-			this.label3.Size = new Size(95, 13);
-			this.label3.TabIndex = 7;
-			this.label3.Text = "Visual Studio 2008";
-			this.label4.AutoSize = true;
-			this.label4.Location = new Point(95, 76);
-			this.label4.Name = "label4";
-			this.label4.Size = new Size(95, 13);
-			this.label4.TabIndex = 8;
-			this.label4.Text = "Visual Studio 2012";
-			this.label5.AutoSize = true;
-			this.label5.Location = new Point(95, 106);
-			this.label5.Name = "label5";
-			this.label5.Size = new Size(84, 13);
-			this.label5.TabIndex = 9;
-			this.label5.Text = "Atmel Studio 6.1";
-			this.label5.Visible = false;
+			this.lbl_VS2008.AutoSize = true;
+			this.lbl_VS2008.Location = new Point(95, 18);
+			this.lbl_VS2008.Name = "lbl_VS2008";
+			this.lbl_VS2008.Size = new Size(95, 13);
+			this.lbl_VS2008.TabIndex = 7;
+			this.lbl_VS2008.Text = "Visual Studio 2008";
+			this.lbl_VS2012.AutoSize = true;
+			this.lbl_VS2012.Location = new Point(95, 76);
+			this.lbl_VS2012.Name = "lbl_VS2012";
+			this.lbl_VS2012.Size = new Size(95, 13);
+			this.lbl_VS2012.TabIndex = 8;
+			this.lbl_VS2012.Text = "Visual Studio 2012";
+			this.lbl_AS61.AutoSize = true;
+			this.lbl_AS61.Location = new Point(95, 106);
+			this.lbl_AS61.Name = "lbl_AS61";
+			this.lbl_AS61.Size = new Size(84, 13);
+			this.lbl_AS61.TabIndex = 9;
+			this.lbl_AS61.Text = "Atmel Studio 6.1";
+			this.lbl_AS61.Visible = false;
 			this.PanelGeneralResets.Controls.Add(this.button2);
 			this.PanelGeneralResets.Controls.Add(this.ResetVS2010);
-			this.PanelGeneralResets.Controls.Add(this.label5);
+			this.PanelGeneralResets.Controls.Add(this.lbl_AS61);
 			this.PanelGeneralResets.Controls.Add(this.ResetVS2008);
-			this.PanelGeneralResets.Controls.Add(this.label4);
-			this.PanelGeneralResets.Controls.Add(this.label1);
-			this.PanelGeneralResets.Controls.Add(this.label3);
+			this.PanelGeneralResets.Controls.Add(this.lbl_VS2012);
+			this.PanelGeneralResets.Controls.Add(this.lbl_VS2010);
+			this.PanelGeneralResets.Controls.Add(this.lbl_VS2008);
 			this.PanelGeneralResets.Controls.Add(this.ResetVS2012);
 			this.PanelGeneralResets.Controls.Add(this.ResetAS61);
 			this.PanelGeneralResets.Location = new Point(25, 80);
@@ -351,27 +351,27 @@ namespace WindowsFormsApplication1
 			this.lbl_currentIdeName.Size = new Size(117, 16);
 			this.lbl_currentIdeName.TabIndex = 7;
 			this.lbl_currentIdeName.Text = "Visual Studio 2008";
-			this.label8.AutoSize = true;
-			this.label8.Font = new Font("Microsoft Sans Serif", 8.25f, FontStyle.Italic, GraphicsUnit.Point, 0);
-			this.label8.Location = new Point(22, 235);
-			this.label8.Name = "label8";
-			this.label8.Size = new Size(477, 13);
-			this.label8.TabIndex = 12;
-			this.label8.Text = "Atmel Studio users need to run this tool from within the ide. Tools>Visual Micro>Reset User Interface";
+			this.lbl_AtmelStudioTip.AutoSize = true;
+			this.lbl_AtmelStudioTip.Font = new Font("Microsoft Sans Serif", 8.25f, FontStyle.Italic, GraphicsUnit.Point, 0);
+			this.lbl_AtmelStudioTip.Location = new Point(22, 235);
+			this.lbl_AtmelStudioTip.Name = "lbl_AtmelStudioTip";
+			this.lbl_AtmelStudioTip.Size = new Size(477, 13);
+			this.lbl_AtmelStudioTip.TabIndex = 12;
+			this.lbl_AtmelStudioTip.Text = "Atmel Studio users need to run this tool from within the ide. Tools>Visual Micro>Reset User Interface";
 			base.AutoScaleDimensions = new SizeF(6f, 13f);
 			base.AutoScaleMode = AutoScaleMode.Font;
 			base.ClientSize = new Size(518, 257);
-			base.Controls.Add(this.label8);
+			base.Controls.Add(this.lbl_AtmelStudioTip);
 			base.Controls.Add(this.currentIdePanel);
 			base.Controls.Add(this.PanelGeneralResets);
-			base.Controls.Add(this.panel1);
-			base.Controls.Add(this.label2);
+			base.Controls.Add(this.titlePanel);
+			base.Controls.Add(this.lbl_UsageTip);
 			base.MaximizeBox = false;
 			base.Name = "Configurator";
 			this.Text = "Visual Micro | User Interface Tools";
 			base.Load += new EventHandler(this.Configurator_Load);
-			this.panel1.ResumeLayout(false);
-			this.panel1.PerformLayout();
+			this.titlePanel.ResumeLayout(false);
+			this.titlePanel.PerformLayout();
 			this.PanelGeneralResets.ResumeLayout(false);
 			this.PanelGeneralResets.PerformLayout();
 			this.currentIdePanel.ResumeLayout(false);
