@@ -13,11 +13,11 @@ namespace MultiPlotVisualization
         TabPage tabPageTrigger;
 
         // complex settings controls
-        SettingsDisplay settingsDisplay1;
-        SettingsXAxis settingsXAxis1;
-        SettingsTrigger settingsTrigger1;
+        SettingsDisplay settingsDisplay;
+        SettingsXAxis settingsXAxis;
+        SettingsTrigger settingsTrigger;
         TabPage tabPageCharts;
-        SettingChannels settingChannels1;
+        SettingChannels settingChannels;
         #endregion
 
         public MultiPlotSettingsForm(PlotSettings settings)
@@ -78,13 +78,13 @@ namespace MultiPlotVisualization
         {
             this.tabControl = new System.Windows.Forms.TabControl();
             this.tabPageCharts = new System.Windows.Forms.TabPage();
-            this.settingChannels1 = new MultiPlotVisualization.SettingChannels();
+            this.settingChannels = new MultiPlotVisualization.SettingChannels();
             this.tabPageXAxis = new System.Windows.Forms.TabPage();
-            this.settingsXAxis1 = new MultiPlotVisualization.SettingsXAxis();
+            this.settingsXAxis = new MultiPlotVisualization.SettingsXAxis();
             this.tabPageTrigger = new System.Windows.Forms.TabPage();
-            this.settingsTrigger1 = new MultiPlotVisualization.SettingsTrigger();
+            this.settingsTrigger = new MultiPlotVisualization.SettingsTrigger();
             this.tabPageDisplay = new System.Windows.Forms.TabPage();
-            this.settingsDisplay1 = new MultiPlotVisualization.SettingsDisplay();
+            this.settingsDisplay = new MultiPlotVisualization.SettingsDisplay();
             this.tabControl.SuspendLayout();
             this.tabPageCharts.SuspendLayout();
             this.tabPageXAxis.SuspendLayout();
@@ -111,7 +111,7 @@ namespace MultiPlotVisualization
             // tabPageCharts
             // 
             this.tabPageCharts.BackColor = System.Drawing.SystemColors.Control;
-            this.tabPageCharts.Controls.Add(this.settingChannels1);
+            this.tabPageCharts.Controls.Add(this.settingChannels);
             this.tabPageCharts.Location = new System.Drawing.Point(4, 22);
             this.tabPageCharts.Name = "tabPageCharts";
             this.tabPageCharts.Size = new System.Drawing.Size(384, 253);
@@ -119,22 +119,22 @@ namespace MultiPlotVisualization
             this.tabPageCharts.Tag = "";
             this.tabPageCharts.Text = "Curves";
             // 
-            // settingChannels1
+            // settingChannels
             // 
-            this.settingChannels1.Anchor = ((System.Windows.Forms.AnchorStyles)((((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Bottom)
+            this.settingChannels.Anchor = ((System.Windows.Forms.AnchorStyles)((((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Bottom)
                         | System.Windows.Forms.AnchorStyles.Left)
                         | System.Windows.Forms.AnchorStyles.Right)));
-            this.settingChannels1.Font = this.Font;
-            this.settingChannels1.Location = new System.Drawing.Point(3, 9);
-            this.settingChannels1.Margin = new System.Windows.Forms.Padding(3, 4, 3, 4);
-            this.settingChannels1.Name = "settingChannels1";
-            this.settingChannels1.Size = new System.Drawing.Size(376, 245);
-            this.settingChannels1.TabIndex = 0;
+            this.settingChannels.Font = this.Font;
+            this.settingChannels.Location = new System.Drawing.Point(3, 9);
+            this.settingChannels.Margin = new System.Windows.Forms.Padding(3, 4, 3, 4);
+            this.settingChannels.Name = "settingChannels";
+            this.settingChannels.Size = new System.Drawing.Size(376, 245);
+            this.settingChannels.TabIndex = 0;
             // 
             // tabPageXAxis
             // 
             this.tabPageXAxis.BackColor = System.Drawing.SystemColors.Control;
-            this.tabPageXAxis.Controls.Add(this.settingsXAxis1);
+            this.tabPageXAxis.Controls.Add(this.settingsXAxis);
             this.tabPageXAxis.Location = new System.Drawing.Point(4, 22);
             this.tabPageXAxis.Name = "tabPageXAxis";
             this.tabPageXAxis.Padding = new System.Windows.Forms.Padding(3);
@@ -143,20 +143,20 @@ namespace MultiPlotVisualization
             this.tabPageXAxis.Tag = "";
             this.tabPageXAxis.Text = "X-Axis";
             // 
-            // settingsXAxis1
+            // settingsXAxis
             // 
-            this.settingsXAxis1.Dock = System.Windows.Forms.DockStyle.Fill;
-            this.settingsXAxis1.Font = this.Font;
-            this.settingsXAxis1.Location = new System.Drawing.Point(3, 3);
-            this.settingsXAxis1.Margin = new System.Windows.Forms.Padding(3, 4, 3, 4);
-            this.settingsXAxis1.Name = "settingsXAxis1";
-            this.settingsXAxis1.Size = new System.Drawing.Size(378, 247);
-            this.settingsXAxis1.TabIndex = 0;
+            this.settingsXAxis.Dock = System.Windows.Forms.DockStyle.Fill;
+            this.settingsXAxis.Font = this.Font;
+            this.settingsXAxis.Location = new System.Drawing.Point(3, 3);
+            this.settingsXAxis.Margin = new System.Windows.Forms.Padding(3, 4, 3, 4);
+            this.settingsXAxis.Name = "settingsXAxis";
+            this.settingsXAxis.Size = new System.Drawing.Size(378, 247);
+            this.settingsXAxis.TabIndex = 0;
             // 
             // tabPageTrigger
             // 
             this.tabPageTrigger.BackColor = System.Drawing.SystemColors.Control;
-            this.tabPageTrigger.Controls.Add(this.settingsTrigger1);
+            this.tabPageTrigger.Controls.Add(this.settingsTrigger);
             this.tabPageTrigger.Location = new System.Drawing.Point(4, 22);
             this.tabPageTrigger.Name = "tabPageTrigger";
             this.tabPageTrigger.Size = new System.Drawing.Size(384, 253);
@@ -164,20 +164,20 @@ namespace MultiPlotVisualization
             this.tabPageTrigger.Tag = "";
             this.tabPageTrigger.Text = "Trigger";
             // 
-            // settingsTrigger1
+            // settingsTrigger
             // 
-            this.settingsTrigger1.Dock = System.Windows.Forms.DockStyle.Fill;
-            this.settingsTrigger1.Font = this.Font;
-            this.settingsTrigger1.Location = new System.Drawing.Point(3, 3);
-            this.settingsTrigger1.Margin = new System.Windows.Forms.Padding(3, 4, 3, 4);
-            this.settingsTrigger1.Name = "settingsTrigger1";
-            this.settingsTrigger1.Size = new System.Drawing.Size(380, 250);
-            this.settingsTrigger1.TabIndex = 0;
+            this.settingsTrigger.Dock = System.Windows.Forms.DockStyle.Fill;
+            this.settingsTrigger.Font = this.Font;
+            this.settingsTrigger.Location = new System.Drawing.Point(3, 3);
+            this.settingsTrigger.Margin = new System.Windows.Forms.Padding(3, 4, 3, 4);
+            this.settingsTrigger.Name = "settingsTrigger";
+            this.settingsTrigger.Size = new System.Drawing.Size(380, 250);
+            this.settingsTrigger.TabIndex = 0;
             // 
             // tabPageDisplay
             // 
             this.tabPageDisplay.BackColor = System.Drawing.SystemColors.Control;
-            this.tabPageDisplay.Controls.Add(this.settingsDisplay1);
+            this.tabPageDisplay.Controls.Add(this.settingsDisplay);
             this.tabPageDisplay.Location = new System.Drawing.Point(4, 22);
             this.tabPageDisplay.Name = "tabPageDisplay";
             this.tabPageDisplay.Padding = new System.Windows.Forms.Padding(3);
@@ -186,16 +186,16 @@ namespace MultiPlotVisualization
             this.tabPageDisplay.Tag = "";
             this.tabPageDisplay.Text = "Display";
             // 
-            // settingsDisplay1
+            // settingsDisplay
             // 
-            this.settingsDisplay1.BackColor = System.Drawing.Color.Transparent;
-            this.settingsDisplay1.Dock = System.Windows.Forms.DockStyle.Fill;
-            this.settingsDisplay1.Font = this.Font;
-            this.settingsDisplay1.Location = new System.Drawing.Point(3, 3);
-            this.settingsDisplay1.Margin = new System.Windows.Forms.Padding(3, 4, 3, 4);
-            this.settingsDisplay1.Name = "settingsDisplay1";
-            this.settingsDisplay1.Size = new System.Drawing.Size(378, 247);
-            this.settingsDisplay1.TabIndex = 0;
+            this.settingsDisplay.BackColor = System.Drawing.Color.Transparent;
+            this.settingsDisplay.Dock = System.Windows.Forms.DockStyle.Fill;
+            this.settingsDisplay.Font = this.Font;
+            this.settingsDisplay.Location = new System.Drawing.Point(3, 3);
+            this.settingsDisplay.Margin = new System.Windows.Forms.Padding(3, 4, 3, 4);
+            this.settingsDisplay.Name = "settingsDisplay";
+            this.settingsDisplay.Size = new System.Drawing.Size(378, 247);
+            this.settingsDisplay.TabIndex = 0;
             // 
             // MultiPlotSettingsForm
             // 
