@@ -19,9 +19,9 @@ namespace MultiPlotVisualization
       {
          this.components = new System.ComponentModel.Container();
          System.Windows.Forms.DataGridViewCellStyle sourceCellStyle = new System.Windows.Forms.DataGridViewCellStyle();
-         this.label3 = new System.Windows.Forms.Label();
-         this.label1 = new System.Windows.Forms.Label();
-         this.label2 = new System.Windows.Forms.Label();
+         this.labelCurvesHint = new System.Windows.Forms.Label();
+         this.labelCurves = new System.Windows.Forms.Label();
+         this.labelChart = new System.Windows.Forms.Label();
          this.CurveGrid = new System.Windows.Forms.DataGridView();
          this.CurveSource = new System.Windows.Forms.DataGridViewTextBoxColumn();
          this.CurveName = new System.Windows.Forms.DataGridViewTextBoxColumn();
@@ -35,35 +35,35 @@ namespace MultiPlotVisualization
          ((System.ComponentModel.ISupportInitialize)(this.CurveGrid)).BeginInit();
          this.SuspendLayout();
          // 
-         // label3
+         // labelCurvesHint
          // 
-         this.label3.Anchor = ((System.Windows.Forms.AnchorStyles)(((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Left)
+         this.labelCurvesHint.Anchor = ((System.Windows.Forms.AnchorStyles)(((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Left)
             | System.Windows.Forms.AnchorStyles.Right)));
-         this.label3.AutoSize = true;
-         this.label3.Location = new System.Drawing.Point(-3, 214);
-         this.label3.Name = "label3";
-         this.label3.Size = new System.Drawing.Size(388, 20);
-         this.label3.TabIndex = 14;
-         this.label3.Text = "Curve appear as soon as the first data point was received.";
+         this.labelCurvesHint.AutoSize = true;
+         this.labelCurvesHint.Location = new System.Drawing.Point(-3, 214);
+         this.labelCurvesHint.Name = "labelCurvesHint";
+         this.labelCurvesHint.Size = new System.Drawing.Size(388, 20);
+         this.labelCurvesHint.TabIndex = 14;
+         this.labelCurvesHint.Text = "Curve appear as soon as the first data point was received.";
          // 
-         // label1
+         // labelCurves
          // 
-         this.label1.Location = new System.Drawing.Point(-3, 0);
-         this.label1.Name = "label1";
-         this.label1.Size = new System.Drawing.Size(83, 23);
-         this.label1.TabIndex = 13;
-         this.label1.Text = "Curves:";
-         this.label1.TextAlign = System.Drawing.ContentAlignment.BottomLeft;
+         this.labelCurves.Location = new System.Drawing.Point(-3, 0);
+         this.labelCurves.Name = "labelCurves";
+         this.labelCurves.Size = new System.Drawing.Size(83, 23);
+         this.labelCurves.TabIndex = 13;
+         this.labelCurves.Text = "Curves:";
+         this.labelCurves.TextAlign = System.Drawing.ContentAlignment.BottomLeft;
          // 
-         // label2
+         // labelChart
          // 
-         this.label2.Location = new System.Drawing.Point(293, 0);
-         this.label2.Name = "label2";
-         this.label2.Size = new System.Drawing.Size(83, 23);
-         this.label2.TabIndex = 12;
-         this.label2.Text = "--Chart--";
-         this.label2.TextAlign = System.Drawing.ContentAlignment.BottomCenter;
-         this.label2.Visible = false;
+         this.labelChart.Location = new System.Drawing.Point(293, 0);
+         this.labelChart.Name = "labelChart";
+         this.labelChart.Size = new System.Drawing.Size(83, 23);
+         this.labelChart.TabIndex = 12;
+         this.labelChart.Text = "--Chart--";
+         this.labelChart.TextAlign = System.Drawing.ContentAlignment.BottomCenter;
+         this.labelChart.Visible = false;
          // 
          // CurveGrid
          // 
@@ -188,9 +188,9 @@ namespace MultiPlotVisualization
          // SettingChannels
          // 
          this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Inherit;
-         this.Controls.Add(this.label3);
-         this.Controls.Add(this.label1);
-         this.Controls.Add(this.label2);
+         this.Controls.Add(this.labelCurvesHint);
+         this.Controls.Add(this.labelCurves);
+         this.Controls.Add(this.labelChart);
          this.Controls.Add(this.CurveGrid);
          this.Font = new System.Drawing.Font("Segoe UI", 9F);
          this.Margin = new System.Windows.Forms.Padding(3, 4, 3, 4);
@@ -205,9 +205,9 @@ namespace MultiPlotVisualization
       #endregion
 
       private System.Windows.Forms.DataGridView CurveGrid;
-      private System.Windows.Forms.Label label2;
-      private System.Windows.Forms.Label label1;
-      private System.Windows.Forms.Label label3;
+      private System.Windows.Forms.Label labelChart;
+      private System.Windows.Forms.Label labelCurves;
+      private System.Windows.Forms.Label labelCurvesHint;
       private System.Windows.Forms.ToolTip toolTip1;
       private System.Windows.Forms.DataGridViewTextBoxColumn CurveSource;
       private System.Windows.Forms.DataGridViewTextBoxColumn CurveName;

@@ -16,13 +16,13 @@ namespace MultiPlotVisualization
 		bool comboBoxLineWidthWasEverClicked;
 
 		private ComboBox comboBoxRefreshRate;
-		private Label label1;
-		private Label label2;
+		private Label labelRefreshRate;
+		private Label labelOptimizeBinary;
 		private ComboBox comboBoxOptimizeBinary;
 		private ToolTip toolTip1;
 		private ComboBox comboBoxLineWidth;
-		private Label label4;
-		private Label label3;
+		private Label labelLineWidth;
+		private Label labelChartType;
 		private ComboBox comboBoxChartType;
 		private System.ComponentModel.IContainer components = null;
 
@@ -305,10 +305,10 @@ namespace MultiPlotVisualization
 			this.comboBoxLineWidth = new ComboBox();
 			this.comboBoxOptimizeBinary = new ComboBox();
 			this.comboBoxRefreshRate = new ComboBox();
-			this.label3 = new Label();
-			this.label4 = new Label();
-			this.label2 = new Label();
-			this.label1 = new Label();
+			this.labelChartType = new Label();
+			this.labelLineWidth = new Label();
+			this.labelOptimizeBinary = new Label();
+			this.labelRefreshRate = new Label();
 			this.SuspendLayout();
 			// 
 			// toolTip1
@@ -367,52 +367,52 @@ namespace MultiPlotVisualization
 			this.toolTip1.SetToolTip(this.comboBoxRefreshRate, "Sets how often the charts shall be refreshed");
 			this.comboBoxRefreshRate.DrawItem += new DrawItemEventHandler(this.comboBoxRefreshRate_DrawItem);
 			// 
-			// label3
+			// labelChartType
 			// 
-			this.label3.AutoSize = true;
-			this.label3.Location = new Point(17, 103);
-			this.label3.Name = "label3";
-			this.label3.Size = new Size(100, 25);
-			this.label3.TabIndex = 24;
-			this.label3.Text = "Chart Type:";
+			this.labelChartType.AutoSize = true;
+			this.labelChartType.Location = new Point(17, 103);
+			this.labelChartType.Name = "labelChartType";
+			this.labelChartType.Size = new Size(100, 25);
+			this.labelChartType.TabIndex = 24;
+			this.labelChartType.Text = "Chart Type:";
 			// 
-			// label4
+			// labelLineWidth
 			// 
-			this.label4.AutoSize = true;
-			this.label4.Location = new Point(17, 63);
-			this.label4.Name = "label4";
-			this.label4.Size = new Size(100, 25);
-			this.label4.TabIndex = 20;
-			this.label4.Text = "Line Width:";
+			this.labelLineWidth.AutoSize = true;
+			this.labelLineWidth.Location = new Point(17, 63);
+			this.labelLineWidth.Name = "labelLineWidth";
+			this.labelLineWidth.Size = new Size(100, 25);
+			this.labelLineWidth.TabIndex = 20;
+			this.labelLineWidth.Text = "Line Width:";
 			// 
-			// label2
+			// labelOptimizeBinary
 			// 
-			this.label2.Location = new Point(17, 143);
-			this.label2.Name = "label2";
-			this.label2.Size = new Size(122, 57);
-			this.label2.TabIndex = 2;
-			this.label2.Text = "Optimize binary curves:";
+			this.labelOptimizeBinary.Location = new Point(17, 143);
+			this.labelOptimizeBinary.Name = "labelOptimizeBinary";
+			this.labelOptimizeBinary.Size = new Size(122, 57);
+			this.labelOptimizeBinary.TabIndex = 2;
+			this.labelOptimizeBinary.Text = "Optimize binary curves:";
 			// 
-			// label1
+			// labelRefreshRate
 			// 
-			this.label1.AutoSize = true;
-			this.label1.Location = new Point(17, 23);
-			this.label1.Name = "label1";
-			this.label1.Size = new Size(109, 25);
-			this.label1.TabIndex = 1;
-			this.label1.Text = "Refresh rate:";
+			this.labelRefreshRate.AutoSize = true;
+			this.labelRefreshRate.Location = new Point(17, 23);
+			this.labelRefreshRate.Name = "labelRefreshRate";
+			this.labelRefreshRate.Size = new Size(109, 25);
+			this.labelRefreshRate.TabIndex = 1;
+			this.labelRefreshRate.Text = "Refresh rate:";
 			// 
 			// SettingsDisplay
 			// 
 			this.AutoScaleDimensions = new SizeF(10F, 25F);
 			this.AutoScaleMode = AutoScaleMode.Font;
 			this.Controls.Add(this.comboBoxChartType);
-			this.Controls.Add(this.label3);
+			this.Controls.Add(this.labelChartType);
 			this.Controls.Add(this.comboBoxLineWidth);
-			this.Controls.Add(this.label4);
+			this.Controls.Add(this.labelLineWidth);
 			this.Controls.Add(this.comboBoxOptimizeBinary);
-			this.Controls.Add(this.label2);
-			this.Controls.Add(this.label1);
+			this.Controls.Add(this.labelOptimizeBinary);
+			this.Controls.Add(this.labelRefreshRate);
 			this.Controls.Add(this.comboBoxRefreshRate);
 			this.Font = new Font("Segoe UI", 9F, FontStyle.Regular, GraphicsUnit.Point, ((byte)(0)));
 			this.Margin = new Padding(3, 4, 3, 4);

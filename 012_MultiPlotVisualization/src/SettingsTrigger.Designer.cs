@@ -2,10 +2,10 @@ namespace MultiPlotVisualization
 {
 	partial class SettingsTrigger
 	{
-		private System.Windows.Forms.Label label2;
+		private System.Windows.Forms.Label labelTriggerCondition;
 		private System.Windows.Forms.ComboBox comboBoxCondition;
 		private System.Windows.Forms.TextBox textBoxConditionValue;
-		private System.Windows.Forms.Label label4;
+		private System.Windows.Forms.Label labelAfterTrigger;
 		private System.Windows.Forms.ComboBox comboBoxTrigMode;
 		private System.Windows.Forms.CheckBox checkBoxEnabled;
 		private System.Windows.Forms.Panel panelControls;
@@ -16,7 +16,7 @@ namespace MultiPlotVisualization
 		private System.Windows.Forms.Label labelTrigLastValue;
 		private System.Windows.Forms.Label labelTrigValue;
 		private System.Windows.Forms.PictureBox pictureBoxTrigIndicator;
-		private System.Windows.Forms.Label label1;
+		private System.Windows.Forms.Label labelResult;
 
 		/// <summary>
 		/// Required designer variable.
@@ -45,16 +45,16 @@ namespace MultiPlotVisualization
 			System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(SettingsTrigger));
 			this.toolTip1 = new System.Windows.Forms.ToolTip(this.components);
 			this.panelControls = new System.Windows.Forms.Panel();
-			this.label1 = new System.Windows.Forms.Label();
+			this.labelResult = new System.Windows.Forms.Label();
 			this.pictureBoxTrigIndicator = new System.Windows.Forms.PictureBox();
 			this.labelTrigLastValue = new System.Windows.Forms.Label();
 			this.labelTrigValue = new System.Windows.Forms.Label();
 			this.labelTrigSourceValue = new System.Windows.Forms.Label();
 			this.comboBoxTrigMode = new System.Windows.Forms.ComboBox();
-			this.label4 = new System.Windows.Forms.Label();
+			this.labelAfterTrigger = new System.Windows.Forms.Label();
 			this.textBoxConditionValue = new System.Windows.Forms.TextBox();
 			this.comboBoxCondition = new System.Windows.Forms.ComboBox();
-			this.label2 = new System.Windows.Forms.Label();
+			this.labelTriggerCondition = new System.Windows.Forms.Label();
 			this.labelTrigSource = new System.Windows.Forms.Label();
 			this.checkBoxEnabled = new System.Windows.Forms.CheckBox();
 			this.errorProvider1 = new System.Windows.Forms.ErrorProvider(this.components);
@@ -72,16 +72,16 @@ namespace MultiPlotVisualization
 			this.panelControls.Anchor = ((System.Windows.Forms.AnchorStyles)((((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Bottom) 
 			| System.Windows.Forms.AnchorStyles.Left) 
 			| System.Windows.Forms.AnchorStyles.Right)));
-			this.panelControls.Controls.Add(this.label1);
+			this.panelControls.Controls.Add(this.labelResult);
 			this.panelControls.Controls.Add(this.pictureBoxTrigIndicator);
 			this.panelControls.Controls.Add(this.labelTrigLastValue);
 			this.panelControls.Controls.Add(this.labelTrigValue);
 			this.panelControls.Controls.Add(this.labelTrigSourceValue);
 			this.panelControls.Controls.Add(this.comboBoxTrigMode);
-			this.panelControls.Controls.Add(this.label4);
+			this.panelControls.Controls.Add(this.labelAfterTrigger);
 			this.panelControls.Controls.Add(this.textBoxConditionValue);
 			this.panelControls.Controls.Add(this.comboBoxCondition);
-			this.panelControls.Controls.Add(this.label2);
+			this.panelControls.Controls.Add(this.labelTriggerCondition);
 			this.panelControls.Controls.Add(this.labelTrigSource);
 			this.panelControls.Location = new System.Drawing.Point(6, 46);
 			this.panelControls.Name = "panelControls";
@@ -89,16 +89,16 @@ namespace MultiPlotVisualization
 			this.panelControls.TabIndex = 10;
 			this.toolTip1.SetToolTip(this.panelControls, "Determines how the charts shall behave\r\nafter the trigger has fired\r\n");
 			// 
-			// label1
+			// labelResult
 			// 
-			this.label1.Anchor = ((System.Windows.Forms.AnchorStyles)((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right)));
-			this.label1.AutoSize = true;
-			this.label1.Location = new System.Drawing.Point(222, 177);
-			this.label1.Name = "label1";
-			this.label1.Size = new System.Drawing.Size(42, 15);
-			this.label1.TabIndex = 14;
-			this.label1.Tag = "";
-			this.label1.Text = "Result:";
+			this.labelResult.Anchor = ((System.Windows.Forms.AnchorStyles)((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right)));
+			this.labelResult.AutoSize = true;
+			this.labelResult.Location = new System.Drawing.Point(222, 177);
+			this.labelResult.Name = "labelResult";
+			this.labelResult.Size = new System.Drawing.Size(42, 15);
+			this.labelResult.TabIndex = 14;
+			this.labelResult.Tag = "";
+			this.labelResult.Text = "Result:";
 			// 
 			// pictureBoxTrigIndicator
 			// 
@@ -159,14 +159,14 @@ namespace MultiPlotVisualization
 			this.comboBoxTrigMode.TabIndex = 7;
 			this.toolTip1.SetToolTip(this.comboBoxTrigMode, "Determines the behavior when the curve\r\nreaches the chart's right border");
 			// 
-			// label4
+			// labelAfterTrigger
 			// 
-			this.label4.AutoSize = true;
-			this.label4.Location = new System.Drawing.Point(4, 109);
-			this.label4.Name = "label4";
-			this.label4.Size = new System.Drawing.Size(143, 15);
-			this.label4.TabIndex = 6;
-			this.label4.Text = "After first trigger occured,";
+			this.labelAfterTrigger.AutoSize = true;
+			this.labelAfterTrigger.Location = new System.Drawing.Point(4, 109);
+			this.labelAfterTrigger.Name = "labelAfterTrigger";
+			this.labelAfterTrigger.Size = new System.Drawing.Size(143, 15);
+			this.labelAfterTrigger.TabIndex = 6;
+			this.labelAfterTrigger.Text = "After first trigger occured,";
 			// 
 			// textBoxConditionValue
 			// 
@@ -191,14 +191,14 @@ namespace MultiPlotVisualization
 			this.toolTip1.SetToolTip(this.comboBoxCondition, "Sets the condition the trigger expression must meet\r\n");
 			this.comboBoxCondition.SelectedValueChanged += new System.EventHandler(this.comboBoxCondition_SelectedValueChanged);
 			// 
-			// label2
+			// labelTriggerCondition
 			// 
-			this.label2.AutoSize = true;
-			this.label2.Location = new System.Drawing.Point(4, 49);
-			this.label2.Name = "label2";
-			this.label2.Size = new System.Drawing.Size(103, 15);
-			this.label2.TabIndex = 2;
-			this.label2.Text = "Trigger Condition:";
+			this.labelTriggerCondition.AutoSize = true;
+			this.labelTriggerCondition.Location = new System.Drawing.Point(4, 49);
+			this.labelTriggerCondition.Name = "labelTriggerCondition";
+			this.labelTriggerCondition.Size = new System.Drawing.Size(103, 15);
+			this.labelTriggerCondition.TabIndex = 2;
+			this.labelTriggerCondition.Text = "Trigger Condition:";
 			// 
 			// labelTrigSource
 			// 
