@@ -807,20 +807,20 @@ namespace GarroRa
             source = source + "\\Visual Studio\\" + m_imp.GetVersionString() + "\\Project Templates";
             try
             {
-                var installDir = new DirectoryInfo(path);
-                FileInfo[] atmelZipFiles = installDir.GetFiles("*.zip", System.IO.SearchOption.AllDirectories);
-                foreach (var atmelZipFile in atmelZipFiles)
+                var templatesDir = new DirectoryInfo(path);
+                FileInfo[] zipFiles = templatesDir.GetFiles("*.zip", System.IO.SearchOption.AllDirectories);
+                foreach (var zipFile in zipFiles)
                 {
                     // Only zips whose names start with "visualmicro", in any case and in any
                     // subfolder, are deleted. Other templates in the folder are kept.
-                    if (atmelZipFile.Name.ToLower().IndexOf("visualmicro") != 0)
+                    if (zipFile.Name.ToLower().IndexOf("visualmicro") != 0)
                         continue;
 
-                    atmelZipFile.Delete();
+                    zipFile.Delete();
                 }
-                var atmelFeaturedDir = new DirectoryInfo(path + Path.DirectorySeparatorChar + "Visual Micro");
-                if (atmelFeaturedDir.Exists)
-                    atmelFeaturedDir.Delete(true);
+                var featuredDir = new DirectoryInfo(path + Path.DirectorySeparatorChar + "Visual Micro");
+                if (featuredDir.Exists)
+                    featuredDir.Delete(true);
 
                 try
                 {
