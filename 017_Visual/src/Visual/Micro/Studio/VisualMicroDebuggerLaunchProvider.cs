@@ -119,15 +119,15 @@ namespace Visual.Micro.Studio
         public override async Task<IReadOnlyList<IDebugLaunchSettings>> QueryDebugTargetsAsync(DebugLaunchOptions launchOptions)
         {
             await Task.FromResult(true);
-            DebugLaunchSettings cdo = new DebugLaunchSettings(launchOptions);
-            cdo.LaunchOperation = DebugLaunchOperation.CreateProcess;
-            cdo.Executable = "app_process";
-            cdo.LaunchDebugEngineGuid = new Guid(MsMIEngineGUIDStr);
+            DebugLaunchSettings launchSettings = new DebugLaunchSettings(launchOptions);
+            launchSettings.LaunchOperation = DebugLaunchOperation.CreateProcess;
+            launchSettings.Executable = "app_process";
+            launchSettings.LaunchDebugEngineGuid = new Guid(MsMIEngineGUIDStr);
             // Options are set only when the package has non-empty MI launch properties. Otherwise
             // the settings keep their default options.
             if (!string.IsNullOrEmpty(Visual_Micro_StudioPackage.MILaunchProps))
-                cdo.Options = Visual_Micro_StudioPackage.MILaunchProps;
-            return new[] { cdo };
+                launchSettings.Options = Visual_Micro_StudioPackage.MILaunchProps;
+            return new[] { launchSettings };
         }
 
         #region IDeployedProjectItemMappingProvider
