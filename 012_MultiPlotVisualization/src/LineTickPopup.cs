@@ -75,19 +75,19 @@ namespace MultiPlotVisualization
         public static void DrawLineTickintoRect(Graphics graphics, Font font, Rectangle bounds, Size relatedCellSize, PlotSettings.LineTicksStyle itemValue, bool isSelected, bool comboDropMode)
         {
             var brush = isSelected ? SystemBrushes.HighlightText : SystemBrushes.ControlText;
-            var bounds2 = new Rectangle(bounds.Location, bounds.Size);
+            var drawBounds = new Rectangle(bounds.Location, bounds.Size);
 
             if (comboDropMode)
-                bounds2.Width -= 15;
+                drawBounds.Width -= 15;
             else
-                bounds2.Width = relatedCellSize.Width;
+                drawBounds.Width = relatedCellSize.Width;
 
             StringFormat sf = new StringFormat();
             sf.LineAlignment = StringAlignment.Center;
 
             sf.Alignment = StringAlignment.Center;
 
-            int seg = bounds2.Width/5;
+            int seg = drawBounds.Width/5;
             Bitmap sheet = isSelected? Properties.Resources.LineTicks_Invert : Properties.Resources.LineTicks ;
             // Each style's picture is a 16-pixel-high strip of the sprite sheet, stacked in enum
             // order, so the enum's numeric value picks the row: value 3 reads rows 48 to 63.
@@ -105,12 +105,12 @@ namespace MultiPlotVisualization
                 if (comboDropMode)
                 {
                     sf.Alignment = StringAlignment.Center;
-                    Rectangle bb = new Rectangle(bounds2.Left, bounds2.Y, relatedCellSize.Width, bounds2.Height);
+                    Rectangle bb = new Rectangle(drawBounds.Left, drawBounds.Y, relatedCellSize.Width, drawBounds.Height);
                     graphics.DrawString("None", font, brush, bb, sf);
                 }
                 else
                 {
-                    graphics.DrawString("None", font, brush, bounds2, sf);
+                    graphics.DrawString("None", font, brush, drawBounds, sf);
                 }
                 
             }
@@ -120,18 +120,18 @@ namespace MultiPlotVisualization
                 {
                     // In the list the picture is centred over the related cell's width rather than
                     // the item's, so it sits where it will appear in the cell.
-                    graphics.DrawImage(b, bounds2.Left + (relatedCellSize.Width - b.Width)/2,
-                                       bounds2.Top + (bounds2.Height - b.Height)/2);
+                    graphics.DrawImage(b, drawBounds.Left + (relatedCellSize.Width - b.Width)/2,
+                                       drawBounds.Top + (drawBounds.Height - b.Height)/2);
 
-                    bounds2.Width -= numSize;
-                    bounds2.Offset(numSize, 0);
+                    drawBounds.Width -= numSize;
+                    drawBounds.Offset(numSize, 0);
                     sf.Alignment = StringAlignment.Near;
-                    graphics.DrawString(itemValue.ToString(), font, brush, bounds2, sf);
+                    graphics.DrawString(itemValue.ToString(), font, brush, drawBounds, sf);
                 }
                 else
                 {
-                    graphics.DrawImage(b, bounds2.Left + (bounds2.Width - b.Width)/2,
-                                       bounds2.Top + (bounds2.Height - b.Height)/2);
+                    graphics.DrawImage(b, drawBounds.Left + (drawBounds.Width - b.Width)/2,
+                                       drawBounds.Top + (drawBounds.Height - b.Height)/2);
                 }
                 
             }
