@@ -22,10 +22,10 @@ namespace VisualStudio.StandIn
         /// <summary>The IDE's own commands the engine looks for by name (command set, id).</summary>
         internal static readonly CommandTable.Entry[] IdeCommands =
         {
-            new CommandTable.Entry { Guid = new Guid("5EFC7975-14BC-11CF-9B2B-00AA00573819"), ID = 295, Name = "Debug.Start", Ide = true },
-            new CommandTable.Entry { Guid = new Guid("5EFC7975-14BC-11CF-9B2B-00AA00573819"), ID = 368, Name = "Debug.StartWithoutDebugging", Ide = true },
-            new CommandTable.Entry { Guid = new Guid("5EFC7975-14BC-11CF-9B2B-00AA00573819"), ID = 179, Name = "Debug.StopDebugging", Ide = true },
-            new CommandTable.Entry { Guid = new Guid("5EFC7975-14BC-11CF-9B2B-00AA00573819"), ID = 213, Name = "Debug.AttachtoProcess", Ide = true },
+            new CommandTable.Entry { Guid = VSConstants.GUID_VSStandardCommandSet97, ID = (int)VSConstants.VSStd97CmdID.Start, Name = "Debug.Start", Ide = true },
+            new CommandTable.Entry { Guid = VSConstants.GUID_VSStandardCommandSet97, ID = (int)VSConstants.VSStd97CmdID.StartNoDebug, Name = "Debug.StartWithoutDebugging", Ide = true },
+            new CommandTable.Entry { Guid = VSConstants.GUID_VSStandardCommandSet97, ID = (int)VSConstants.VSStd97CmdID.Stop, Name = "Debug.StopDebugging", Ide = true },
+            new CommandTable.Entry { Guid = VSConstants.GUID_VSStandardCommandSet97, ID = (int)VSConstants.VSStd97CmdID.DebugProcesses, Name = "Debug.AttachtoProcess", Ide = true },
         };
 
         public sealed class CommandEventsModel
