@@ -140,7 +140,7 @@ namespace VisualStudio.StandIn
             readonly string file;
             public ProjectItemModel(ProjectModel project, string file) { this.project = project; this.file = file; }
             public string Name => Path.GetFileName(file);
-            public string Kind => "{6BB5F8EE-4483-11D3-8BCF-00C04F8EC28C}"; // a physical file
+            public string Kind => Constants.vsProjectItemKindPhysicalFile; // a physical file
             public short FileCount => 1;
             public string get_FileNames(short index) => file;
             public Project ContainingProject => Proxy.Of<Project>(project);
