@@ -188,7 +188,7 @@ namespace VisualStudio.StandIn
         {
             public int GetLocalRegistryRootEx(uint regType, out uint rootHandle, out string root)
             {
-                rootHandle = 0x80000001;
+                rootHandle = unchecked((uint)__VsLocalRegistryRootHandle.RegHandle_CurrentUser);
                 root = @"Software\VisualStudioStandIn\17.0";
                 return 0;
             }
