@@ -21,7 +21,7 @@ Public Class AddinProjectBuildUploadTests
 
     Private Const LocationsKey As String = "Software\Visual Micro\Options\Locations"
     Private Const UserInterfaceKey As String = "Software\Visual Micro\Options\User Interface"
-    Private ReadOnly _root As String = Path.Combine(Path.GetTempPath(), "vm-a3-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _root As String = Path.Combine(Path.GetTempPath(), "vm-projects-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _sketchDir As String
     Private ReadOnly _sketchbook As String
 
