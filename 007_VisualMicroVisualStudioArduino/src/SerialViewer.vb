@@ -1770,7 +1770,7 @@ Partial Public Class SerialViewer
     End Sub
 
 
-    Private Sub ToolStripMenuItem7_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ToolStripMenuItemShowVariables.Click
+    Private Sub ToolStripMenuItemShowVariables_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ToolStripMenuItemShowVariables.Click
         If Not DebugListener Is Nothing Then DebugListener.OpenDebugVariablesViewer()
 
     End Sub

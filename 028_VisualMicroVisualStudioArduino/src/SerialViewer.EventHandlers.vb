@@ -564,7 +564,7 @@ Partial Public Class SerialViewer
         End If
     End Sub
 
-    Private Sub ToolStripMenuItem7_Click(sender As Object, e As EventArgs) Handles ToolStripMenuItemShowVariables.Click
+    Private Sub ToolStripMenuItemShowVariables_Click(sender As Object, e As EventArgs) Handles ToolStripMenuItemShowVariables.Click
         If DebugListener IsNot Nothing Then
             DebugListener.OpenDebugVariablesViewer()
         End If
@@ -684,7 +684,7 @@ Partial Public Class SerialViewer
         End Try
     End Sub
 
-    Private Sub ToolStripButton1_Click(sender As Object, e As EventArgs) Handles SerialDataSetFont.Click
+    Private Sub SerialDataSetFont_Click(sender As Object, e As EventArgs) Handles SerialDataSetFont.Click
         Using fnd As New FontDialog()
             Try
                 If Not String.IsNullOrEmpty(AppObject.AppSettings.TerminalFont) Then
