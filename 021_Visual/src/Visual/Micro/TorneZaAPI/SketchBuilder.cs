@@ -153,10 +153,10 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 		 private string saveFile(string sOut,string sPath,string sFileName)
 		 {
 			string SavedFilePath=sPath;
-			var fIou=new System.IO.FileInfo(SavedFilePath+ System.IO.Path.DirectorySeparatorChar + sFileName);
-			MicroIO.FileHelper.WriteAllText(fIou.FullName,sOut.ToString());
+			var savedFile=new System.IO.FileInfo(SavedFilePath+ System.IO.Path.DirectorySeparatorChar + sFileName);
+			MicroIO.FileHelper.WriteAllText(savedFile.FullName,sOut);
 
-			return fIou.FullName;
+			return savedFile.FullName;
 		 }
 
 		 public string[] getExtensions()
@@ -435,7 +435,6 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 		}
 
 		public string AllIncludedPathsString(bool allLibPaths,bool isLinuxOrFolderOnly) {
-			var mutli=this;
 
 
 			StringWriter incpath_sw=new StringWriter(); 
@@ -458,11 +457,11 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 
 			if(!isLinuxOrFolderOnly)
 			{
-				if(Directory.Exists(mutli.corePath))
+				if(Directory.Exists(this.corePath))
 				{
 				
-					incpath_sw.Write(mutli.corePath+";");
-					foreach(DirectoryInfo fFolder in new DirectoryInfo(mutli.corePath).GetDirectories())
+					incpath_sw.Write(this.corePath+";");
+					foreach(DirectoryInfo fFolder in new DirectoryInfo(this.corePath).GetDirectories())
 					appendPathToIntellisenseStringWriterIfNotExists(fFolder.FullName,incpath_sw);
 				}
 				if(_editor.getBoardPreferences()!=null)
@@ -474,11 +473,11 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 				}
 			}
 
-			string[] lin = LoadSavedIntellisenseIncludes();
-			if(lin!=null)
+			string[] savedIncludes = LoadSavedIntellisenseIncludes();
+			if(savedIncludes!=null)
 			{
 				string[] libs = boardPreferences.@get("vm.runtime.compiler.shared_library_paths").ToLower().Split(";".ToCharArray());
-				foreach (string s in lin)
+				foreach (string s in savedIncludes)
 				{
 					if(s.ToLower().IndexOf("\\vm_dbg\\")>-1 && s.ToLower().IndexOf("debugger")>-1)
 						continue;
@@ -495,7 +494,7 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 
             foreach (var the_lib in getImportedLibraries()) {
 				var l =the_lib.Value;
-				var srcs = l.getSrcFolders(mutli.boardPreferences.TargetPlatform.architectures);
+				var srcs = l.getSrcFolders(this.boardPreferences.TargetPlatform.architectures);
 				if(srcs==null)
 					srcs = l.getSrcFolders("*".Split(";".ToCharArray()));
 
@@ -636,11 +635,11 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 			} else {
 				if (SketchBase.GlobalProperties.WinAvrLocation == "" )
 				{
-					incpath_sw.Write(mutli.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\avr\include") + ";");
-					incpath_sw.Write(mutli.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\avr\include\avr") + ";");
-					incpath_sw.Write(mutli.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\avr") + ";");
+					incpath_sw.Write(this.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\avr\include") + ";");
+					incpath_sw.Write(this.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\avr\include\avr") + ";");
+					incpath_sw.Write(this.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\avr") + ";");
 					if (!string.IsNullOrEmpty(boardPreferences.ToolChainVersion))
-						incpath_sw.Write(mutli.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\lib\gcc\avr\" + boardPreferences.ToolChainVersion + @"\include") + ";");
+						incpath_sw.Write(this.avrBasePath.ToLower().Replace(@"tools\avr\bin", @"tools\avr\lib\gcc\avr\" + boardPreferences.ToolChainVersion + @"\include") + ";");
 				} else {
 					incpath_sw.Write(SketchBase.GlobalProperties.WinAvrLocation + "\\avr\\include;");
 					incpath_sw.Write(SketchBase.GlobalProperties.WinAvrLocation + "\\avr\\include\\avr;");
@@ -895,13 +894,13 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 				if (SketchBase.SupportLocalCore)
 				{
 				try{
-				var vbslc=System.IO.Path.Combine(new string[] { primaryFile.DirectoryName +"/src/_micro-api/variants/"+System.IO.Path.GetFileNameWithoutExtension(vb)});
-						if(Directory.Exists(vbslc))
+				var localVariantPath=System.IO.Path.Combine(new string[] { primaryFile.DirectoryName +"/src/_micro-api/variants/"+System.IO.Path.GetFileNameWithoutExtension(vb)});
+						if(Directory.Exists(localVariantPath))
 							{
 							if(Editor.VerboseMessages  && !(localVariantsPathNotified))
-								Editor.PostBuilderMessage(string.Format("Using Local Variant {0}",vbslc));
+								Editor.PostBuilderMessage(string.Format("Using Local Variant {0}",localVariantPath));
 							localVariantsPathNotified=true;
-							vb=vbslc;
+							vb=localVariantPath;
 							}
 					}
 					catch{}
@@ -1229,13 +1228,13 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 				}
 				}
 					//adds the cleaned up text to the final output
-					string xUniveralCr= sc.getProgram();
+					string programText= sc.getProgram();
 					// Files are merged as text into one unit, so an encoding that differs from the
 					// main .ino is only warned about, not converted.
 					if (InoFileEncoding.BodyName != sc.Encoding.BodyName || InoFileEncoding.CodePage != sc.Encoding.CodePage)
 					Editor.PostBuilderMessage(string.Format("WARNING: The encoding of file '{0}' ({1}, CodePage={2}) does not match '{3}' ({4}, CodePage={5}). UTF8 without signature is recommended.\r\n",sc.FileName,sc.Encoding.BodyName,sc.Encoding.CodePage,Editor.SketchFullName,InoFileEncoding.BodyName,InoFileEncoding.CodePage));
 
-					 bigCode.Write(xUniveralCr);
+					 bigCode.Write(programText);
 					 bigCode.Write('\n');
 
 					 bigCount += sc.getLineCount();
@@ -1271,9 +1270,9 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 					switch (_ProgramSettings.RemoteDebugTransportType)
 					{
 						case "SoftwareSerial":
-							var objRX = _ProgramSettings.GetDebugProperty("RemotePort");
+							var remotePort = _ProgramSettings.GetDebugProperty("RemotePort");
 							
-							if(objRX=="")
+							if(remotePort=="")
 							{
 								string ss_pinRX = _ProgramSettings.GetDebugProperty("PinRX");
 								string ss_pinTX = _ProgramSettings.GetDebugProperty("PinTX");
@@ -1287,7 +1286,7 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 							}
 							else
 							
-							if(objRX=="uart")
+							if(remotePort=="uart")
 							{	
 								sDebugPreProcCode +="#include \"Cosa/UART.hh\"\n";
 							}
@@ -1398,21 +1397,21 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 					if (sf.ToLower().IndexOf("\\_micro-api\\libraries\\")==-1)
 						continue;
 
-					FileInfo flo = new FileInfo(sf);
-					if (!extensions.Contains(flo.Extension.ToLower()))
+					FileInfo overrideFile = new FileInfo(sf);
+					if (!extensions.Contains(overrideFile.Extension.ToLower()))
 						continue;
-					if(flo.Name.StartsWith("."))
+					if(overrideFile.Name.StartsWith("."))
 						continue;
-					if(flo.Directory.Name.StartsWith("."))
+					if(overrideFile.Directory.Name.StartsWith("."))
 						continue;
 					DirectoryInfo libPath=null;
 					// A local library file sits either directly in libraries\<name> or in
 					// libraries\<name>\src; anything deeper is not treated as a library.
-					if(flo.Directory.Parent.Name.ToLower()=="libraries")
-						libPath = flo.Directory;
-						else if (flo.Directory.Name.ToLower() == "src" && flo.Directory.Parent.Parent.Name.ToLower() == "libraries")
+					if(overrideFile.Directory.Parent.Name.ToLower()=="libraries")
+						libPath = overrideFile.Directory;
+						else if (overrideFile.Directory.Name.ToLower() == "src" && overrideFile.Directory.Parent.Parent.Name.ToLower() == "libraries")
 						{
-						libPath = flo.Directory.Parent;
+						libPath = overrideFile.Directory.Parent;
 						}
 					if (libPath == null)
 						continue;
@@ -1800,12 +1799,12 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 
 		// Splitting on ':' also splits Windows drive letters, which is why single-character first
 		// parts are rejoined below and position is advanced.
-		string[] s2 = message.Split(":".ToCharArray());
-		var s2_count = s2.Length;
+		string[] parts = message.Split(":".ToCharArray());
+		var partsCount = parts.Length;
 		// A trailing ':' yields an empty last element, which is not counted as a part.
-		if (s2.Length > 1 && s2[s2.Length - 1] == "")
+		if (parts.Length > 1 && parts[parts.Length - 1] == "")
 		{
-			s2_count = s2.Length - 1;
+			partsCount = parts.Length - 1;
 		}
 		
 		// clean up:
@@ -1815,31 +1814,31 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 
 		var bIsError=false;
 		var bIsWarning=false;
-		if (s2_count > 1)
+		if (partsCount > 1)
 		{
 			// A one-character first part is taken as a drive letter, so "C:\x.cpp:10:msg" still
 			// yields file "C:\x.cpp" and line 10.
-			if(s2[0].Length==1)
+			if(parts[0].Length==1)
 			{ //maybe we ack drive letter when turning into msg text
-				s2[1]=s2[0]+":"+s2[1];
+				parts[1]=parts[0]+":"+parts[1];
 				position++;
 			}
 			else
 			{
-				if(s2_count >2)
+				if(partsCount >2)
 				{
-					if(s2[0].Trim().ToLower().IndexOf("error")==0 ||s2[0].Trim().ToLower().IndexOf("warning")==0)
+					if(parts[0].Trim().ToLower().IndexOf("error")==0 ||parts[0].Trim().ToLower().IndexOf("warning")==0)
 					{
-						if(s2[0].Trim().ToLower().IndexOf("error")==0)
+						if(parts[0].Trim().ToLower().IndexOf("error")==0)
 							bIsError=true;
-						if(s2[0].Trim().ToLower().IndexOf("warning")==0)
+						if(parts[0].Trim().ToLower().IndexOf("warning")==0)
 							bIsWarning=true;
 						
 						if(! _editor.VerboseMessages)
 						{
-							if(s2[1].Trim().Length==1)
+							if(parts[1].Trim().Length==1)
 							{ //maybe we ack drive letter when turning into msg text
-							s2[2]=s2[1].Trim()+":"+s2[2].Trim();
+							parts[2]=parts[1].Trim()+":"+parts[2].Trim();
 							position+=2;
 							}
 						}
@@ -1848,15 +1847,15 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 			}
 		}
 
-	var iMessageStart=s2_count -1;
+	var iMessageStart=partsCount -1;
 	// With six or more parts the message text is assumed to start at part 3 (file, line, column,
 	// then text); otherwise only the last part is used.
-	if(s2.Length>=6)
+	if(parts.Length>=6)
 		iMessageStart=3;
 		
 		var sb = "";
-		for (var ix = iMessageStart; ix < s2.Length; ix++) {
-			var convert = s2[ix];
+		for (var ix = iMessageStart; ix < parts.Length; ix++) {
+			var convert = parts[ix];
 			var parsedInt = 0;
 			// Numeric parts such as line and column numbers are left out of the rebuilt message
 			// text.
@@ -1879,15 +1878,15 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 		}
 
 		//ok so let look for something like "file:linenumber:message"
-		if (s2_count > 1 + position) {
-			dotJavaFilename = s2[position];
+		if (partsCount > 1 + position) {
+			dotJavaFilename = parts[position];
 
 
-			if (s2.Length > 2 + position) {
-				if (int.TryParse(s2[1 + position], out dotJavaLine)) {
+			if (parts.Length > 2 + position) {
+				if (int.TryParse(parts[1 + position], out dotJavaLine)) {
 					
-					if (s2_count > 3+ position) {
-						if (!int.TryParse(s2[2+ position], out dotJavaColumn))
+					if (partsCount > 3+ position) {
+						if (!int.TryParse(parts[2+ position], out dotJavaColumn))
 							dotJavaColumn = -1;
 					}
 				} else {
@@ -1899,7 +1898,7 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 		{
 		// When no line or column could be parsed, the whole message minus the file name is used,
 		// so text that happened to contain ':' is not cut up.
-		if (dotJavaLine == -1 && dotJavaColumn == -1 && s2_count > 2  && dotJavaFilename!="" )
+		if (dotJavaLine == -1 && dotJavaColumn == -1 && partsCount > 2  && dotJavaFilename!="" )
 				{
 					sb= message.Replace(dotJavaFilename,"");
 				}
@@ -1917,14 +1916,14 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 			Editor.PostCompilerMessage(" ");
 		}
 
-		if(s2_count>2)
+		if(partsCount>2)
 		{
 			var parsedInt = 0;
 			// The second-to-last part is treated as the message type (for example "error") unless
 			// it is a number; if the rebuilt text already contains it, it becomes "?".
-			if (!int.TryParse(s2[s2_count-2], out parsedInt))
+			if (!int.TryParse(parts[partsCount-2], out parsedInt))
 			{
-				rex.MessageType=s2[s2_count-2].Trim();
+				rex.MessageType=parts[partsCount-2].Trim();
 				if (sb.IndexOf(rex.MessageType) > -1)
 					rex.MessageType ="?";
 			}
@@ -2011,8 +2010,8 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 						
 						// The substring test finds a candidate file; the line split then picks the
 						// first matching line, 1-based.
-						var kloc=sc.getProgram().IndexOf(s);
-						if(kloc>-1)
+						var foundAt=sc.getProgram().IndexOf(s);
+						if(foundAt>-1)
 						{	
 							var lines=sc.getProgram().Split("\n".ToCharArray());
 							for(var x=0;x<lines.Length;x++)
@@ -2022,8 +2021,7 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 								{
 									offender=n;
 									dotJavaLine = x+1;
-									var aOK= new RunnerException(message, offender, dotJavaLine, columnIndex,false);
-									return aOK;
+									return new RunnerException(message, offender, dotJavaLine, columnIndex,false);
 								}
 							}
 						}
@@ -2070,9 +2068,7 @@ public System.Collections.Generic.SortedList<string,string> LocalSketchLibraryPa
 				if (offender== -1)
 					throw new Exception("Unable to match error to locate in-built code.ino");
 				
-				var eOut=  new RunnerException(message, offender, lineIndex, columnIndex, false,dotJavaFilename);
-
-				return eOut;
+				return new RunnerException(message, offender, lineIndex, columnIndex, false,dotJavaFilename);
 			}
 		}
 
@@ -2516,13 +2512,11 @@ try	 {
 
 	  protected internal virtual String sizeELF(string buildPath,string suggestedClassName ,string args ,SketchEditor editor) 
 {
-string totalSize="";
 
 	  var elfSizer = new Visual.Micro.TorneZaAPI.debug.Sizer(buildPath ,suggestedClassName, boardPreferences);
 	  try
 	  {
-		  totalSize =elfSizer.computeSizeInfoELF(args,editor);
-		  return totalSize;
+		  return elfSizer.computeSizeInfoELF(args,editor);
 
 	  } catch (debug.RunnerException e) {
 		  throw new Exception("Couldn't determine program size information: " + e.Message );
@@ -2533,12 +2527,10 @@ string totalSize="";
 		
 		protected internal virtual string sizeHEX(string buildPath, string suggestedClassName, SketchEditor editor) 
 		{
-			string totalSize=""; 
 			var hexSizer = new debug.Sizer(buildPath, suggestedClassName, boardPreferences);
 		try
 		{
-			totalSize=hexSizer.computeSizeInfoHEX(editor);
-			return totalSize;
+			return hexSizer.computeSizeInfoHEX(editor);
 
 		} catch (debug.RunnerException e) {
 			throw new Exception("Couldn't determine program size information: " + e.Message );

@@ -36,13 +36,13 @@ namespace Visual.Micro.TorneZaAPI {
             if (obj.IndexOf(@"\VM_DBG") > 0) return false;
             if (TempNoCache) return false;
 
-            bool pass1 = false;
+            bool isKnownCurrent = false;
 
             // A source proven current once in this session is not checked again; this cache is
             // keyed by the lower-cased path.
-            if (isAlreadyCompiledResolved.Contains(src.ToLower())) pass1 = true;
+            if (isAlreadyCompiledResolved.Contains(src.ToLower())) isKnownCurrent = true;
 
-            if (!pass1) { 
+            if (!isKnownCurrent) { 
                 try {
                     if (!File.Exists(obj))
                     {
@@ -363,7 +363,6 @@ namespace Visual.Micro.TorneZaAPI {
 
             props.put("source_file", sourceFilePath);
             props.put("preprocessed_file_path", targetFilePath); //== nul unless discovery then can contain a file
-            List<string> includePaths2 = includePaths;
             StringWriter includesStr = new StringWriter();
             foreach (string Include in includePaths) {
                 string Include2 = Include;
@@ -420,15 +419,14 @@ namespace Visual.Micro.TorneZaAPI {
             string allSketch = Path.Combine(boardPreferences.get("vm.sketch_source_path"), editor.boardPreferences.get("vm.sketch_ino_cpp_name"));
 
 
-            string sketch1 = allSketch + ".ansi-gcc-e.cpp";
-            string sketch2 = allSketch;
+            string ansiSketch = allSketch + ".ansi-gcc-e.cpp";
             if (sketch.UseGccCtagsPrototypesDiscoveryParser() && !sketch.ProjectHasProjectNameCppOverrideSource) { }
 
-            FileHelper.FileTextWithEncoding sketchText = FileHelper.ReadAllTextWithEncoding(sketch2);
+            FileHelper.FileTextWithEncoding sketchText = FileHelper.ReadAllTextWithEncoding(allSketch);
 
 
-            if (File.Exists(sketch1)) File.Delete(sketch1);
-            FileHelper.WriteAllText(sketch1, sketchText.Text, Encoding.Default);
+            if (File.Exists(ansiSketch)) File.Delete(ansiSketch);
+            FileHelper.WriteAllText(ansiSketch, sketchText.Text, Encoding.Default);
 
 
             //run "gcc -E"
@@ -458,13 +456,13 @@ namespace Visual.Micro.TorneZaAPI {
                 //run "gcc -E"
                 if (File.Exists(gccE)) File.Delete(gccE);
                 
-                _TryRunPreProcessIncludesDiscoveryUntilDone(sketch1, brd, includePaths, false, "sketch-gcc-e.cpp", true);
+                _TryRunPreProcessIncludesDiscoveryUntilDone(ansiSketch, brd, includePaths, false, "sketch-gcc-e.cpp", true);
 
                 // The ".last" copy is written only after the preprocessor has run, so it always
                 // pairs with the current sketch-gcc-e.cpp.
                 FileHelper.WriteAllText(sketchGccECpp_Last, sketchText.Text, sketchText.Encoding);
             }
-            if (File.Exists(sketch1)) File.Delete(sketch1);
+            if (File.Exists(ansiSketch)) File.Delete(ansiSketch);
 
             string allSketchPreProced = gccE;
             if (!File.Exists(allSketchPreProced)) {
@@ -532,8 +530,8 @@ namespace Visual.Micro.TorneZaAPI {
                             string[] lines = prepproccedSketch.Replace("\r", "").Split('\n');
                             indx = Array.IndexOf(lines, tag.OrigCode);
                             for (int lineno = indx; lineno >= 0; lineno--) {
-                                string pattern3 = "# \\d+ \\\"{1}.+\\\"{1}";
-                                Match match = Regex.Match(lines[lineno], pattern3, RegexOptions.Multiline);
+                                string lineMarkerPattern = "# \\d+ \\\"{1}.+\\\"{1}";
+                                Match match = Regex.Match(lines[lineno], lineMarkerPattern, RegexOptions.Multiline);
                                 if (match.Success) {
                                     int val;
                                     if (!int.TryParse(lines[lineno].Split(' ')[1], out val)) {

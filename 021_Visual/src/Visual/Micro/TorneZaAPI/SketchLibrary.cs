@@ -85,8 +85,7 @@ namespace Visual.Micro.TorneZaAPI
 
             // Built from the destination folder, so the result reflects what is on disk there
             // rather than this instance's fields.
-            SketchLibrary cloned = create(new DirectoryInfo(destFolder));
-            return cloned;
+            return create(new DirectoryInfo(destFolder));
 
 
         }
@@ -147,25 +146,24 @@ namespace Visual.Micro.TorneZaAPI
             try
             {
                 FileInfo target;
-                SketchLibrary me = this;
                 // Pre-1.5 libraries may keep headers in a utility subfolder, so that folder is
                 // searched too; 1.5 libraries are only searched at the top of src.
-                if (me.isPre15Lib())
+                if (isPre15Lib())
                 {
-                    target = me.getSrcFolder().GetFiles(headerName, SearchOption.TopDirectoryOnly).FirstOrDefault();
+                    target = getSrcFolder().GetFiles(headerName, SearchOption.TopDirectoryOnly).FirstOrDefault();
                     if (target == null)
                     {
 
-                        DirectoryInfo analogWrite2 = new DirectoryInfo(me.getSrcFolder() + @"\utility");
-                        if (analogWrite2.Exists)
+                        DirectoryInfo utilityFolder = new DirectoryInfo(getSrcFolder() + @"\utility");
+                        if (utilityFolder.Exists)
                         {
-                            target = analogWrite2.GetFiles(headerName, SearchOption.TopDirectoryOnly).FirstOrDefault();
+                            target = utilityFolder.GetFiles(headerName, SearchOption.TopDirectoryOnly).FirstOrDefault();
                         }
                     }
                 }
                 else
                 {
-                    target = me.getSrcFolder().GetFiles(headerName, SearchOption.TopDirectoryOnly).FirstOrDefault();
+                    target = getSrcFolder().GetFiles(headerName, SearchOption.TopDirectoryOnly).FirstOrDefault();
                 }
                 if (target != null)
                     return true;
@@ -179,8 +177,7 @@ namespace Visual.Micro.TorneZaAPI
                 // unchanged.
                 if (e is ArgumentException && e.Message.StartsWith("Illegal characters in path"))
                 {
-                    ArgumentException aEx = new ArgumentException("Include " + headerName + " contains " + e.Message);
-                    throw aEx;
+                    throw new ArgumentException("Include " + headerName + " contains " + e.Message);
                 }
                 throw;
             }

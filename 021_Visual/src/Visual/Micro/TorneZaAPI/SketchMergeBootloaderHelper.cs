@@ -74,8 +74,7 @@ namespace Visual.Micro.TorneZaAPI
                 maximumBinSize = maximumBinSize * 2;
             }
 
-            string mergeresults = mergeGoHex(builtSketchPath, bootloaderPath, mergedSketchPath, maximumBinSize);
-            return mergeresults;
+            return mergeGoHex(builtSketchPath, bootloaderPath, mergedSketchPath, maximumBinSize);
         }
 
         private static string mergeGoHex(string builtSketchPath, string bootloaderPath, string mergedSketchPath, uint maximumBinSize)
@@ -95,20 +94,20 @@ namespace Visual.Micro.TorneZaAPI
             Memory bootloader = new Memory();
             parseError error = bootloader.ParseIntelHex(bootloaderPath);
             if (error!=null)  { return error.message; }                     
-            Memory temp = new Memory();
+            Memory sketch = new Memory();
 
             if (!File.Exists(builtSketchPath)) 
             {
                 return String.Format("Could Not Find Compiled Sketch File:{0}",builtSketchPath); 
             }
 
-            error = temp.ParseIntelHex(builtSketchPath);
+            error = sketch.ParseIntelHex(builtSketchPath);
             if (error!=null) { return error.message; }
 
             Memory merged = new Memory();
             // Start at the widest bounds so the first segment sets both; the range then covers
             // bootloader and sketch.
-            uint minAddress = 0xffffffff;
+            uint minAddress = UInt32.MaxValue;
             uint maxAddress = 0;
             foreach (var segment in bootloader.dataSegments) {
                 try
@@ -126,7 +125,7 @@ namespace Visual.Micro.TorneZaAPI
                 }
             }
 
-            foreach (var segment in temp.dataSegments) {
+            foreach (var segment in sketch.dataSegments) {
                 // Sketch segments are added after the bootloader, with no exception handling.
                 merged.AddBinary(segment.Address, segment.Data);
                 if (segment.Address < minAddress) {

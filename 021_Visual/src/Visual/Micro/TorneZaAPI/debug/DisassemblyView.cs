@@ -87,7 +87,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 	        args[1] = _args + " \"" + buildPath + Path.DirectorySeparatorChar + sketchName + ".elf\"";
 	        // Taken from Uri.AbsolutePath, so characters such as spaces are escaped (a space
 	        // becomes %20).
-	        outputFileLink = "\"file:///"+new Uri(outFileName).AbsolutePath.ToString()+"\"";
+	        outputFileLink = "\"file:///"+new Uri(outFileName).AbsolutePath+"\"";
 	        var n = 0;
 	        try
 	        {
@@ -103,7 +103,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 	            process.StartInfo.RedirectStandardOutput = true;
 	            Visual.Micro.FileUtils.IOProcessUtils.ForThisOs(process.StartInfo);
 	            process.Start();
-	            var writer = process.StandardOutput;
+	            var stdout = process.StandardOutput;
 
 	            firstLine = "";
 	            var strin = new StringWriter();
@@ -111,7 +111,7 @@ namespace Visual.Micro.TorneZaAPI.debug
 	            // cannot stall on a full pipe buffer.
 	            using (var dump = File.Create(outFileName))
 	            {
-	                writer.BaseStream.CopyTo(dump);
+	                stdout.BaseStream.CopyTo(dump);
 	            }
 	            process.WaitForExit();
                     
