@@ -145,5 +145,25 @@ namespace DalleVio.Tests
             Assert.Equal(255, r.code);
             Assert.Contains("NOT FOUND: builder.args_file " + Path.Combine(root, "none.txt"), r.errors);
         }
+
+        [Fact]
+        public void ExportsSameNamedFilesFromTwoSrcFolders()
+        {
+            foreach (var dir in new[] { "one", "two" })
+            {
+                Directory.CreateDirectory(Path.Combine(root, name, "src", dir));
+                Write(Path.Combine("src", dir, "util.h"), "int " + dir + ";\n");
+            }
+            var r = DalleVio("builder.export_sources_to_zip=true");
+
+            Assert.True(r.code == 0, r.output + r.errors);
+            string zip = Directory.GetFiles(Path.Combine(root, name, "__vm", "export"), "*.zip").Single();
+            using (var z = ZipFile.OpenRead(zip))
+            {
+                var names = z.Entries.Where(e => e.Length > 0).Select(e => e.FullName.Replace('\\', '/')).ToList();
+                Assert.Contains(name + "/src/one/util.h", names);
+                Assert.Contains(name + "/src/two/util.h", names);
+            }
+        }
     }
 }

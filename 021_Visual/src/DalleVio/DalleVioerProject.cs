@@ -334,8 +334,9 @@ namespace DalleVio
         }
 
         /// <summary>
-        /// Returns the own sources keyed by file name, adding shared project files; a shared file
-        /// whose name is already present is skipped and recorded as "title,file;" in ErrMsg.
+        /// Returns the own sources keyed as the reader keys them, adding shared project files keyed
+        /// by file name; a shared file whose name is already present is skipped and recorded as
+        /// "title,file;" in ErrMsg.
         /// </summary>
         internal SortedList<string, string> GetFileNamesOfProject(Board brd, out string ErrMsg)
         {

@@ -32,8 +32,8 @@ namespace DalleVio
                 {
                     continue;
                 }
-                // Add throws on a duplicate key, so two files with the same name in different src
-                // subfolders make construction fail.
+                // Top-level files are keyed by name and files under src by their path below the
+                // folder, so the same name in different folders gives different keys.
                 SourceFileNameList.Add(Path.GetFileName(fileName), inoFile);
             }
 
@@ -76,7 +76,7 @@ namespace DalleVio
                     {
                         continue;
                     }
-                    SourceFileNameList.Add(Path.GetFileName(fileName), inoFile);
+                    SourceFileNameList.Add(fileName.Substring(primeFolder.Length + 1), inoFile);
                 }
             }
         }
