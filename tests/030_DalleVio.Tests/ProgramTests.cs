@@ -165,5 +165,21 @@ namespace DalleVio.Tests
                 Assert.Contains(name + "/src/two/util.h", names);
             }
         }
+
+        [Fact]
+        public void ExportsAProjectFileOutsideTheProjectFolder()
+        {
+            Directory.CreateDirectory(Path.Combine(root, "common"));
+            File.WriteAllText(Path.Combine(root, "common", "extra.cpp"), "int extra;\n");
+            Write(name + ".vcxproj", "<?xml version=\"1.0\" encoding=\"utf-8\"?>\n<Project xmlns=\"http://schemas.microsoft.com/developer/msbuild/2003\">\n  <ItemGroup>\n"
+                + "    <None Include=\"" + name + ".ino\" />\n    <ClCompile Include=\"helper.cpp\" />\n    <ClCompile Include=\"../common/extra.cpp\" />\n  </ItemGroup>\n</Project>\n");
+            var r = DalleVio("builder.project_path=" + Path.Combine(root, name, name + ".vcxproj"), "builder.export_sources_to_zip=true");
+
+            Assert.True(r.code == 0, r.output + r.errors);
+            string zip = Directory.GetFiles(Path.Combine(root, name, "__vm", "export"), "*.zip").Single();
+            using (var z = ZipFile.OpenRead(zip))
+                Assert.Equal(new[] { name + "/" + name + ".ino", name + "/extra.cpp", name + "/helper.cpp" },
+                    z.Entries.Where(e => e.Length > 0).Select(e => e.FullName.Replace('\\', '/')).OrderBy(n => n, StringComparer.Ordinal));
+        }
     }
 }

@@ -162,10 +162,9 @@ namespace DalleVio
             {
                 sw.WriteLine("\t" + fileName.Value);
 
-                // Replace swaps every occurrence of ProjectDir, case-sensitively, so a source path
-                // that does not start with ProjectDir in the same casing is copied to its original
-                // location.
-                var newFileName = fileName.Value.Replace(ProjectDir, mainFolder.FullName);
+                // A source path under ProjectDir, in any casing, keeps its path below the main
+                // folder; one outside ProjectDir is copied into the main folder by its file name.
+                var newFileName = fileName.Value.StartsWith(ProjectDir, StringComparison.OrdinalIgnoreCase) ? mainFolder.FullName + fileName.Value.Substring(ProjectDir.Length) : Path.Combine(mainFolder.FullName, Path.GetFileName(fileName.Value));
                 var destDir = Path.GetDirectoryName(newFileName);
                 if (!Directory.Exists(destDir)) Directory.CreateDirectory(destDir);
                 // File.Copy without overwrite throws if two sources map to the same destination,
@@ -184,8 +183,9 @@ namespace DalleVio
                     sw.WriteLine("\t\t" + fileName.Value);
 
                     // Shared project files are flattened into the main sketch folder, keeping
-                    // their path relative to their own project folder.
-                    var newFileName = fileName.Value.Replace(opr.ProjDir, mainFolder.FullName);
+                    // their path relative to their own project folder; one outside that folder
+                    // goes in by its file name.
+                    var newFileName = fileName.Value.StartsWith(opr.ProjDir, StringComparison.OrdinalIgnoreCase) ? mainFolder.FullName + fileName.Value.Substring(opr.ProjDir.Length) : Path.Combine(mainFolder.FullName, Path.GetFileName(fileName.Value));
                     var destDir = new FileInfo(newFileName).DirectoryName;
                     if (!Directory.Exists(destDir)) Directory.CreateDirectory(destDir);
                     File.Copy(fileName.Value, newFileName);
@@ -207,8 +207,9 @@ namespace DalleVio
 
                     // Library files keep their path under Libraries\<library folder name>, for
                     // example C:\libs\Foo\src\a.cpp from C:\libs\Foo becomes
-                    // ...\Libraries\Foo\src\a.cpp.
-                    var newFileName = fileName.Value.Replace(opr.ProjDir, libsFolder.FullName + Path.DirectorySeparatorChar + projectFolderName);
+                    // ...\Libraries\Foo\src\a.cpp; a file outside the library folder goes in
+                    // ...\Libraries\Foo by its file name.
+                    var newFileName = fileName.Value.StartsWith(opr.ProjDir, StringComparison.OrdinalIgnoreCase) ? libsFolder.FullName + Path.DirectorySeparatorChar + projectFolderName + fileName.Value.Substring(opr.ProjDir.Length) : Path.Combine(libsFolder.FullName, projectFolderName, Path.GetFileName(fileName.Value));
                     var destDir = new FileInfo(newFileName).DirectoryName;
                     if (!Directory.Exists(destDir)) Directory.CreateDirectory(destDir);
                     File.Copy(fileName.Value, newFileName);
