@@ -536,13 +536,10 @@ namespace Visual.Micro.ProgramConfiguration
                 }
                 catch (Exception ex)
                 {
-                    // Any read, parse or write failure is wrapped with the target path; in that
-                    // case IsDirty stays as it was.
+                    // Any read, parse or write failure is wrapped with the target path.
                     throw new Exception("Visual Micro: Unable to save new program settings file" + "\r\n" + fn, ex);
                 }
-                // The dirty flag is cleared even when the save was skipped because the content
-                // matched.
-                base.IsDirty = false;
+                // IsDirty is left as it was: only the preset file was written, not SettingsFullName.
             
 
            
