@@ -123,5 +123,21 @@ namespace Visual.Micro.Tests
             Assert.ThrowsAny<Exception>(() => new LibraryInstaller(indexer).install(indexer.getIndex().find("Blinker", "1.1.0"), installed));
             Assert.True(File.Exists(Path.Combine(old, "library.properties")));
         }
+
+        [Fact]
+        public void FilterFieldKeepsTheTextTypedIntoIt()
+        {
+            using (var form = new System.Windows.Forms.Form())
+            {
+                var field = new Visual.Micro.ContentAPI.contributions.ui.FilterJTextField("Filter your search...");
+                form.Controls.Add(field);
+                form.Show();
+                field.Focus();
+                field.Text = "servo";
+                field.updateStyle();
+
+                Assert.Equal("servo", field.Text);
+            }
+        }
     }
 }

@@ -12,14 +12,18 @@ namespace Visual.Micro.ContentAPI.contributions.ui
         private String lastFilter = "";
 
         /// <summary>
-        /// The hint text starts out as the visible Text and showingHint stays true, so applyFilter
-        /// treats the box as empty.
+        /// The hint text starts out as the visible Text and showingHint is true until the box gets
+        /// the focus, so applyFilter treats the box as empty; leaving the box empty shows the hint
+        /// again. Each change of the text applies the filter.
         /// </summary>
         public FilterJTextField(String hint)
         {
             base.Text = hint;
             this.filterHint = hint;
             showingHint = true;
+            GotFocus += (sender, e) => { if (showingHint) { showingHint = false; this.Text = ""; } updateStyle(); };
+            LostFocus += (sender, e) => { showingHint = this.Text == ""; updateStyle(); };
+            TextChanged += (sender, e) => applyFilter();
         }
 
         private void applyFilter()
