@@ -422,7 +422,7 @@ namespace processing.app
 
         /// <summary>
         /// IDE hardware is read before sketchbook hardware. A folder name that appears in both
-        /// makes Dictionary.Add throw for the sketchbook one.
+        /// keeps the IDE one.
         /// </summary>
         private void loadMCUApplicationPackages()
         {
@@ -460,7 +460,8 @@ namespace processing.app
                 if (reservedFolderNames.IndexOf(subFolder.Name.ToLower()) != -1)
                     continue;
 
-                _packages.Add(subFolder.Name, new MCUTargetPackage(this, subFolder.Name, subFolder));
+                if (!_packages.ContainsKey(subFolder.Name))
+                    _packages.Add(subFolder.Name, new MCUTargetPackage(this, subFolder.Name, subFolder));
             }
         }
         /// <summary>
