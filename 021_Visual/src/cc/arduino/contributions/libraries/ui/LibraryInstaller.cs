@@ -32,14 +32,14 @@ namespace cc.arduino.contributions.libraries.ui
 
         public LibraryInstaller(LibrariesIndexer _indexer)
         {
-            string fromConfig = "http://arduino.cc/download.php?f=/libraries/library_index.json";
+            string fromConfig = "https://arduino.cc/download.php?f=/libraries/library_index.json";
             if (fromConfig != null && !"".Equals(fromConfig))
             {
                 LIBRARY_INDEX_URL = fromConfig;
             }
             else
             {
-                LIBRARY_INDEX_URL = "http://arduino.cc/download.php?f=/libraries/library_index.json";
+                LIBRARY_INDEX_URL = "https://arduino.cc/download.php?f=/libraries/library_index.json";
             }
             indexer = _indexer;
             DirectoryInfo sd = _indexer.getStagingFolder();
