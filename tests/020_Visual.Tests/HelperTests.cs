@@ -305,5 +305,16 @@ namespace Visual.Micro.Helpers.Tests
             public void uploaderMessage(string s) { }
             public void uploaderExceptionMessage(string s, RunnerException re) { }
         }
+
+        [Fact]
+        public void SubkeyTreeKeepsATwoPartKey()
+        {
+            var prefs = new MCUPreferencesMap();
+            prefs.put("optimization.O0", "No optimization");
+
+            var tree = MCUPreferencesMapWithSubkeys.createFrom(prefs);
+
+            Assert.Equal("No optimization", tree.get("optimization").getValueOf("O0"));
+        }
     }
 }

@@ -31,6 +31,10 @@ namespace processing.app
                 {
                     res.put(parts[0], value);
                 }
+                else if (parts.Length == 2)
+                {
+                    res.get(parts[0]).put(parts[1], value);
+                }
                 else if (parts.Length == 3)
                 {
                     res.get(parts[0]).get(parts[1]).put(parts[2], value);

@@ -22,14 +22,16 @@ namespace Visual.Micro.Utils
 
             foreach (var key in input.Keys)
 			{
-				// Only one-part and three-part keys are kept; "a.b" and keys of four or more parts
-				// are dropped.
+				// Only keys of one to three parts are kept; keys of four or more parts are dropped.
 				var paths = key.Split("\\.".ToCharArray());
 			    var val = input[key];
 				switch (paths.Length)
 				{
 					case 1:
 						ret.put(paths[0], val);
+						break;
+					case 2:
+						ret.get(paths[0]).put(paths[1], val);
 						break;
 					case 3:
 						// get creates missing intermediate nodes, each with a null value entry.
