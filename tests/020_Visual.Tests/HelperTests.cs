@@ -256,6 +256,28 @@ namespace Visual.Micro.Helpers.Tests
         }
 
         [Fact]
+        public void DecoderStillRunningAfterThreeSecondsIsStoppedAndReported()
+        {
+            string decoder = Path.Combine(tmp, "decoder.sh");
+            File.WriteAllText(decoder, "#!/bin/sh\necho $$ > " + tmp + "/decoder.pid\nexec sleep 30\n");
+            Run("chmod", "+x " + decoder);
+            var prefs = new MCUPreferencesMap();
+            prefs.put("exceptions.serial.regex.exception_number", "Exception \\((\\d+)\\)");
+            prefs.put("exceptions.serial.regex.stack_addresses", "0x[0-9a-f]{8}");
+            prefs.put("exceptions.serial.messages", "IllegalInstruction,SyscallCause,InstructionFetchError");
+            prefs.put("exceptions.serial.resolve.stack_addresses.pattern", decoder + " {stack_addresses.list}");
+
+            var e = Assert.Throws<Exception>(() => new MCUExceptionHelper(prefs).ProcessErrorText("Exception (2):\nepc1=0x40201234\n"));
+
+            Assert.Equal("Exception:Error:2 -> InstructionFetchError", e.Message);
+            string proc = "/proc/" + File.ReadAllText(Path.Combine(tmp, "decoder.pid")).Trim();
+            var sw = Stopwatch.StartNew();
+            while (Directory.Exists(proc) && sw.ElapsedMilliseconds < 5000)
+                Thread.Sleep(50);
+            Assert.False(Directory.Exists(proc), "the decoder is still running");
+        }
+
+        [Fact]
         public void Windows1251FileIsDetectedAndRead()
         {
             string text = "Привет, мир! Это текст программы для платы, записанный в кодировке Windows. Скетч мигает светодиодом каждую секунду.";

@@ -146,7 +146,11 @@ namespace MicroExceptionHelper
                 ps.Start();
                 Thread primaryBufferThread = new Thread(() => primaryBuffer = ps.StandardOutput.ReadToEnd());
                 primaryBufferThread.Start();
-                ps.WaitForExit(3000);
+                if (!ps.WaitForExit(3000))
+                {
+                    ps.Kill();
+                    throw new TimeoutException(file + " did not exit within 3 seconds");
+                }
                 primaryBufferThread.Join(3000);
 
                 if (ps.ExitCode > -1)
