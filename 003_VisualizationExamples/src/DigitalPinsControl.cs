@@ -129,7 +129,7 @@ namespace VisualizationExamples
             else if (refreshRequired)
             {
                 // Live drawing
-                DrawPins(g, e.ClipRectangle.Width, e.ClipRectangle.Height);
+                DrawPins(g, ClientSize.Width, ClientSize.Height);
             }
         }
 

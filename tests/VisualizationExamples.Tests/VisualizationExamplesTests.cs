@@ -62,6 +62,25 @@ namespace VisualizationTests
         }
 
         [Fact]
+        public void DigitalPinsKeepTheirLayoutWhenOnlyPartOfTheControlIsRepainted()
+        {
+            using (var host = new DebuggerHost("001_VisualizationExamples/src"))
+            {
+                Control pins = OpenFor(host, "@ReportDigital", new ThemePackage());
+                pins.Dock = DockStyle.None;
+                pins.Size = new Size(400, 20);
+                host.Feed(pins, DebuggerHost.ReportNames, "", "1:128", "", "");
+                Bitmap drawn = DebuggerHost.Snapshot(pins);
+                pins.Invalidate(new Rectangle(0, 0, 100, 20));
+                pins.Update();
+                var repainted = new Bitmap(pins.Width, pins.Height);
+                using (Graphics g = Graphics.FromImage(repainted))
+                    g.CopyFromScreen(pins.PointToScreen(Point.Empty), Point.Empty, pins.Size);
+                Assert.True(DebuggerHost.SameImage(drawn, repainted));
+            }
+        }
+
+        [Fact]
         public void PerformanceMonitorGraphsFreeMemoryUntilTheNextSession()
         {
             using (var host = new DebuggerHost("001_VisualizationExamples/src"))
