@@ -423,8 +423,8 @@ Partial Public Class AddInApp
     End Function
 
     ''' <summary>
-    ''' Controls that are not popups throw on the cast and are skipped. With no name match, the last
-    ''' popup found is returned, or Nothing when there is none.
+    ''' Controls that are not popups throw on the cast and are skipped. With no name match, Nothing
+    ''' is returned.
     ''' </summary>
     Friend Function GetCommandBarPopup(ByVal oBar As Object, ByVal cName_EN As String) As CommandBarPopup
         Dim control As CommandBarControl
@@ -443,6 +443,7 @@ Partial Public Class AddInApp
                 End If
             Catch ex As Exception
             End Try
+            popup = Nothing
         Next
         If popup2 Is Nothing Then popup2 = popup
         Return popup2
