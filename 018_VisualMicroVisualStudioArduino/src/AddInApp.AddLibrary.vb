@@ -40,9 +40,17 @@ Partial Public Class AddInApp
     Dim name As String = oProject.Name
     ' The sketch file must share the project name. Project "Blink" looks for Blink.pde first, then
     ' Blink.ino.
-    prjitm = oProject.ProjectItems.Item(name & ".pde")
+    Try
+      prjitm = oProject.ProjectItems.Item(name & ".pde")
+    Catch ex As Exception
+      prjitm = Nothing
+    End Try
     If prjitm Is Nothing Then
-      prjitm = oProject.ProjectItems.Item(name & ".ino")
+      Try
+        prjitm = oProject.ProjectItems.Item(name & ".ino")
+      Catch ex As Exception
+        prjitm = Nothing
+      End Try
     End If
     If prjitm Is Nothing Then
       App.StatusBar.Text = "This project does not contain a sketch with the same name (" & name & ".pde or " & name & ".ino)"
