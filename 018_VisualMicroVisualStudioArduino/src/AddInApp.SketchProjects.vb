@@ -320,11 +320,17 @@ Partial Public Class AddInApp
         Dim oSrcItem As EnvDTE.ProjectItem = Nothing
         ' Returns without change when src or the named folder is absent, so calling it when
         ' nothing was imported does nothing.
-        oSrcItem = oProject.ProjectItems.Item("src")
+        Try
+            oSrcItem = oProject.ProjectItems.Item("src")
+        Catch ex As Exception
+        End Try
         If oSrcItem Is Nothing Then
             Exit Sub
         End If
-        slfItem = oSrcItem.ProjectItems.Item(nameToRemove)
+        Try
+            slfItem = oSrcItem.ProjectItems.Item(nameToRemove)
+        Catch ex As Exception
+        End Try
         If slfItem Is Nothing Then
             Exit Sub
         End If
