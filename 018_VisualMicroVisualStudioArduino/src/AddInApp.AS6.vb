@@ -335,7 +335,10 @@ Partial Public Class AddInApp
             If rootOverride <> "" Then
                 srcLibRoot = srcRoot.ProjectItems.Item(rootOverride)
             Else
-                srcLibRoot = srcRoot.ProjectItems.Item("sketch-api-readonly")
+                Try
+                    srcLibRoot = srcRoot.ProjectItems.Item("sketch-api-readonly")
+                Catch ex As Exception
+                End Try
                 If srcLibRoot Is Nothing Then srcLibRoot = srcRoot.ProjectItems.Item("sketch-api")
 
             End If
@@ -629,11 +632,23 @@ Partial Public Class AddInApp
     ''' </summary>
     Private Function GetLibraryNamesFromProjectItems(oProject As EnvDTE.Project, rootName As String) As List(Of String)
         Dim r As New List(Of String)
-        Dim srcRoot As EnvDTE.ProjectItem = oProject.ProjectItems.Item("src")
+        Dim srcRoot As EnvDTE.ProjectItem = Nothing
+        Try
+            srcRoot = oProject.ProjectItems.Item("src")
+        Catch ex As Exception
+        End Try
         If srcRoot Is Nothing Then Return r
-        Dim srcLibRoot As EnvDTE.ProjectItem = srcRoot.ProjectItems.Item(rootName)
+        Dim srcLibRoot As EnvDTE.ProjectItem = Nothing
+        Try
+            srcLibRoot = srcRoot.ProjectItems.Item(rootName)
+        Catch ex As Exception
+        End Try
         If srcLibRoot Is Nothing Then Return r
-        Dim collectionName As ProjectItem = srcLibRoot.ProjectItems.Item("libraries")
+        Dim collectionName As ProjectItem = Nothing
+        Try
+            collectionName = srcLibRoot.ProjectItems.Item("libraries")
+        Catch ex As Exception
+        End Try
         If collectionName Is Nothing Then Return r
 
         Dim pi As ProjectItem
