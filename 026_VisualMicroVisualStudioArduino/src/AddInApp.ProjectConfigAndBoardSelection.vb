@@ -523,9 +523,7 @@ Partial Public Class AddInApp
 			End Try
 		Next
 
-		' If no popup matched, the last control that could be taken as a popup is returned, or
-		' Nothing if there was none.
-		If rtnCtl Is Nothing Then rtnCtl = anyHome
+		' If no popup matched, Nothing is returned.
 		Return rtnCtl
 	End Function
 
