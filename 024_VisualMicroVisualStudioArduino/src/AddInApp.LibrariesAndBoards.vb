@@ -594,7 +594,11 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
             Dim projName As String = oProject.FullName
             Dim pf As New FileInfo(projName)
             Dim folderBase As DirectoryInfo = pf.Directory
-            Dim coreFolder As ProjectItem = oProject.ProjectItems.Item("_core")
+            Dim coreFolder As ProjectItem = Nothing
+            Try
+                coreFolder = oProject.ProjectItems.Item("_core")
+            Catch ex As Exception
+            End Try
             If coreFolder Is Nothing Then
                 Try
                     coreFolder = oProject.ProjectItems.AddFolder("_core", "{6BB5F8F0-4483-11D3-8BCF-00C04F8EC28C}")
@@ -605,7 +609,11 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
             End If
             ' Core files go directly into _core. Any "src" or "inc" subfolder is removed rather
             ' than refilled.
-            Dim ptf As ProjectItem = coreFolder.ProjectItems.Item("src")
+            Dim ptf As ProjectItem = Nothing
+            Try
+                ptf = coreFolder.ProjectItems.Item("src")
+            Catch ex As Exception
+            End Try
             If ptf IsNot Nothing Then
                 ptf.Remove()
             End If
@@ -635,10 +643,13 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
                 End Try
             End If
 
-            ptf = coreFolder.ProjectItems.Item("inc")
-            If ptf IsNot Nothing Then
-                ptf.Remove()
-            End If
+            Try
+                ptf = coreFolder.ProjectItems.Item("inc")
+                If ptf IsNot Nothing Then
+                    ptf.Remove()
+                End If
+            Catch ex As Exception
+            End Try
             Try
             Catch ex As Exception
             End Try

@@ -362,7 +362,10 @@ Partial Public Class AddInApp
 
 			' "_core" is removed and rebuilt each time, so files from a previously selected board
 			' do not remain.
-			arduinoProject = oProject.ProjectItems.Item("_core")
+			Try
+				arduinoProject = oProject.ProjectItems.Item("_core")
+			Catch ex As Exception
+			End Try
 			If arduinoProject IsNot Nothing Then
 				arduinoProject.Remove()
 				arduinoProject = Nothing
@@ -412,8 +415,11 @@ Partial Public Class AddInApp
 			End Try
 
 			' Any "inc" item left under "_core" is removed.
-			arduinoProjectItem = arduinoProject.ProjectItems.Item("inc")
-			If arduinoProjectItem IsNot Nothing Then arduinoProjectItem.Remove()
+			Try
+				arduinoProjectItem = arduinoProject.ProjectItems.Item("inc")
+				If arduinoProjectItem IsNot Nothing Then arduinoProjectItem.Remove()
+			Catch ex As Exception
+			End Try
 
 			Try
 			Catch ex As Exception
