@@ -627,7 +627,11 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
                 ' becomes ";.hpp;" and is rejected, and a file without an extension becomes ";;"
                 ' and is rejected too.
                 If ";.cpp;.c;.s;.h;".IndexOf(";" & fi.Extension.ToLower() & ";") <> -1 Then
-                    ptf.ProjectItems.AddFromFile(fi.FullName)
+                    Try
+                        ptf.ProjectItems.AddFromFile(fi.FullName)
+                    Catch ex As Exception
+                        builderMessage("Unable to add core file '" & fi.Name & "' to this project" & vbCrLf & ex.Message)
+                    End Try
                 End If
             Next
 

@@ -385,7 +385,11 @@ Partial Public Class AddInApp
 			' subfolders.
 			For Each fi As System.IO.FileInfo In arduinoFolder.GetFiles("*.*")
 				If ";.cpp;.c;.s;.h;.hh;".IndexOf(";" & fi.Extension.ToLower() & ";") <> -1 Then
-					arduinoProjectItem.ProjectItems.AddFromFile(fi.FullName)
+					Try
+						arduinoProjectItem.ProjectItems.AddFromFile(fi.FullName)
+					Catch ex As Exception
+						builderMessage("Unable to add core file '" & fi.Name & "' to this project" & vbCrLf & ex.Message)
+					End Try
 				End If
 			Next
 
