@@ -46,9 +46,15 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
         Dim piSketch As ProjectItem
         Dim sName As String = oProject.Name
         ' ".pde" is tried before ".ino", so when both exist the ".pde" file wins.
-        piSketch = oProject.ProjectItems.Item(sName & ".pde")
+        Try
+            piSketch = oProject.ProjectItems.Item(sName & ".pde")
+        Catch ex As Exception
+        End Try
         If piSketch Is Nothing Then
-            piSketch = oProject.ProjectItems.Item(sName & ".ino")
+            Try
+                piSketch = oProject.ProjectItems.Item(sName & ".ino")
+            Catch ex As Exception
+            End Try
         End If
         If piSketch Is Nothing Then
             App.StatusBar.Text = "This project does not contain a sketch with the same name (" & sName & ".pde or " & sName & ".ino)"

@@ -38,8 +38,17 @@ Partial Public Class AddInApp
         Dim SketchID As String = oProject.Name
         ' The sketch file must carry the project's name, so project "Blink" looks for "Blink.pde"
         ' and then "Blink.ino". The .pde file wins if both exist.
-        Dim oSketchProjectItem As EnvDTE.ProjectItem = oProject.ProjectItems.Item(SketchID & ".pde")
-        If oSketchProjectItem Is Nothing Then oSketchProjectItem = oProject.ProjectItems.Item(SketchID & ".ino")
+        Dim oSketchProjectItem As EnvDTE.ProjectItem = Nothing
+        Try
+            oSketchProjectItem = oProject.ProjectItems.Item(SketchID & ".pde")
+        Catch ex As Exception
+        End Try
+        If oSketchProjectItem Is Nothing Then
+            Try
+                oSketchProjectItem = oProject.ProjectItems.Item(SketchID & ".ino")
+            Catch ex As Exception
+            End Try
+        End If
         If oSketchProjectItem Is Nothing Then
             App.StatusBar.Text = "This project does not contain a sketch with the same name (" & SketchID & ".pde or " & SketchID & ".ino)"
             Return ""
