@@ -181,7 +181,10 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
         ' Callers pass a folder only when all files are shown. Otherwise no project items are
         ' created, and only the include lines are added.
         If piLibFolder IsNot Nothing Then
-            piLib = piLibFolder.ProjectItems.Item(at.getName())
+            Try
+                piLib = piLibFolder.ProjectItems.Item(at.getName())
+            Catch ex As Exception
+            End Try
             Dim AlreadyAddedLib As Boolean = False
 
             If piLib IsNot Nothing Then

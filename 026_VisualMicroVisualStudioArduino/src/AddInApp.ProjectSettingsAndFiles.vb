@@ -270,7 +270,11 @@ Partial Public Class AddInApp
     Public Function GetLocalSketchLibraryPaths(oProject As Project) As SortedList
 
         Dim sorted As New SortedList()
-        Dim pLibs = oProject.ProjectItems.Item("sketch-libraries")
+        Dim pLibs As ProjectItem = Nothing
+        Try
+            pLibs = oProject.ProjectItems.Item("sketch-libraries")
+        Catch ex As Exception
+        End Try
         If pLibs Is Nothing Then Return sorted
 
         Dim srcFolder As String
@@ -382,11 +386,23 @@ Partial Public Class AddInApp
 
         Dim lst As New List(Of String)
         ' lets see if there is something in that project aleady that looks like refers to this library ( by name )
-        Dim pFolder = oProject.ProjectItems.Item("src")
+        Dim pFolder As ProjectItem = Nothing
+        Try
+            pFolder = oProject.ProjectItems.Item("src")
+        Catch ex As Exception
+        End Try
         If pFolder Is Nothing Then Return lst
-        Dim pRoot = pFolder.ProjectItems.Item(rootName)
+        Dim pRoot As ProjectItem = Nothing
+        Try
+            pRoot = pFolder.ProjectItems.Item(rootName)
+        Catch ex As Exception
+        End Try
         If pRoot Is Nothing Then Return lst
-        Dim pRootLib = pRoot.ProjectItems.Item("libraries")
+        Dim pRootLib As ProjectItem = Nothing
+        Try
+            pRootLib = pRoot.ProjectItems.Item("libraries")
+        Catch ex As Exception
+        End Try
         If pRootLib Is Nothing Then Return lst
         For Each pi As ProjectItem In pRootLib.ProjectItems
             lst.Add(pi.Name)
