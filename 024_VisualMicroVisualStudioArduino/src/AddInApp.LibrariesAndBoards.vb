@@ -46,9 +46,15 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
         Dim piSketch As ProjectItem
         Dim sName As String = oProject.Name
         ' ".pde" is tried before ".ino", so when both exist the ".pde" file wins.
-        piSketch = oProject.ProjectItems.Item(sName & ".pde")
+        Try
+            piSketch = oProject.ProjectItems.Item(sName & ".pde")
+        Catch ex As Exception
+        End Try
         If piSketch Is Nothing Then
-            piSketch = oProject.ProjectItems.Item(sName & ".ino")
+            Try
+                piSketch = oProject.ProjectItems.Item(sName & ".ino")
+            Catch ex As Exception
+            End Try
         End If
         If piSketch Is Nothing Then
             App.StatusBar.Text = "This project does not contain a sketch with the same name (" & sName & ".pde or " & sName & ".ino)"
@@ -175,7 +181,10 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
         ' Callers pass a folder only when all files are shown. Otherwise no project items are
         ' created, and only the include lines are added.
         If piLibFolder IsNot Nothing Then
-            piLib = piLibFolder.ProjectItems.Item(at.getName())
+            Try
+                piLib = piLibFolder.ProjectItems.Item(at.getName())
+            Catch ex As Exception
+            End Try
             Dim AlreadyAddedLib As Boolean = False
 
             If piLib IsNot Nothing Then
@@ -594,7 +603,11 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
             Dim projName As String = oProject.FullName
             Dim pf As New FileInfo(projName)
             Dim folderBase As DirectoryInfo = pf.Directory
-            Dim coreFolder As ProjectItem = oProject.ProjectItems.Item("_core")
+            Dim coreFolder As ProjectItem = Nothing
+            Try
+                coreFolder = oProject.ProjectItems.Item("_core")
+            Catch ex As Exception
+            End Try
             If coreFolder Is Nothing Then
                 Try
                     coreFolder = oProject.ProjectItems.AddFolder("_core", "{6BB5F8F0-4483-11D3-8BCF-00C04F8EC28C}")
@@ -605,7 +618,11 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
             End If
             ' Core files go directly into _core. Any "src" or "inc" subfolder is removed rather
             ' than refilled.
-            Dim ptf As ProjectItem = coreFolder.ProjectItems.Item("src")
+            Dim ptf As ProjectItem = Nothing
+            Try
+                ptf = coreFolder.ProjectItems.Item("src")
+            Catch ex As Exception
+            End Try
             If ptf IsNot Nothing Then
                 ptf.Remove()
             End If
@@ -619,7 +636,11 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
                 ' becomes ";.hpp;" and is rejected, and a file without an extension becomes ";;"
                 ' and is rejected too.
                 If ";.cpp;.c;.s;.h;".IndexOf(";" & fi.Extension.ToLower() & ";") <> -1 Then
-                    ptf.ProjectItems.AddFromFile(fi.FullName)
+                    Try
+                        ptf.ProjectItems.AddFromFile(fi.FullName)
+                    Catch ex As Exception
+                        builderMessage("Unable to add core file '" & fi.Name & "' to this project" & vbCrLf & ex.Message)
+                    End Try
                 End If
             Next
 
@@ -635,10 +656,13 @@ Partial Public Class AddInApp : Implements processing.app.debug.IdeMessageConsum
                 End Try
             End If
 
-            ptf = coreFolder.ProjectItems.Item("inc")
-            If ptf IsNot Nothing Then
-                ptf.Remove()
-            End If
+            Try
+                ptf = coreFolder.ProjectItems.Item("inc")
+                If ptf IsNot Nothing Then
+                    ptf.Remove()
+                End If
+            Catch ex As Exception
+            End Try
             Try
             Catch ex As Exception
             End Try
