@@ -423,9 +423,9 @@ Partial Public Class AddInApp
 
                 End Try
             Else
-                ' No project file exists yet, so the project is created from the sketch folder's
+                ' No project file exists yet, so the project is created from the project folder's
                 ' name.
-                CreateNewSketchProject(sketch.Directory.Name, sketch)
+                CreateNewSketchProject(projectFolder.Name, sketch)
             End If
 
         Catch ex As Exception
