@@ -89,11 +89,12 @@ Partial Public Class AddInApp
         SketchEditor.ConfigurationName = GetSolutionPlatform()
         SketchBase.BuildPath = AppSettings.CompilerBuildTempFolderName
         SketchBase.BuildPathCores = AppSettings.CompilerBuildCoresTempFolderName
-        ' This reads the Sketch the editor holds before LoadSketch below runs, so the build.* and
-        ' path values come from that earlier sketch; if there is none, the failure is swallowed
-        ' and those keys are not written.
+        ' Applied before LoadSketch so the sketch loads with this project's shared paths, and
+        ' again after it so the build.* and path values come from this project's sketch rather
+        ' than the one the editor held before.
         ApplyProjectRuntimeBoardPropertiesForBuilder(oProject, SketchEditor, selBoard)
         Dim sk = SketchEditor.LoadSketch(skFullName)
+        ApplyProjectRuntimeBoardPropertiesForBuilder(oProject, SketchEditor, selBoard)
         ' Any value other than "0", including an empty or missing property, turns prototype
         ' generation on.
         If GetProjectStringProperty("VM_AUTOGEN_PROTOTYPES", oProject) <> "0" Then
