@@ -536,10 +536,13 @@ namespace Visual.Micro.ProgramConfiguration
                 }
                 catch (Exception ex)
                 {
-                    // Any read, parse or write failure is wrapped with the target path.
+                    // Any read, parse or write failure is wrapped with the target path; in that
+                    // case IsDirty stays as it was.
                     throw new Exception("Visual Micro: Unable to save new program settings file" + "\r\n" + fn, ex);
                 }
-                // IsDirty is left as it was: only the preset file was written, not SettingsFullName.
+                // The dirty flag is cleared even when the save was skipped because the content
+                // matched.
+                base.IsDirty = false;
             
 
            

@@ -274,9 +274,8 @@ namespace Visual.Micro.ProgramConfiguration
 
         /// <summary>
         /// Writes the current XML document beside the existing settings file as
-        /// "&lt;ext&gt;.vmps.xml"; IsDirty is left as it was, as the settings file itself is not
-        /// written. The source file must exist; a save failure is rethrown with the target path
-        /// and the original exception as inner.
+        /// "&lt;ext&gt;.vmps.xml" and clears IsDirty. The source file must exist; a save failure is
+        /// rethrown with the target path and the original exception as inner.
         /// </summary>
         public String SaveAsType(string _SettingsExt)
 		{
@@ -297,6 +296,7 @@ namespace Visual.Micro.ProgramConfiguration
 			{
 				throw new Exception("Nimbus Studio: Unable to save new program settings file" + "\r\n" + newFullName,e);
 			}
+			IsDirty=false;
 			return newFullName;
 		}
     }
