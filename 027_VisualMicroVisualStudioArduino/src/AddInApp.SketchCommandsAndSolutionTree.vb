@@ -52,9 +52,15 @@ Partial Public Class AddInApp
 
 
                 ' try pde first for backward compatability
-                sketchFullName = oProject.ProjectItems.Item(projectName & ".pde")
+                Try
+                    sketchFullName = oProject.ProjectItems.Item(projectName & ".pde")
+                Catch ex As Exception
+                End Try
                 If sketchFullName Is Nothing Then
-                    sketchFullName = oProject.ProjectItems.Item(projectName & ".ino")
+                    Try
+                        sketchFullName = oProject.ProjectItems.Item(projectName & ".ino")
+                    Catch ex As Exception
+                    End Try
                 End If
 
 
