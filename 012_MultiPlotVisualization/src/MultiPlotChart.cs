@@ -326,10 +326,10 @@ namespace MultiPlotVisualization
 
 			int height = (int)(e.Graphics.MeasureString(errorTexts[0], Font).Height) + 10;
 
-			Rectangle rRcPos = e.ClipRectangle;
+			Rectangle rRcPos = ClientRectangle;
 			// The block of messages is centred vertically: each row is height pixels, so the top
-			// row starts half the total block height above the clip centre.
-			rRcPos.Offset(0, e.ClipRectangle.Height/2 - (height*errorTexts.Count/2));
+			// row starts half the total block height above the control's centre.
+			rRcPos.Offset(0, ClientRectangle.Height/2 - (height*errorTexts.Count/2));
 			rRcPos.Height = height;
 			// Expired messages are dropped only after Count and the row height were taken, so the
 			// layout for this paint can still reserve space for rows that are removed here.
@@ -340,9 +340,9 @@ namespace MultiPlotVisualization
 				Rectangle rRcMax = new Rectangle(rRcPos.Location, rRcPos.Size);
 				rRcMax.Width = Math.Min(((int)e.Graphics.MeasureString(cmpError, Font).Width) + 25, rRcPos.Width);
 				rRcMax.Offset((rRcPos.Width - rRcMax.Width)/2, -5);
-				// A message is drawn only when its whole box lies inside the clip rectangle; a
-				// partial repaint that cuts through a box leaves that box undrawn.
-				if (e.ClipRectangle.Contains(rRcMax))
+				// A message is drawn only when its whole box lies inside the control; a partial
+				// repaint redraws the part of a box that lies in the repainted area.
+				if (ClientRectangle.Contains(rRcMax))
 				{
 					var brush = new SolidBrush(Color.LightYellow);
 					var pen = new Pen(Color.Gray);

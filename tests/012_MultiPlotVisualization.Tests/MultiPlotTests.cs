@@ -84,6 +84,25 @@ namespace VisualizationTests
         }
 
         [Fact]
+        public void ErrorMessagesKeepTheirPlaceWhenOnlyPartOfTheChartIsRepainted()
+        {
+            using (var host = new DebuggerHost("012_MultiPlotVisualization/src"))
+            {
+                var names = new[] { "@Plot.W.A", "@Plot.W" };
+                Control plot = host.Open(MicroDebugDataExtensionsFinder.GetExtensionsOfBreakpointVars(names.ToList()).Single());
+                host.Feed(plot, names, "1", "2");
+                MultiPlotChart chart = Charts(plot)[0];
+                Bitmap drawn = DebuggerHost.Snapshot(chart);
+                chart.Invalidate(new Rectangle(0, 0, chart.Width, chart.Height / 2));
+                chart.Update();
+                var repainted = new Bitmap(chart.Width, chart.Height);
+                using (Graphics g = Graphics.FromImage(repainted))
+                    g.CopyFromScreen(chart.PointToScreen(Point.Empty), Point.Empty, chart.Size);
+                Assert.True(DebuggerHost.SameImage(drawn, repainted));
+            }
+        }
+
+        [Fact]
         public void DecoderReadsWindowCurveAndColourAndFlagsBadSyntax()
         {
             var e = new ExpressionValuesChangedArgs(
