@@ -397,6 +397,7 @@ Partial Public Class AddInApp : Inherits SketchAddInAppBase : Implements Global.
         ThreadHelper.JoinableTaskFactory.Run(
             Function()
                 Return System.Threading.Tasks.Task.Run(Sub()
+                                                           IsValid = Compile(oProject, IsDebugStartCommand, False, UseGdbIfAvailable)
                                                        End Sub)
             End Function)
 
