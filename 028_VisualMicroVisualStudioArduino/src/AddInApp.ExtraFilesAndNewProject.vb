@@ -406,11 +406,12 @@ Partial Public Class AddInApp
     ''' <summary>
     ''' Returns False when the folder cannot be created or the project wizard fails. The project
     ''' file is named after the sketch folder, e.g. ...\Blink\Blink.ino gives ...\Blink\Blink plus
-    ''' ProjectFileExt.
+    ''' ProjectFileExt; a sketch in a src folder belongs to the folder above it.
     ''' </summary>
     Private Function CreateSketchProject(sketchName As String, sketch As FileInfo) As Boolean
 
         Dim projectFolder As New DirectoryInfo(sketch.Directory.FullName)
+        If projectFolder.Name = "src" Then projectFolder = projectFolder.Parent
         Try
             If Not projectFolder.Exists Then
                 projectFolder.Create()
@@ -419,11 +420,11 @@ Partial Public Class AddInApp
             MsgBox("Unable to create project folder " & projectFolder.FullName)
             Return False
         End Try
-        Dim projectFile As New System.IO.FileInfo(projectFolder.FullName & "\" & sketch.Directory.Name & ProjectFileExt)
+        Dim projectFile As New System.IO.FileInfo(projectFolder.FullName & "\" & projectFolder.Name & ProjectFileExt)
 
         If Not projectFile.Exists Then
             If Not App.Solution.IsOpen Then
-                Dim solutionName = sketch.Directory.Name & SolutionFileExt
+                Dim solutionName = projectFolder.Name & SolutionFileExt
                 Dim solutionFile As New System.IO.FileInfo(projectFolder.FullName & "\" & solutionName)
                 If Not solutionFile.Exists Then 'leave solution opening for next time cause the next two methods automatically open the solution.
                     Helper.VSPackage.IDEOpenSolutionAndAddToRecentList(solutionFile.FullName)

@@ -180,9 +180,9 @@ Partial Public Class AddInApp
                 End If
 
             Else
-                ' No project file was found, so a project is created and named after the folder
-                ' holding the sketch.
-                CreateNewSketchProject(skFile.Directory.Name, skFile)
+                ' No project file was found, so a project is created and named after the project
+                ' folder.
+                CreateNewSketchProject(oProjectFolder.Name, skFile)
             End If
         Catch ex As Exception
         End Try

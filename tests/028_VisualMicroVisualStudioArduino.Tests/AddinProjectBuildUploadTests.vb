@@ -164,6 +164,17 @@ Public Class AddinProjectBuildUploadTests
     End Sub
 
     <Fact>
+    Public Sub An_Existing_Sketch_In_Its_Projects_Src_Folder_Gets_Its_Project_In_The_Project_Folder()
+        Dim sketch = Path.Combine(_sketchDir, "src", "Blink.ino")
+        Directory.CreateDirectory(Path.GetDirectoryName(sketch))
+        File.Move(Path.Combine(_sketchDir, "Blink.ino"), sketch)
+        Dim output = RunHostExampleAnswering("SolutionOpenArduinoSketch", "Open Arduino Sketch", sketch)
+
+        Dim project = Path.Combine(_sketchDir, "Blink.vcxproj")
+        Assert.Contains("Solution: " & Path.Combine(_sketchDir, "Blink.sln") & " " & project, output)
+    End Sub
+
+    <Fact>
     Public Sub An_Existing_Sketch_With_Its_Project_Opens_In_A_New_Solution_Saved_Beside_It()
         Dim project = Path.Combine(_sketchDir, "Blink.vcxproj")
         Dim projectText = "<Project xmlns=""http://schemas.microsoft.com/developer/msbuild/2003""><ItemGroup><ClCompile Include=""Blink.ino"" /></ItemGroup></Project>"
