@@ -281,10 +281,12 @@ Partial Public Class AddInApp
             ' builder.
             SketchBase.BuildPath = (AppSettings.CompilerBuildTempFolderName)
             SketchBase.BuildPathCores = (AppSettings.CompilerBuildCoresTempFolderName)
-            ' Board properties are applied before LoadSketch. The build.* values therefore come
-            ' from the sketch the editor already holds, if any.
+            ' Board properties are applied before LoadSketch so the sketch loads with this
+            ' project's shared paths, and again after it so the build.* and path values come from
+            ' this project's sketch rather than the one the editor held before.
             ApplyProjectRuntimeBoardPropertiesForBuilder(oProject, Me.SketchEditor, lBoard)
             Dim skb As SketchBuilder = SketchEditor.LoadSketch(mainSketchFn)
+            ApplyProjectRuntimeBoardPropertiesForBuilder(oProject, Me.SketchEditor, lBoard)
             ' Only "0" turns prototype generation off. An empty or missing property counts as on.
             If GetProjectStringProperty("VM_AUTOGEN_PROTOTYPES", oProject) <> "0" Then
                 skb.AutoGeneratePrototypes = True

@@ -351,6 +351,28 @@ Public Class AddinDebuggerTests
         Assert.Contains("VisualMicroDebugger", File.ReadAllText(user))
     End Sub
 
+    ''' <summary>
+    ''' A builder made for a second sketch opened after the first takes that sketch's folder as the
+    ''' project folder the GDB launch reads ({build.project_path}), not the first sketch's.
+    ''' </summary>
+    <Fact>
+    Public Sub A_Builder_For_A_Second_Sketch_Takes_Its_Own_Project_Folder()
+        Dim other = Path.Combine(_root, "Other")
+        Directory.CreateDirectory(other)
+        File.WriteAllLines(Path.Combine(other, "Other.ino"), {"void setup() {}", "void loop() {}"})
+        File.WriteAllText(Path.Combine(other, "Other.vcxproj"), "<Project/>")
+        _host.Shell.Invoke(Sub() Helper.AddInApp.getNewSketchBuilder(Helper.AddInApp.StartupOrActiveProject))
+        _host.OpenSketch(other)
+
+        Dim projectPath = _host.Shell.Invoke(
+            Function()
+                Dim builder = Helper.AddInApp.getNewSketchBuilder(_host.Dte.Solution.Projects.Item(2))
+                Return builder.Editor.SelectedBoard.get("build.project_path")
+            End Function)
+
+        Assert.Equal(other, projectPath)
+    End Sub
+
     ''' <summary>Visual Studio's macro evaluation of the launch settings (the project stand-in has none): leaves the text as it is.</summary>
     Private Class NoMacros
         Implements Global.Visual.Micro.VSInterfaces.IVMPropertyEvaluationVS
