@@ -189,14 +189,22 @@ Partial Public Class AddInApp
                                     ' AppSettings.ToggleHidden_Files_C is True. Other accepted
                                     ' extensions are always added.
                                     If Not (coreFile.Extension.ToLower = ".c" And (Not AppSettings.ToggleHidden_Files_C)) Then
-                                        addingToFolder.ProjectItems.AddFromFile(coreFile.FullName)
+                                        Try
+                                            addingToFolder.ProjectItems.AddFromFile(coreFile.FullName)
+                                        Catch ex As Exception
+                                            builderMessage("Unable to add core file '" & coreFile.Name & "' to this project" & vbCrLf & ex.Message)
+                                        End Try
                                     End If
                                 Else
                                     ' In copy mode the item path is the source path with the core
                                     ' folder swapped for ProjectPath. For example <core>\wiring.c
                                     ' becomes <project dir>\src\<nickName>\core\wiring.c. Replace
                                     ' is case-sensitive and replaces every occurrence in the path.
-                                    addingToFolder.ProjectItems.AddFromFile(coreFile.FullName.Replace(sourceDirectory.FullName, ProjectPath))
+                                    Try
+                                        addingToFolder.ProjectItems.AddFromFile(coreFile.FullName.Replace(sourceDirectory.FullName, ProjectPath))
+                                    Catch ex As Exception
+                                        builderMessage("Unable to add core file '" & coreFile.Name & "' to this project" & vbCrLf & ex.Message)
+                                    End Try
                                 End If
                             End If
                         Next

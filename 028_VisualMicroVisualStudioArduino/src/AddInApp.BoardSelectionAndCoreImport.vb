@@ -511,11 +511,19 @@ Partial Public Class AddInApp
                         End If
 
 
-                        origCore.ProjectItems.AddFromFile(fi.FullName)
+                        Try
+                            origCore.ProjectItems.AddFromFile(fi.FullName)
+                        Catch ex As Exception
+                            builderMessage("Unable to add core file '" & fi.Name & "' to this project" & vbCrLf & ex.Message)
+                        End Try
 
                     Else
 
-                        origCore.ProjectItems.AddFromFile(fi.FullName.Replace(di.FullName, targetPath))
+                        Try
+                            origCore.ProjectItems.AddFromFile(fi.FullName.Replace(di.FullName, targetPath))
+                        Catch ex As Exception
+                            builderMessage("Unable to add core file '" & fi.Name & "' to this project" & vbCrLf & ex.Message)
+                        End Try
 
                     End If
                 End If
