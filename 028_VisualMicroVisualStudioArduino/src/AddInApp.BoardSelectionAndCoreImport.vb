@@ -407,7 +407,10 @@ Partial Public Class AddInApp
         Dim arduinoFolder As ProjectItem
 
         If Not currentSharedProjects Then
-            arduinoFolder = oProject.ProjectItems.Item("src")
+            Try
+                arduinoFolder = oProject.ProjectItems.Item("src")
+            Catch ex As Exception
+            End Try
             If arduinoFolder Is Nothing Then
                 Try
                     arduinoFolder = oProject.ProjectItems.AddFolder("src", EnvDTE.Constants.vsProjectItemKindPhysicalFolder)
@@ -423,7 +426,10 @@ Partial Public Class AddInApp
 
             If arduinoFolder Is Nothing Then Exit Sub
 
-            arduinoFolderCore = arduinoFolder.ProjectItems.Item(nickName)
+            Try
+                arduinoFolderCore = arduinoFolder.ProjectItems.Item(nickName)
+            Catch ex As Exception
+            End Try
 
             ' In link mode the folder is rebuilt so stale links are dropped. Copy mode keeps the
             ' existing folder.
@@ -451,7 +457,11 @@ Partial Public Class AddInApp
             arduinoFolderCore = oProject
         End If
 
-        Dim realCore As ProjectItem = arduinoFolderCore.ProjectItems.Item("core")
+        Dim realCore As ProjectItem = Nothing
+        Try
+            realCore = arduinoFolderCore.ProjectItems.Item("core")
+        Catch ex As Exception
+        End Try
         If realCore Is Nothing Then
             realCore = arduinoFolderCore.ProjectItems.AddFolder("core", EnvDTE.Constants.vsProjectItemKindPhysicalFolder)
         End If

@@ -471,7 +471,11 @@ Partial Public Class AddInApp
 
             If (oProject.ProjectItems Is Nothing) Then Return Nothing
             'flattens
-            Dim oProjectItemx As ProjectItem = oProject.ProjectItems.Item(sItemFullName)
+            Dim oProjectItemx As ProjectItem = Nothing
+            Try
+                oProjectItemx = oProject.ProjectItems.Item(sItemFullName)
+            Catch ex As Exception
+            End Try
             If oProjectItemx Is Nothing Then oProjectItemx = oProject.ProjectItems.Item(Path.GetFileName(sItemFullName))
             If Not oProjectItemx Is Nothing Then Return oProjectItemx
         Catch ex As Exception

@@ -428,7 +428,11 @@ Partial Public Class AddInApp
     ''' </summary>
     Public Function IsShowingImportedCore(oProject As EnvDTE.Project) As Boolean
         Try
-            Dim src As EnvDTE.ProjectItem = oProject.ProjectItems.Item("_micro-api")
+            Dim src As EnvDTE.ProjectItem = Nothing
+            Try
+                src = oProject.ProjectItems.Item("_micro-api")
+            Catch ex As Exception
+            End Try
             If src Is Nothing Then
                 src = oProject.ProjectItems.Item("src")
                 If src Is Nothing Then Return False
@@ -447,7 +451,11 @@ Partial Public Class AddInApp
 
     Public Function IsShowingImportedLibraries(oProject As EnvDTE.Project) As Boolean
         Try
-            Dim src As EnvDTE.ProjectItem = oProject.ProjectItems.Item("_micro-api")
+            Dim src As EnvDTE.ProjectItem = Nothing
+            Try
+                src = oProject.ProjectItems.Item("_micro-api")
+            Catch ex As Exception
+            End Try
             If src Is Nothing Then
                 src = oProject.ProjectItems.Item("src")
                 If src Is Nothing Then Return False
@@ -505,7 +513,11 @@ Partial Public Class AddInApp
     ''' </summary>
     Private Function _IsShowingAllFiles(oProject As EnvDTE.Project) As Boolean
         Try
-            Dim src As EnvDTE.ProjectItem = oProject.ProjectItems.Item("_core")
+            Dim src As EnvDTE.ProjectItem = Nothing
+            Try
+                src = oProject.ProjectItems.Item("_core")
+            Catch ex As Exception
+            End Try
             If Not src Is Nothing Then
                 If src.Name.ToLower = "_core" Then Return True
             End If
@@ -535,7 +547,11 @@ Partial Public Class AddInApp
     ''' </summary>
     Private Function _RemoveOldShowingAllFiles(oProject As EnvDTE.Project) As Boolean
         Try
-            Dim src As EnvDTE.ProjectItem = oProject.ProjectItems.Item("_core")
+            Dim src As EnvDTE.ProjectItem = Nothing
+            Try
+                src = oProject.ProjectItems.Item("_core")
+            Catch ex As Exception
+            End Try
             If Not src Is Nothing Then
                 If src.Name.ToLower = "_core" Then
                     src.Remove()
@@ -545,7 +561,11 @@ Partial Public Class AddInApp
             src = oProject.ProjectItems.Item("src")
             If src.Name.ToLower <> "src" Then Return False
 
-            Dim readonlyItem As EnvDTE.ProjectItem = src.ProjectItems.Item("_micro-api-readonly")
+            Dim readonlyItem As EnvDTE.ProjectItem = Nothing
+            Try
+                readonlyItem = src.ProjectItems.Item("_micro-api-readonly")
+            Catch ex As Exception
+            End Try
             If Not readonlyItem Is Nothing Then
                 readonlyItem.Remove()
             Else
