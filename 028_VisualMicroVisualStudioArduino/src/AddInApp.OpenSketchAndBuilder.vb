@@ -180,9 +180,9 @@ Partial Public Class AddInApp
                 End If
 
             Else
-                ' No project file was found, so a project is created and named after the folder
-                ' holding the sketch.
-                CreateNewSketchProject(skFile.Directory.Name, skFile)
+                ' No project file was found, so a project is created and named after the project
+                ' folder.
+                CreateNewSketchProject(oProjectFolder.Name, skFile)
             End If
         Catch ex As Exception
         End Try
@@ -281,10 +281,12 @@ Partial Public Class AddInApp
             ' builder.
             SketchBase.BuildPath = (AppSettings.CompilerBuildTempFolderName)
             SketchBase.BuildPathCores = (AppSettings.CompilerBuildCoresTempFolderName)
-            ' Board properties are applied before LoadSketch. The build.* values therefore come
-            ' from the sketch the editor already holds, if any.
+            ' Board properties are applied before LoadSketch so the sketch loads with this
+            ' project's shared paths, and again after it so the build.* and path values come from
+            ' this project's sketch rather than the one the editor held before.
             ApplyProjectRuntimeBoardPropertiesForBuilder(oProject, Me.SketchEditor, lBoard)
             Dim skb As SketchBuilder = SketchEditor.LoadSketch(mainSketchFn)
+            ApplyProjectRuntimeBoardPropertiesForBuilder(oProject, Me.SketchEditor, lBoard)
             ' Only "0" turns prototype generation off. An empty or missing property counts as on.
             If GetProjectStringProperty("VM_AUTOGEN_PROTOTYPES", oProject) <> "0" Then
                 skb.AutoGeneratePrototypes = True
@@ -469,7 +471,11 @@ Partial Public Class AddInApp
 
             If (oProject.ProjectItems Is Nothing) Then Return Nothing
             'flattens
-            Dim oProjectItemx As ProjectItem = oProject.ProjectItems.Item(sItemFullName)
+            Dim oProjectItemx As ProjectItem = Nothing
+            Try
+                oProjectItemx = oProject.ProjectItems.Item(sItemFullName)
+            Catch ex As Exception
+            End Try
             If oProjectItemx Is Nothing Then oProjectItemx = oProject.ProjectItems.Item(Path.GetFileName(sItemFullName))
             If Not oProjectItemx Is Nothing Then Return oProjectItemx
         Catch ex As Exception
