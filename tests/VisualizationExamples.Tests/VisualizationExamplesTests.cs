@@ -58,19 +58,7 @@ namespace VisualizationTests
                 Assert.Equal(Color.Red.ToArgb(), drawn.GetPixel(7, 7).ToArgb());
                 Assert.Equal(Color.DarkGreen.ToArgb(), drawn.GetPixel(27, 7).ToArgb());
                 Assert.Equal(Color.Red.ToArgb(), drawn.GetPixel(15 * 20 + 7, 7).ToArgb());
-            }
-        }
-
-        [Fact]
-        public void DigitalPinsKeepTheirLayoutWhenOnlyPartOfTheControlIsRepainted()
-        {
-            using (var host = new DebuggerHost("001_VisualizationExamples/src"))
-            {
-                Control pins = OpenFor(host, "@ReportDigital", new ThemePackage());
-                pins.Dock = DockStyle.None;
-                pins.Size = new Size(400, 20);
-                host.Feed(pins, DebuggerHost.ReportNames, "", "1:128", "", "");
-                Bitmap drawn = DebuggerHost.Snapshot(pins);
+                // a partial repaint keeps the layout of the whole control
                 pins.Invalidate(new Rectangle(0, 0, 100, 20));
                 pins.Update();
                 var repainted = new Bitmap(pins.Width, pins.Height);
