@@ -362,7 +362,10 @@ Partial Public Class AddInApp
 
 			' "_core" is removed and rebuilt each time, so files from a previously selected board
 			' do not remain.
-			arduinoProject = oProject.ProjectItems.Item("_core")
+			Try
+				arduinoProject = oProject.ProjectItems.Item("_core")
+			Catch ex As Exception
+			End Try
 			If arduinoProject IsNot Nothing Then
 				arduinoProject.Remove()
 				arduinoProject = Nothing
@@ -382,7 +385,11 @@ Partial Public Class AddInApp
 			' subfolders.
 			For Each fi As System.IO.FileInfo In arduinoFolder.GetFiles("*.*")
 				If ";.cpp;.c;.s;.h;.hh;".IndexOf(";" & fi.Extension.ToLower() & ";") <> -1 Then
-					arduinoProjectItem.ProjectItems.AddFromFile(fi.FullName)
+					Try
+						arduinoProjectItem.ProjectItems.AddFromFile(fi.FullName)
+					Catch ex As Exception
+						builderMessage("Unable to add core file '" & fi.Name & "' to this project" & vbCrLf & ex.Message)
+					End Try
 				End If
 			Next
 
@@ -412,8 +419,11 @@ Partial Public Class AddInApp
 			End Try
 
 			' Any "inc" item left under "_core" is removed.
-			arduinoProjectItem = arduinoProject.ProjectItems.Item("inc")
-			If arduinoProjectItem IsNot Nothing Then arduinoProjectItem.Remove()
+			Try
+				arduinoProjectItem = arduinoProject.ProjectItems.Item("inc")
+				If arduinoProjectItem IsNot Nothing Then arduinoProjectItem.Remove()
+			Catch ex As Exception
+			End Try
 
 			Try
 			Catch ex As Exception
@@ -523,9 +533,7 @@ Partial Public Class AddInApp
 			End Try
 		Next
 
-		' If no popup matched, the last control that could be taken as a popup is returned, or
-		' Nothing if there was none.
-		If rtnCtl Is Nothing Then rtnCtl = anyHome
+		' If no popup matched, Nothing is returned.
 		Return rtnCtl
 	End Function
 

@@ -58,6 +58,13 @@ namespace VisualizationTests
                 Assert.Equal(Color.Red.ToArgb(), drawn.GetPixel(7, 7).ToArgb());
                 Assert.Equal(Color.DarkGreen.ToArgb(), drawn.GetPixel(27, 7).ToArgb());
                 Assert.Equal(Color.Red.ToArgb(), drawn.GetPixel(15 * 20 + 7, 7).ToArgb());
+                // a partial repaint keeps the layout of the whole control
+                pins.Invalidate(new Rectangle(0, 0, 100, 20));
+                pins.Update();
+                var repainted = new Bitmap(pins.Width, pins.Height);
+                using (Graphics g = Graphics.FromImage(repainted))
+                    g.CopyFromScreen(pins.PointToScreen(Point.Empty), Point.Empty, pins.Size);
+                Assert.True(DebuggerHost.SameImage(drawn, repainted));
             }
         }
 
