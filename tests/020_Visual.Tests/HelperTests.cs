@@ -138,8 +138,10 @@ namespace Visual.Micro.Helpers.Tests
             Assert.Equal("size\n", File.ReadAllText(Path.Combine(target, "sub", "данные.txt")));
         }
 
-        [Fact]
-        public void ArchiveWithoutASingleTopFolderKeepsAllItsContent()
+        [Theory]
+        [InlineData("a b top.txt")]
+        [InlineData("a top.txt")]
+        public void ArchiveWithoutASingleTopFolderKeepsAllItsContent(string entries)
         {
             string src = Path.Combine(tmp, "src");
             Directory.CreateDirectory(Path.Combine(src, "a"));
@@ -148,13 +150,13 @@ namespace Visual.Micro.Helpers.Tests
             File.WriteAllText(Path.Combine(src, "b", "2.txt"), "2");
             File.WriteAllText(Path.Combine(src, "top.txt"), "t");
             string archive = Path.Combine(tmp, "two.tar.gz");
-            Run("tar", "-czf " + archive + " a b top.txt", src);
+            Run("tar", "-czf " + archive + " " + entries, src);
             string target = Directory.CreateDirectory(Path.Combine(tmp, "target")).FullName;
 
             Assert.True(MicroArchiver.Extract(archive, target, true, true));
 
             Assert.True(File.Exists(Path.Combine(target, "a", "1.txt")));
-            Assert.True(File.Exists(Path.Combine(target, "b", "2.txt")));
+            Assert.Equal(entries.Contains("b"), File.Exists(Path.Combine(target, "b", "2.txt")));
             Assert.True(File.Exists(Path.Combine(target, "top.txt")));
         }
 
