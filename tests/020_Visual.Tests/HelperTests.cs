@@ -160,6 +160,22 @@ namespace Visual.Micro.Helpers.Tests
             Assert.True(File.Exists(Path.Combine(target, "top.txt")));
         }
 
+        // A folder in the target where the archive has a file: the move into the target fails,
+        // and the failure is thrown, not dropped.
+        [Fact]
+        public void AFileOrFolderThatCannotBeMovedIntoTheTargetIsReported()
+        {
+            string src = Path.Combine(tmp, "src");
+            Directory.CreateDirectory(Path.Combine(src, "pkg", "sub"));
+            File.WriteAllText(Path.Combine(src, "pkg", "readme.txt"), "hello\n");
+            File.WriteAllText(Path.Combine(src, "pkg", "sub", "1.txt"), "1");
+            string archive = Path.Combine(tmp, "pkg.tar.gz");
+            Run("tar", "-czf " + archive + " pkg", src);
+            string target = Directory.CreateDirectory(Path.Combine(tmp, "target", "readme.txt")).Parent.FullName;
+
+            Assert.ThrowsAny<Exception>(() => MicroArchiver.Extract(archive, target, true, true));
+        }
+
         [Fact]
         public void MissingArchiveIsRefusedAndANonArchiveIsReported()
         {

@@ -392,6 +392,7 @@ namespace Visual.Micro.ZipHelpers
                             }
                             catch (Exception innerEx)
                             {
+                                throw;
                             }
                         }
                         
