@@ -160,8 +160,8 @@ namespace Visual.Micro.Helpers.Tests
             Assert.True(File.Exists(Path.Combine(target, "top.txt")));
         }
 
-        // A folder in the target where the archive has a file: the move into the target fails,
-        // and the failure is thrown, not dropped.
+        // A folder in the target where the archive has a file, then a file where it has a folder:
+        // the move into the target fails, and the failure is thrown, not dropped.
         [Fact]
         public void AFileOrFolderThatCannotBeMovedIntoTheTargetIsReported()
         {
@@ -173,6 +173,9 @@ namespace Visual.Micro.Helpers.Tests
             Run("tar", "-czf " + archive + " pkg", src);
             string target = Directory.CreateDirectory(Path.Combine(tmp, "target", "readme.txt")).Parent.FullName;
 
+            Assert.ThrowsAny<Exception>(() => MicroArchiver.Extract(archive, target, true, true));
+            Directory.Delete(Path.Combine(target, "readme.txt"));
+            File.WriteAllText(Path.Combine(target, "sub"), "");
             Assert.ThrowsAny<Exception>(() => MicroArchiver.Extract(archive, target, true, true));
         }
 

@@ -433,6 +433,7 @@ namespace Visual.Micro.ZipHelpers
                                 }
                                 catch (Exception innerEx)
                                 {
+                                    throw;
                                 }
                         }
                         try
