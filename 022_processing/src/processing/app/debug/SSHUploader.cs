@@ -363,7 +363,10 @@ namespace processing.app.debug
 					string RemoteWWWcp = HostWWWPath + "/" + className;
 
 					verboseMessage("Copying www files to remote " + RemoteWWWcp);
-					((Tamir.SharpSsh.Scp)(object)sshCp).To(LocalWWWPath, RemoteWWWcp, true);
+					if (sshCp is Tamir.SharpSsh.Scp)
+						((Tamir.SharpSsh.Scp)(object)sshCp).To(LocalWWWPath, RemoteWWWcp, true);
+					else
+						sftpPutFolder(sshCp, LocalWWWPath, RemoteWWWcp);
 				}
 				catch (Exception x)
 				{
@@ -378,6 +381,18 @@ namespace processing.app.debug
 			{
 
 			}
+		}
+
+		/// <summary>
+		/// Copies a local folder and its contents to the remote path, one file at a time.
+		/// </summary>
+		private void sftpPutFolder(Tamir.SharpSsh.SshTransferProtocolBase sshCp,string localPath,string remotePath)
+		{
+			try { sshCp.Mkdir(remotePath); } catch (Exception) { }
+			foreach (string file in Directory.GetFiles(localPath))
+				sshCp.Put(file, remotePath + "/" + Path.GetFileName(file));
+			foreach (string sub in Directory.GetDirectories(localPath))
+				sftpPutFolder(sshCp, sub, remotePath + "/" + Path.GetFileName(sub));
 		}
 
 		private static List<string> FILES_NOT_TO_COPY = new List<string>{".DS_Store", ".Trash", "Thumbs.db", "__MACOSX"};
