@@ -1,4 +1,5 @@
 using cc.arduino.contributions.packages;
+using cc.pelranor.contributions;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -259,7 +260,13 @@ namespace cc.arduino.contributions.packages.ui
             }
             public ContributedPlatform getLatest()
             {
-                return releases.Last.Value;
+                ContributedPlatform latest = releases.Last.Value;
+                foreach (ContributedPlatform cp in releases)
+                {
+                    if (VersionHelper.valueOf(latest.version) < VersionHelper.valueOf(cp.version))
+                        latest = cp;
+                }
+                return latest;
             }
             public ContributedPlatform getSelected()
             {
