@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using Visual.Micro.TorneZaAPI;
+using Visual.Micro.TorneZaAPI.debug;
 using Visual.Micro.Utils;
 using Xunit;
 
@@ -87,6 +88,29 @@ namespace Visual.Micro.Tests
             Assert.Contains("-DARDUINO_AVR_UNO", cmd);
             Assert.Contains("\"-I/cores/arduino\"", cmd);
             Assert.Equal(new[] { "\"/s/x.c\"", "-o", "\"/b/x.c.o\"" }, cmd.Skip(cmd.Count - 3));
+        }
+
+        /// <summary>Keeps the flash arguments avrdude would be given, instead of running it.</summary>
+        class ArgsUploader : AvrdudeUploader
+        {
+            internal List<string> Args = new List<string>();
+            internal ArgsUploader() : base(null) { }
+            internal override bool avrdude(List<string> p1, List<string> p2) { Args.AddRange(p2); return true; }
+            internal bool Burn(Board board) { return burnBootloader(board, new List<string>()); }
+        }
+
+        [Fact]
+        public void BootloaderPathNamingAPackageIsFoundInItsPlatformsBootloaders()
+        {
+            var app = DebianArduino(TempDir());
+            app.LoadAppIfNotLoaded();
+            var uno = Find(app, "uno");
+            uno.put("bootloader.path", "arduino:atmega");
+            uno.put("bootloader.file", "ATmegaBOOT_168_atmega328.hex");
+            var uploader = new ArgsUploader();
+
+            Assert.True(uploader.Burn(uno));
+            Assert.Contains("-Uflash:w:\"/usr/share/arduino/hardware/arduino/avr/bootloaders/atmega/ATmegaBOOT_168_atmega328.hex\":i", uploader.Args);
         }
     }
 }

@@ -592,10 +592,16 @@ namespace processing.app.debug
 			string bootPath = boardPreferences.get("bootloader.path");
 			string bootfilePath = "";
 			// Without a colon the file is found under the boards.txt folder, e.g.
-			// <BoardsTxtLocation>\bootloaders\caterina\<bootloader.file>.
+			// <BoardsTxtLocation>\bootloaders\caterina\<bootloader.file>. A package:path value is
+			// found under the bootloaders folder of that package's platform of the board's architecture.
 			if (bootPath.IndexOf(":") == -1)
 			{
 				bootfilePath = boardPreferences.BoardsTxtLocation;
+			}
+			else
+			{
+				bootfilePath = boardPreferences.Mcuapp.Packages[bootPath.Split(':')[0]].getPlatforms()[boardPreferences.TargetPlatform.Name].getFolder().FullName;
+				bootPath = bootPath.Substring(bootPath.IndexOf(':') + 1);
 			}
 
 			DirectoryInfo dataFolderPath = new DirectoryInfo(bootfilePath + Path.DirectorySeparatorChar + "bootloaders");

@@ -588,12 +588,16 @@ namespace processing.app.debug
         }
         string path = boardPreferences.get("bootloader.path");
         string effectiveBoardsTxtLocation = "";
-        // A bootloader.path containing a colon leaves the base empty, so the bootloaders folder
-        // resolves against the current directory.
+        // A bootloader.path of the form package:path names a folder in the bootloaders folder of
+        // that package's platform of the board's architecture.
         if (path.IndexOf(':') == -1) 
         {
             effectiveBoardsTxtLocation = boardPreferences.BoardsTxtLocation;
         } 
+        else
+        {
+            effectiveBoardsTxtLocation = boardPreferences.Mcuapp.Packages[path.Split(':')[0]].getPlatforms()[boardPreferences.TargetPlatform.Name].getFolder().FullName;
+        }
         DirectoryInfo bootloaderRoot = new DirectoryInfo(effectiveBoardsTxtLocation + Path.DirectorySeparatorChar + "bootloaders");
         DirectoryInfo bootloader;
         if (string.IsNullOrEmpty(path)) 
@@ -602,7 +606,7 @@ namespace processing.app.debug
         } 
         else if (path.IndexOf(':') > -1) 
         {
-            bootloader = new DirectoryInfo(path);
+            bootloader = new DirectoryInfo(bootloaderRoot.FullName + Path.DirectorySeparatorChar + path.Substring(path.IndexOf(':') + 1));
         } 
         else 
         {

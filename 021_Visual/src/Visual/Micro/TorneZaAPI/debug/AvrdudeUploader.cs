@@ -869,17 +869,19 @@ namespace Visual.Micro.TorneZaAPI.debug {
 			}
 			string bootloaderPath=boardPreferences.get("bootloader.path");
 			string boardsTxtDir="";
-			// A bootloader path containing a colon is taken as rooted. The boards.txt folder is
-			// not prefixed to it.
+			// A bootloader path of the form package:path names a folder in the bootloaders folder
+			// of that package's platform of the board's architecture, as package:tool does below.
 			if(bootloaderPath.IndexOf(':')==-1) {
 				boardsTxtDir=boardPreferences.BoardsTxtLocation;
+			} else {
+				boardsTxtDir=boardPreferences.Mcuapp.Packages[bootloaderPath.Split(':')[0]].getPlatforms()[boardPreferences.TargetPlatform.Name].folder.FullName;
 			}
 			DirectoryInfo bootloadersDir=new DirectoryInfo(boardsTxtDir+Path.DirectorySeparatorChar.ToString()+"bootloaders");
 			DirectoryInfo bootloaderDir;
 			if(String.IsNullOrEmpty(bootloaderPath))
 				bootloaderDir=bootloadersDir;
 			else if(bootloaderPath.IndexOf(':')>-1)
-				bootloaderDir=new DirectoryInfo(bootloaderPath);
+				bootloaderDir=new DirectoryInfo(bootloadersDir.FullName+Path.DirectorySeparatorChar.ToString()+bootloaderPath.Substring(bootloaderPath.IndexOf(':')+1));
 			else
 				bootloaderDir=new DirectoryInfo(bootloadersDir.FullName+Path.DirectorySeparatorChar.ToString()+bootloaderPath);
 			List<string> flashCommands=new List<string>();
