@@ -487,7 +487,11 @@ Partial Public Class AddInApp
         As Boolean
         Try
             'determine if a top level _core directory was added at the time a sketch project is first created (this was the oldschool way).
-            Dim item As EnvDTE.ProjectItem = oProject.ProjectItems.Item("_core")
+            Dim item As EnvDTE.ProjectItem = Nothing
+            Try
+                item = oProject.ProjectItems.Item("_core")
+            Catch ex As Exception
+            End Try
 
             If item IsNot Nothing AndAlso item.Name.ToLower() = "_core" Then
                 item.Remove()
@@ -502,7 +506,11 @@ Partial Public Class AddInApp
 
 
             Dim srcItem As EnvDTE.ProjectItem = item
-            item = item.ProjectItems.Item("_micro-api-readonly")
+            item = Nothing
+            Try
+                item = srcItem.ProjectItems.Item("_micro-api-readonly")
+            Catch ex As Exception
+            End Try
             If item IsNot Nothing Then
                 item.Remove()
             Else
