@@ -365,7 +365,11 @@ Partial Public Class AddInApp
         'http://msdn.microsoft.com/en-us/library/envdte.projectitem.projectitems.aspx
         Try
             'get collection of project items in the project
-            Dim itemAPI As EnvDTE.ProjectItem = oProject.ProjectItems.Item("_micro-api")
+            Dim itemAPI As EnvDTE.ProjectItem = Nothing
+            Try
+                itemAPI = oProject.ProjectItems.Item("_micro-api")
+            Catch ex As Exception
+            End Try
             ' A top-level _micro-api folder is preferred; otherwise src\_micro-api is used. If
             ' both are absent, the lookup throws and this returns False.
             If itemAPI Is Nothing Then
@@ -389,7 +393,11 @@ Partial Public Class AddInApp
         'http://msdn.microsoft.com/en-us/library/envdte.projectitem.projectitems.aspx
         Try
             'get collection of project items in the project
-            Dim itemAPI As EnvDTE.ProjectItem = oProject.ProjectItems.Item("_micro-api")
+            Dim itemAPI As EnvDTE.ProjectItem = Nothing
+            Try
+                itemAPI = oProject.ProjectItems.Item("_micro-api")
+            Catch ex As Exception
+            End Try
             If itemAPI Is Nothing Then
                 itemAPI = oProject.ProjectItems.Item("src")
                 If itemAPI Is Nothing Then
@@ -449,7 +457,11 @@ Partial Public Class AddInApp
     Private Function _IsShowingAllFiles(oProject As EnvDTE.Project) As Boolean
         Try
             'determine if a top level _core directory was added at the time a sketch project is first created (this was the oldschool way).
-            Dim item As EnvDTE.ProjectItem = oProject.ProjectItems.Item("_core")
+            Dim item As EnvDTE.ProjectItem = Nothing
+            Try
+                item = oProject.ProjectItems.Item("_core")
+            Catch ex As Exception
+            End Try
 
             ' The legacy top-level _core folder counts as showing all files.
             If item IsNot Nothing AndAlso item.Name.ToLower() = "_core" Then
