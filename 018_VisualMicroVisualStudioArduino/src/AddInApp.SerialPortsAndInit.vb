@@ -24,8 +24,7 @@ Partial Public Class AddInApp
     Implements IWin32Window
 
     ''' <summary>
-    ''' The result is set only when a new control is added. If the bar already has a control tagged
-    ''' buttonName, the function returns Nothing.
+    ''' Returns the control already on the bar with the tag buttonName, or else a newly added one.
     ''' </summary>
     Function AddCommandBarMRUList(oBar As CommandBar, buttonName As String, Caption As String, bHint As String, Optional ByVal contexts() As Object = Nothing, Optional CmdStatusMore As Integer = 0) As CommandBarControl
 
@@ -76,6 +75,8 @@ Partial Public Class AddInApp
             addcommandbarmrulist = oMenuItem
             addcommandbarmrulist.Tag = buttonName
             addcommandbarmrulist.TooltipText = bHint
+        Else
+            addcommandbarmrulist = oMenuItem
         End If
         If Not ControlsCreated.ContainsKey(buttonName) Then
             ControlsCreated.Add(buttonName, oMenuItem)
