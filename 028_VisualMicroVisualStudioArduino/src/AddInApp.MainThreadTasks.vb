@@ -86,10 +86,10 @@ Partial Public Class AddInApp
         Helper.VSPackage.UiInvalidate()
     End Function
 
-    Private Async Function UpdateEditorWindowIsopen() As Task
+    Private Async Function UpdateEditorWindowIsopen() As Task(Of Boolean)
         ' Checking the active project on the UI thread also tells the core which solution is open.
         Await Microsoft.VisualStudio.Shell.ThreadHelper.JoinableTaskFactory.SwitchToMainThreadAsync
-        IsSketchProject(ActiveProject)
+        Return IsSketchProject(ActiveProject)
     End Function
 
     Private Async Function ReloadMcuApi() As Task

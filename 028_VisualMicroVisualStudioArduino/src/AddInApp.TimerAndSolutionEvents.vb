@@ -293,8 +293,9 @@ Partial Public Class AddInApp
             Try
                 ' Editor state is refreshed only when a project is active and either a refresh is
                 ' pending or some auto-hide setting is on.
-                If ActiveProject IsNot Nothing AndAlso (ProjectIntelliRefreshRequired Or AppSettings.AutoHideBoardsBar Or AppSettings.AutoHideBoardOptionsBar Or AppSettings.AutoHideBoardDebugOptionsBar Or AppSettings.AutoHideSerialBar) Then
-                    ThreadHelper.JoinableTaskFactory.Run(AddressOf UpdateEditorWindowIsopen)
+                If ActiveProject IsNot Nothing AndAlso (ProjectIntelliRefreshRequired Or AppSettings.AutoHideBoardsBar Or AppSettings.AutoHidevMicroBar Or AppSettings.AutoHideProgrammersBar Or AppSettings.AutoHideBoardOptionsBar Or AppSettings.AutoHideBoardDebugOptionsBar Or AppSettings.AutoHideSerialBar) Then
+                    menusDocStateChanged = ThreadHelper.JoinableTaskFactory.Run(Of Boolean)(AddressOf UpdateEditorWindowIsopen)
+                    menusDocStateHide = Not menusDocStateChanged
                 End If
             Catch ex As Exception
             End Try
