@@ -138,8 +138,10 @@ namespace Visual.Micro.Helpers.Tests
             Assert.Equal("size\n", File.ReadAllText(Path.Combine(target, "sub", "данные.txt")));
         }
 
-        [Fact]
-        public void ArchiveWithoutASingleTopFolderKeepsAllItsContent()
+        [Theory]
+        [InlineData("a b top.txt")]
+        [InlineData("a top.txt")]
+        public void ArchiveWithoutASingleTopFolderKeepsAllItsContent(string entries)
         {
             string src = Path.Combine(tmp, "src");
             Directory.CreateDirectory(Path.Combine(src, "a"));
@@ -148,14 +150,33 @@ namespace Visual.Micro.Helpers.Tests
             File.WriteAllText(Path.Combine(src, "b", "2.txt"), "2");
             File.WriteAllText(Path.Combine(src, "top.txt"), "t");
             string archive = Path.Combine(tmp, "two.tar.gz");
-            Run("tar", "-czf " + archive + " a b top.txt", src);
+            Run("tar", "-czf " + archive + " " + entries, src);
             string target = Directory.CreateDirectory(Path.Combine(tmp, "target")).FullName;
 
             Assert.True(MicroArchiver.Extract(archive, target, true, true));
 
             Assert.True(File.Exists(Path.Combine(target, "a", "1.txt")));
-            Assert.True(File.Exists(Path.Combine(target, "b", "2.txt")));
+            Assert.Equal(entries.Contains("b"), File.Exists(Path.Combine(target, "b", "2.txt")));
             Assert.True(File.Exists(Path.Combine(target, "top.txt")));
+        }
+
+        // A folder in the target where the archive has a file, then a file where it has a folder:
+        // the move into the target fails, and the failure is thrown, not dropped.
+        [Fact]
+        public void AFileOrFolderThatCannotBeMovedIntoTheTargetIsReported()
+        {
+            string src = Path.Combine(tmp, "src");
+            Directory.CreateDirectory(Path.Combine(src, "pkg", "sub"));
+            File.WriteAllText(Path.Combine(src, "pkg", "readme.txt"), "hello\n");
+            File.WriteAllText(Path.Combine(src, "pkg", "sub", "1.txt"), "1");
+            string archive = Path.Combine(tmp, "pkg.tar.gz");
+            Run("tar", "-czf " + archive + " pkg", src);
+            string target = Directory.CreateDirectory(Path.Combine(tmp, "target", "readme.txt")).Parent.FullName;
+
+            Assert.ThrowsAny<Exception>(() => MicroArchiver.Extract(archive, target, true, true));
+            Directory.Delete(Path.Combine(target, "readme.txt"));
+            File.WriteAllText(Path.Combine(target, "sub"), "");
+            Assert.ThrowsAny<Exception>(() => MicroArchiver.Extract(archive, target, true, true));
         }
 
         [Fact]
