@@ -81,7 +81,7 @@ Public Class AddinProjectBuildUploadTests
     Private Shared Sub Answer(windowTitle As String, text As String)
         Dim window = ""
         For i = 1 To 120
-            window = Xdotool("search", "--name", windowTitle).Trim()
+            window = Xdotool("search", "--onlyvisible", "--name", windowTitle).Trim()
             If window <> "" Then Exit For
             Thread.Sleep(500)
         Next
